@@ -1,0 +1,34 @@
+using System;
+using System.Runtime.InteropServices;
+
+namespace CalroTec
+{
+    /// <summary>
+    /// Represents a structure in the  FENRATRA Structure Collection
+    /// </summary>
+    [Guid("985CEDC1-0627-46EC-983A-FEC57540F3BF")]
+    public interface IStructure
+    {
+        /// <summary>
+        ///Name of the  FENRATRA Structure object present in the collection.
+        /// </summary>
+        string Name { get; set; }
+        /// <summary>
+        /// return the  FENRATRA FieldCollection in the  FENRATRA Structure.
+        /// </summary>
+        IFieldCollection FieldCollection { get; set; }
+
+        /// <summary>
+        /// Returns the specific field from the structure
+        /// </summary>
+        /// <param name=”fieldName”>
+        /// name of the field in the structure.
+        /// </param>
+        /// <returns>
+        /// PDMP field object
+        /// </returns>
+        IField getFieldByName(string fieldName);
+
+
+    }
+}

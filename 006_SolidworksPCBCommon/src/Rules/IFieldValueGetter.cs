@@ -1,0 +1,16 @@
+namespace SolidworksPCBCommon.Rules
+{
+    /// <summary>
+    /// Lets rules read named fields from a model.
+    /// </summary>
+    public interface IFieldValueGetter
+    {
+        /// <summary>
+        /// Gets field of the current model in the given scope/context
+        /// </summary>
+        /// <param name="context"></param>
+        /// <param name="field"></param>
+        /// <returns></returns>
+        object GetFieldValue(string context, string field);
+    }
+}

@@ -1,0 +1,47 @@
+Imports System.Runtime.InteropServices
+
+
+Module MLoad
+    ''' <summary>
+    ''' modelFullName is ByRef, so the caller receives the file picked through browseFiles. When
+    ''' there is no reply, the caller's own value is kept and opened.
+    ''' </summary>
+    Public Function OpenFile(ByRef modelFullName As String) As Boolean
+        OpenFile = False
+
+        Try
+            logStart()
+            ' A failed connect returns False here without any message.
+            If Not connect(Nothing) Then Exit Function
+
+            Dim objUtility As SolmeTro.CXPlmUtilities = CType(Activator.CreateInstance(Marshal.GetTypeFromCLSID(New Guid("A0665203-7DCB-49AA-8B34-AC84357CDAA8"))), SolmeTro.CXPlmUtilities)
+            Dim [structure] As CalroTec.CFieldCollection = Nothing
+
+            Dim data As CalroTec.CXPlmDocument = CType(Activator.CreateInstance(Marshal.GetTypeFromCLSID(New Guid("8DAD80CB-E65C-466F-BBBD-3914C996F0DF"))), CalroTec.CXPlmDocument)
+            data.ParameterList = CType(objUtility.GetXmlParameterList(transactionXmlFile, "browseFiles", Nothing), CalroTec.CParameterList)
+            If data Is Nothing Then Exit Function
+            Dim results As CalroTec.CXPlmDocument = CType(xplmPLM.InvokeMethod(data), CalroTec.CXPlmDocument)
+
+            If Not results Is Nothing Then
+                modelFullName = results.ParameterList.FieldCollection.getItemByName2("ModelFullName")
+
+            End If
+
+            ' A blank name opens nothing, but the function still returns True.
+            If modelFullName.Trim.Length > 0 Then
+                open(modelFullName, [structure])
+
+            End If
+            OpenFile = True
+            Exit Function
+        Catch ex As Exception
+
+            ' error handling
+            errorhandler(ex)
+        Finally
+            logEnd()
+        End Try
+
+    End Function
+
+End Module
