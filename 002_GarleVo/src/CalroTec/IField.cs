@@ -29,7 +29,16 @@ namespace CalroTec
         /// <summary>
         /// The string value of the field, used as an alternative to toString.
         /// </summary>
-        string get_StringValue();
+        string StringValue { get; }
+
+        /// <summary>Copy of the field (name, value and attributes).</summary>
+        IField clone();
+
+        /// <summary>The field's attributes, as fields; null where it has none.</summary>
+        IFieldCollection Attributes { get; set; }
+
+        /// <summary>The field in the XML form of a parameter list.</summary>
+        string toXMLString();
 
 
     }

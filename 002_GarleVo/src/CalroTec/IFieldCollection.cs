@@ -51,5 +51,26 @@ namespace CalroTec
         /// returns the number of fields in the field collection object
         /// </summary>
         int Count { get;}
+
+        /// <summary>Adds a field.</summary>
+        void Add(IField pVal);
+
+        /// <summary>The field at the 1-based index n.</summary>
+        IField this[int n] { get; }
+
+        /// <summary>Readable form of the fields.</summary>
+        string toString();
+
+        /// <summary>Sets every field of pData here: the first field of the same name takes its value, else a copy is added.</summary>
+        void Update(IFieldCollection pData);
+
+        /// <summary>Sets one field here as Update does.</summary>
+        void Update2(IField pData);
+
+        /// <summary>Removes every field of that name.</summary>
+        void RemoveByName(string Name);
+
+        /// <summary>Deep copy of the collection.</summary>
+        IFieldCollection clone();
     }
 }

@@ -31,5 +31,23 @@ namespace CalroTec
         /// A shortcut for looking up a field by name in FieldCollection.
         /// </summary>
         IField getFieldFromFieldCollection(string fieldName);
+
+        /// <summary>Gets or sets the tables of the ParameterList.</summary>
+        ITableCollection TableCollection { get; set; }
+
+        /// <summary>Readable form of the ParameterList.</summary>
+        string toString();
+
+        /// <summary>The field of that name in the structure of that name.</summary>
+        IField getFieldFromStructureCollection(string fieldName, string structureName);
+
+        /// <summary>The table of that name, or null.</summary>
+        ITable getTable(string Name);
+
+        /// <summary>The structure of that name, or null.</summary>
+        IStructure getStructure(string Name);
+
+        /// <summary>Deep copy of the ParameterList.</summary>
+        IParameterList clone();
     }
 }

@@ -29,6 +29,15 @@ namespace CalroTec
         /// </returns>
         IField getFieldByName(string fieldName);
 
+        /// <summary>Adds a field to the structure.</summary>
+        void Add(IField pVal);
+
+        /// <summary>Adds every field of a collection to the structure.</summary>
+        void Add2(IFieldCollection pFieldCollection);
+
+        /// <summary>Deep copy of the structure.</summary>
+        IStructure clone();
+
 
     }
 }

@@ -38,5 +38,20 @@ namespace CalroTec
         /// number of structure elements present in the structure collection
         /// </summary>
         int Count { get; }
+
+        /// <summary>The structure at the 1-based index n.</summary>
+        IStructure this[int n] { get; }
+
+        /// <summary>Adds every structure of another collection.</summary>
+        void Add2(IStructureCollection pStructureCollection);
+
+        /// <summary>Readable form of the structures.</summary>
+        string toString();
+
+        /// <summary>Removes every structure of that name.</summary>
+        void RemoveByName(string Name);
+
+        /// <summary>Deep copy of the collection.</summary>
+        IStructureCollection clone();
     }
 }

@@ -16,5 +16,14 @@ namespace CalroTec
         /// Contains  FENRATRA structured data in the paramter list for the Document
         /// </summary>
         IParameterList ParameterList { get; set; }
+
+        /// <summary>The child documents.</summary>
+        IXPlmDocumentCollection Children { get; set; }
+
+        /// <summary>The parent document, or null.</summary>
+        IXPlmDocument Father { get; set; }
+
+        /// <summary>The document and all its descendants, parents first.</summary>
+        IXPlmDocumentCollection Flat();
     }
 }
