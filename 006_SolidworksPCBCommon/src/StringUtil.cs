@@ -9,7 +9,7 @@ using System.Text.RegularExpressions;
 
 namespace SolidworksPCBCommon
 {
-    public class StringUtil
+    public static class StringUtil
     {
         public static string DictionaryToString(Dictionary<string, object> dictionary)
         {
@@ -26,7 +26,7 @@ namespace SolidworksPCBCommon
             return dictionaryString;
         }
 
-        public static string ListToString<T>(List<T> list, string separator = ",")
+        public static string ListToString<T>(this List<T> list, string separator = ",")
         {
             if (list == null)
             {
@@ -41,7 +41,7 @@ namespace SolidworksPCBCommon
         /// Splits on each character of separator, not on the whole string; pieces are trimmed and
         /// empty pieces kept, e.g. "a, ,b" gives a, empty, b.
         /// </summary>
-        public static List<string> StringToList(string inputString, string separator = ",")
+        public static List<string> StringToList(this string inputString, string separator = ",")
         {
             List<string> result = new List<string>();
 
@@ -66,7 +66,7 @@ namespace SolidworksPCBCommon
             return except;
         }
 
-        public static string MakeValidFileName(string name)
+        public static string MakeValidFileName(this string name)
         {
             string invalidChars = Regex.Escape(new string(Path.GetInvalidFileNameChars()));
             // Trailing dots, with any invalid characters before them, and each run of invalid
@@ -76,7 +76,7 @@ namespace SolidworksPCBCommon
             return Regex.Replace(name, invalidRegStr, "_").Trim();
         }
 
-        public static string MakeValidPathName(string name)
+        public static string MakeValidPathName(this string name)
         {
             string invalidChars = Regex.Escape(new string(Path.GetInvalidPathChars()));
             // also add / and : because we'll process file name
@@ -311,7 +311,7 @@ namespace SolidworksPCBCommon
         /// <summary>
         /// Replaces string caseInsensitive
         /// </summary>
-        public static string ReplaceCaseInsensitive(string input, string search, string replacement)
+        public static string ReplaceCaseInsensitive(this string input, string search, string replacement)
         {
             return Regex.Replace(
                 input,

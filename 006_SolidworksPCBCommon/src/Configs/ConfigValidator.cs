@@ -38,7 +38,7 @@ namespace SolidworksPCBCommon.Configs
                 if (fileConfiguration.NameRule.IsEmpty())
                 {
                     SsaObjectConfigurationBase modelConfiguration =
-                        ssa.Files.Cast<SsaObjectConfigurationBase>().FirstOrDefault(m => fileConfiguration.ModelId.EqualsWith(m.ModelId));
+                        (filesOrFolders is FoldersConfiguration ? (BasicConfigCollection)ssa.Folders : ssa.Files).Cast<SsaObjectConfigurationBase>().FirstOrDefault(m => fileConfiguration.ModelId.EqualsWith(m.ModelId));
                     if (modelConfiguration != null && modelConfiguration.NameRule) // for files with modelID not configured in SSA skip this check
                     {
                         result.Add(new FileFolderValidationError{ValidationIssue = ValidationIssue.NameRuleNotSet, FileFolder = fileConfiguration});

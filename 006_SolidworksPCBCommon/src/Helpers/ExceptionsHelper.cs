@@ -11,7 +11,7 @@ namespace SolidworksPCBCommon.Helpers
         /// <summary>
         /// Follows InnerException to the deepest one; null input gives null.
         /// </summary>
-        public static Exception getRootException(Exception ex)
+        public static Exception getRootException(this Exception ex)
         {
             Exception result = null;
             if (ex != null)

@@ -1,8 +1,12 @@
+using System.Runtime.InteropServices;
+
 namespace SolidworksPCBCommon.Rules
 {
     /// <summary>
     /// Lets rules read named fields from a model.
+    /// Supplies a field value from a named context when rule expressions are evaluated.
     /// </summary>
+    [ComVisible(false)]
     public interface IFieldValueGetter
     {
         /// <summary>

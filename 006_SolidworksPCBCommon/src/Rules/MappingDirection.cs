@@ -6,6 +6,9 @@ namespace SolidworksPCBCommon.Rules
     public enum MappingDirection
     {
         ToPLM,
-        FromPLM
+        FromPLM,
+        // Names seen from the design side for the same two directions.
+        FromCAD = ToPLM,
+        ToCAD = FromPLM
     }
 }

@@ -52,7 +52,7 @@ namespace SolidworksPCBCommon.Rules
         public List<PropertyMappingRule> PropertyMappingRules { get { return this._propertyMappingRules; } }
 
         /// <summary>
-        /// Rules with direction FromPLM, i.e. values written into the design.
+        /// Rules with direction FromPLM (also named ToCAD), i.e. values written into the design.
         /// </summary>
         public List<PropertyMappingRule> ToCAD()
         {
@@ -60,7 +60,7 @@ namespace SolidworksPCBCommon.Rules
         }
 
         /// <summary>
-        /// Selects only ToPLM; FromCAD rules are not included.
+        /// Rules with direction ToPLM (also named FromCAD), i.e. values written into the vault.
         /// </summary>
         public List<PropertyMappingRule> ToPLM()
         {

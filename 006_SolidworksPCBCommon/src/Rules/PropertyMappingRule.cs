@@ -49,7 +49,7 @@ namespace SolidworksPCBCommon.Rules
         {
             get
             {
-                // Every direction except FromCAD reads the vault side as source.
+                // FromCAD (= ToPLM) reads the design side as source, FromPLM (= ToCAD) the vault side.
                 return MappingDirection == MappingDirection.FromCAD ? CadSide : PlmSide;
             }
             set
@@ -69,14 +69,10 @@ namespace SolidworksPCBCommon.Rules
         {
             get
             {
-                // Checks FromPLM while the source getter checks FromCAD, so for other directions
-                // source and target are both the vault side.
                 return MappingDirection != MappingDirection.FromPLM ? PlmSide : CadSide;
             }
             set
             {
-                // The setter checks FromCAD, not FromPLM, so the getter and setter disagree for
-                // other directions.
                 if (MappingDirection == MappingDirection.FromCAD)
                 {
                     PlmSide = value;

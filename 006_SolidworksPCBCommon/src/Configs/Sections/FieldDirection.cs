@@ -14,6 +14,7 @@ namespace SolidworksPCBCommon.Configs.Sections
     public enum FieldMappingDirection
     {
         ToPdm,
-        FromPdm
+        FromPdm,
+        Cad2Pdm = ToPdm
     }
 }
