@@ -69,8 +69,8 @@ namespace com.fenratra.BelteDor.Tools
             Type t = isoStore.GetType();
 
             // RootDirectory is not public, so it is read by reflection; this returns the folder of
-            // the store, not a file name.
-            PropertyInfo rootDir = t.GetProperty("RootDirectory", BindingFlags.Instance | BindingFlags.NonPublic);
+            // the store, not a file name. Mono's store names it Root.
+            PropertyInfo rootDir = t.GetProperty("RootDirectory", BindingFlags.Instance | BindingFlags.NonPublic) ?? t.GetProperty("Root", BindingFlags.Instance | BindingFlags.NonPublic);
 
             String path = rootDir.GetValue(isoStore).ToString();
 
