@@ -115,6 +115,11 @@ namespace CalroTec
             else own.Value = pData.Value;
         }
 
+        public void Add2(IFieldCollection pFieldCollection)
+        {
+            foreach (IField f in pFieldCollection) items.Add(f);
+        }
+
         public void RemoveByName(string Name) => items.RemoveAll(f => string.Equals(f.Name, Name, StringComparison.OrdinalIgnoreCase));
 
         public IFieldCollection clone()
@@ -187,6 +192,8 @@ namespace CalroTec
     {
         public string Name { get; set; }
         public IFieldCollectionTable FieldCollectionTable { get; set; } = new CFieldCollectionTableClass();
+
+        public void Add(IFieldCollection pVal) => FieldCollectionTable.Add(pVal);
     }
 
     /// <summary>Ordered tables.</summary>

@@ -45,7 +45,7 @@ namespace CalroTec
         /// <param name="Value">
         /// value of the field that needs to be added to the field collection
         /// </param>
-        void AddField(string Name, object Value);
+        void AddField(string Name, object Value = null);
 
         /// <summary>
         /// returns the number of fields in the field collection object
@@ -66,6 +66,9 @@ namespace CalroTec
 
         /// <summary>Sets one field here as Update does.</summary>
         void Update2(IField pData);
+
+        /// <summary>Adds every field of pFieldCollection.</summary>
+        void Add2(IFieldCollection pFieldCollection);
 
         /// <summary>Removes every field of that name.</summary>
         void RemoveByName(string Name);

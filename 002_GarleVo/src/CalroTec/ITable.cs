@@ -14,6 +14,9 @@ namespace CalroTec
 
         /// <summary>The rows of the table.</summary>
         IFieldCollectionTable FieldCollectionTable { get; set; }
+
+        /// <summary>Adds a row.</summary>
+        void Add(IFieldCollection pVal);
     }
 
     /// <summary>
