@@ -6,7 +6,6 @@ namespace DortaNia
     using PDMPConnector;
 
     using SolidworksPCBCommon;
-    using SolidworksPCBCommon.Context;
     using SolidworksPCBCommon.Interfaces;
 
     using SolmeTro;

@@ -805,7 +805,7 @@ namespace DortaNia
                     // A numbered temporary name is made per file. Example: the third file gets
                     // swpcb_exported_2 in the temp folder.
                     string fileName = Path.Combine(GlobalConst.GET_TMP_FILES_FOLDER(), "swpcb_exported_" + exportedFileNumber++);
-                    temporaryFiles.Add(new TemporaryFile(fileName, true));
+                    temporaryFiles.Add(new TemporaryFile(fileName, true, false));
                     // Virtual files without a CadPath are pointed at the temporary name so the
                     // caller has a path to export to.
                     if (projectFile.IsVirtual && string.IsNullOrWhiteSpace(projectFile.CadPath))
@@ -853,8 +853,8 @@ namespace DortaNia
                     }
                 }
 
-                // Clearing the list is the only handling of the temporary file objects shown here;
-                // the same happens in AddFiles.
+                // The placeholder files are kept (not deleted when their objects are collected): they are the
+                // CadPath of virtual files, which are copied into the vault later in the save. The same holds in AddFiles.
                 temporaryFiles.Clear();
                 temporaryFiles = null;
                 
@@ -893,7 +893,7 @@ namespace DortaNia
                 {
                     ProjectFile projectFile = fileRef;
                     string fileName = Path.Combine(GlobalConst.GET_TMP_FILES_FOLDER(), "swpcb_exported_" + exportedFileNumber++);
-                    temporaryFiles.Add(new TemporaryFile(fileName, true));
+                    temporaryFiles.Add(new TemporaryFile(fileName, true, false));
                     if (projectFile.IsVirtual && string.IsNullOrWhiteSpace(projectFile.CadPath))
                     {
                         projectFile.CadPath = fileName;

@@ -127,7 +127,7 @@ namespace DortaNia
         }
 
         /// <summary>
-        /// Same dispatch as RunMacro, taking XPlm documents as the two arguments.
+        /// Same dispatch as RunMacro, taking XPlm documents as the two arguments; their parameter lists are passed on.
         /// </summary>
         public void RunMacro2(
             string methodName,
@@ -138,7 +138,7 @@ namespace DortaNia
             {
                 CUtilities.BeforeModuleRun();
 
-                Interaction.CallByName(this.m_MainModule, methodName, CallType.Method, pInput, pOutput);
+                Interaction.CallByName(this.m_MainModule, methodName, CallType.Method, pInput?.ParameterList, pOutput?.ParameterList);
 
                 CUtilities.AfterModuleRun();
             }

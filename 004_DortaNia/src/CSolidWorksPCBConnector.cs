@@ -6,7 +6,6 @@ namespace DortaNia
 
     using SolidworksPCBCommon;
     using SolidworksPCBCommon.Configs;
-    using SolidworksPCBCommon.Context;
     using SolidworksPCBCommon.Interfaces;
     using SolidworksPCBCommon.Rules;
 

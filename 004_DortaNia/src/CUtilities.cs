@@ -263,7 +263,7 @@ namespace DortaNia
 		/// if DocumentMultiList contains an entry of that document it will not be added to DocumentList
 		/// </summary>
 		/// <remarks></remarks>
-		public static void Flat(IXPlmDocument iDocument, IXPlmDocumentCollection DocumentList, IXPlmMultiMapDocumentCollection DocumentMultiList, bool upperCaseKey = false, bool bottomToTopSort = false)
+		public static void Flat(IXPlmDocument iDocument, IXPlmDocumentCollection DocumentList, CXPlmMultiMapDocumentCollection DocumentMultiList, bool upperCaseKey = false, bool bottomToTopSort = false)
 		{
 			try
 			{
@@ -528,7 +528,7 @@ namespace DortaNia
 			CGlobal.pdmpLogging.Enter(CGlobal.LOG_TAG, 50, method.Name);
 		}
 
-		public static void logMethodStart(int level)
+		public static void logMethodStart(int level = 1)
 		{
 			if (CGlobal.pdmpLogging.Enabled == false)
 			{
@@ -546,17 +546,17 @@ namespace DortaNia
 			}
 
 			var method = new StackTrace().GetFrame(1).GetMethod();
-			CGlobal.pdmpLogging.Enter(CGlobal.LOG_TAG, 50, method.Name);
+			CGlobal.pdmpLogging.Leave(CGlobal.LOG_TAG, 50);
 		}
 
-		public static void logMethodEnd(int level)
+		public static void logMethodEnd(int level = 1)
 		{
 			if (CGlobal.pdmpLogging.Enabled == false)
 			{
 				return;
 			}
 			var method = new StackTrace().GetFrame(1).GetMethod();
-			CGlobal.pdmpLogging.Enter(CGlobal.LOG_TAG, level, method.Name);
+			CGlobal.pdmpLogging.Leave(CGlobal.LOG_TAG, level);
 		}
 
 		public static void log(int level, string message, bool ignoreLogEnabled = false)

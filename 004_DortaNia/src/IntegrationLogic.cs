@@ -216,7 +216,7 @@ namespace DortaNia
     /// A project's stored vault name overrides the vaultName argument. The vault reconnects when no
     /// project is given, when the vault differs from the current one, or when not yet connected.
     /// </summary>
-    public static bool connect(Project project, string vaultName = null)
+    public static bool connect(Project project = null, string vaultName = null)
     {
       bool flag;
       try
@@ -345,7 +345,7 @@ namespace DortaNia
     /// <summary>
     /// File.Move throws if the target name already exists in the same folder.
     /// </summary>
-    public static string RenameProjectToReadonlyName(string prjPcbPath, int pdmVersion)
+    public static string RenameProjectToReadonlyName(string prjPcbPath, int pdmVersion = 0)
     {
       string extension = Path.GetExtension(prjPcbPath);
       string str = IntegrationLogic.GetProjectNameForReadonlyCase(StringUtil.GetFileNameWithoutExtensions(prjPcbPath), pdmVersion) + extension;

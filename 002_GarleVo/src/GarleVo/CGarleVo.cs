@@ -41,7 +41,7 @@ namespace GarleVo
 			{
 				// Each step is null-conditional, so a missing parameter list, header structure or
 				// field yields a null field, which InvokeMethod rejects with a message.
-				pField = pInput.ParameterList?.StructureCollection?.getItemByName("FenraTraHeader")?.getFieldByName("functionmodule");
+				pField = pInput.ParameterList?.StructureCollection?.getItemByName("XPlmHeader")?.getFieldByName("functionmodule");
 				ret = (IXPlmDocument)InvokeMethod(pInput, pField);
 			}
 			if (CXPlmGlobal.Logger.LogEnabled)

@@ -462,7 +462,7 @@ namespace DortaNia.Modules
             //export project file
             String proj = projectArchive.Project.Location;
             String path = projectArchive.CadPath;
-            XplmProject project = CGlobal.xplmCAD.BackupProject(proj, path);
+            IXPlmDocument project = CGlobal.xplmCAD.BackupProject(proj, path);
             var archivePath = XplmObjectsConverter.GetFieldValue(project, "ProjectArchive", false);
             if (string.IsNullOrWhiteSpace(archivePath))
             {
@@ -638,7 +638,7 @@ namespace DortaNia.Modules
 
                     }
 
-                    CXPlmDocument output = CGlobal.InvokePDM(headDocument);
+                    CXPlmDocument output = (CXPlmDocument)CGlobal.InvokePDM(headDocument);
 
                     CUtilities.log(INFORMATIONLEVEL.DEBUG, "OUTPUT");
                     CUtilities.log(INFORMATIONLEVEL.DEBUG, output);

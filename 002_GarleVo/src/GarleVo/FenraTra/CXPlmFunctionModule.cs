@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Runtime.InteropServices;
 using CalroTec;
-using SolidworksPCBCommon.PlmObjects;
 using GarleVo.SWPCB;
 using GarleVo.SWPCB.Interfaces;
 
@@ -21,14 +20,14 @@ namespace GarleVo.FenraTra
         public IXPlmDocument GetActiveProject(IXPlmDocument pInput)
         {
             Project project = _SwPcbImpl.GetActiveProject();
-            return FenratraObjectsConverter.ConvertProject(project);
+            return XplmObjectsConverter.ConvertProject(project);
         }
 
         public IXPlmDocument GetProjectFiles(IXPlmDocument pInput)
         {
             // The third argument marks the field as required; Variant and ProjectResetGUID are
             // read with false and may be absent.
-            string projectDirectory = FenratraObjectsConverter.GetFieldValue(pInput, "ProjectDirectory", true);
+            string projectDirectory = XplmObjectsConverter.GetFieldValue(pInput, "ProjectDirectory", true);
             IXPlmDocument fenratraDoc = new CXPlmDocument();
             fenratraDoc.ParameterList = new CParameterList();
             List<ProjectFile> projectFiles = _SwPcbImpl.GetProjectFiles(projectDirectory);
@@ -43,15 +42,15 @@ namespace GarleVo.FenraTra
 
         public IXPlmDocument GetProjectByPath(IXPlmDocument pInput)
         {
-            string fileName = FenratraObjectsConverter.GetFieldValue(pInput, "ProjectFilePath", true);
+            string fileName = XplmObjectsConverter.GetFieldValue(pInput, "ProjectFilePath", true);
             Project project = _SwPcbImpl.GetProjectByPath(fileName);
-            return FenratraObjectsConverter.ConvertProject(project);
+            return XplmObjectsConverter.ConvertProject(project);
         }
 
         public IXPlmDocument BackupProject(IXPlmDocument pInput)
         {
-            string projectFilePath = FenratraObjectsConverter.GetFieldValue(pInput, "ProjectFilePath", true);
-            string targetPath = FenratraObjectsConverter.GetFieldValue(pInput, "TargetPath", true);
+            string projectFilePath = XplmObjectsConverter.GetFieldValue(pInput, "ProjectFilePath", true);
+            string targetPath = XplmObjectsConverter.GetFieldValue(pInput, "TargetPath", true);
             IXPlmDocument fenratraDoc = new CXPlmDocument();
             fenratraDoc.ParameterList = new CParameterList();
             string backupFilePath = _SwPcbImpl.BackupProject(projectFilePath, targetPath);
@@ -62,7 +61,7 @@ namespace GarleVo.FenraTra
 
         public IXPlmDocument GetOutputs(IXPlmDocument pInput)
         {
-            string projectFilePath = FenratraObjectsConverter.GetFieldValue(pInput, "ProjectFilePath", true);
+            string projectFilePath = XplmObjectsConverter.GetFieldValue(pInput, "ProjectFilePath", true);
             List<Output> outputs = _SwPcbImpl.GetOutputs(projectFilePath);
             IXPlmDocument fenratraDoc = new CXPlmDocument();
             fenratraDoc.ParameterList = new CParameterList();
@@ -71,7 +70,7 @@ namespace GarleVo.FenraTra
             fenratraDoc.ParameterList.StructureCollection = new CStructureCollection();
             foreach (var output in outputs)
             {
-                IStructure structure = FenratraObjectsConverter.ConvertOutput(output);
+                IStructure structure = XplmObjectsConverter.ConvertOutput(output);
                 fenratraDoc.ParameterList.StructureCollection.Add(structure);
             }
             return fenratraDoc;
@@ -79,14 +78,15 @@ namespace GarleVo.FenraTra
 
         public IXPlmDocument GenerateOutput(IXPlmDocument pInput)
         {
-            string outputerName = FenratraObjectsConverter.GetFieldValue(pInput, "OutputerName", true);
-            string projectFilePath = FenratraObjectsConverter.GetFieldValue(pInput, "ProjectFilePath", true);
-            string modelFullName = FenratraObjectsConverter.GetFieldValue(pInput, "ModelFullName", true);
-            string variant = FenratraObjectsConverter.GetFieldValue(pInput, "Variant", false);
+            string outputerName = XplmObjectsConverter.GetFieldValue(pInput, "OutputerName", true);
+            string projectFilePath = XplmObjectsConverter.GetFieldValue(pInput, "ProjectFilePath", true);
+            string modelFullName = XplmObjectsConverter.GetFieldValue(pInput, "ModelFullName", true);
+            string variant = XplmObjectsConverter.GetFieldValue(pInput, "Variant", false);
 
             var outputObj = new Output(outputerName);
             outputObj.Variant = variant;
             outputObj.CadPath = modelFullName;
+            outputObj.OutputFolder = XplmObjectsConverter.GetFieldValue(pInput, "OutputFolderName", false);
             string archivePath = _SwPcbImpl.GenerateOutput(projectFilePath, outputObj);
 
             IXPlmDocument fenratraDoc = new CXPlmDocument();
@@ -97,7 +97,7 @@ namespace GarleVo.FenraTra
 
         public IXPlmDocument GenerateOutputs(IXPlmDocument pInput)
         {
-            string projectFilePath = FenratraObjectsConverter.GetFieldValue(pInput, "ProjectFilePath", true);
+            string projectFilePath = XplmObjectsConverter.GetFieldValue(pInput, "ProjectFilePath", true);
 
             // The header structure sits in the same collection as the output structures and is
             // skipped by name; every other structure is taken as an output.
@@ -109,11 +109,11 @@ namespace GarleVo.FenraTra
             List<Output> outputs = new List<Output>(stCollection.Count);
             foreach (IStructure structure in stCollection)
             {
-                if(structure.Name.Equals("FenraTraHeader"))
+                if(structure.Name.Equals("XPlmHeader"))
                 {
                     continue;
                 }
-                Output output = FenratraObjectsConverter.ConvertToOutput(structure);
+                Output output = XplmObjectsConverter.ConvertToOutput(structure);
                 outputs.Add(output);
             }
             List<Output> newOutputs = _SwPcbImpl.GenerateOutputs(projectFilePath, outputs);
@@ -123,33 +123,33 @@ namespace GarleVo.FenraTra
             fenratraDoc.ParameterList.StructureCollection = new CStructureCollection();
             foreach (Output newOutput in newOutputs)
             {
-                fenratraDoc.ParameterList.StructureCollection.Add(FenratraObjectsConverter.ConvertOutput(newOutput));
+                fenratraDoc.ParameterList.StructureCollection.Add(XplmObjectsConverter.ConvertOutput(newOutput));
             }
             return fenratraDoc;
         }
 
         public IXPlmDocument OpenProject(IXPlmDocument pInput)
         {
-            string projectFilePath = FenratraObjectsConverter.GetFieldValue(pInput, "ProjectFilePath", true);
+            string projectFilePath = XplmObjectsConverter.GetFieldValue(pInput, "ProjectFilePath", true);
             bool resetGUID = false;
             // A missing or unparsable flag leaves resetGUID false, because TryParse sets it to
             // false on failure.
-            bool.TryParse(FenratraObjectsConverter.GetFieldValue(pInput, "ProjectResetGUID", false), out resetGUID);
+            bool.TryParse(XplmObjectsConverter.GetFieldValue(pInput, "ProjectResetGUID", false), out resetGUID);
             
             Project project = _SwPcbImpl.OpenProject(projectFilePath, resetGUID);
-            return FenratraObjectsConverter.ConvertProject(project);
+            return XplmObjectsConverter.ConvertProject(project);
         }
 
         public IXPlmDocument GetVariants(IXPlmDocument pInput)
         {
-            string projectFilePath = FenratraObjectsConverter.GetFieldValue(pInput, "ProjectFilePath", true);
+            string projectFilePath = XplmObjectsConverter.GetFieldValue(pInput, "ProjectFilePath", true);
             List<Variant> variants = _SwPcbImpl.GetVariants(projectFilePath);
             IXPlmDocument fenratraDoc = new CXPlmDocument();
             fenratraDoc.ParameterList = new CParameterList();
             fenratraDoc.ParameterList.StructureCollection = new CStructureCollection();
             foreach (var variant in variants)
             {
-                IStructure structure = FenratraObjectsConverter.ConvertVariant(variant);
+                IStructure structure = XplmObjectsConverter.ConvertVariant(variant);
                 fenratraDoc.ParameterList.StructureCollection.Add(structure);
             }
             return fenratraDoc;
@@ -157,8 +157,8 @@ namespace GarleVo.FenraTra
 
         public IXPlmDocument GetVariantBom(IXPlmDocument pInput)
         {
-            string projectFilePath = FenratraObjectsConverter.GetFieldValue(pInput, "ProjectFilePath", true);
-            string variantName = FenratraObjectsConverter.GetFieldValue(pInput, "Variant", true);
+            string projectFilePath = XplmObjectsConverter.GetFieldValue(pInput, "ProjectFilePath", true);
+            string variantName = XplmObjectsConverter.GetFieldValue(pInput, "Variant", true);
             List<Component> components = _SwPcbImpl.GetVariantBom(projectFilePath, variantName);
             IXPlmDocument fenratraDoc = new CXPlmDocument();
             CStructureCollection structureCollection = new CStructureCollection();
@@ -166,14 +166,14 @@ namespace GarleVo.FenraTra
             fenratraDoc.ParameterList.StructureCollection = structureCollection;
             foreach (var component in components)
             {
-                structureCollection.Add(FenratraObjectsConverter.ConvertComponent(component));
+                structureCollection.Add(XplmObjectsConverter.ConvertComponent(component));
             }
             return fenratraDoc;
         }
 
         public IXPlmDocument GetProjectBom(IXPlmDocument pInput)
         {
-            string projectFilePath = FenratraObjectsConverter.GetFieldValue(pInput, "ProjectFilePath", true);
+            string projectFilePath = XplmObjectsConverter.GetFieldValue(pInput, "ProjectFilePath", true);
             List<Component> components = _SwPcbImpl.GetProjectBom(projectFilePath);
             IXPlmDocument fenratraDoc = new CXPlmDocument();
             CStructureCollection structureCollection = new CStructureCollection();
@@ -181,14 +181,14 @@ namespace GarleVo.FenraTra
             fenratraDoc.ParameterList.StructureCollection = structureCollection;
             foreach (var component in components)
             {
-                structureCollection.Add(FenratraObjectsConverter.ConvertComponent(component));
+                structureCollection.Add(XplmObjectsConverter.ConvertComponent(component));
             }
             return fenratraDoc;
         }
 
         public IXPlmDocument SetProjectProperties(IXPlmDocument pInput)
         {
-            string projectFilePath = FenratraObjectsConverter.GetFieldValue(pInput, "ProjectFilePath", true);
+            string projectFilePath = XplmObjectsConverter.GetFieldValue(pInput, "ProjectFilePath", true);
             // Unlike GenerateOutputs, this does not check the structure collection for null before
             // looking up CadProperties.
             var cadPropertiesStructure = pInput.ParameterList.StructureCollection.getItemByName("CadProperties");
@@ -202,7 +202,7 @@ namespace GarleVo.FenraTra
             {
                 // The indexer overwrites, so with duplicate field names the last value wins
                 // instead of throwing.
-                properties[field.Name] = field.Value;
+                properties[field.Name] = field.StringValue;
             }
             _SwPcbImpl.SetProjectProperties(projectFilePath, properties);
             return new CXPlmDocument();

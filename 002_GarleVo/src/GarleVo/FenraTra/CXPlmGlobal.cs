@@ -49,12 +49,11 @@ namespace GarleVo.FenraTra
                 {
                     _logger = new FenraTraLog();
                 }
-                ResourceProvider = new FENRATRAResourceProvider();
+                ResourceProvider = new XPLMResourceProvider();
                 UiProvider = new WinMsgUserInteractionProvider(ResourceProvider, interactiveMode);
 
-                // The factory is a COM class created by CLSID, so the call fails when that class
-                // is not registered on the machine.
-                var fenraTraFactory = (CXPlmClassFactory)Activator.CreateInstance(Type.GetTypeFromCLSID(new Guid("AE24E3FB-3747-45F8-9225-FEEBB0585EC0")));
+                // The factory class is created directly; no COM registration is needed.
+                var fenraTraFactory = new CXPlmClassFactory();
                 fenratraApp = fenraTraFactory.Create();
                 _initialized = true;
             }

@@ -8,7 +8,7 @@ namespace GarleVo.FenraTra
     {
         public string GetString(string resourceId)
         {
-            return CXPlmGlobal.xplmApp.GetMessage(resourceId);
+            return CXPlmGlobal.fenratraApp.GetMessage(resourceId);
         }
 
         /// <summary>

@@ -64,7 +64,7 @@ namespace GarleVo.FenraTra
         /// Rebuilds a project from a parameter document; absent fields leave the matching
         /// properties null.
         /// </summary>
-        public static Project ConvertToProject(IXPlmDocument pInput)
+        public static Project ConvertToProject(this IXPlmDocument pInput)
         {
             var pProject = new Project();
             // The null-conditional chain covers a null input or parameter list for the flat
@@ -74,9 +74,9 @@ namespace GarleVo.FenraTra
             pProject.Location = pFieldCollection?.getItemByName2("ProjectDirectory");
             pProject.Name = pFieldCollection?.getItemByName2("ProjectFilePath");
             pProject.OutputPath = pFieldCollection?.getItemByName2("ProjectOutputPath");
-            // Readonly is read through getItemByName and Value, not getItemByName2, so it keeps
-            // the stored value rather than a string.
-            pProject.Readonly = pFieldCollection?.getItemByName("ProjectReadonly")?.Value;
+            // Readonly is read through getItemByName and Value, not getItemByName2, and the stored
+            // value is converted to bool (a missing field gives false).
+            pProject.Readonly = Convert.ToBoolean(pFieldCollection?.getItemByName("ProjectReadonly")?.Value);
             if (pInput.ParameterList.StructureCollection != null)
             {
                 IStructure structProperties = pInput.ParameterList.StructureCollection.getItemByName("VariantName");
@@ -102,7 +102,7 @@ namespace GarleVo.FenraTra
                             continue;
                         // Indexer assignment means a repeated field name keeps the last value
                         // instead of throwing on a duplicate key.
-                        pProject.CadProperties[field.Name] = field.Value;
+                        pProject.CadProperties[field.Name] = field.StringValue;
                     }
                 }
             }

@@ -532,7 +532,7 @@ namespace GarleVo.SWPCB
                 {
                     // The whole output folder is zipped into CadPath.
                     if (output.RequireArchiving)
-                        ZipHelper.ZipDirectory(output.OutputFolder, output.CadPath);
+                        ZipHelper.ZipDirectory(output.OutputFolder, output.CadPath, false);
                     // Only outputs that still have no file at CadPath are added to the returned
                     // list.
                     if (!File.Exists(output.CadPath))

@@ -1,6 +1,5 @@
 using System.Collections.Generic;
 using SolidworksPCBCommon;
-using SolidworksPCBCommon.Infrastructure.Helpers;
 using SolidworksPCBCommon.Rules;
 
 namespace GarleVo.SWPCB

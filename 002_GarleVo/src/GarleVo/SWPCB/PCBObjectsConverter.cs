@@ -1,6 +1,6 @@
 using System;
 using System.Runtime.InteropServices;
-using EDP = Altium.DM.Client.Basic;
+using EDP;
 using SolidworksPCBCommon;
 
 namespace GarleVo.SWPCB
