@@ -775,7 +775,7 @@ err:
                 '
                 ' this is a call from a external process to the Inventor in-process
                 '
-                CreateObject("XPlmInventorConnector.CInventor").GetAddinObject("XPlmInventorAddin.CXPlmAddin").
+                SolmeTro.ComRegistry.CreateObject("XPlmInventorConnector.CInventor").GetAddinObject("XPlmInventorAddin.CXPlmAddin").
                     RunMacro2("PDMPInventorScriptengine.CScriptEngine", methodName2Call, pInput, pOutput)
 
             Else
@@ -1491,6 +1491,7 @@ err:
         Exit Sub
 err:
         errorhandler()
+        errorHandlerType = oldHandler
     End Sub
 
     Public Sub GetConfigurations(ByVal pInput As CalroTec.IXPlmDocument, ByVal pOutput As CalroTec.IXPlmDocument)
@@ -1509,6 +1510,7 @@ err:
         Exit Sub
 err:
         errorhandler()
+        errorHandlerType = oldHandler
     End Sub
 
     Public Sub GetRefConfigInfo(ByVal pInput As CalroTec.IXPlmDocument, ByVal pOutput As CalroTec.IXPlmDocument)
@@ -1527,6 +1529,7 @@ err:
         Exit Sub
 err:
         errorhandler()
+        errorHandlerType = oldHandler
     End Sub
     Public Sub GetActiveConfiguration(ByVal pInput As CalroTec.IXPlmDocument, ByVal pOutput As CalroTec.IXPlmDocument)
         On Error GoTo err
@@ -1544,6 +1547,7 @@ err:
         Exit Sub
 err:
         errorhandler()
+        errorHandlerType = oldHandler
     End Sub
     Public Sub AttribGet(ByVal pInput As CalroTec.IXPlmDocument, ByVal pOutput As CalroTec.IXPlmDocument)
         On Error GoTo err
@@ -1561,6 +1565,7 @@ err:
         Exit Sub
 err:
         errorhandler()
+        errorHandlerType = oldHandler
     End Sub
     Public Sub AttribSet(ByVal pInput As CalroTec.IXPlmDocument, ByVal pOutput As CalroTec.IXPlmDocument)
         On Error GoTo err
@@ -1578,6 +1583,7 @@ err:
         Exit Sub
 err:
         errorhandler()
+        errorHandlerType = oldHandler
     End Sub
 
     Public Sub RefSetPath(ByVal pInput As CalroTec.IXPlmDocument, ByVal pOutput As CalroTec.IXPlmDocument)
@@ -1596,6 +1602,7 @@ err:
         Exit Sub
 err:
         errorhandler()
+        errorHandlerType = oldHandler
 
     End Sub
 

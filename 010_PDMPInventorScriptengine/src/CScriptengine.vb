@@ -20,7 +20,7 @@ Public Class CScriptEngine
             log(1, String.Format("ScriptengineID = {0}", m_ScriptengineID), pInput)
             ' Late-bound: methodName must name a public method of CMainModule taking the input and
             ' output lists. An unknown name throws and is handled below.
-            CallByName(m_MainModule, methodName, CallType.Method, pInput, pOutput)
+            CallMacro(m_MainModule, methodName, pInput, pOutput)
             If Not String.IsNullOrEmpty(errorMessage) Then
                 Dim pField As CField = New CFieldClass()
                 pField.Name = "ErrorMessage"
@@ -51,7 +51,7 @@ Public Class CScriptEngine
             logStart(System.Reflection.MethodBase.GetCurrentMethod(), 1)
             log(1, String.Format("methodName = {0} in context of {1}", methodName, Process.GetCurrentProcess().MainModule.ModuleName), pInput)
             log(1, String.Format("ScriptengineID = {0}", m_ScriptengineID), pInput)
-            CallByName(m_MainModule, methodName, CallType.Method, pInput, pOutput)
+            CallMacro(m_MainModule, methodName, pInput, pOutput)
             If Not String.IsNullOrEmpty(errorMessage) Then
                 Dim pField As CField = New CFieldClass()
                 pField.Name = "ErrorMessage"
@@ -148,6 +148,30 @@ Public Class CScriptEngine
         Catch ex As Exception
             Call errorhandler()
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' CallByName for a macro: the public method of that name (any case) whose two parameters take the arguments. The
+    ''' VB late binder picks no overload where a macro exists for lists and for documents, because handing a ByRef
+    ''' interface argument back counts as narrowing for both forms. Without such a method CallByName reports the error.
+    ''' </summary>
+    Friend Shared Sub CallMacro(target As Object, methodName As String, ByRef pInput As Object, ByRef pOutput As Object)
+        Dim args() As Object = {pInput, pOutput}
+        Dim m As MethodInfo = target.GetType().GetMethods().FirstOrDefault(
+            Function(x) String.Equals(x.Name, methodName, StringComparison.OrdinalIgnoreCase) AndAlso x.GetParameters().Length = 2 AndAlso
+                x.GetParameters().All(Function(p) args(p.Position) Is Nothing OrElse
+                    If(p.ParameterType.IsByRef, p.ParameterType.GetElementType(), p.ParameterType).IsInstanceOfType(args(p.Position))))
+        If m Is Nothing Then
+            CallByName(target, methodName, CallType.Method, pInput, pOutput)
+            Return
+        End If
+        Try
+            m.Invoke(target, args)
+        Catch ex As TargetInvocationException
+            Throw ex.InnerException
+        End Try
+        pInput = args(0)
+        pOutput = args(1)
     End Sub
 
 End Class

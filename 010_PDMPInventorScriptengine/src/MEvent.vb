@@ -5,8 +5,8 @@ Imports PDMPConnector
 Imports Microsoft.Win32
 
 ''' <summary>
-''' These are the hooks called for vault events. Every body is empty: each returns at once and
-''' leaves pOutput unchanged.
+''' These are the hooks called for vault events. Every On* body is empty: each returns at once and
+''' leaves pOutput unchanged. HandleEvent runs the methods listed for an Inventor event.
 ''' </summary>
 Module MEvent
 
@@ -408,4 +408,46 @@ ErrorHandler:
 ErrorHandler:
         errorhandler()
     End Sub
+
+    ''' <summary>
+    ''' Runs the methods that the Methods table of the event's transaction lists (columns methodName, automate,
+    ''' question): automate "1" runs the CMainModule method with the event's lists, "2" runs it when the user
+    ''' answers Yes to the question, "0" skips it. An event without a transaction returns False.
+    ''' </summary>
+    Public Function HandleEvent(eventName As String, ByRef pInput As IParameterList, ByRef pOutput As IParameterList) As Boolean
+        Dim aRes As Boolean = False
+        Try
+            logStart(System.Reflection.MethodBase.GetCurrentMethod, 2)
+            log(3, "eventName=" & eventName)
+            log(10, pInput)
+
+            Dim pUtilities As New SolmeTro.CXPlmUtilities
+            Dim paramList As IParameterList = pUtilities.GetXmlParameterList(m_TransactionFile, eventName, Nothing)
+            If (paramList Is Nothing) Then Return False
+
+            Dim methodsTable As ITable = paramList.TableCollection.getItemByName("Methods")
+            If (Not methodsTable Is Nothing) Then
+                For Each fColl As IFieldCollection In methodsTable.FieldCollectionTable
+                    Dim methodName As String = fColl.getItemByName2("methodName")
+                    Dim automateGet As String = fColl.getItemByName2("automate")
+                    Dim question As String = fColl.getItemByName2("question")
+                    log(9, "methodName=" & methodName & " automate=" & automateGet & " question=" & question)
+
+                    If automateGet = "1" Then
+                        CScriptEngine.CallMacro(m_MainModule, methodName, pInput, pOutput)
+                    ElseIf automateGet = "2" Then
+                        If MsgBox(question, MsgBoxStyle.Question Or MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
+                            CScriptEngine.CallMacro(m_MainModule, methodName, pInput, pOutput)
+                        End If
+                    End If
+                Next
+            End If
+            aRes = True
+        Catch e As Exception
+            errorhandler(e)
+        Finally
+            logEnd(2)
+        End Try
+        Return aRes
+    End Function
 End Module

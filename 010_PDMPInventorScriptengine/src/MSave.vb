@@ -916,6 +916,7 @@ L1:
     ''' <remarks></remarks>
     Private Sub getNewDocumentSettings(ByRef boolShowDatacard As Boolean, ByRef intMaxIteration As Int32, ByRef boolUseSerialNumber As Boolean, ByRef strSerialNumberName As String)
         Try
+            MUtilities.logStart(System.Reflection.MethodBase.GetCurrentMethod, 4)
             Dim aParams As CalroTec.IParameterList
             ' These defaults hold whenever the settings section is missing or its lookup throws:
             ' data card shown, 1000 iterations, no serial number.

@@ -570,7 +570,8 @@ err:
     ''' <returns>Boolean value, Document in vault/ not in vault</returns> 
     Public Function isDocumentInVault2(ByVal strModelFullName As String) As Boolean
 
-        ' Matching is a case-insensitive substring test for "<view>\" anywhere in the path.
+        ' Matching is a case-insensitive substring test for "<view>" plus the directory separator
+        ' (a backslash on Windows) anywhere in the path.
         ' Example: view "C:\Vault" matches "c:\vault\parts\a.ipt" but not "C:\Vault2\a.ipt",
         ' because of the trailing backslash.
         Try
@@ -610,7 +611,7 @@ err:
                         If (Not strStructure Is Nothing) Then
                             For Each field As IField In strStructure.FieldCollection
                                 Dim strView As String = field.StringValue.ToLower
-                                If (strLowModelFullName.Contains(String.Format("{0}\", strView))) Then
+                                If (strLowModelFullName.Contains(String.Format("{0}{1}", strView, IO.Path.DirectorySeparatorChar))) Then
                                     bResult = True
                                     Exit For
                                 End If
@@ -1286,7 +1287,7 @@ err:
 
                     If Not (strStructure Is Nothing) Then
 
-                        Dim filePrefix As String = "\"
+                        Dim filePrefix As String = IO.Path.DirectorySeparatorChar
                         For Each field As IField In strStructure.FieldCollection
 
                             Dim folderName As String = field.StringValue
@@ -1316,7 +1317,7 @@ err:
     Public Function getSelection(ByVal pAddin As Object) As IXPlmDocument
         Try
             If (Not pAddin Is Nothing AndAlso AddinContext IsNot Nothing) Then
-                Dim pContext As New IXPlmDocument
+                Dim pContext As New CXPlmDocument
                 Dim pDoc As IXPlmDocument
                 Dim pDocColl As IXPlmDocumentCollection
                 pContext.ParameterList = AddinContext
@@ -1559,7 +1560,7 @@ err:
 
             log(10, String.Format("use transaction file :{0}", transactionFile))
             'change or set dictionary
-            Dim pHeadDoc As New IXPlmDocument
+            Dim pHeadDoc As New CXPlmDocument
             pHeadDoc.ParameterList = getXMLParameterList("changeDictionaries", Nothing)
             pHeadDoc.Children = New CXPlmDocumentCollection
             Dim pDoc As IXPlmDocument = New CXPlmDocument
