@@ -329,11 +329,11 @@ Public Class CMainModule
             End If
 
             ' When the vault search UI cannot be shown, the connector's own search tool is opened
-            ' instead. Its result is not taken into bRetVal, so that path returns False.
+            ' instead, and its result is the command's result.
             If ShowPDMPSearchUI() Then
                 bRetVal = True
             Else
-                MUtilities.openPdmpToolForSearching(pInput, pOutput)
+                bRetVal = MUtilities.openPdmpToolForSearching(pInput, pOutput)
             End If
 
         Catch ex As Exception
@@ -718,7 +718,7 @@ Public Class CMainModule
             Dim oRootDocument As IXPlmDocument = New CXPlmDocument
             oRootDocument.ParameterList = pInput
 
-            If GetMetaDataActiveDocument(oRootDocument, bActiveDocument) = True Then
+            If GetMetaDataActiveDocument(oRootDocument, bActiveDocument) = False Then
                 If Not String.IsNullOrEmpty(g_sErrorMsg) Then
                     log(1, "MAddin.GetMetaDataActiveDocument() failed")
                     messageboxhandler(g_sErrorMsg, , MsgBoxStyle.Critical + MsgBoxStyle.MsgBoxSetForeground)
@@ -735,6 +735,8 @@ Public Class CMainModule
                     iOAddin.SetDataPropertyGrid(oView, sEdgeBarIdentifier, oRootDocument)
                 End If
             End If
+
+            bRetVal = True
 
         Catch ex As Exception
             errorhandler(ex)
@@ -1021,7 +1023,7 @@ Public Class CMainModule
 
             logStart(MethodBase.GetCurrentMethod(), 1)
 
-            MBom.createCADBOM()
+            bRetVal = MBom.createCADBOM()
 
         Catch ex As Exception
             errorhandler(ex)
@@ -1144,6 +1146,8 @@ ErrorHandler: errorhandler()
                     pOutput = New CXPlmDocument
                     pOutput.ParameterList = New CParameterList
                 End If
+                pOutput.Children = New CXPlmDocumentCollection
+                pOutput.Children.Add(oOutput)
                 bRetVal = True
             End If
         Catch ex As Exception
@@ -1913,25 +1917,25 @@ ErrorHandler: errorhandler()
     End Function
 
 
-    Public Sub SolidEdgeNETAddinEventHandler(ByRef pInput As CParameterList, ByRef pOutput As CParameterList)
+    Public Function SolidEdgeNETAddinEventHandler(ByRef pInput As CParameterList, ByRef pOutput As CParameterList) As Boolean
 
         Dim sEvent As String
         Try
 
-            ' A Sub, so the caller gets no result. The event name comes from the top-level field
+            ' The result is the event handler's. The event name comes from the top-level field
             ' collection, not from an Events structure as in handleEvent.
             sEvent = pInput.FieldCollection.getItemByName2("EventName")
 
-            ' An empty event name skips dispatch. Nothing in this Sub is logged apart from errors.
+            ' An empty event name skips dispatch. Nothing in this function is logged apart from errors.
             If sEvent.Length > 0 Then
-                MEvent.HandleEvent(sEvent, pInput, pOutput)
+                SolidEdgeNETAddinEventHandler = MEvent.HandleEvent(sEvent, pInput, pOutput)
             End If
 
         Catch ex As Exception
             errorhandler(ex)
         End Try
 
-    End Sub
+    End Function
 
     Public Function SolidEdgeAddinEvent_EdgeBar_TreeListView_SelectionChanged(ByRef pInput As CParameterList, ByRef pOutput As CParameterList) As Boolean
         Dim bRetVal As Boolean = False

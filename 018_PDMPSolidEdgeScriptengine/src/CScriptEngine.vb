@@ -19,17 +19,18 @@ Public Class CScriptEngine
     Public Sub RunMacro(ByVal methodName As String, ByRef pInput As CalroTec.CParameterList, ByRef pOutput As CalroTec.IParameterList)
         Try
             ' Reset before every call, so that a message or handler type left by an earlier macro
-            ' cannot turn up as this call's error text.
+            ' cannot turn up as this call's error text. The handler type goes back to the
+            ' configured one (PDMPErrorSilent).
             MGlobal.errorMessage = Nothing
-            MGlobal.errorHandlerType = 0
-            ' Late-bound call: methodName must name a public method of CMainModule that takes the
-            ' input and output lists as its two arguments.
-            Dim result As Object = CallByName(m_MainModule, methodName, CallType.Method, New Object() {pInput, pOutput})
+            MGlobal.errorHandlerType = MUtilities.getErrorHandlerType()
+            ' methodName must name a public method of CMainModule that takes the input and output
+            ' lists as its two arguments.
+            Dim result As Object = MUtilities.callMacro(m_MainModule, methodName, New Object() {pInput, pOutput})
             handleErrorMessages(result, pOutput, methodName)
-            ' The revision tool is only closed when there is no calling context. When the macro
-            ' throws, this step is skipped.
+            ' The revision tool is only closed when there is no calling context (and none after
+            ' SolidEdge_Exit released the connector). When the macro throws, this step is skipped.
             If MGlobal.g_ContextIdentifier = 0 Then
-                MGlobal.xplmSolidEdge.QuitRevManager()
+                MGlobal.xplmSolidEdge?.QuitRevManager()
             End If
         Catch exc As Exception
             MUtilities.errorhandler(exc)
@@ -40,8 +41,8 @@ Public Class CScriptEngine
     Public Sub RunMacro2(ByVal methodName As String, ByRef pInput As CalroTec.CXPlmDocument, ByRef pOutput As CalroTec.CXPlmDocument)
         Try
             MGlobal.errorMessage = Nothing
-            MGlobal.errorHandlerType = 0
-            Dim result As Object = CallByName(m_MainModule, methodName, CallType.Method, New Object() {pInput, pOutput})
+            MGlobal.errorHandlerType = MUtilities.getErrorHandlerType()
+            Dim result As Object = MUtilities.callMacro(m_MainModule, methodName, New Object() {pInput, pOutput})
             If Not pOutput Is Nothing AndAlso Not pOutput.ParameterList Is Nothing Then handleErrorMessages(result, pOutput.ParameterList, methodName)
             If MGlobal.g_ContextIdentifier = 0 Then
                 MGlobal.xplmSolidEdge.QuitRevManager()
@@ -86,7 +87,7 @@ Public Class CScriptEngine
             Return True
         ElseIf TypeOf result Is String AndAlso Not MUtilities.GetBoolFromStringVal(result.ToString()) Then
             Return True
-        ElseIf TypeOf result Is Boolean AndAlso Not Convert.ToBoolean(result) Then
+        ElseIf TypeOf result Is Boolean AndAlso Not System.Convert.ToBoolean(result) Then
             Return True
         Else
             Return False

@@ -121,7 +121,7 @@ Friend Module MAddin
                 If doBulk Then
                     isLocked = isReservedInCurrentVault(pInput)
                 Else
-                    isLocked = isCheckedOut(pDocument)
+                    isLocked = MAccess.isCheckedOut(pDocument)
                 End If
 
                 ' Declining the check-out ends without writing the title block. The logged

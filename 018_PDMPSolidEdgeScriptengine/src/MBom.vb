@@ -37,7 +37,8 @@ Friend Module MBom
                     Return False
                 End If
 
-                pDocParent = getSelection(xplmSolidEdge.GetAddInObject("XPlmInventorAddin.CXPlmAddin"))
+                Dim oAddin As Object = xplmSolidEdge.GetAddInObject("XPlmSolidEdgeAddin.XPlmAddIn")
+                pDocParent = getSelection(If(oAddin Is Nothing, Nothing, oAddin.Object))
 
                 ' With no children in the selection, the active document becomes the only entry.
                 If Not pDocParent Is Nothing AndAlso Not pDocParent.Children Is Nothing AndAlso pDocParent.Children.Count > 0 Then

@@ -104,14 +104,14 @@ Friend Module MConvert
             Dim newFormat As String = "igs;iges;pdf;sev;dwg;dxf"
             Dim partFormat As String = "x_t;jt;sat;igs;iges;stp;step;pdf"
             If stringEqualsIgnoreCase(modelExtension, "dft") Then
-                For Each str In newFormat.Split(";")
+                For Each str As String In newFormat.Split(";")
                     If stringEqualsIgnoreCase(str, targetFormat) Then
                         retValue = True
                         Exit For
                     End If
                 Next
             Else
-                For Each str In partFormat.Split(";")
+                For Each str As String In partFormat.Split(";")
                     If stringEqualsIgnoreCase(str, targetFormat) Then
                         retValue = True
                         Exit For

@@ -1,5 +1,5 @@
 Imports CalroTec
-Imports FenraTraComService
+Imports XPlmComService
 Imports SolmeTro
 
 

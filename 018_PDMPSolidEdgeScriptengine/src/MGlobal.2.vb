@@ -1,4 +1,4 @@
-Friend Module MGlobal
+Partial Friend Module MGlobal
 
     'define callback types
     Public Enum g_CallBackIdentifierEnum
@@ -13,22 +13,6 @@ Friend Module MGlobal
         OpenModelWithRevisionManagerSpecial
     End Enum
 
-    'define CONTEXT types
-    Public Enum g_ContextIdentifierEnum
-        connectContext
-        disconnectContext
-        openNoInteractionContext
-        saveContext
-        getVaultViewsContext
-        statusContext
-        checkinContext
-        getOpenDocumentsContext
-        closeOpenedDocumentsContext
-        openInteractionContext
-        openInteractionAssemblyContext
-        searchTool
-    End Enum
-
     Friend m_connector As PDMPConnector.CPDMPConnector
     Friend xplmApp As SolmeTro.CXPlmWinApplication
     Friend pUtilities As SolmeTro.CXPlmUtilities
@@ -38,11 +22,6 @@ Friend Module MGlobal
     Friend xplmGlobalService As XPlmComService.CGlobalService
 
     Friend comLog As XPlmComLog.LogManager
-
-    Public transactionFile As String = "PDMPSolidEdgeScriptengine.xml"
-
-    'MB May not needed here and its set in connector now
-    Public pdmpLoggingTagName As String = "PDMPSolidEdgescriptengineTag"
 
     ''' <summary>
     ''' 0 shows messages in a message box and 1 keeps only the latest text in errorMessage. Every

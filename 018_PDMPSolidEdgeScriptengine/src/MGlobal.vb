@@ -1,47 +1,28 @@
 Imports SolmeTro
-Imports FenraTraComService
+Imports XPlmComService
 Imports CalroTec
-Imports FenraTraComLog
-Imports FenraTraSolidEdgeConnector
+Imports XPlmComLog
+Imports XPlmSolidEdgeConnector
 
 
 ''' <summary>
 ''' Process-wide state shared by all script engine modules.
 ''' </summary>
-Module MGlobal
+Partial Module MGlobal
 
     ' *****************************************************************************
     ' Declare global variables
     ' *****************************************************************************
 
-    Public g_ContextIdentifier As g_ContextIdentifierEnum = g_ContextIdentifierEnum.noContext
-
-    Public g_EdgeBarPageIdentifier As IFieldCollection = Nothing
-
-    Public fenratraGlobalService As CGlobalService
-
-    Public factory As CXPlmClassFactory
-    Public fenratraApp As CXPlmComApplication
-    Public pUtilities As CXPlmUtilities
-    Public fenratraSolidEdge As CSolidEdge
-    Public errorMessage As String
-    Public g_sErrorMsg As String
-
     ' ***************************************************************************************************
     ' Loghandler variables Begin
     ' ***************************************************************************************************
-
-    ' Flag if Scriptengine logging is used
-    Public errorHandlerType As Long = 0
 
     ' flag if Single checkout or Multi checkout of associated documents is used
     Public CheckoutAgain As Boolean = True
 
     ' Define tagfile name for loghandler
     Public pdmpLoggingTagName As String = "PDMPSolidEdgeScriptengine" ' defined also in PDMPLogHandler.def
-
-    ' Add FenraTraComLog.LogManager object
-    Public comLog As LogManager
 
     ' Define transactionfilename for loghandler
     Public transactionFile As String = "PDMPSolidEdgeTransaction.xml" ' defined also in PDMPCad_DefaultRegistry.xml
@@ -60,13 +41,6 @@ Module MGlobal
     Public doPerformanceMeasurement As Boolean = False
 
     Public g_internalReload As Boolean = False
-
-    Public LocalVaultDir As String = String.Empty
-    Public CurrentVaultName As String = String.Empty ' in interop.sldpdm.dll this string is surrounded by brackets (can be in a different case too)
-    Public CurrentUser As String = String.Empty
-    Public CurrentUserFullName As String = String.Empty
-    Public CurrentSessionName As String = String.Empty
-    Public CurrentSessionNameWithFullName As String = String.Empty
 
     '*****************************************************************************
     ' Context identifiers
@@ -113,6 +87,40 @@ Module MGlobal
         None = 0
         Checkout
     End Enum
+
+    ' Name holders: the field, transaction alias and option names the modules read through MGlobal.
+    Friend Class g_ParamKeys
+        Public Const ModelFullName As String = "ModelFullName"
+        Public Const FolderID As String = "FolderID"
+        Public Const mbsLockComputer As String = "mbsLockComputer"
+        Public Const mbsLockUser As String = "mbsLockUser"
+        Public Const mbsLockPath As String = "mbsLockPath"
+        ' RefSetPath: the reference's current path and the path it is to point to
+        Public Const mpbRefId As String = "mpbRefId"
+        Public Const mbsPath As String = "mbsPath"
+    End Class
+
+    Friend Class Params
+        Public Const doTraverse As String = "doTraverse"
+    End Class
+
+    Friend Class Mode
+        Public Const addFile As String = "addFile"
+        Public Const addFiles As String = "addFiles"
+        Public Const browseFolder As String = "browseFolder"
+        Public Const updateReference As String = "updateReference"
+        Public Const updateReferences As String = "updateReferences"
+    End Class
+
+    ' access modes of CXPlmUtilities.FileAccess
+    Friend Enum g_FileAccess
+        W = 2
+    End Enum
+
+    Friend Class g_SeTraverseOptionKeys
+        Public Const NotStartSolidEdge As String = "NotStartSolidEdge"
+        Public Const SuppressInterPartRelationship As String = "SuppressInterPartRelationship"
+    End Class
 
     ''' <summary>
     ''' Every value is explicit, so reordering or inserting members does not change the numbers.

@@ -1,5 +1,5 @@
 Imports CalroTec
-Imports FenraTraComService.CGlobalService
+Imports XPlmComService
 Imports SolmeTro
 Imports System.Windows.Forms
 
@@ -46,13 +46,13 @@ Module MHistory
             ' The user must confirm here before the local file is replaced. Yes makes the document
             ' read-only in Solid Edge first, and No leaves it untouched.
             If pUtilities.FileAccess(DocumentPath, 2) Then
-                Dim isCheckedOutLocallyBySelf = isCheckedOut(pDoc)
+                Dim isCheckedOutLocallyBySelf = MAccess.isCheckedOut(pDoc)
                 'Msgbox, German suported
-                Dim AInfo As String = String.Format(fenratraApp.GetMessage("PDMP0085"), DocumentPath) & vbNewLine & fenratraApp.GetMessage("PDMP0086")
+                Dim AInfo As String = String.Format(xplmApp.GetMessage("PDMP0085"), DocumentPath) & vbNewLine & xplmApp.GetMessage("PDMP0086")
                 Dim aMsgBoxResult As System.Windows.Forms.DialogResult = MessageBox.Show(AInfo, PDMP_MSGBOX_TITLE, MessageBoxButtons.YesNo, MessageBoxIcon.Warning)
 
                 If aMsgBoxResult = Windows.Forms.DialogResult.Yes Then
-                    fenratraSolidEdge.SetReadOnlyState2(DocumentPath, True)
+                    xplmSolidEdge.SetReadOnlyState2(DocumentPath, True)
                     g_sErrorMsg = String.Empty
                 Else
                     If aMsgBoxResult = Windows.Forms.DialogResult.No Then
@@ -119,7 +119,7 @@ Module MHistory
             ' is updated.
             If Not isReloaded Then
                 ' Update tree.
-                setDataTreeListView(fenratraSolidEdge.GetActiveDocument)
+                setDataTreeListView(xplmSolidEdge.GetActiveDocument)
             End If
 
             retVal = True
@@ -165,13 +165,13 @@ exit_function:
             End If
 
             If pUtilities.FileAccess(DocumentPath, 2) Then
-                Dim isCheckedOutLocallyBySelf = isCheckedOut(pDoc)
+                Dim isCheckedOutLocallyBySelf = MAccess.isCheckedOut(pDoc)
                 'Msgbox, German suitable
-                Dim AInfo As String = String.Format(fenratraApp.GetMessage("PDMP0085"), DocumentPath) & vbNewLine & fenratraApp.GetMessage("PDMP0086")
+                Dim AInfo As String = String.Format(xplmApp.GetMessage("PDMP0085"), DocumentPath) & vbNewLine & xplmApp.GetMessage("PDMP0086")
                 Dim aMsgBoxResult As System.Windows.Forms.DialogResult = MessageBox.Show(AInfo, PDMP_MSGBOX_TITLE, MessageBoxButtons.YesNo, MessageBoxIcon.Warning)
 
                 If aMsgBoxResult = Windows.Forms.DialogResult.Yes Then
-                    fenratraSolidEdge.SetReadOnlyState2(DocumentPath, True)
+                    xplmSolidEdge.SetReadOnlyState2(DocumentPath, True)
                 Else
                     If aMsgBoxResult = Windows.Forms.DialogResult.No Then
                         log(2, AInfo)
@@ -233,7 +233,7 @@ exit_function:
 
             If Not isReloaded Then
                 ' otherwise update variable table (Edge bar)
-                setDataTreeListView(fenratraSolidEdge.GetActiveDocument)
+                setDataTreeListView(xplmSolidEdge.GetActiveDocument)
             End If
 
             docColl = Nothing

@@ -1,5 +1,5 @@
 Imports CalroTec
-Imports FenraTraComService
+Imports XPlmComService
 Imports SolmeTro
 
 
@@ -191,12 +191,12 @@ Module MLoad
             End If
 
             log(8, "SD: calling Open2 for " & aModelFullName & ", load mode = " & isReload.ToString)
-            Dim solidEdgeDoc As Object = fenratraSolidEdge.Open2(aModelFullName, isReload)
+            Dim solidEdgeDoc As Object = xplmSolidEdge.Open2(aModelFullName, isReload)
 
             ' The user is told here, so callers such as reload3DModel only see the failure as
             ' Nothing.
             If solidEdgeDoc Is Nothing Then
-                messageboxhandler( fenratraApp.GetMessage("PDMP0083") , fenratraApp.GetMessage("R0020") , vbInformation)
+                messageboxhandler( xplmApp.GetMessage("PDMP0083") , xplmApp.GetMessage("R0020") , vbInformation)
                 GoTo exit_function_fails
             End If
 

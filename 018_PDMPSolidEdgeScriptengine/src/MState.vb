@@ -36,7 +36,7 @@ Module MState
                     log(2, "connect failed")
                     Exit Try
                 End If
-                If isCheckedOut(pDoc) Then
+                If MAccess.isCheckedOut(pDoc) Then
 
                     Dim sMessage As String = String.Format(xplmApp.GetMessage("PDMP0095"), sFilePath)
 
@@ -73,7 +73,7 @@ Module MState
                         Else
                             ' The save can succeed and still leave the file checked out. The state
                             ' change needs the model checked in, so it stops here.
-                            If isCheckedOut(pDoc) Then
+                            If MAccess.isCheckedOut(pDoc) Then
                                 Exit Try
                             End If
 

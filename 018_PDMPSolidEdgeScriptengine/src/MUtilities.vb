@@ -1264,7 +1264,7 @@ Friend Module MUtilities
         End If
     End Sub
 
-    Friend Sub logEnd(ByVal level As Integer)
+    Friend Sub logEnd(Optional ByVal level As Integer = 1)
         If comLog?.Enabled Then
             comLog.Leave(pdmpLoggingTagName, level)
         End If
@@ -1398,6 +1398,22 @@ Friend Module MUtilities
         End Try
     End Function
 
+    ''' <summary>
+    ''' CallByName for the macros: of the overloads of methodName the one whose two parameters take
+    ''' the arguments is called, as the late binder finds ByRef overloads (list or document) ambiguous.
+    ''' </summary>
+    Friend Function callMacro(ByVal target As Object, ByVal methodName As String, ByVal args As Object()) As Object
+        Dim method As MethodInfo = target.GetType().GetMethods().FirstOrDefault(Function(m) String.Equals(m.Name, methodName, StringComparison.OrdinalIgnoreCase) AndAlso
+            m.GetParameters().Length = args.Length AndAlso m.GetParameters().Select(Function(p, i) args(i) Is Nothing OrElse
+                If(p.ParameterType.IsByRef, p.ParameterType.GetElementType(), p.ParameterType).IsInstanceOfType(args(i))).All(Function(ok) ok))
+        If method Is Nothing Then Return CallByName(target, methodName, CallType.Method, args)
+        Try
+            Return method.Invoke(target, args)
+        Catch ex As TargetInvocationException When ex.InnerException IsNot Nothing
+            Throw ex.InnerException
+        End Try
+    End Function
+
     ' MZ200210907: small helper function
     Friend Function GetBoolFromStringVal(ByVal booleanString As String) As Boolean
         ' Accepts only "1" or "true" in any case. For example, "TRUE" gives True, while "0",
@@ -1433,7 +1449,7 @@ Friend Module MUtilities
         Try
             Dim sError As String = xplmApp.GetProperty("PDMPErrorSilent")
             If Not String.IsNullOrEmpty(sError) Then
-                getErrorHandlerType = Convert.ToInt32(sError)
+                getErrorHandlerType = System.Convert.ToInt32(sError)
             End If
         Catch
         End Try
@@ -1868,12 +1884,12 @@ Friend Module MUtilities
                     ' Convert.ToBoolean accepts only "true" or "false" in any case. A value such
                     ' as "1" throws here, unlike in GetBoolFromStringVal, and the error goes to
                     ' errorhandler.
-                    enableLogging = Convert.ToBoolean(pdmpEnableLogging)
+                    enableLogging = System.Convert.ToBoolean(pdmpEnableLogging)
                 End If
 
                 Dim logLevel As Integer = 0
                 If Not String.IsNullOrEmpty(pdmpLogLevel) Then
-                    logLevel = Convert.ToInt32(pdmpLogLevel)
+                    logLevel = System.Convert.ToInt32(pdmpLogLevel)
                 End If
 
                 If enableLogging Then
