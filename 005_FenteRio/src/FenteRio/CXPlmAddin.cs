@@ -858,7 +858,7 @@ namespace FenteRio
                         // runs it in-process through the utilities.
                         if (iUtilities.GetProperty("AutoCADScriptEngine") == "extern")
                         {
-                            FenraTraComService.CGlobalService test = new FenraTraComService.CGlobalService();
+                            XPlmComService.CGlobalService test = new XPlmComService.CGlobalService();
                             CalroTec.IParameterList inparalist = parlst;
                             CalroTec.IParameterList outparalie = outparlst;
                             test.RunMacro(this.m_pProgIDs.ElementAt(i), "handleEvent", ref inparalist, ref outparalie);
@@ -966,7 +966,7 @@ namespace FenteRio
 
                                         if (iUtilities.GetProperty("AutoCADScriptEngine") == "extern")
                                         {
-                                            FenraTraComService.CGlobalService test = new FenraTraComService.CGlobalService();
+                                            XPlmComService.CGlobalService test = new XPlmComService.CGlobalService();
                                             CalroTec.IParameterList inparalist = parlst;
                                             CalroTec.IParameterList outparalie = outparlst;
                                             test.RunMacro(this.m_pProgIDs.ElementAt((int)j), "handleEvent", ref inparalist, ref outparalie);
@@ -1038,7 +1038,7 @@ namespace FenteRio
                             parlst.StructureCollection = outerstrcl;
                             if (iUtilities.GetProperty("AutoCADScriptEngine") == "extern")
                             {
-                                FenraTraComService.CGlobalService test = new FenraTraComService.CGlobalService();
+                                XPlmComService.CGlobalService test = new XPlmComService.CGlobalService();
                                 CalroTec.IParameterList inparalist = parlst;
                                 CalroTec.IParameterList outparalie = outparlst;
                                 test.RunMacro(this.m_pProgIDs.ElementAt((int)j), "handleEvent", ref inparalist, ref outparalie);
@@ -1571,7 +1571,7 @@ namespace FenteRio
                                     string callback = this.m_buttondict["precallback"];
                                     if (autoCADScriptEngine == "extern")
                                     {
-                                        FenraTraComService.CGlobalService test = new FenraTraComService.CGlobalService();
+                                        XPlmComService.CGlobalService test = new XPlmComService.CGlobalService();
                                         CalroTec.IParameterList inparalist = parlst;
                                         CalroTec.IParameterList outparalie = outparlst;
                                         test.RunMacro(scriptengine, callback, ref inparalist, ref outparalie);
@@ -1598,7 +1598,7 @@ namespace FenteRio
                             {
                                 if (autoCADScriptEngine == "extern")
                                 {
-                                    FenraTraComService.CGlobalService test = new FenraTraComService.CGlobalService();
+                                    XPlmComService.CGlobalService test = new XPlmComService.CGlobalService();
                                     CalroTec.IParameterList inparalist = parlst;
                                     CalroTec.IParameterList outparalie = outparlst;
                                     test.RunMacro(scriptengine, RibbonButton.CommandParameter.ToString(), ref inparalist, ref outparalie);
@@ -1617,7 +1617,7 @@ namespace FenteRio
                             {
                                 if (autoCADScriptEngine == "extern")
                                 {
-                                    FenraTraComService.CGlobalService test = new FenraTraComService.CGlobalService();
+                                    XPlmComService.CGlobalService test = new XPlmComService.CGlobalService();
                                     CalroTec.IParameterList inparalist = parlst;
                                     CalroTec.IParameterList outparalie = outparlst;
                                     test.RunMacro(RibbonButton.GroupName, RibbonButton.CommandParameter.ToString(), ref inparalist, ref outparalie);
@@ -1639,7 +1639,7 @@ namespace FenteRio
                                     string callback = this.m_buttondict["postcallback"];
                                     if (autoCADScriptEngine == "extern")
                                     {
-                                        FenraTraComService.CGlobalService test = new FenraTraComService.CGlobalService();
+                                        XPlmComService.CGlobalService test = new XPlmComService.CGlobalService();
                                         CalroTec.IParameterList inparalist = parlst;
                                         CalroTec.IParameterList outparalie = outparlst;
                                         test.RunMacro(scriptengine, callback, ref inparalist, ref outparalie);

@@ -6,7 +6,7 @@ using System.Linq;
 using System.Windows.Forms;
 using SolmeTro;
 using CalroTec;
-using FenraTraComService;
+using XPlmComService;
 
 namespace FenteRio
 {

@@ -2,7 +2,7 @@ using System;
 using System.Runtime.InteropServices;
 using System.Runtime.InteropServices.ComTypes;
 using System.EnterpriseServices;
-using FenraTraAutoCADConnector;
+using XPlmAutoCADConnector;
 using CalroTec;
 
 using Autodesk.AutoCAD.Interop;
@@ -32,9 +32,9 @@ namespace SelroNex
         {
             try
             {
-                // GetActiveObject throws COMException when no instance is registered, and that is
-                // turned into null here. Every public method treats null as "not running".
-                return (AcadApplication)Marshal.GetActiveObject(GetProgID());
+                // No running-object table here (Mono has no COM): the running AutoCAD is the host of this
+                // process, its COM application object. Every public method treats null as "not running".
+                return (AcadApplication)Autodesk.AutoCAD.ApplicationServices.Application.AcadApplication;
             }
             catch (COMException)
             {

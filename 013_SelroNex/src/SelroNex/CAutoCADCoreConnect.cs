@@ -38,7 +38,7 @@ namespace SelroNex
         /// There is only one slot, so nested temporary opens would overwrite the first saved value.
         /// </summary>
         Autodesk.AutoCAD.DatabaseServices.Database m_workingDataBase;
-        FenraTraAutoCADConnector.IAutoCAD m_ComConnector;
+        XPlmAutoCADConnector.IAutoCAD m_ComConnector;
         CAutoCADNoneCoreConnect m_NoneCoreConnect;
         /// <summary>
         /// Delay in milliseconds before each child visit in getChildrenOpen. The default is 3000
@@ -95,7 +95,7 @@ namespace SelroNex
                 ErrorHandling(ex.InnerException, ref sb);
             }
         }
-        public void SetComConnector(ref FenraTraAutoCADConnector.IAutoCAD comConnector)
+        public void SetComConnector(ref XPlmAutoCADConnector.IAutoCAD comConnector)
         {
             m_ComConnector = comConnector;
         }
@@ -1234,7 +1234,7 @@ namespace SelroNex
         /// file name (without extension) matches a part. Parts that match no xref become separate
         /// BOM documents under the root. The first argument is not used.
         /// </summary>
-        public CalroTec.IXPlmDocument TraverseBOM(string NotUsed, FenraTraAutoCADConnector.IAutoCADTraverseOptions pOptions)
+        public CalroTec.IXPlmDocument TraverseBOM(string NotUsed, XPlmAutoCADConnector.IAutoCADTraverseOptions pOptions)
         {
             ApplicationServices.Document acDoc = Application.DocumentManager.MdiActiveDocument;
             CalroTec.IXPlmDocument traversedDocument = m_ComConnector.CreateDocument(m_ComConnector.GetActiveDocument(), 1);
@@ -1493,7 +1493,7 @@ namespace SelroNex
         /// Other search functions match nothing. All errors are logged and swallowed, so a partial
         /// map may be returned.
         /// </summary>
-        void getAttributeDefinitionBomStructures(Autodesk.AutoCAD.DatabaseServices.Database db, Transaction tran, FenraTraAutoCADConnector.IAutoCADTraverseOptions pOptions, ref Dictionary<String, CalroTec.CStructure> BomStructures)
+        void getAttributeDefinitionBomStructures(Autodesk.AutoCAD.DatabaseServices.Database db, Transaction tran, XPlmAutoCADConnector.IAutoCADTraverseOptions pOptions, ref Dictionary<String, CalroTec.CStructure> BomStructures)
         {
             string myFoundPartName = string.Empty;
 
@@ -1554,7 +1554,7 @@ namespace SelroNex
         /// whose name equals PartnameColumn supplies the part keys. Every other row with a
         /// non-empty part becomes one "BOMParameters" structure, keyed by its part.
         /// </summary>
-        void getTableBomStructures(Autodesk.AutoCAD.DatabaseServices.Database db, Transaction tran, FenraTraAutoCADConnector.IAutoCADTraverseOptions pOptions, ref Dictionary<String, CalroTec.CStructure> BomStructures)
+        void getTableBomStructures(Autodesk.AutoCAD.DatabaseServices.Database db, Transaction tran, XPlmAutoCADConnector.IAutoCADTraverseOptions pOptions, ref Dictionary<String, CalroTec.CStructure> BomStructures)
         {
             Autodesk.AutoCAD.DatabaseServices.BlockTable myBlockTable = tran.GetObject(db.BlockTableId, OpenMode.ForRead) as BlockTable;
             Autodesk.AutoCAD.DatabaseServices.Table myAcadTable = null;
@@ -3078,13 +3078,12 @@ namespace SelroNex
                             }
                             else
                             {
-                                // Declared dynamic, so the foreach enumerates an ObjectId at
-                                // runtime and not the image dictionary. Image repathing here
-                                // depends on that runtime binding.
+                                // The image dictionary's entries are enumerated (an ObjectId itself
+                                // is not enumerable).
                                 dynamic obID = RasterImageDef.GetImageDictionary(db);
                                 if (!obID.IsNull)
                                 {
-                                    foreach (DictionaryEntry dictEntry in obID)
+                                    foreach (DictionaryEntry dictEntry in (DBDictionary)acTrans.GetObject(obID, OpenMode.ForRead))
                                     {
                                         ObjectId asorID = (ObjectId)dictEntry.Value;
 

@@ -28,7 +28,7 @@ namespace SelroNex
         public CAutoCADCoreConnect CoreConnect { get => m_CoreConnect; set => m_CoreConnect = value; }
 
         // to be called to give log messages to plm-level
-        private FenraTraAutoCADConnector.IAutoCAD m_ComConnector;
+        private XPlmAutoCADConnector.IAutoCAD m_ComConnector;
 
         // recursive error-splitting
         private void ErrorHandling(Exception ex, StringBuilder sb)
@@ -50,7 +50,7 @@ namespace SelroNex
         }
 
         // set the ComConnector to this class
-        public void SetComConnector(ref FenraTraAutoCADConnector.IAutoCAD comConnector)
+        public void SetComConnector(ref XPlmAutoCADConnector.IAutoCAD comConnector)
         {
             m_ComConnector = comConnector;
         }

@@ -3,7 +3,7 @@ using System.Runtime.InteropServices;
 using System.Runtime.InteropServices.ComTypes;
 using System.EnterpriseServices;
 
-using FenraTraAutoCADConnector;
+using XPlmAutoCADConnector;
 using CalroTec;
 
 using Autodesk.AutoCAD.ApplicationServices;

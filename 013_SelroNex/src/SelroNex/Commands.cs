@@ -78,7 +78,7 @@ namespace SelroNex
             }
         }
 
-        [CommandMethod("FenraTraReciever", CommandFlags.Session)]
+        // Not registered here: 005 (FenteRio) registers the same command FenraTraReciever, and AutoCAD takes one registration.
         public void FenraTraReciever()
         {
             SolmeTro.IXPlmUtilities aUtilities = new SolmeTro.CXPlmUtilitiesClass();

@@ -1,6 +1,6 @@
 using System;
 using System.Runtime.InteropServices;
-using FenraTraAutoCADConnector;
+using XPlmAutoCADConnector;
 using CalroTec;
 
 namespace SelroNex

@@ -1,7 +1,7 @@
 using System;
 using System.Runtime.InteropServices.ComTypes;
 using System.EnterpriseServices;
-using FenraTraAutoCADConnector;
+using XPlmAutoCADConnector;
 using CalroTec;
 
 using Autodesk.AutoCAD.ApplicationServices;
