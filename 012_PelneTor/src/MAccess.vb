@@ -312,7 +312,8 @@ Module MAccess
                 log(3, "OUTPUT")
                 log(3, pOutput)
 
-                With New CFieldCollection()
+                fieldCollection = New CFieldCollection()
+                With fieldCollection
                     .AddField("EraseAll", "1")
                 End With
 

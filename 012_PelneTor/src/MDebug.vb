@@ -21,7 +21,7 @@ Module MDebug
         Try
             logStart()
             Dim iRoot As CXPlmDocument
-            Dim iFlat As CXPlmMultiMapDocumentCollection
+            Dim iFlat As CXPlmDocumentCollection
 
             ' The empty name makes _PrepareDocument use the work part. iRoot stays Nothing when
             ' there is no work part or the traversal throws, and then no form is shown.
@@ -77,7 +77,7 @@ Module MDebug
         Try
             logStart()
             Dim iRoot As CXPlmDocument
-            Dim iFlat As CXPlmMultiMapDocumentCollection
+            Dim iFlat As CXPlmDocumentCollection
 
             _PrepareDocument("", iRoot, iFlat)
             If (iRoot IsNot Nothing) Then
@@ -103,7 +103,7 @@ Module MDebug
         Try
             logStart()
             Dim iRoot As CXPlmDocument
-            Dim iFlat As CXPlmMultiMapDocumentCollection
+            Dim iFlat As CXPlmDocumentCollection
 
             _PrepareDocument("", iRoot, iFlat)
             If (iRoot IsNot Nothing) Then

@@ -45,4 +45,9 @@ Module MGlobal
     ''' </summary>
     Public PostSaveEventEnabled As Boolean = False
 
+    ''' <summary>
+    ''' When True, connect sends no "connect" transaction to PDMP and only counts as connected.
+    ''' </summary>
+    Public PDMPMock As Boolean = False
+
 End Module

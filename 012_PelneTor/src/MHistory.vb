@@ -9,7 +9,7 @@ Module MHistory
 
         Try
             logStart()
-            Dim objUtility As SolmeTro.CXPlmUtilities = CType(Activator.CreateInstance(Marshal.GetTypeFromCLSID(New Guid("A0665203-7DCB-49AA-8B34-AC84357CDAA8"))), SolmeTro.CXPlmUtilities)
+            Dim objUtility As SolmeTro.CXPlmUtilities = CType(New SolmeTro.CXPlmUtilities, SolmeTro.CXPlmUtilities)
 
             Dim doc As CalroTec.IXPlmDocument
             Dim documentAsm As CalroTec.CXPlmDocument
@@ -26,7 +26,7 @@ Module MHistory
             Dim pTraverseOptions As CalroTec.CTraverseOptions
             Dim formatedMessage As String
 
-            pTraverseOptions = CType(Activator.CreateInstance(Marshal.GetTypeFromCLSID(New Guid("88FCBFBA-98E4-4E75-9FEC-CD031B8E73C0"))), CalroTec.CTraverseOptions)
+            pTraverseOptions = CType(New CalroTec.CTraverseOptions, CalroTec.CTraverseOptions)
 
             If Not connect(Nothing) Then
                 getVersion = False
@@ -64,7 +64,7 @@ Module MHistory
 
                     ' The request is a head document from showHistories with one child built from
                     ' showHistory and filled from documentAsm. The pair is sent through xplmPLM.
-                    doc = CType(Activator.CreateInstance(Marshal.GetTypeFromCLSID(New Guid("8DAD80CB-E65C-466F-BBBD-3914C996F0DF"))), CalroTec.CXPlmDocument)
+                    doc = CType(New CalroTec.CXPlmDocument, CalroTec.CXPlmDocument)
                     doc.ParameterList = objUtility.GetXmlParameterList(transactionXmlFile, "showHistories", Nothing)
 
                     ' Exit Function here skips the final assignment, so False is returned with no
@@ -77,7 +77,7 @@ Module MHistory
                     log(3, "HEADDOCUMENT")
                     log(3, doc)
 
-                    child = CType(Activator.CreateInstance(Marshal.GetTypeFromCLSID(New Guid("8DAD80CB-E65C-466F-BBBD-3914C996F0DF"))), CalroTec.CXPlmDocument)
+                    child = CType(New CalroTec.CXPlmDocument, CalroTec.CXPlmDocument)
                     child.ParameterList = objUtility.GetXmlParameterList(transactionXmlFile, "showHistory", documentAsm)
                     If child.ParameterList Is Nothing Then
                         getVersion = False
@@ -85,7 +85,7 @@ Module MHistory
                     End If 'child.ParameterList
                     ' Children is created only when absent, so a collection the head document
                     ' already holds keeps its entries.
-                    If doc.Children Is Nothing Then doc.Children = CType(Activator.CreateInstance(Marshal.GetTypeFromCLSID(New Guid("1E0C5895-6EC7-4E9C-A95B-019B4FF4DF97"))), CalroTec.CXPlmDocumentCollection)
+                    If doc.Children Is Nothing Then doc.Children = CType(New CalroTec.CXPlmDocumentCollection, CalroTec.CXPlmDocumentCollection)
                     doc.Children.Add(child)
 
 
@@ -101,7 +101,7 @@ Module MHistory
                     ' The user have selected a history version in the dialog.
                     version = reply.Children.Item(1).ParameterList.FieldCollection.getItemByName("Version")
 
-                    log(3, "Version (" & version.toString & ") was selected")
+                    log(3, "Version (" & If(version Is Nothing, "", version.toString) & ") was selected")
 
                     'If a version was selected, we are going to show this version.
 
@@ -112,7 +112,7 @@ Module MHistory
                         documentAsm.ParameterList.FieldCollection.Add(version)
 
 
-                        nextDoc = CType(Activator.CreateInstance(Marshal.GetTypeFromCLSID(New Guid("8DAD80CB-E65C-466F-BBBD-3914C996F0DF"))), CalroTec.CXPlmDocument)
+                        nextDoc = CType(New CalroTec.CXPlmDocument, CalroTec.CXPlmDocument)
                         nextDoc.ParameterList = objUtility.GetXmlParameterList(transactionXmlFile, "getVersions", Nothing)
 
                         If nextDoc.ParameterList Is Nothing Then
@@ -124,13 +124,13 @@ Module MHistory
                         log(3, "HEADDOCUMENT")
                         log(3, nextDoc)
 
-                        child = CType(Activator.CreateInstance(Marshal.GetTypeFromCLSID(New Guid("8DAD80CB-E65C-466F-BBBD-3914C996F0DF"))), CalroTec.CXPlmDocument)
+                        child = CType(New CalroTec.CXPlmDocument, CalroTec.CXPlmDocument)
                         child.ParameterList = objUtility.GetXmlParameterList(transactionXmlFile, "getVersion", documentAsm)
                         If child.ParameterList Is Nothing Then
                             getVersion = False
                             Exit Function
                         End If 'child.ParameterList
-                        If nextDoc.Children Is Nothing Then nextDoc.Children = CType(Activator.CreateInstance(Marshal.GetTypeFromCLSID(New Guid("1E0C5895-6EC7-4E9C-A95B-019B4FF4DF97"))), CalroTec.CXPlmDocumentCollection)
+                        If nextDoc.Children Is Nothing Then nextDoc.Children = CType(New CalroTec.CXPlmDocumentCollection, CalroTec.CXPlmDocumentCollection)
                         nextDoc.Children.Add(child)
 
                         log(3, "CHILDDOCUMENT")
@@ -172,7 +172,7 @@ Module MHistory
         getLatestVersion = False
         Try
             logStart()
-            Dim objUtility As SolmeTro.CXPlmUtilities = CType(Activator.CreateInstance(Marshal.GetTypeFromCLSID(New Guid("A0665203-7DCB-49AA-8B34-AC84357CDAA8"))), SolmeTro.CXPlmUtilities)
+            Dim objUtility As SolmeTro.CXPlmUtilities = CType(New SolmeTro.CXPlmUtilities, SolmeTro.CXPlmUtilities)
 
             Dim doc As CalroTec.CXPlmDocument
             Dim nextDoc As CalroTec.CXPlmDocument
@@ -191,7 +191,7 @@ Module MHistory
             Dim pTraverseOptions As CalroTec.CTraverseOptions
             Dim formatedMessage As String
 
-            pTraverseOptions = CType(Activator.CreateInstance(Marshal.GetTypeFromCLSID(New Guid("88FCBFBA-98E4-4E75-9FEC-CD031B8E73C0"))), CalroTec.CTraverseOptions)
+            pTraverseOptions = CType(New CalroTec.CTraverseOptions, CalroTec.CTraverseOptions)
 
             If Not connect(Nothing) Then
                 getLatestVersion = False
@@ -224,7 +224,7 @@ Module MHistory
 
                     ' The first request uses getFileDetails to read GetLocalVersionNo from the
                     ' first child of the reply.
-                    doc = CType(Activator.CreateInstance(Marshal.GetTypeFromCLSID(New Guid("8DAD80CB-E65C-466F-BBBD-3914C996F0DF"))), CalroTec.CXPlmDocument)
+                    doc = CType(New CalroTec.CXPlmDocument, CalroTec.CXPlmDocument)
                     doc.ParameterList = objUtility.GetXmlParameterList(transactionXmlFile, "getFileDetails", Nothing)
 
                     If doc.ParameterList Is Nothing Then
@@ -235,13 +235,13 @@ Module MHistory
                     log(3, "HEADDOCUMENT")
                     log(3, doc)
 
-                    child = CType(Activator.CreateInstance(Marshal.GetTypeFromCLSID(New Guid("8DAD80CB-E65C-466F-BBBD-3914C996F0DF"))), CalroTec.CXPlmDocument)
+                    child = CType(New CalroTec.CXPlmDocument, CalroTec.CXPlmDocument)
                     child.ParameterList = objUtility.GetXmlParameterList(transactionXmlFile, "getFileDetail", documentAsm)
                     If child.ParameterList Is Nothing Then
                         getLatestVersion = False
                         Exit Function
                     End If 'child.ParameterList
-                    If doc.Children Is Nothing Then doc.Children = CType(Activator.CreateInstance(Marshal.GetTypeFromCLSID(New Guid("1E0C5895-6EC7-4E9C-A95B-019B4FF4DF97"))), CalroTec.CXPlmDocumentCollection)
+                    If doc.Children Is Nothing Then doc.Children = CType(New CalroTec.CXPlmDocumentCollection, CalroTec.CXPlmDocumentCollection)
                     doc.Children.Add(child)
 
 
@@ -255,10 +255,10 @@ Module MHistory
 
                     localField = reply.Children.Item(1).ParameterList.FieldCollection.getItemByName("GetLocalVersionNo")
 
-                    log(3, "locale version (" & localField.toString & ")")
+                    log(3, "locale version (" & If(localField Is Nothing, "", localField.toString) & ")")
 
                     ' get the lates version
-                    nextDoc = CType(Activator.CreateInstance(Marshal.GetTypeFromCLSID(New Guid("8DAD80CB-E65C-466F-BBBD-3914C996F0DF"))), CalroTec.CXPlmDocument)
+                    nextDoc = CType(New CalroTec.CXPlmDocument, CalroTec.CXPlmDocument)
                     ' The second request uses getFileDetails_Bulk with the same getFileDetail
                     ' child and reads mlLatestVersion from the first child of the reply.
                     nextDoc.ParameterList = objUtility.GetXmlParameterList(transactionXmlFile, "getFileDetails_Bulk", Nothing)
@@ -270,13 +270,13 @@ Module MHistory
                     log(3, "HEADDOCUMENT")
                     log(3, nextDoc)
 
-                    child = CType(Activator.CreateInstance(Marshal.GetTypeFromCLSID(New Guid("8DAD80CB-E65C-466F-BBBD-3914C996F0DF"))), CalroTec.CXPlmDocument)
+                    child = CType(New CalroTec.CXPlmDocument, CalroTec.CXPlmDocument)
                     child.ParameterList = objUtility.GetXmlParameterList(transactionXmlFile, "getFileDetail", documentAsm)
                     If child.ParameterList Is Nothing Then
                         getLatestVersion = False
                         Exit Function
                     End If 'child.ParameterList
-                    If nextDoc.Children Is Nothing Then nextDoc.Children = CType(Activator.CreateInstance(Marshal.GetTypeFromCLSID(New Guid("1E0C5895-6EC7-4E9C-A95B-019B4FF4DF97"))), CalroTec.CXPlmDocumentCollection)
+                    If nextDoc.Children Is Nothing Then nextDoc.Children = CType(New CalroTec.CXPlmDocumentCollection, CalroTec.CXPlmDocumentCollection)
                     nextDoc.Children.Add(child)
 
 
@@ -290,7 +290,7 @@ Module MHistory
 
                     nxLatestField = nextReply.Children.Item(1).ParameterList.FieldCollection.getItemByName("mlLatestVersion")
 
-                    log(3, "latest version (" & nxLatestField.toString & ")")
+                    log(3, "latest version (" & If(nxLatestField Is Nothing, "", nxLatestField.toString) & ")")
 
 
                     ' Both fields must be present. The local version is only logged and never
@@ -301,7 +301,7 @@ Module MHistory
                         ' documentAsm, so that request carries the latest version number.
                         documentAsm.ParameterList.FieldCollection.AddField("Version", nxLatestField.Value)
 
-                        doc = CType(Activator.CreateInstance(Marshal.GetTypeFromCLSID(New Guid("8DAD80CB-E65C-466F-BBBD-3914C996F0DF"))), CalroTec.CXPlmDocument)
+                        doc = CType(New CalroTec.CXPlmDocument, CalroTec.CXPlmDocument)
                         doc.ParameterList = objUtility.GetXmlParameterList(transactionXmlFile, "getVersions", Nothing)
 
                         If doc.ParameterList Is Nothing Then
@@ -313,13 +313,13 @@ Module MHistory
                         log(3, "HEADDOCUMENT")
                         log(3, doc)
 
-                        child = CType(Activator.CreateInstance(Marshal.GetTypeFromCLSID(New Guid("8DAD80CB-E65C-466F-BBBD-3914C996F0DF"))), CalroTec.CXPlmDocument)
+                        child = CType(New CalroTec.CXPlmDocument, CalroTec.CXPlmDocument)
                         child.ParameterList = objUtility.GetXmlParameterList(transactionXmlFile, "getVersion", documentAsm)
                         If child.ParameterList Is Nothing Then
                             getLatestVersion = False
                             Exit Function
                         End If 'child.ParameterList
-                        If doc.Children Is Nothing Then doc.Children = CType(Activator.CreateInstance(Marshal.GetTypeFromCLSID(New Guid("1E0C5895-6EC7-4E9C-A95B-019B4FF4DF97"))), CalroTec.CXPlmDocumentCollection)
+                        If doc.Children Is Nothing Then doc.Children = CType(New CalroTec.CXPlmDocumentCollection, CalroTec.CXPlmDocumentCollection)
                         doc.Children.Add(child)
 
 

@@ -14,10 +14,10 @@ Module MLoad
             ' A failed connect returns False here without any message.
             If Not connect(Nothing) Then Exit Function
 
-            Dim objUtility As SolmeTro.CXPlmUtilities = CType(Activator.CreateInstance(Marshal.GetTypeFromCLSID(New Guid("A0665203-7DCB-49AA-8B34-AC84357CDAA8"))), SolmeTro.CXPlmUtilities)
+            Dim objUtility As SolmeTro.CXPlmUtilities = CType(New SolmeTro.CXPlmUtilities, SolmeTro.CXPlmUtilities)
             Dim [structure] As CalroTec.CFieldCollection = Nothing
 
-            Dim data As CalroTec.CXPlmDocument = CType(Activator.CreateInstance(Marshal.GetTypeFromCLSID(New Guid("8DAD80CB-E65C-466F-BBBD-3914C996F0DF"))), CalroTec.CXPlmDocument)
+            Dim data As CalroTec.CXPlmDocument = CType(New CalroTec.CXPlmDocument, CalroTec.CXPlmDocument)
             data.ParameterList = CType(objUtility.GetXmlParameterList(transactionXmlFile, "browseFiles", Nothing), CalroTec.CParameterList)
             If data Is Nothing Then Exit Function
             Dim results As CalroTec.CXPlmDocument = CType(xplmPLM.InvokeMethod(data), CalroTec.CXPlmDocument)

@@ -47,7 +47,7 @@ Module MProperties
                 ' without an XPlmCollaboration structure as unknown to the server.
                 GetPlmKnownStatusForDocument(iRoot)
                 If iRoot.ParameterList.StructureCollection.getItemByName("XPlmCollaboration") Is Nothing Then
-                    Dim active_message = String.Format(GetResourceText("0040", "QUAVILIO"), iRoot.ParameterList.FieldCollection.getItemByName2("ModelName"))
+                    Dim active_message = String.Format(GetResourceText("0040", "PDMP"), iRoot.ParameterList.FieldCollection.getItemByName2("ModelName"))
 
                     ShowMessageBox(active_message, "", MessageBoxButtons.OK, MessageBoxIcon.Asterisk, DialogResult.OK)
                     log(LogLevel.Debug, active_message)
@@ -125,7 +125,7 @@ Module MProperties
             End If
             If iRoot IsNot Nothing Then
                 Dim iDocumentList As CXPlmDocumentCollection = Nothing
-                Dim iMultiDocumentList As CXPlmDocumentCollection = Nothing
+                Dim iMultiDocumentList As CXPlmMultiMapDocumentCollection = Nothing
                 Dim iTraverseMultiMapList As CXPlmMultiMapDocumentCollection = iMultiDocumentList
                 ' The loop below needs iDocumentList to be filled by Flat. A For Each over Nothing
                 ' throws.

@@ -48,7 +48,7 @@ Module MSave
             End If
             ' Only a checked-out root may be saved. Anything else stops the save with an
             ' exception.
-            If Not isCheckedOut(iRoot) Then
+            If Not MUtilities.isCheckedOut(iRoot) Then
                 Throw New Exception(String.Format("{0} is not checked out", iRoot.ParameterList.FieldCollection.getItemByName2("ModelFullName")))
             End If
             ' The multimap lists every occurrence of a file. The lookups below key it by the
@@ -362,7 +362,7 @@ Module MSave
                         If String.IsNullOrEmpty(targetDir) OrElse Not targetDir.StartsWith(LocalVaultDir) Then
                             Dim iInputDoc As CXPlmDocument = New CXPlmDocument()
                             iInputDoc.ParameterList = plmUtilities.GetXmlParameterList(transactionXmlFile, "browseFolder", Nothing)
-                            If iInputDoc Is Nothing Then
+                            If iInputDoc.ParameterList Is Nothing Then
                                 Return False
                             End If
                             ' The folder dialog runs through the server, which returns the chosen

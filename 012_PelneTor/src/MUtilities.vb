@@ -672,6 +672,7 @@ Friend Module MUtilities
                 Throw New Exception(errorMessage.ToString)
             End If
         Catch ex As Exception
+            Throw
         End Try
     End Sub
 
@@ -704,6 +705,7 @@ Friend Module MUtilities
                 Throw New Exception(errorMessage.ToString)
             End If
         Catch ex As Exception
+            Throw
         End Try
     End Sub
 

@@ -55,7 +55,7 @@
         ' A node without a document in Tag leaves the text unchanged.
         If Not doc Is Nothing Then
             rtbInfos.Clear()
-            rtbInfos.AppendText(doc.ParameterList.toString())
+            rtbInfos.AppendText(If(ShowAsXML, doc.ParameterList.toXMLString(), doc.ParameterList.toString()))
         End If
     End Sub
 End Class

@@ -3,8 +3,7 @@ Imports System.Runtime.InteropServices
 Imports AlnoDor.MUtilities
 Imports AlnoDor.MGlobal
 
-<ComClass(), _
- ClassInterface(ClassInterfaceType.None)> _
+<ComClass()> _
 Public Class CAlnoDor
 
     ' A creatable COM class must have a Public Sub New() 

@@ -11,7 +11,7 @@
 // module) and does it for each child document; the result's Children stand in the request's order. A child's own field wins, else the
 // head's (VariableSet, DictionaryEntries, Version, TargetPath ... may stand on the head). A file is named by FileID (+FolderID) or ModelFullName
 // (a path in the vault folder, "\" or "/"); a folder by FolderID, ModelFullName or TargetPath. An unknown FileID throws a COMException with
-// HResult 0x80040201; a path that names no vault file gives a child without FileID, IsLocked False, ResultID 1. InvokeMethod(IParameterList)
+// HResult 0x80040201; a path that names no vault file gives a child with FileID 0, empty locks, IsLocked False, ResultID 1. InvokeMethod(IParameterList)
 // runs the same on a document without children and returns its ParameterList.
 // File details (F) = FileID FolderID ModelFullName (as requested, else the local path) Name GetLocalPath mbsPath IsLocked(True/False)
 //   LockedByUser LockedOnComputer LockPath mbsLockUser mbsLockComputer mbsLockPath sellarioLock* CurrentVersion mlLatestVersion LatestVersion
@@ -25,7 +25,7 @@
 //   connect            head VaultName | ModelFullName -> head Vault VaultName VaultFullPath User UserID UserFullName Computer
 //   disconnect         -> head Vault
 //   getVaultViews      -> head structure Result (field per vault: name = vault name, value = vault folder)
-//   getFileDetails     FileID|ModelFullName -> F
+//   getFileDetails     FileID|ModelFullName [OmitUnknownFileFields: true = no FileID/FolderID/IsLocked for a file not in the vault] -> F
 //   getLocalVersions   file -> FileID FolderID ModelFullName mlLocalVersion LocalVersion GetLocalVersionNo LocalRevision mlLatestVersion;
 //                      a child that names no file -> one child per vault file with a local copy
 //   getFilesInLocalCache  file -> the latest version into the local copy when that differs; F + Egflf_* tables
@@ -260,6 +260,14 @@ namespace PDMPConnector
                 return rootIfNone ? vault.FolderById(1) : null;
             }
 
+            // A request field OmitUnknownFileFields true (012's transactions): a file not in the vault gets no FileID, FolderID and IsLocked.
+            IXPlmDocument OmitIds(IXPlmDocument c, IXPlmDocument r)
+            {
+                if (Own(r, "FileID") == "0" && Bool(F(c, "OmitUnknownFileFields"), false))
+                    foreach (string n in new[] { "FileID", "FolderID", "IsLocked" }) r.ParameterList.FieldCollection.RemoveByName(n);
+                return r;
+            }
+
             // ---- result pieces
             IXPlmDocument Details(XElement f, string requested, IXPlmDocument into = null)
             {
@@ -267,6 +275,9 @@ namespace PDMPConnector
                 if (f == null)
                 {
                     Set(r, "ModelFullName", requested);
+                    // FileID "0" and empty locks: the fields an engine later fills from addFiles (016, 018).
+                    foreach (string n in new[] { "FileID", "FolderID" }) Set(r, n, "0");
+                    foreach (string n in new[] { "LockedByUser", "LockedOnComputer", "LockPath", "mbsLockUser", "mbsLockComputer", "mbsLockPath" }) Set(r, n, "");
                     Set(r, "IsLocked", "False");
                     Set(r, "ResultID", "1");
                     Set(r, "Result", "The file is not in the vault " + vault.Name + ".");
@@ -462,7 +473,7 @@ namespace PDMPConnector
                 Func<IXPlmDocument, IXPlmDocument> op;
                 switch (module)
                 {
-                    case "getfiledetails": op = c => Details(FileOf(c, out string p), p); break;
+                    case "getfiledetails": op = c => OmitIds(c, Details(FileOf(c, out string p), p)); break;
                     case "getvariables": op = GetVariables; break;
                     case "setvariables": op = SetVariables; break;
                     case "getfoldersdetails": op = c => FolderDetails(FolderOf(c)); break;
