@@ -3,6 +3,8 @@ using Microsoft.VisualBasic.CompilerServices;
 using System;
 using System.Diagnostics;
 using System.IO;
+using System.Linq;
+using System.Text.RegularExpressions;
 using System.Runtime.InteropServices;
 using System.Runtime.CompilerServices;
 using CalroTec;
@@ -14,6 +16,21 @@ namespace PDMPFileOpener
     [StandardModule]
     internal sealed class MainModule
     {
+        /// <summary>
+        /// Opens the files named on the command line: Creo Parametric files (.prt, .asm, .drw, also with a version
+        /// number such as .prt.3) through _HandleCreo, all others through _HandleSolidDesigner, with the parameter
+        /// list defData of PDMPFileOpenerTransaction.xml (structures SOLIDDESIGNER and CREOPARAMETRIC).
+        /// </summary>
+        public static void Main(string[] args)
+        {
+            MUtilities.initXPlmComLog();
+            CParameterList defData = (CParameterList)MGlobal.iUtilities.GetXmlParameterList("PDMPFileOpenerTransaction.xml", "defData", null);
+            string[] creo = args.Where(f => Regex.IsMatch(f, @"\.(prt|asm|drw)(\.\d+)?$", RegexOptions.IgnoreCase)).ToArray();
+            string[] solidDesigner = args.Except(creo).ToArray();
+            if (solidDesigner.Length > 0) _HandleSolidDesigner(solidDesigner, ref defData);
+            if (creo.Length > 0) _HandleCreo(creo, ref defData);
+        }
+
         /// <summary>
         /// Opens the selected files through the SolidDesigner connector and a script macro. Errors
         /// are logged by errorhandler and not rethrown. logEnd in the finally block also runs after
@@ -91,7 +108,7 @@ namespace PDMPFileOpener
 
                     // The connector is late bound by ProgID and must be initialised before the
                     // macro runs.
-                    object obj = RuntimeHelpers.GetObjectValue(Interaction.CreateObject("XPlmSolidDesignerConnector.CSolidDesign", string.Empty));
+                    object obj = RuntimeHelpers.GetObjectValue(Interaction.CreateObject("XPlmSolidDesignerConnector.CSolidDesigner", string.Empty));
                     NewLateBinding.LateCall(obj, null, "InitSolidDesigner", new object[0], null, null, null, true);
 
 
@@ -305,10 +322,9 @@ namespace PDMPFileOpener
                     iXPlmDocument.ParameterList.FieldCollection.AddField("EdmCmdDataCollection", iTable);
 
                     new CXPlmDocumentClass();
-                    // The service is created by CLSID. Assigning its FieldCollection is what
-                    // passes the request on.
-                    Type typeFromCLSID = Marshal.GetTypeFromCLSID(new Guid("E6F61E29-17CA-43FE-B1C1-462488342224"));
-                    object instance1 = Activator.CreateInstance(typeFromCLSID);
+                    // The service (CLSID E6F61E29-17CA-43FE-B1C1-462488342224) is created as its class.
+                    // Assigning its FieldCollection is what passes the request on.
+                    object instance1 = new CGlobalService();
                     ((CGlobalService)instance1).FieldCollection = iXPlmDocument.ParameterList.FieldCollection;
                 }
                 catch (Exception exception1)

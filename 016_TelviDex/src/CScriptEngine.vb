@@ -54,7 +54,7 @@ Public Class CScriptEngine
 
         If (TypeOf result Is String AndAlso Not GetBoolFromStringVal(result.ToString())) Then
             Return True
-        ElseIf (TypeOf result Is Boolean AndAlso Not Convert.ToBoolean(result)) Then
+        ElseIf (TypeOf result Is Boolean AndAlso Not System.Convert.ToBoolean(result)) Then
             Return True
         End If
 

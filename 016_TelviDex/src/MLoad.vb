@@ -368,7 +368,7 @@ Module MLoad
         ' The model type is compared case-sensitively; any other value is reloaded as a 3D model.
         If "DRAWING".Equals(modelType) Then
 
-            Call reloadDrawing(docColl, baseDirectory, undoCheckoutResult)
+            result = reloadDrawing(docColl, baseDirectory, undoCheckoutResult)
 
         Else
 

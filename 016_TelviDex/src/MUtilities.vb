@@ -322,8 +322,8 @@ Module MUtilities
             For Each f As CalroTec.IField In result.FieldCollection
                 ' Empty entries are skipped because every string contains the empty string, which
                 ' would put every directory in a vault. The match is a case-insensitive substring
-                ' test, not a prefix test.
-                If (Not String.IsNullOrEmpty(f.StringValue)) AndAlso (baseDirectory.ToUpper.Contains(f.StringValue.ToUpper)) Then
+                ' test, not a prefix test. The callers give backslash paths, so a view's slashes count as backslashes.
+                If (Not String.IsNullOrEmpty(f.StringValue)) AndAlso (baseDirectory.ToUpper.Contains(f.StringValue.ToUpper.Replace("/", "\"))) Then
                     log(System.Reflection.MethodBase.GetCurrentMethod, 3, "Directory is in vault")
                     logEnd(System.Reflection.MethodBase.GetCurrentMethod, 3)
                     isDirectoryInAVault = True
@@ -878,7 +878,7 @@ Module MUtilities
             Dim value As String
             value = app.GetProperty("PDMPErrorSilent")
             ' A non-numeric value throws, is ignored, and leaves the dialog mode 0.
-            If (Not String.IsNullOrEmpty(value)) Then res = Convert.ToInt32(value)
+            If (Not String.IsNullOrEmpty(value)) Then res = System.Convert.ToInt32(value)
         Catch ex As Exception
         End Try
 
@@ -906,7 +906,7 @@ Module MUtilities
             Dim logEnabled As Boolean = GetBoolFromStringVal(logEnabledStr)
             Dim logLevel As Integer = 0
             ' A non-numeric level throws, and errorhandler reports it.
-            If (Not String.IsNullOrEmpty(logLevelStr)) Then logLevel = Convert.ToInt32(logLevelStr)
+            If (Not String.IsNullOrEmpty(logLevelStr)) Then logLevel = System.Convert.ToInt32(logLevelStr)
 
             If logEnabled Then
                 ' With logging enabled but no file, the function returns True without creating a
