@@ -506,10 +506,10 @@ L0:                           'error handler
                     Dim strView As String
                     For Each pField As CalroTec.IField In oStruc.FieldCollection
                         strView = pField.StringValue
-                        ' A view matches only when its path is followed by a backslash anywhere in
-                        ' the lowercased name. For example, view "C:\Vault" matches
-                        ' "c:\vault\a.dwg" but not "c:\vault2\a.dwg".
-                        If strModelFullName.ToLower.Contains(String.Format("{0}\", strView.ToLower)) Then
+                        ' A view matches only when its path is followed by the directory separator (a
+                        ' backslash on Windows) anywhere in the lowercased name. For example, view
+                        ' "C:\Vault" matches "c:\vault\a.dwg" but not "c:\vault2\a.dwg".
+                        If strModelFullName.ToLower.Contains(String.Format("{0}{1}", strView.ToLower, IO.Path.DirectorySeparatorChar)) Then
                             Return True
                         End If
                     Next
@@ -581,8 +581,8 @@ L0:                           'error handler
             For Each pField As CalroTec.IField In oStruc.FieldCollection
                 strView = pField.StringValue.ToLower
                 ' The same rule applies as in isDocumentInVault: the view path must be followed by
-                ' a backslash, compared in lower case.
-                If strModelFullName.Contains(String.Format("{0}\", strView)) Then
+                ' the directory separator, compared in lower case.
+                If strModelFullName.Contains(String.Format("{0}{1}", strView, IO.Path.DirectorySeparatorChar)) Then
                     Return True
                 End If
             Next
@@ -770,6 +770,7 @@ L0:                           'error handler
 
             ' The script path is quoted so paths with spaces reach the console as one /s argument.
             pCurrentUtilities.Exec(strConsole & " /s """ & strScript & """", 1)
+            invokeAutoCADCoreConsole = True
         Catch ex As Exception
             Call log(3, ex)
             Throw
@@ -934,23 +935,22 @@ L0:                           'error handler
 
 
     Public Function transactionExists(aliasname As String, ByRef transactionParameterList As CalroTec.IParameterList, pDisp As Object) As Boolean
-        ' Only an exception counts as a missing transaction. A lookup that returns Nothing still
-        ' gives True.
+        ' An exception or a lookup that returns Nothing counts as a missing transaction.
         transactionParameterList = Nothing
         Try
             transactionParameterList = utilities.GetXmlParameterList(transactionFile, aliasname, pDisp)
         Catch ex As Exception
             Return False
         End Try
-        Return True
+        Return transactionParameterList IsNot Nothing
     End Function
 
 
 #Region "logging"
-    Public Sub logStart(method As System.Reflection.MethodBase, level As Integer)
+    Public Sub logStart(method As System.Reflection.MethodBase, minLogLevel As Integer)
         ' Every log overload does nothing while the log manager is absent or disabled.
         If xplmComLogging?.Enabled = True Then
-            xplmComLogging.Enter(pdmpLoggingTagName, level, method.Name)
+            xplmComLogging.Enter(pdmpLoggingTagName, minLogLevel, method.Name)
         End If
     End Sub
 
