@@ -181,7 +181,7 @@ namespace PDMPConnector
             readonly IXPlmDocument head;
             readonly string module;
             internal Vault vault;
-            readonly IXPlmDocument result = new CXPlmDocumentClass();
+            readonly IXPlmDocument result = new CXPlmDocumentClass { Children = new CXPlmDocumentCollectionClass() };
             readonly Dictionary<string, CTableClass> tables = new Dictionary<string, CTableClass>(StringComparer.OrdinalIgnoreCase);
 
             public Call(CPDMPConnector owner, IXPlmDocument head, string module) { this.owner = owner; this.head = head; this.module = module; }
@@ -606,6 +606,7 @@ namespace PDMPConnector
             IXPlmDocument Structure(XElement f, string p, int level, HashSet<XElement> seen, int depth = 1)
             {
                 IXPlmDocument r = Details(f, p);
+                r.Children = new CXPlmDocumentCollectionClass();
                 if (f == null || !seen.Add(f) || (level > 0 && depth > level)) return r;
                 foreach (var (x, path, q) in References(f))
                 {
@@ -881,6 +882,7 @@ namespace PDMPConnector
             {
                 XElement f = FileOf(c, out string p);
                 IXPlmDocument r = Details(f, p);
+                r.Children = new CXPlmDocumentCollectionClass();
                 foreach (XElement row in f?.Element("Bom")?.Elements("Row") ?? Enumerable.Empty<XElement>())
                 {
                     var d = new CXPlmDocumentClass { Father = r };

@@ -57,7 +57,7 @@ namespace XPlmInventorAddin
         /// <summary>A document with the context's parameter list and the selected tree nodes as children.</summary>
         public IXPlmDocument GetSelectedDocuments(IXPlmDocument context)
         {
-            var doc = new CXPlmDocument { ParameterList = context?.ParameterList ?? new CParameterList() };
+            var doc = new CXPlmDocument { ParameterList = context?.ParameterList ?? new CParameterList(), Children = new CXPlmDocumentCollection() };
             foreach (var d in selection) doc.Children.Add(d);
             return doc;
         }

@@ -369,6 +369,7 @@ namespace XPlmInventorConnector
             foreach (var p in m.Properties) if (fc.getItemByName(p.Key) == null) fc.AddField(p.Key, p.Value);
             if (path.Contains(fullName, StringComparer.OrdinalIgnoreCase)) return doc;
             path.Add(fullName);
+            doc.Children = new CXPlmDocumentCollection();
             foreach (var g in m.ReferencePaths.GroupBy(r => r, StringComparer.OrdinalIgnoreCase))
             {
                 var child = Find(g.Key)?.Model ?? ModelFile.Load(g.Key);
@@ -395,6 +396,7 @@ namespace XPlmInventorConnector
             if (maxLevel > 0 && level >= maxLevel) return doc;
             var m = open1?.Model ?? ModelFile.Load(fullName);
             path.Add(fullName);
+            doc.Children = new CXPlmDocumentCollection();
             var refs = m.References.Select((r, i) => new { Path = m.ResolvePath(r), Index = i }).Where(r => File.Exists(r.Path) || Find(r.Path) != null).ToList();
             if (components)
                 foreach (var r in refs)

@@ -260,6 +260,7 @@ namespace XPlmNXConnector
             int components = rows.Count;
             if (options.ExternalReferences) AddExternalReferences(full, rows);
             int i = 0;
+            doc.Children = new CXPlmDocumentCollection();
             foreach (IFieldCollection row in rows)
             {
                 i++;

@@ -149,12 +149,15 @@ namespace XPlmSolidDesignerConnector
             if (o.Properties)
                 foreach (var kv in p.Model.Properties) fc.AddField(kv.Key, kv.Value);
             if (o.Components && level != 1)
+            {
+                d.Children = new CXPlmDocumentCollectionClass();
                 foreach (var g in p.Children.GroupBy(c => c.FileName, StringComparer.OrdinalIgnoreCase))
                 {
                     var c = Doc(g.First(), workDir, level == 0 ? 0 : level - 1, o, g.Count());
                     c.Father = d;
                     d.Children.Add(c);
                 }
+            }
             return d;
         }
 
@@ -224,6 +227,7 @@ namespace XPlmSolidDesignerConnector
             CXPlmDocumentClass d = Doc(dwg, workDir, 1, options, 1);
             if (options.Components && options.Level != 1)
             {
+                d.Children = new CXPlmDocumentCollectionClass();
                 // The owners are the given objects, else the loaded models the drawing references.
                 IEnumerable<Parcel> shown = owners is IFieldCollection fc ? Resolve(fc)
                     : Top.Where(t => dwg.Model.ReferencePaths.Any(r => Same(System.IO.Path.GetFileName(r), t.FileName)));

@@ -303,6 +303,7 @@ namespace XPlmSolidEdgeConnector
                         || (isPart && (Flag(o, "SuppressInterPartRelationship") || Flag(o, "CancelBelowParts")));
             if (stop) return doc;
             path.Add(key);
+            doc.Children = new CXPlmDocumentCollection();
             foreach (var g in model.References.Select(r => RefName(fullName, r)).GroupBy(r => r, StringComparer.OrdinalIgnoreCase))
             {
                 if (!File.Exists(g.Key)) { missing.Add(g.Key); continue; }

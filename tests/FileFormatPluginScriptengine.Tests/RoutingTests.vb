@@ -29,6 +29,7 @@ Public Class RoutingTests
         File.WriteAllLines(VaultDir & "\" & p & "_2.par", {"Type: Part"})
         File.WriteAllLines(Cfg, {"# configurations"})
         Dim head As IXPlmDocument = New CXPlmDocument
+        head.Children = New CXPlmDocumentCollection
         Dim h As IStructure = New CStructure
         h.Name = "XPlmHeader"
         h.FieldCollection.AddField("functionmodule", "addFiles")
@@ -106,6 +107,7 @@ Public Class RoutingTests
     <Fact>
     Public Sub RefSetPath_replaces_through_the_engine()
         Dim pIn As IXPlmDocument = New CXPlmDocument
+        pIn.Children = New CXPlmDocumentCollection
         Dim ref As IXPlmDocument = New CXPlmDocument
         ref.ParameterList.FieldCollection.AddField("mpbRefId", Part)
         ref.ParameterList.FieldCollection.AddField("mbsPath", VaultDir & "\renamed.par")

@@ -153,7 +153,7 @@ Public Class EventAndRuleTests
         File.Copy(env.Asm, old)
         Dim out = env.Run2("RefGetAll", old)
         Assert.Equal("", InventorEnv.ErrorOf(out.ParameterList))
-        Assert.Equal(0, out.Children.Count)
+        Assert.Null(out.Children)
         Assert.Equal(1, env.Run2("RefGetAll", env.Asm).Children.Count)
     End Sub
 

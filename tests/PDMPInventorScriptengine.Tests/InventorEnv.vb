@@ -70,6 +70,7 @@ Public Class InventorEnv
     Public Shared Function Vault(headAlias As String, childAlias As String, ParamArray files() As String) As IXPlmDocument
         Dim u As New SolmeTro.CXPlmUtilitiesClass()
         Dim head As IXPlmDocument = New CXPlmDocument
+        head.Children = New CXPlmDocumentCollection
         head.ParameterList = u.GetXmlParameterList(TransactionFile, headAlias, Nothing)
         For Each f As String In files
             Dim src As IXPlmDocument = New CXPlmDocument
@@ -84,6 +85,7 @@ Public Class InventorEnv
     ''' <summary>A vault function module on one file, with further fields "Name=Value".</summary>
     Public Shared Function VaultModule(functionModule As String, file As String, ParamArray fields() As String) As IXPlmDocument
         Dim head As IXPlmDocument = New CXPlmDocument
+        head.Children = New CXPlmDocumentCollection
         Dim h As IStructure = New CStructure
         h.Name = "XPlmHeader"
         h.FieldCollection.AddField("functionmodule", functionModule)

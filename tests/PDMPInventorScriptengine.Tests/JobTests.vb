@@ -270,7 +270,7 @@ Public Class JobTests
         Dim env As New InventorEnv()
         Dim out = env.Run2("GetRefConfigInfo", env.Asm)
         Assert.Equal("", InventorEnv.ErrorOf(out.ParameterList))
-        Assert.Equal(0, out.Children.Count)
+        Assert.Null(out.Children)
     End Sub
 
     <Fact>
@@ -323,6 +323,7 @@ Public Class JobTests
         File.WriteAllLines(asm, {"Type: Assembly", "Reference: p1.ipt", "Reference: p2.ipt"})
         File.WriteAllLines(oldP2, {"Type: Part"})
         Dim pIn As CXPlmDocument = New CXPlmDocument
+        pIn.Children = New CXPlmDocumentCollection
         Dim child As IXPlmDocument = New CXPlmDocument
         child.ParameterList.FieldCollection.AddField("mpbRefId", oldP2)
         child.ParameterList.FieldCollection.AddField("mbsPath", env.P2)

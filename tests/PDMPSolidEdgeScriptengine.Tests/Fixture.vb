@@ -51,6 +51,7 @@ Friend Module SE
 
     Public Function Request(functionModule As String, ParamArray files As String()) As IXPlmDocument
         Dim head As IXPlmDocument = New CXPlmDocument
+        head.Children = New CXPlmDocumentCollection
         Dim h As IStructure = New CStructure
         h.Name = "XPlmHeader"
         h.FieldCollection.AddField("functionmodule", functionModule)

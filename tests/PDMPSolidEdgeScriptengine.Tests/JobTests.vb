@@ -74,6 +74,7 @@ Public Class JobTests
         Dim m = NewModel("ci2")
         Open(m.Part1)
         Dim pIn As IXPlmDocument = New CXPlmDocument
+        pIn.Children = New CXPlmDocumentCollection
         pIn.Children.Add(Solid().GetActiveDocument2())
         NoError(Run2("checkin", Nothing, pIn).ParameterList)
         Assert.Equal("False", Detail(m.Part1, "IsLocked"))
@@ -214,6 +215,7 @@ Public Class JobTests
     Public Sub RefSetPath_points_a_reference_at_its_new_path()
         Dim m = NewModel("rsp")
         Dim pIn As IXPlmDocument = New CXPlmDocument
+        pIn.Children = New CXPlmDocumentCollection
         Dim ref As IXPlmDocument = New CXPlmDocument
         ref.ParameterList.FieldCollection.AddField("mpbRefId", m.Part1)
         ref.ParameterList.FieldCollection.AddField("mbsPath", InVault("rsp_new.par"))

@@ -59,6 +59,7 @@ Public Module TestEnv
     ''' <summary>The vault's answer for one file.</summary>
     Public Function Vault(functionModule As String, modelFullName As String) As IParameterList
         Dim head As IXPlmDocument = New CXPlmDocument
+        head.Children = New CXPlmDocumentCollection
         Dim header As CStructure = New CStructure
         header.Name = "XPlmHeader"
         header.FieldCollection.AddField("functionmodule", functionModule)

@@ -37,6 +37,7 @@ Public Module Fixture
     ''' <summary>A request to the vault connector: the function module and one child per file.</summary>
     Public Function Vault(functionModule As String, ParamArray files As String()) As IXPlmDocument
         Dim head As IXPlmDocument = New CXPlmDocumentClass
+        head.Children = New CXPlmDocumentCollectionClass
         Dim header As IStructure = New CStructureClass With {.Name = "XPlmHeader"}
         header.FieldCollection.AddField("functionmodule", functionModule)
         head.ParameterList.StructureCollection.Add(header)

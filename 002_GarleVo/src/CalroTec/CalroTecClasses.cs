@@ -293,7 +293,8 @@ namespace CalroTec
     public class CXPlmDocumentClass : CXPlmDocument
     {
         public IParameterList ParameterList { get; set; } = new CParameterListClass();
-        public IXPlmDocumentCollection Children { get; set; } = new CXPlmDocumentCollectionClass();
+        /// <summary>Null until children are set, as callers test.</summary>
+        public IXPlmDocumentCollection Children { get; set; }
         public IXPlmDocument Father { get; set; }
 
         public IXPlmDocumentCollection Flat()
