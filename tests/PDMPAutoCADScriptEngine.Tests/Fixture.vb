@@ -61,7 +61,7 @@ Public Module Fixture
 
     ''' <summary>The same with the fields on the head (e.g. Version).</summary>
     Public Function Vault(functionModule As String, headFields As IFieldCollection, ParamArray files As String()) As IXPlmDocument
-        Dim head As IXPlmDocument = New CXPlmDocumentClass
+        Dim head As IXPlmDocument = New CXPlmDocumentClass With {.Children = New CXPlmDocumentCollectionClass}
         head.ParameterList.FieldCollection.Update(headFields)
         Dim header As IStructure = New CStructureClass With {.Name = "XPlmHeader"}
         header.FieldCollection.AddField("functionmodule", functionModule)
