@@ -396,7 +396,7 @@ namespace AcadStandIn
             {
                 if (args[i].Equals("/i", StringComparison.OrdinalIgnoreCase) && i + 1 < args.Length) drawing = args[++i];
                 else if (args[i].Equals("/s", StringComparison.OrdinalIgnoreCase) && i + 1 < args.Length) script = args[++i];
-                else if (!args[i].StartsWith("/")) drawing = args[i];
+                else if (!args[i].StartsWith("/") || System.IO.File.Exists(args[i])) drawing = args[i];
             }
             Echo = Console.IsInputRedirected || script != null;
             Out.WriteLine("AutoCAD stand-in " + CoreApp.Version + (drawing != null ? " - " + drawing : ""));

@@ -36,7 +36,7 @@ namespace Framework.Tests
                 "<FenraTra><Transaction><Aliasname>getFileDetail</Aliasname><Import><ParameterList>" +
                 "<Field Name=\"ModelFullName\"></Field><Field Name=\"Preset\">x</Field>" +
                 "<Structure Name=\"XPlmHeader\"><Field Name=\"functionmodule\">getFileDetail</Field></Structure>" +
-                "<Structure Name=\"Vault\"><Field Name=\"VaultName\"></Field></Structure>" +
+                "<Structure Name=\"Vault\"><Field Name=\"VaultName\"></Field><Field Name=\"Title\"></Field></Structure>" +
                 "</ParameterList></Import></Transaction></FenraTra>");
             Environment.SetEnvironmentVariable("FenraTraRootDir", root);
             u.ReadXmlConfigurationFiles();
@@ -57,7 +57,9 @@ namespace Framework.Tests
             doc.ParameterList.FieldCollection.AddField("Preset", "y");
             var vault = new CStructure { Name = "Vault" };
             vault.FieldCollection.AddField("VaultName", "V1");
+            vault.FieldCollection.AddField("Title", "old");
             doc.ParameterList.StructureCollection.Add(vault);
+            doc.ParameterList.FieldCollection.AddField("Title", "new");
 
             IParameterList list = u.GetXmlParameterList("T.xml", "getFileDetail", doc);
 
@@ -65,6 +67,7 @@ namespace Framework.Tests
             Assert.Equal("x", list.FieldCollection.getItemByName2("Preset"));
             Assert.Equal("getFileDetail", list.getFieldFromStructureCollection("functionmodule", "XPlmHeader").StringValue);
             Assert.Equal("V1", list.getFieldFromStructureCollection("VaultName", "Vault").StringValue);
+            Assert.Equal("new", list.getFieldFromStructureCollection("Title", "Vault").StringValue);
         }
 
         [Fact]

@@ -100,7 +100,7 @@ namespace SolmeTro
             foreach (IStructure s in list.StructureCollection)
                 foreach (IField f in s.FieldCollection)
                     if (IsEmpty(f))
-                        Take(f, source.getStructure(s.Name)?.getFieldByName(f.Name) ?? source.FieldCollection?.getItemByName(f.Name) ?? InStructures(source, f.Name));
+                        Take(f, source.FieldCollection?.getItemByName(f.Name) ?? source.getStructure(s.Name)?.getFieldByName(f.Name) ?? InStructures(source, f.Name));
         }
 
         private static IField InStructures(IParameterList source, string name) =>
