@@ -142,7 +142,7 @@ namespace FenteRio.Tests
         }
 
         [Fact]
-        public void RegisterWritesTheDemandLoadKey()
+        public void RegisterWritesTheDemandLoadKeyAndUnregisterRemovesIt()
         {
             using (var env = new Env())
             {
@@ -153,10 +153,8 @@ namespace FenteRio.Tests
                     Assert.Equal(typeof(CXPlmAddin).Assembly.Location, k.GetValue("LOADER"));
                     Assert.Equal(14, k.GetValue("LOADCTRLS"));
                 }
-                // Unregister compares the subkey names case-sensitively; Mono's registry gives them in lower case,
-                // so here it finds nothing to delete. It runs without error.
                 Host.Execute("UnregisterFenteRio");
-                using (RegistryKey k = Registry.LocalMachine.OpenSubKey(apps, true)) k.DeleteSubKeyTree("FenteRio", false);
+                using (RegistryKey k = Registry.LocalMachine.OpenSubKey(apps + @"\FenteRio")) Assert.Null(k);
             }
         }
 

@@ -634,7 +634,7 @@ namespace FenteRio
                 rKey = rKey.OpenSubKey(productRootKey).OpenSubKey("Applications", true);
                 foreach (string s in rKey.GetSubKeyNames())
                 {
-                    if (s.Equals(appName))
+                    if (s.Equals(appName, StringComparison.OrdinalIgnoreCase))
                     {
                         rKey.DeleteSubKeyTree(appName);
                         rKey.Close();
