@@ -150,26 +150,10 @@ Public Class CScriptEngine
         End Try
     End Sub
 
-    ''' <summary>
-    ''' CallByName for a macro: the public method of that name (any case) whose two parameters take the arguments. The
-    ''' VB late binder picks no overload where a macro exists for lists and for documents, because handing a ByRef
-    ''' interface argument back counts as narrowing for both forms. Without such a method CallByName reports the error.
-    ''' </summary>
+    ''' <summary>CallByName for a macro, through the framework's CallMacro; the ByRef arguments come back.</summary>
     Friend Shared Sub CallMacro(target As Object, methodName As String, ByRef pInput As Object, ByRef pOutput As Object)
         Dim args() As Object = {pInput, pOutput}
-        Dim m As MethodInfo = target.GetType().GetMethods().FirstOrDefault(
-            Function(x) String.Equals(x.Name, methodName, StringComparison.OrdinalIgnoreCase) AndAlso x.GetParameters().Length = 2 AndAlso
-                x.GetParameters().All(Function(p) args(p.Position) Is Nothing OrElse
-                    If(p.ParameterType.IsByRef, p.ParameterType.GetElementType(), p.ParameterType).IsInstanceOfType(args(p.Position))))
-        If m Is Nothing Then
-            CallByName(target, methodName, CallType.Method, pInput, pOutput)
-            Return
-        End If
-        Try
-            m.Invoke(target, args)
-        Catch ex As TargetInvocationException
-            Throw ex.InnerException
-        End Try
+        SolmeTro.CXPlmUtilitiesClass.CallMacro(target, methodName, args)
         pInput = args(0)
         pOutput = args(1)
     End Sub

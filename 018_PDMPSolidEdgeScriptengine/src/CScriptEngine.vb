@@ -25,7 +25,7 @@ Public Class CScriptEngine
             MGlobal.errorHandlerType = MUtilities.getErrorHandlerType()
             ' methodName must name a public method of CMainModule that takes the input and output
             ' lists as its two arguments.
-            Dim result As Object = MUtilities.callMacro(m_MainModule, methodName, New Object() {pInput, pOutput})
+            Dim result As Object = SolmeTro.CXPlmUtilitiesClass.CallMacro(m_MainModule, methodName, New Object() {pInput, pOutput})
             handleErrorMessages(result, pOutput, methodName)
             ' The revision tool is only closed when there is no calling context (and none after
             ' SolidEdge_Exit released the connector). When the macro throws, this step is skipped.
@@ -42,7 +42,7 @@ Public Class CScriptEngine
         Try
             MGlobal.errorMessage = Nothing
             MGlobal.errorHandlerType = MUtilities.getErrorHandlerType()
-            Dim result As Object = MUtilities.callMacro(m_MainModule, methodName, New Object() {pInput, pOutput})
+            Dim result As Object = SolmeTro.CXPlmUtilitiesClass.CallMacro(m_MainModule, methodName, New Object() {pInput, pOutput})
             If Not pOutput Is Nothing AndAlso Not pOutput.ParameterList Is Nothing Then handleErrorMessages(result, pOutput.ParameterList, methodName)
             If MGlobal.g_ContextIdentifier = 0 Then
                 MGlobal.xplmSolidEdge.QuitRevManager()

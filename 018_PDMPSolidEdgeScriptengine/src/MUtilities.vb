@@ -1398,22 +1398,6 @@ Friend Module MUtilities
         End Try
     End Function
 
-    ''' <summary>
-    ''' CallByName for the macros: of the overloads of methodName the one whose two parameters take
-    ''' the arguments is called, as the late binder finds ByRef overloads (list or document) ambiguous.
-    ''' </summary>
-    Friend Function callMacro(ByVal target As Object, ByVal methodName As String, ByVal args As Object()) As Object
-        Dim method As MethodInfo = target.GetType().GetMethods().FirstOrDefault(Function(m) String.Equals(m.Name, methodName, StringComparison.OrdinalIgnoreCase) AndAlso
-            m.GetParameters().Length = args.Length AndAlso m.GetParameters().Select(Function(p, i) args(i) Is Nothing OrElse
-                If(p.ParameterType.IsByRef, p.ParameterType.GetElementType(), p.ParameterType).IsInstanceOfType(args(i))).All(Function(ok) ok))
-        If method Is Nothing Then Return CallByName(target, methodName, CallType.Method, args)
-        Try
-            Return method.Invoke(target, args)
-        Catch ex As TargetInvocationException When ex.InnerException IsNot Nothing
-            Throw ex.InnerException
-        End Try
-    End Function
-
     ' MZ200210907: small helper function
     Friend Function GetBoolFromStringVal(ByVal booleanString As String) As Boolean
         ' Accepts only "1" or "true" in any case. For example, "TRUE" gives True, while "0",

@@ -118,7 +118,7 @@ namespace SolmeTro
             if (pInput == null) pInput = new CParameterListClass();
             if (pOutput == null) pOutput = new CParameterListClass();
             object[] args = { methodName, pInput, pOutput };
-            Invoke(ComRegistry.CreateObject(progId), "RunMacro", args);
+            CallMacro(ComRegistry.CreateObject(progId), "RunMacro", args);
             pInput = (IParameterList)args[1];
             pOutput = (IParameterList)args[2];
         }
@@ -129,23 +129,30 @@ namespace SolmeTro
             if (pInput == null) pInput = new CXPlmDocumentClass();
             if (pOutput == null) pOutput = new CXPlmDocumentClass();
             object[] args = { methodName, pInput, pOutput };
-            Invoke(ComRegistry.CreateObject(progId), "RunMacro2", args);
+            CallMacro(ComRegistry.CreateObject(progId), "RunMacro2", args);
             pInput = (IXPlmDocument)args[1];
             pOutput = (IXPlmDocument)args[2];
         }
 
-        internal static void Invoke(object engine, string method, object[] args)
+        /// <summary>
+        /// CallByName for a macro: the public method of that name (any case) whose parameters take the arguments, so that
+        /// a macro with a list and a document form is found (the VB late binder finds such ByRef overloads ambiguous);
+        /// without such a method, CallByName. ByRef arguments come back in args.
+        /// </summary>
+        public static object CallMacro(object target, string methodName, object[] args)
         {
-            MethodInfo m = engine.GetType().GetMethods(BindingFlags.Public | BindingFlags.Instance)
-                .FirstOrDefault(x => string.Equals(x.Name, method, StringComparison.OrdinalIgnoreCase) && x.GetParameters().Length == args.Length);
-            if (m == null) throw new MissingMethodException(engine.GetType().FullName, method);
+            MethodInfo m = target.GetType().GetMethods(BindingFlags.Public | BindingFlags.Instance).FirstOrDefault(x =>
+                string.Equals(x.Name, methodName, StringComparison.OrdinalIgnoreCase) && x.GetParameters().Length == args.Length
+                && x.GetParameters().All(p => args[p.Position] == null || (p.ParameterType.IsByRef ? p.ParameterType.GetElementType() : p.ParameterType).IsInstanceOfType(args[p.Position])));
+            if (m == null) return Microsoft.VisualBasic.Interaction.CallByName(target, methodName, Microsoft.VisualBasic.CallType.Method, args);
             try
             {
-                m.Invoke(engine, args);
+                return m.Invoke(target, args);
             }
             catch (TargetInvocationException e) when (e.InnerException != null)
             {
                 System.Runtime.ExceptionServices.ExceptionDispatchInfo.Capture(e.InnerException).Throw();
+                throw;
             }
         }
 
