@@ -106,18 +106,14 @@ namespace XPlmInventorConnector
             lock (gate) { open.Clear(); selected.Clear(); addIns.Clear(); active = null; }
         }
 
-        /// <summary>The add-in by ProgID ("Assembly.Class", a version suffix ".1" allowed), loaded once from the assembly of that name beside this one.</summary>
+        /// <summary>The add-in by ProgID (a version suffix ".1" allowed), created once, found as the framework finds a ProgId.</summary>
         public object GetAddInObject(string progId)
         {
             string name = progId.Split('.').Length > 2 && progId.Split('.').Last().All(char.IsDigit) ? progId.Substring(0, progId.LastIndexOf('.')) : progId;
             lock (gate)
             {
                 if (addIns.TryGetValue(name, out var a)) return a;
-                int dot = name.IndexOf('.');
-                if (dot <= 0) return null;
-                string file = Path.Combine(Path.GetDirectoryName(typeof(CInventorClass).Assembly.Location), name.Substring(0, dot) + ".dll");
-                Type t = AppDomain.CurrentDomain.GetAssemblies().Select(x => x.GetType(name)).FirstOrDefault(x => x != null)
-                         ?? (File.Exists(file) ? Assembly.LoadFrom(file).GetType(name) : null);
+                Type t = SolmeTro.ComRegistry.GetTypeFromProgID(name);
                 if (t == null) return null;
                 return addIns[name] = Activator.CreateInstance(t);
             }

@@ -217,17 +217,13 @@ namespace XPlmSolidEdgeConnector
             return new System.Drawing.Bitmap(64, 64);
         }
 
-        /// <summary>The add-in by ProgID ("Assembly.Class"), loaded once from the assembly of that name beside this one.</summary>
+        /// <summary>The add-in by ProgID, created once, found as the framework finds a ProgId.</summary>
         public object GetAddInObject(string progId)
         {
             lock (gate)
             {
                 if (addIns.TryGetValue(progId, out var a)) return a;
-                int dot = progId.IndexOf('.');
-                if (dot <= 0) return null;
-                string file = Path.Combine(Path.GetDirectoryName(typeof(CSolidEdge).Assembly.Location), progId.Substring(0, dot) + ".dll");
-                Type t = AppDomain.CurrentDomain.GetAssemblies().Select(x => x.GetType(progId)).FirstOrDefault(x => x != null)
-                         ?? (File.Exists(file) ? Assembly.LoadFrom(file).GetType(progId) : null);
+                Type t = SolmeTro.ComRegistry.GetTypeFromProgID(progId);
                 if (t == null) return null;
                 a = new SolidEdgeAddIn { ProgID = progId, Object = Activator.CreateInstance(t) };
                 addIns[progId] = a;
