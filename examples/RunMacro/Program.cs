@@ -9,10 +9,11 @@ namespace RunMacro
 {
     /// <summary>
     /// Runs one method of a script engine through the framework, as the CAD add-ins do:
-    /// RunMacro.exe &lt;ProgId&gt; &lt;method&gt; [input.xml]. The input is a parameter list (the form toXMLString writes)
-    /// or empty. Engines whose method takes documents get it through RunMacro2, in a document, with an output
-    /// document that carries RETURN (TYPE "S", MESSAGE ""); the others through RunMacro. Prints the output's XML, and
-    /// the input's when the engine changed it.
+    /// RunMacro.exe &lt;ProgId&gt; &lt;method&gt; [input.xml]. The input is a parameter list (the form toXMLString writes),
+    /// a document (the form of ReadDocument) or empty. A document goes through RunMacro2; so does a parameter list, in a
+    /// document, for engines whose method takes documents; the others through RunMacro. RunMacro2's output document
+    /// carries RETURN (TYPE "S", MESSAGE ""). Prints the output (a document in its form, with its children), and the
+    /// input when the engine changed it.
     /// </summary>
     public static class Program
     {
@@ -26,22 +27,29 @@ namespace RunMacro
             try
             {
                 string progId = args[0], method = args[1];
-                IParameterList input = args.Length > 2 ? ParameterListXml.Read(XDocument.Load(args[2]).Root) : new CParameterListClass();
+                XElement root = args.Length > 2 ? XDocument.Load(args[2]).Root : new XElement("ParameterList");
+                IParameterList input = ParameterListXml.Read(root);
                 string before = input.toXMLString();
                 IXPlmUtilities utilities = new CXPlmUtilitiesClass();
                 utilities.ReadXmlConfigurationFiles();
                 IParameterList output;
-                if (TakesDocuments(progId, method))
+                if (root.Name.LocalName == "Document" || TakesDocuments(progId, method))
                 {
-                    IXPlmDocument inDoc = new CXPlmDocumentClass { ParameterList = input };
+                    IXPlmDocument inDoc = root.Name.LocalName == "Document" ? ReadDocument(root) : new CXPlmDocumentClass { ParameterList = input };
+                    before = WriteDocument(inDoc).ToString();
                     IXPlmDocument outDoc = new CXPlmDocumentClass();
                     var ret = new CStructureClass { Name = "RETURN" };
                     ret.FieldCollection.AddField("TYPE", "S");
                     ret.FieldCollection.AddField("MESSAGE", "");
                     outDoc.ParameterList.StructureCollection.Add(ret);
                     utilities.RunMacro2(progId, method, ref inDoc, ref outDoc);
-                    input = inDoc.ParameterList;
-                    output = outDoc.ParameterList;
+                    Console.WriteLine(WriteDocument(outDoc));
+                    if (WriteDocument(inDoc).ToString() != before)
+                    {
+                        Console.WriteLine("<!-- input after the call -->");
+                        Console.WriteLine(WriteDocument(inDoc));
+                    }
+                    return 0;
                 }
                 else
                 {
@@ -62,6 +70,25 @@ namespace RunMacro
                 return 1;
             }
         }
+
+        /// <summary>
+        /// The plain XML form of a document: &lt;Document&gt; holding its parameter list (ParameterListXml's form) and its
+        /// child documents as &lt;Document&gt; elements, nested to any depth. A document without children has none.
+        /// </summary>
+        public static IXPlmDocument ReadDocument(XElement e)
+        {
+            IXPlmDocument doc = new CXPlmDocumentClass { ParameterList = ParameterListXml.Read(e) };
+            foreach (XElement child in e.Elements("Document"))
+            {
+                if (doc.Children == null) doc.Children = new CXPlmDocumentCollectionClass();
+                doc.Children.Add(ReadDocument(child));
+            }
+            return doc;
+        }
+
+        public static XElement WriteDocument(IXPlmDocument doc) =>
+            new XElement("Document", ParameterListXml.ToElement(doc.ParameterList ?? new CParameterListClass()),
+                doc.Children?.Cast<IXPlmDocument>().Select(WriteDocument));
 
         /// <summary>Whether the engine's CMainModule method of that name takes documents.</summary>
         private static bool TakesDocuments(string progId, string method)

@@ -116,6 +116,31 @@ Public Class RoutingTests
         Assert.Contains("Reference: " & VaultDir & "\renamed.par", File.ReadAllLines(Asm))
     End Sub
 
+    ''' <summary>The RunMacro start with a document: its children go in (RefSetPath's pairs) and come out (RefGetAll's tree).</summary>
+    <Fact>
+    Public Sub RunMacro_start_takes_and_prints_child_documents()
+        Dim part2 As String = Part.Replace("_1.par", "_2.par")
+        Dim input As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".xml")
+        File.WriteAllText(input, "<Document><ParameterList><Field Name=""ModelFullName"">" & Asm & "</Field></ParameterList>" &
+            "<Document><ParameterList><Field Name=""mpbRefId"">" & Part & "</Field><Field Name=""mbsPath"">" & VaultDir & "\new1.par</Field></ParameterList></Document>" &
+            "<Document><ParameterList><Field Name=""mpbRefId"">" & part2 & "</Field><Field Name=""mbsPath"">" & VaultDir & "\new2.par</Field></ParameterList></Document></Document>")
+        File.Copy(Part, VaultDir & "\new1.par")
+        File.Copy(part2, VaultDir & "\new2.par")
+        Dim stdout As TextWriter = Console.Out
+        Dim printed As New StringWriter
+        Try
+            Console.SetOut(New StringWriter)
+            Assert.Equal(0, RunMacro.Program.Main({ProgId, "RefSetPath", input}))
+            Console.SetOut(printed)
+            Assert.Equal(0, RunMacro.Program.Main({ProgId, "RefGetAll", input}))
+        Finally
+            Console.SetOut(stdout)
+        End Try
+        Dim text As String = printed.ToString().Split({"<!--"}, StringSplitOptions.None)(0)
+        Dim root = RunMacro.Program.ReadDocument(XDocument.Parse(text).Root)
+        Assert.Equal({"new1.par", "new2.par", IO.Path.GetFileName(Cfg.Replace("\", "/"))}, Names(root.Children(1)))
+    End Sub
+
     <Fact>
     Public Sub GetRefConfigInfo_converts_each_reference()
         Dim pOut = Run2("GetRefConfigInfo", Asm)
