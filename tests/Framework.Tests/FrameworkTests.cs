@@ -89,6 +89,14 @@ namespace Framework.Tests
         }
 
         [Fact]
+        public void EvraTraFieldInAPropertyFileIsReadUnderItsName()
+        {
+            File.WriteAllText(Path.Combine(root, "xml", "Properties.Db.xml"), "<Properties>" + u.Encrypt("DbPassword", "secret").toXMLString() + "</Properties>");
+            u.ReadXmlConfigurationFiles();
+            Assert.Equal("secret", u.GetProperty("DbPassword"));
+        }
+
+        [Fact]
         public void EncryptedFieldIsReadPlain()
         {
             IField f = u.Encrypt("Password", "secret");

@@ -51,7 +51,7 @@ namespace SolmeTro
             foreach (string file in Files("Properties"))
                 foreach (XElement e in XDocument.Load(file).Root.Elements())
                 {
-                    string name = e.Name.LocalName == "Property" ? (string)e.Attribute("Name") : e.Name.LocalName;
+                    string name = e.Name.LocalName == "Property" || e.Name.LocalName == "Field" ? (string)e.Attribute("Name") : e.Name.LocalName;
                     if (name != null) props[name] = FieldValue(e);
                 }
             foreach (string file in Files("Messages"))
