@@ -754,10 +754,11 @@ L0:                           'error handler
             invokeAutoCADCoreConsole = False
             ' A separate utilities instance is used here, so the module-level one is not needed.
             Dim pCurrentUtilities As SolmeTro.CXPlmUtilities = New SolmeTro.CXPlmUtilities
-            Dim strScript As String = pCurrentUtilities.GetProperty("AutoCADPDMPCoreConsoleScriptPath")
+            ' A relative script path lies in the user's temp folder, a relative add-in or console path in the install folder.
+            Dim strScript As String = IO.Path.Combine(IO.Path.GetTempPath(), pCurrentUtilities.GetProperty("AutoCADPDMPCoreConsoleScriptPath"))
             Dim strScriptContent As String = pCurrentUtilities.GetProperty("AutoCADPDMPCoreConsoleScript")
-            Dim strAddinPath As String = pCurrentUtilities.GetProperty("AutoCADPDMPAddinPath")
-            Dim strConsole As String = pCurrentUtilities.GetProperty("AutoCADCoreConsole")
+            Dim strAddinPath As String = IO.Path.Combine(SolmeTro.XPlmConfiguration.InstallDir, pCurrentUtilities.GetProperty("AutoCADPDMPAddinPath"))
+            Dim strConsole As String = IO.Path.Combine(SolmeTro.XPlmConfiguration.InstallDir, pCurrentUtilities.GetProperty("AutoCADCoreConsole"))
             ' The script property is a format string with {0} the add-in path, {1} the engine
             ' class and {2} the method name.
             strScriptContent = String.Format(strScriptContent, strAddinPath, "PDMPAutoCADScriptEngine.CScriptEngine", aMethodeName)
@@ -768,8 +769,8 @@ L0:                           'error handler
             End If
             IO.File.WriteAllText(strScript, strScriptContent)
 
-            ' The script path is quoted so paths with spaces reach the console as one /s argument.
-            pCurrentUtilities.Exec(strConsole & " /s """ & strScript & """", 1)
+            ' The console and script paths are quoted so paths with spaces reach the console whole.
+            pCurrentUtilities.Exec("""" & strConsole & """ /s """ & strScript & """", 1)
             invokeAutoCADCoreConsole = True
         Catch ex As Exception
             Call log(3, ex)

@@ -136,6 +136,14 @@ Public Class JobTests
         Run("handleEvent", EventInput("AutoCADEvent_DocumentCreatedNotify", Nothing))
     End Sub
 
+    ''' <summary>The start event connects, so a new drawing's save dialog starts in the vault.</summary>
+    <Fact> Public Sub ConnectsOnTheStartEvent()
+        NewFolder("start")
+        Run("disconnect")
+        Run("handleEvent", EventInput("AutoCADEvent_StartNotify", Nothing))
+        Assert.Equal(IO.Path.Combine(VaultRoot, "PDMPVault"), EngineModule("MGlobal", "VaultFullPath"))
+    End Sub
+
     <Fact> Public Sub DisconnectsOnTheExitEvent()
         Open(Drawing(NewFolder("exit"), "exit.dwg"))
         Run("connect")
@@ -145,16 +153,15 @@ Public Class JobTests
 
     ''' <summary>
     ''' The AutoCAD stand-in runs as the core console on the configured script, which loads 005's add-in and calls the
-    ''' method through its command FenraTraReciever; the console's engine logs the call into its own root's log.
+    ''' method through its command FenraTraReciever; the console's engine logs the call into its own root's log. AutoCAD runs in
+    ''' another folder: the shipped relative console and add-in paths are found in the install folder.
     ''' </summary>
     <Fact> Public Sub RunsAMethodInTheAutoCADCoreConsole()
         NewFolder("console")
-        Dim install As String = SolmeTro.XPlmConfiguration.InstallDir
         Dim root As String = IO.Path.Combine(VaultRoot, "consoleRoot")
         IO.Directory.CreateDirectory(IO.Path.Combine(root, "xml"))
         Dim consoleProps As String = IO.Path.Combine(SolmeTro.XPlmConfiguration.XmlDir, "Properties.Tests.CoreConsole.xml")
-        Props("AutoCADCoreConsole", IO.Path.Combine(install, "acad.exe"), "AutoCADPDMPAddinPath", IO.Path.Combine(install, "FenteRio.dll"),
-              "AutoCADPDMPCoreConsoleScriptPath", IO.Path.Combine(root, "PDMPAutoCADCoreConsole.scr")).Save(consoleProps)
+        Props("AutoCADPDMPCoreConsoleScriptPath", IO.Path.Combine(root, "PDMPAutoCADCoreConsole.scr")).Save(consoleProps)
         For Each f As String In IO.Directory.GetFiles(SolmeTro.XPlmConfiguration.XmlDir)
             IO.File.Copy(f, IO.Path.Combine(root, "xml", IO.Path.GetFileName(f)), True)
         Next
@@ -162,11 +169,14 @@ Public Class JobTests
         Props("EnablePDMPLogging", "True", "PDMPLogLevel", "10", "PDMPLogFile", log).Save(IO.Path.Combine(root, "xml", "Properties.zz.Console.xml"))
         Dim u As SolmeTro.CXPlmUtilities = New SolmeTro.CXPlmUtilities
         u.ReadXmlConfigurationFiles()
+        Dim cwd As String = Environment.CurrentDirectory
         Try
             ' The console (a child process) takes its configuration from this root.
             Environment.SetEnvironmentVariable("FenraTraRootDir", root)
+            Environment.CurrentDirectory = root
             Run("invokeAutoCADCoreConsole", Input("MethodName", "disconnect"))
         Finally
+            Environment.CurrentDirectory = cwd
             Environment.SetEnvironmentVariable("FenraTraRootDir", Nothing)
             IO.File.Delete(consoleProps)
             u.ReadXmlConfigurationFiles()
