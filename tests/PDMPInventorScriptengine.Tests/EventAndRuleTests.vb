@@ -30,12 +30,12 @@ Public Class EventAndRuleTests
     <Fact>
     Public Sub StartNotify_runs_the_automated_methods_of_its_Methods_table()
         Dim env As New InventorEnv()
+        env.Run("disconnect")
         env.Run("Inventor_Exit")
-        InventorEnv.SetGlobal("VaultName", "")
         Assert.Equal("", InventorEnv.ErrorOf(env.Run("InventorEvent_StartNotify")))
-        ' Inventor_Start (automate 1) ran, connect (automate 0) did not
+        ' Inventor_Start and connect ran: a new document's save dialog starts in the vault
         Assert.NotNull(InventorEnv.GetGlobal("app"))
-        Assert.Equal("", InventorEnv.GetGlobal("VaultName"))
+        Assert.Equal(InventorEnv.VaultDir, InventorEnv.GetGlobal("VaultFullPath"))
     End Sub
 
     <Fact>
