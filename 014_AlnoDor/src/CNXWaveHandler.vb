@@ -153,15 +153,13 @@ errorHandler:
                         End If
                     ElseIf line.Contains("UserString") Then
                         lineArray = line.Split(CChar(":"))
-                        ' "UserString: C:\parts" splits into "UserString", " C" and "\parts",
-                        ' which are rejoined as "C:\parts". A path without a drive letter splits
-                        ' into 2 parts and is ignored.
-                        If lineArray.Length = 3 And lineArray(1) <> "" Then
+                        ' The path is all after the first ":", with or without a drive letter.
+                        If lineArray.Length > 1 And lineArray(1) <> "" Then
                             If isDebugMode Then
                                 WriteDebugLog("UserString" & line)
                             End If
 
-                            references.extRefPath = CStr(lineArray(1)).Trim & ":" & CStr(lineArray(2)).Trim
+                            references.extRefPath = line.Substring(line.IndexOf(":") + 1).Trim
                         End If
                     End If
 

@@ -1,7 +1,7 @@
 // Stand-in for NX's command-line tool ug_inspect, for "ug_inspect -extref <part>" as 014 (CNXWaveHandler) runs it.
 // Reads the part in the plain model file form (stubs/ModelFile/ModelFile.cs) and prints its external references:
 // a "WaveLink: <file>" line of the part is a WAVE link (path relative to the part's folder or absolute).
-// The tool prints folders in drive-letter form (as on the system NX runs on); here a rooted path /a/b becomes Z:\a\b.
+// The tool prints a link's folder in the path form of the machine it runs on.
 using System;
 using System.IO;
 using System.Linq;
@@ -26,12 +26,9 @@ namespace XPlmStubs.NX
             foreach (string link in links)
             {
                 Console.WriteLine("  Filename: " + Path.GetFileName(link));
-                Console.WriteLine("  UserString: " + DriveForm(Path.GetDirectoryName(link)));
+                Console.WriteLine("  UserString: " + Path.GetDirectoryName(link));
             }
             return 0;
         }
-
-        private static string DriveForm(string folder) =>
-            folder.Length > 1 && folder[1] == ':' ? folder : "Z:" + folder.Replace('/', '\\');
     }
 }

@@ -24,6 +24,18 @@ Public Class AlnoDorTests
         Assert.Equal("0", table(1).getItemByName2("ModelIsLoaded"))
     End Sub
 
+    <Fact>
+    Public Sub WaveLinkToAPartInAnotherFolder()
+        Dim dir As String = Path.GetDirectoryName(NewAssembly("waveOther"))
+        Dim other As String = Path.Combine(Path.GetDirectoryName(dir), "waveOtherLib")
+        Directory.CreateDirectory(other)
+        File.WriteAllLines(Path.Combine(other, "bracket.prt"), {"Type: Part"})
+        Dim model As String = Path.Combine(dir, "part3.prt")
+        File.WriteAllLines(model, {"Type: Part", "WaveLink: ../waveOtherLib/bracket.prt"})
+        Dim table As CFieldCollectionTable = WaveReferences(model, New CFieldCollectionTable)
+        Assert.Equal(Path.Combine(other, "bracket.prt"), table(1).getItemByName2("ModelFullName"))
+    End Sub
+
     ''' <summary>Names already in the table and names containing the model's own name are skipped.</summary>
     <Fact>
     Public Sub KnownAndOwnNamesAreSkipped()
