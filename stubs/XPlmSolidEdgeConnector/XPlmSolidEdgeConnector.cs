@@ -3,6 +3,7 @@
 // application (its open documents, the active one, read-only states, loaded add-ins), and every document is a file in
 // the plain model file form of stubs/ModelFile (.par, .psm, .pwd, .asm, .dft; an assembly's .cfg lies beside it).
 // Property names "Set.Name" belong to the property set Set; names without a set belong to "Custom".
+// Solid Edge runs with the models named by the environment variable SOLIDEDGE_STANDIN_MODELS open, if set.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -60,6 +61,24 @@ namespace XPlmSolidEdgeConnector
         private static readonly Dictionary<string, SolidEdgeAddIn> addIns = new Dictionary<string, SolidEdgeAddIn>(StringComparer.OrdinalIgnoreCase);
         private readonly List<string> missing = new List<string>();
 
+        /// <summary>As Solid Edge started with models: those named by the environment variable SOLIDEDGE_STANDIN_MODELS
+        /// (separated by the path separator) are open, the first one active; they are the user's selection in the tree
+        /// list view of the add-in XPlmSolidEdgeAddin.XPlmAddIn (its page "").</summary>
+        static CSolidEdge()
+        {
+            string[] models = (Environment.GetEnvironmentVariable("SOLIDEDGE_STANDIN_MODELS") ?? "")
+                .Split(new[] { Path.PathSeparator }, StringSplitOptions.RemoveEmptyEntries).Where(File.Exists).ToArray();
+            if (models.Length == 0) return;
+            var solidEdge = new CSolidEdge();
+            foreach (string m in models.Reverse()) solidEdge.Open(m);
+            object addIn = (solidEdge.GetAddInObject("XPlmSolidEdgeAddin.XPlmAddIn") as SolidEdgeAddIn)?.Object;
+            if (addIn == null) return;
+            var tree = new CXPlmDocument { Children = new CXPlmDocumentCollection() };
+            foreach (string m in models) tree.Children.Add(solidEdge.TraverseModelLite(m, new SolidEdgeTraverseOptions { Level = 1 }));
+            addIn.GetType().InvokeMember("SetDataTreeListView", BindingFlags.InvokeMethod, null, addIn, new object[] { active, "", tree });
+            addIn.GetType().InvokeMember("SelectInTreeListView", BindingFlags.InvokeMethod, null, addIn, new object[] { "", models });
+        }
+
         // ---------- documents ----------
         public object GetActiveDocument() => active;
 
@@ -95,9 +114,11 @@ namespace XPlmSolidEdgeConnector
 
         public object Open(string fullName) => Open2(fullName, false);
 
+        /// <summary>Opens the file whatever the case of the name given, as Solid Edge on Windows does.</summary>
         public object Open2(string fullName, bool isReload)
         {
-            if (!File.Exists(fullName)) return null;
+            fullName = OnDisk(fullName);
+            if (fullName == null) return null;
             running = true;
             lock (gate)
             {
@@ -320,6 +341,26 @@ namespace XPlmSolidEdgeConnector
             int i = parent.LastIndexOfAny(new[] { '\\', '/' });
             char sep = i >= 0 ? parent[i] : Path.DirectorySeparatorChar;
             return parent.Substring(0, i + 1) + reference.Replace(sep == '\\' ? '/' : '\\', sep);
+        }
+
+        /// <summary>The file's name with each part in its case on disk (the separators as given), or null when there is no such file.</summary>
+        private static string OnDisk(string fullName)
+        {
+            if (File.Exists(fullName)) return fullName;
+            if (string.IsNullOrEmpty(fullName)) return null;
+            string[] parts = System.Text.RegularExpressions.Regex.Split(fullName, @"([\\/])");
+            string dir = "";
+            for (int i = 0; i < parts.Length; i++)
+            {
+                if (parts[i] == "/" || parts[i] == "\\") { dir += Path.DirectorySeparatorChar; continue; }
+                if (parts[i].Length == 0) continue;
+                string look = dir.Length == 0 ? "." : dir, given = parts[i];
+                string name = Directory.Exists(look) ? Directory.EnumerateFileSystemEntries(look).Select(Path.GetFileName)
+                    .FirstOrDefault(n => string.Equals(n, given, StringComparison.OrdinalIgnoreCase)) : null;
+                if (name == null) return null;
+                dir += parts[i] = name;
+            }
+            return File.Exists(dir) ? string.Concat(parts) : null;
         }
 
         /// <summary>A full name as the host reports it: as given when rooted (Windows form kept).</summary>

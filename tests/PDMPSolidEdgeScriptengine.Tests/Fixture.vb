@@ -129,3 +129,29 @@ Friend Module SE
         Return File.ReadAllLines(fileName).Where(Function(l) l.StartsWith("Property: " & name & "=")).Select(Function(l) l.Substring(("Property: " & name & "=").Length)).FirstOrDefault()
     End Function
 End Module
+
+''' <summary>
+''' The README's start runs each job in a process of its own, whose stand-in Solid Edge session is created with the
+''' variables of that process. A new application domain stands for that process here: the session and the engine are
+''' created there, after the test has set the variables. Returns the output's ErrorMessage and then the active document.
+''' </summary>
+Public NotInheritable Class NewStart
+    Public Shared Function Run(job As String) As String()
+        Dim domain As AppDomain = AppDomain.CreateDomain(job, Nothing, AppDomain.CurrentDomain.SetupInformation)
+        Try
+            domain.SetData("job", job)
+            domain.DoCallBack(AddressOf RunJob)
+            Return {CStr(domain.GetData("ErrorMessage")), CStr(domain.GetData("ActiveDocument"))}
+        Finally
+            AppDomain.Unload(domain)
+        End Try
+    End Function
+
+    Private Shared Sub RunJob()
+        Dim pIn As IParameterList = New CParameterList, pOut As IParameterList = New CParameterList
+        Call New SolmeTro.CXPlmUtilities().RunMacro(SE.ProgId, CStr(AppDomain.CurrentDomain.GetData("job")), pIn, pOut)
+        Dim solidEdge As New XPlmSolidEdgeConnector.CSolidEdge
+        AppDomain.CurrentDomain.SetData("ErrorMessage", pOut.FieldCollection.getItemByName2("ErrorMessage"))
+        AppDomain.CurrentDomain.SetData("ActiveDocument", solidEdge.GetFullName(solidEdge.GetActiveDocument()))
+    End Sub
+End Class

@@ -308,4 +308,18 @@ Public Class JobTests
         Assert.NotEqual("", ErrorOf(Run("checkout")))
     End Sub
 
+    <Fact>
+    Public Sub Start_with_SOLIDEDGE_STANDIN_MODELS_checks_out_and_keeps_the_document_open()
+        Dim m = NewModel("Start")
+        Vault("checkinFiles", m.Asm, m.Cfg)
+        Environment.SetEnvironmentVariable("SOLIDEDGE_STANDIN_MODELS", m.Asm)
+        Dim result As String()
+        Try
+            result = NewStart.Run("checkout")
+        Finally
+            Environment.SetEnvironmentVariable("SOLIDEDGE_STANDIN_MODELS", Nothing)
+        End Try
+        Assert.Equal({"", m.Asm}, result)
+        Assert.Equal("True", Detail(m.Asm, "IsLocked"))
+    End Sub
 End Class
