@@ -6,6 +6,7 @@
 // Property names "Set.Name" belong to the property set Set; names without a set belong to "Custom".
 // Type codes: GetModelType 2 part, 3 drawing, 4 assembly, 5 presentation; GetModelType2 "1" part, "2" assembly,
 // "3" drawing, "4" presentation. A BOM row's ComponentDefinitionType is the code the engine maps to the model's Type.
+// The session starts with the models named by the environment variable INVENTOR_STANDIN_MODELS open, if set.
 using System;
 using System.Collections.Generic;
 using System.Diagnostics;
@@ -92,6 +93,25 @@ namespace XPlmInventorConnector
             ["ImportedGeneric"] = "84047872", ["ImportedRVT"] = "84078592", ["Part"] = "83886592", ["SheetMetal"] = "150995200",
             ["VirtualComponent"] = "100675072", ["Weldment"] = "100673280",
         };
+
+        /// <summary>As Inventor started with models: those named by the environment variable INVENTOR_STANDIN_MODELS (separated
+        /// by the path separator) are open, the first one active; they are the user's selection in the model browser and in
+        /// the tree list view of the add-in XPlmInventorAddin.CXPlmAddin.</summary>
+        static CInventorClass()
+        {
+            string[] models = (Environment.GetEnvironmentVariable("INVENTOR_STANDIN_MODELS") ?? "")
+                .Split(new[] { Path.PathSeparator }, StringSplitOptions.RemoveEmptyEntries).Where(File.Exists).Select(Path.GetFullPath).ToArray();
+            if (models.Length == 0) return;
+            var inventor = new CInventorClass();
+            foreach (string m in models.Reverse()) inventor.Open(m, null);
+            inventor.Select(models);
+            object addIn = inventor.GetAddInObject("XPlmInventorAddin.CXPlmAddin");
+            if (addIn == null) return;
+            var tree = new CXPlmDocument { Children = new CXPlmDocumentCollection() };
+            foreach (string m in models) tree.Children.Add(inventor.GetDocument2(m));
+            addIn.GetType().InvokeMember("SetDataTreeListView", BindingFlags.InvokeMethod, null, addIn, new object[] { tree });
+            addIn.GetType().InvokeMember("SelectInTreeListView", BindingFlags.InvokeMethod, null, addIn, new object[] { models });
+        }
 
         // ---------- application ----------
         public bool DisplayAlerts { get => alerts; set => alerts = value; }

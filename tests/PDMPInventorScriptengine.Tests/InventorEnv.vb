@@ -166,3 +166,28 @@ Public Class InventorEnv
         Return p
     End Function
 End Class
+
+''' <summary>
+''' The README's start runs each method in a process of its own, whose stand-in Inventor session is created with the
+''' variables of that process. A new application domain stands for that process here: the session and the engine are
+''' created there, after the test has set the variables. The engine reports errors into its output (errorHandlerType 1).
+''' </summary>
+Public NotInheritable Class NewStart
+    Public Shared Function Run(method As String) As String
+        Dim domain As AppDomain = AppDomain.CreateDomain(method, Nothing, AppDomain.CurrentDomain.SetupInformation)
+        Try
+            domain.SetData("method", method)
+            domain.DoCallBack(AddressOf Job)
+            Return CStr(domain.GetData("ErrorMessage"))
+        Finally
+            AppDomain.Unload(domain)
+        End Try
+    End Function
+
+    Private Shared Sub Job()
+        GetType(PDMPInventorScriptengine.CScriptEngine).Assembly.GetType("PDMPInventorScriptengine.MGlobal").GetField("errorHandlerType").SetValue(Nothing, 1L)
+        Dim pIn As IParameterList = New CParameterList, pOut As IParameterList = New CParameterList
+        Call New SolmeTro.CXPlmUtilitiesClass().RunMacro(InventorEnv.ProgId, CStr(AppDomain.CurrentDomain.GetData("method")), pIn, pOut)
+        AppDomain.CurrentDomain.SetData("ErrorMessage", pOut.FieldCollection.getItemByName2("ErrorMessage"))
+    End Sub
+End Class

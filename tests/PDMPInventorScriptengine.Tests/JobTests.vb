@@ -333,4 +333,17 @@ Public Class JobTests
         Assert.Contains("Reference: " & env.P2, File.ReadAllLines(asm))
         Assert.False(File.Exists(oldP2))
     End Sub
+
+    <Fact>
+    Public Sub Start_with_INVENTOR_STANDIN_MODELS_checks_out_the_first_model()
+        Dim env As New InventorEnv()
+        Environment.SetEnvironmentVariable("INVENTOR_STANDIN_MODELS", env.Asm & Path.PathSeparator & env.P1)
+        Try
+            Assert.Equal("", NewStart.Run("checkout"))
+        Finally
+            Environment.SetEnvironmentVariable("INVENTOR_STANDIN_MODELS", Nothing)
+        End Try
+        Assert.Equal("True", InventorEnv.Details(env.Asm).getItemByName2("IsLocked"))
+        Assert.Equal("False", InventorEnv.Details(env.P1).getItemByName2("IsLocked"))
+    End Sub
 End Class
