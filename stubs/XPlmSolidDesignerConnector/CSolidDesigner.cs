@@ -7,6 +7,7 @@
 // A selected item (ModelSelItemDispatch) is a SelItem as Open2 returns it; a parcel path string is taken as well.
 // Traversal options are CalroTec.ITraverseOptions: Level 0 reads all levels, the root being level 1.
 // An object's XPLM attribute :MODELFULLNAME is the file it was last loaded from or saved to (Save2 only writes copies).
+// The session starts with the models (and the .mi drawing) named by the environment variable SOLIDDESIGNER_STANDIN_MODELS loaded, if set.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -83,6 +84,21 @@ namespace XPlmSolidDesignerConnector
         internal static readonly Dictionary<string, string> ConnectorProperties = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
         internal static readonly Dictionary<string, ModelFile> OtherTitleBlocks = new Dictionary<string, ModelFile>(StringComparer.OrdinalIgnoreCase);
         internal static bool Started;
+
+        /// <summary>As the modeller started with models: those named by the environment variable SOLIDDESIGNER_STANDIN_MODELS
+        /// (separated by the path separator) are loaded in that order, each a top-level object "/name" that a selected item
+        /// (ModelSelItemDispatch) may name; a .mi file among them is the current drawing.</summary>
+        static CSolidDesignerClass()
+        {
+            string[] files = (Environment.GetEnvironmentVariable("SOLIDDESIGNER_STANDIN_MODELS") ?? "")
+                .Split(new[] { Path.PathSeparator }, StringSplitOptions.RemoveEmptyEntries).Where(File.Exists).ToArray();
+            if (files.Length == 0) return;
+            var sd = new CSolidDesignerClass();
+            foreach (string f in files)
+                if (Path.GetExtension(f).Equals(".mi", StringComparison.OrdinalIgnoreCase)) sd.Open3(f);
+                else sd.Open2(f, false);
+            Started = true;
+        }
 
         /// <summary>What the modeller shows in its output box.</summary>
         internal static void Say(string text) => Console.WriteLine("SolidDesigner: " + text);

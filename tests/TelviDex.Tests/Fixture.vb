@@ -94,3 +94,33 @@ Public Module Fixture
         Return t
     End Function
 End Module
+
+''' <summary>
+''' The README's start runs each method in a process of its own, whose stand-in modeller session is created with the
+''' variables of that process. A new application domain stands for that process here: the session and the engine are
+''' created there, after the test has set the variables. The input's fields come as names and values; returns the
+''' output's ErrorMessage.
+''' </summary>
+Public NotInheritable Class NewStart
+    Public Shared Function Run(method As String, ParamArray nameValues As String()) As String
+        Dim domain As AppDomain = AppDomain.CreateDomain(method, Nothing, AppDomain.CurrentDomain.SetupInformation)
+        Try
+            domain.SetData("method", method)
+            domain.SetData("input", nameValues)
+            domain.DoCallBack(AddressOf RunMethod)
+            Return CStr(domain.GetData("ErrorMessage"))
+        Finally
+            AppDomain.Unload(domain)
+        End Try
+    End Function
+
+    Private Shared Sub RunMethod()
+        Dim nameValues As String() = CType(AppDomain.CurrentDomain.GetData("input"), String())
+        Dim pIn As IParameterList = New CParameterListClass, pOut As IParameterList = New CParameterListClass
+        For i As Integer = 0 To nameValues.Length - 1 Step 2
+            pIn.FieldCollection.AddField(nameValues(i), nameValues(i + 1))
+        Next
+        Call New SolmeTro.CXPlmUtilitiesClass().RunMacro("TelviDex.CScriptEngine", CStr(AppDomain.CurrentDomain.GetData("method")), pIn, pOut)
+        AppDomain.CurrentDomain.SetData("ErrorMessage", pOut.FieldCollection.getItemByName2("ErrorMessage"))
+    End Sub
+End Class

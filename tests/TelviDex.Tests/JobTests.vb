@@ -206,4 +206,17 @@ Public Class JobTests
             Ok(Run(m.Name, Input()))
         Next
     End Sub
+
+    <Fact> Public Sub StartWithSOLIDDESIGNER_STANDIN_MODELSChecksInTheDrawingOfTheModel()
+        Dim dir As String = NewFolder("start")
+        Vault("checkoutFiles", F(dir, "asm.mi"))
+        IO.File.AppendAllText(F(dir, "asm.mi"), "Property: Title=Plate assembly" & vbLf)
+        Environment.SetEnvironmentVariable("SOLIDDESIGNER_STANDIN_MODELS", F(dir, "asm.pkg") & IO.Path.PathSeparator & F(dir, "asm.mi"))
+        Try
+            Assert.Equal("", NewStart.Run("checkinDrawing", "Owner", "/asm"))
+        Finally
+            Environment.SetEnvironmentVariable("SOLIDDESIGNER_STANDIN_MODELS", Nothing)
+        End Try
+        Assert.Equal("2", Details(F(dir, "asm.mi")).getItemByName2("LatestVersion"))
+    End Sub
 End Class
