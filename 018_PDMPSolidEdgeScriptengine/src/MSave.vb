@@ -150,11 +150,11 @@ Module MSave
             Dim fileName As String = Path.GetFileName(modelPathName)
             MUtilities.log(10, "baseDirectory: " & dirPath)
 
-            MUtilities.log(10, "LocalVaultDir: " & LocalVaultDir & "\")
-            ' The appended backslash keeps a sibling folder with the same prefix from matching:
+            MUtilities.log(10, "LocalVaultDir: " & LocalVaultDir & Path.DirectorySeparatorChar)
+            ' The appended directory separator keeps a sibling folder with the same prefix from matching:
             ' with LocalVaultDir "C:\Vault", "C:\Vault2\Parts" is rejected and "c:\vault\Parts" is
             ' accepted, since case is ignored.
-            If dirPath.StartsWith(LocalVaultDir & "\", StringComparison.InvariantCultureIgnoreCase) Then
+            If dirPath.StartsWith(LocalVaultDir & Path.DirectorySeparatorChar, StringComparison.InvariantCultureIgnoreCase) Then
                 Return dirPath
             End If
 

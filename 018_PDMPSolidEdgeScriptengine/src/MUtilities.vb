@@ -1565,7 +1565,7 @@ Friend Module MUtilities
                 If Not ignoreFoldersPlist Is Nothing Then
                     Dim namesSt As IStructure = ignoreFoldersPlist.getStructure("IgnoredFolderNames")
                     If Not namesSt Is Nothing Then
-                        Dim pathMark As String = "\"
+                        Dim pathMark As String = IO.Path.DirectorySeparatorChar
                         For Each pField As IField In namesSt.FieldCollection
                             Dim currentName As String = pField.StringValue
                             Dim currentNamePattern As String = String.Format("{0}{1}{2}", pathMark, currentName, pathMark)
@@ -1684,10 +1684,10 @@ Friend Module MUtilities
                     Dim resStruct As IStructure = m_pViews.ParameterList.getStructure("Result")
                     If Not resStruct Is Nothing Then
                         For Each pField As IField In resStruct.FieldCollection
-                            ' The view path must be followed by a backslash. View "C:\Vault"
-                            ' matches "C:\Vault\a.par" but not "C:\Vault2\a.par". The match
-                            ' ignores case and can occur anywhere in the name.
-                            If pField.StringValue IsNot Nothing AndAlso strModelFullName.ToUpper().Contains(String.Format("{0}\", pField.StringValue.ToUpper())) Then
+                            ' The view path must be followed by the directory separator (a backslash
+                            ' on Windows). View "C:\Vault" matches "C:\Vault\a.par" but not
+                            ' "C:\Vault2\a.par". The match ignores case and can occur anywhere in the name.
+                            If pField.StringValue IsNot Nothing AndAlso strModelFullName.ToUpper().Contains(String.Format("{0}{1}", pField.StringValue.ToUpper(), IO.Path.DirectorySeparatorChar)) Then
                                 isDocumentInVault2 = True
                                 Exit For
                             End If

@@ -21,9 +21,9 @@ Friend Module SE
         Return r
     End Function
 
-    ''' <summary>A file of the vault folder as the host names it (Windows form).</summary>
+    ''' <summary>A file of the vault folder as the host names it (this machine's form).</summary>
     Public Function InVault(name As String) As String
-        Return VaultDir & "\" & name
+        Return Path.Combine(VaultDir, name)
     End Function
 
     Public Class Model
