@@ -253,8 +253,8 @@ namespace SelroNex.Tests
                 Assert.True(File.Exists(env.P("copy.dwg")));
                 env.Acad.SaveAs2(part, env.P("old.dwg"), "AC1015");
                 Assert.Contains("Version=\"AC1015\"", File.ReadAllText(env.P("old.dwg")));
-                env.Acad.SaveAsVers(part, env.P("vers.dwg"), "ac2013_dwg");
-                Assert.True(File.Exists(env.P("vers.dwg")));
+                env.Acad.SaveAsVers(part, env.P("vers.dwg"), "acR14_dwg");
+                Assert.Contains("Version=\"AC1014\"", File.ReadAllText(env.P("vers.dwg")));
                 env.Acad.Regenerate(part);
                 env.Acad.Close(part, false);
                 Assert.Null(env.Acad.GetDocument(env.P("vers.dwg")));

@@ -318,16 +318,14 @@ namespace SelroNex
 
         /// <summary>
         /// SaveAs Call to Save with verionId, acadVersionType should 
-        /// be in the format R18, acadVersionType is currently not in use
+        /// be in the format acR14_dwg (the keywords of CAutoCADCoreConnect.SaveAsVers)
         /// </summary>
         /// <param name="vDocument"></param>
         /// <param name="modelFullName"></param>
         /// <param name="acadVersionType"></param>
         public void SaveAsVers(object vDocument, string modelFullName, string acadVersionType)
         {
-            // acadVersionType is ignored. This calls plain SaveAs, so the file is written in the
-            // default format.
-            this.m_CoreConnect.SaveAs(vDocument, modelFullName);
+            this.m_CoreConnect.SaveAsVers(vDocument, modelFullName, acadVersionType);
         }
 
         public void ReplaceReferencedDocument(string modelFullName, IFieldCollection references)

@@ -49,9 +49,6 @@ namespace SelroNex
         void SetProperties3(string modelFullName, IStructureCollection pProperties);
         void Save(object vDocument);
         void SaveAs(object vDocument, string modelFullName);
-        /// <summary>
-        /// CAutoCADUtil.SaveAsVers calls SaveAs, not this member.
-        /// </summary>
         void SaveAsVers(object vDocument, string modelFullName, string acadVersionType);
         void ReplaceReferencedDocument(string modelFullName, IFieldCollection references);
         string GetXDataFromLayout(string modelFullName, string layoutName, string appName, int indice);
