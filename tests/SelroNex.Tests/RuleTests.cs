@@ -98,7 +98,18 @@ namespace SelroNex.Tests
             {
                 Assert.Contains("TESTMESSAGE2", Host.CommandNames);
                 Assert.Contains("GETPROPERTIES", Host.CommandNames);
-                Assert.DoesNotContain("FenraTraReciever", Host.CommandNames);
+            }
+        }
+
+        [Fact]
+        public void FenraTraRecieverCommandRunsTheMacroOnceWithTheLinesTyped()
+        {
+            using (var env = new Env("<Field Name=\"Drawing\">main</Field>\n\n"))
+            {
+                TestEngine.Calls.Clear();
+                Host.Execute("FenraTraReciever SelroNex.Tests.TestEngine recvMacro");
+                Assert.StartsWith("recvMacro:", TestEngine.Calls.Single());
+                Assert.Contains("main", TestEngine.Calls.Single());
             }
         }
     }

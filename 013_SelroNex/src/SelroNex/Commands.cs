@@ -78,7 +78,7 @@ namespace SelroNex
             }
         }
 
-        // Not registered here: 005 (FenteRio) registers the same command FenraTraReciever, and AutoCAD takes one registration.
+        [CommandMethod("FenraTraReciever", CommandFlags.Session)]
         public void FenraTraReciever()
         {
             SolmeTro.IXPlmUtilities aUtilities = new SolmeTro.CXPlmUtilitiesClass();
