@@ -161,6 +161,7 @@ Public Class CMainModule
                     ' showSearchTool transaction instead.
                     card.ParameterList = utilities.GetXmlParameterList(MGlobal.transactionFile, "showSearchTool", Nothing)
                     pdmpConnector.InvokeMethod(card)
+                    retVal = True
 
                 Else
 
@@ -176,13 +177,14 @@ Public Class CMainModule
                         ' For vault Main this gives "/V:Main /HP".
                         myProcess.StartInfo.Arguments = String.Format("/V:{0} /HP", CurrentVaultName)
                         myProcess.Start()
+                        retVal = True
 
                     End If
 
                 End If
             Else
-                ' True only when ShowPDMPSearchUI itself succeeded. The data card and external
-                ' tool fallbacks return False even when they start.
+                ' The search UI was shown; the showSearchTool and external tool fallbacks above
+                ' return True too once they have started.
                 retVal = True
             End If
         Catch ex As Exception

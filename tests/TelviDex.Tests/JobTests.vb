@@ -25,8 +25,8 @@ Public Class JobTests
 
     <Fact> Public Sub OpenPdmpToolForSearchingFallsBackToTheVaultsSearchTool()
         NewFolder("search")
-        ' Without a running search window and without PDMPPathToSearchTool the vault's showSearchTool is sent, reported as False.
-        Assert.Equal("Result of function openPdmpToolForSearching is false.", Run("openPdmpToolForSearching", Input()).FieldCollection.getItemByName2("ErrorMessage"))
+        ' Without a running search window and without PDMPPathToSearchTool the vault's showSearchTool is sent.
+        Ok(Run("openPdmpToolForSearching", Input()))
     End Sub
 
     <Fact> Public Sub CheckoutLocksTheModelAndUpdatesItsProperties()
