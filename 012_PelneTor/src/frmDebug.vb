@@ -1,6 +1,7 @@
 ''' <summary>
 ''' Debug view of one text (a parameter list as text or XML). ShowDebugForm shows one shared
-''' window, as a dialog when modal is True, else as a plain window.
+''' window, as a dialog when modal is True or no message loop runs (a start outside the CAD host),
+''' else as a plain window.
 ''' </summary>
 <System.Runtime.InteropServices.ComVisible(False)> Public Class frmDebug
     Inherits System.Windows.Forms.Form
@@ -21,7 +22,7 @@
     Public Shared Sub ShowDebugForm(ByVal text As String, ByVal modal As Boolean)
         If instance Is Nothing OrElse instance.IsDisposed Then instance = New frmDebug
         instance.txtInfo.Text = If(text, "").Replace(vbCrLf, vbLf).Replace(vbLf, vbCrLf)
-        If modal Then
+        If modal OrElse Not Application.MessageLoop Then
             instance.ShowDialog()
         Else
             instance.Show()

@@ -206,22 +206,37 @@ Public Class PelneTorTests
         Return form.Controls.Find("txtInfo", True).Single().Text
     End Function
 
+    ''' <summary>Inside the host's message loop the text views show as plain windows (outside one they are modal: not run here).</summary>
     <Fact>
     Public Sub DebugFunctionShowsTheRootParameterList()
         Dim asm As String = NewAssembly("debug")
-        Try
-            AssertOk(Run("handleDebugFunction", "DebugFunctionName", "Debug_RootParameterListToXmlString"))
-            Dim form As frmDebug = Application.OpenForms.OfType(Of frmDebug)().Single()
-            Assert.False(form.Modal)
-            Assert.Contains("<ParameterList>", InfoText(form))
-            Assert.Contains(asm, InfoText(form))
-            AssertOk(Run("RootParameterListToString"))
-            Assert.DoesNotContain("<ParameterList>", InfoText(form))
-        Finally
-            For Each f In Application.OpenForms.OfType(Of frmDebug)().ToList()
-                f.Close()
-            Next
-        End Try
+        Dim failure As Exception = Nothing
+        Dim ui As New Threading.Thread(
+            Sub()
+                Dim timer As New Timer With {.Interval = 1}
+                AddHandler timer.Tick,
+                    Sub()
+                        timer.Stop()
+                        Try
+                            AssertOk(Run("handleDebugFunction", "DebugFunctionName", "Debug_RootParameterListToXmlString"))
+                            Dim form As frmDebug = Application.OpenForms.OfType(Of frmDebug)().Single()
+                            Assert.False(form.Modal)
+                            Assert.Contains("<ParameterList>", InfoText(form))
+                            Assert.Contains(asm, InfoText(form))
+                            AssertOk(Run("RootParameterListToString"))
+                            Assert.DoesNotContain("<ParameterList>", InfoText(form))
+                        Catch ex As Exception
+                            failure = ex
+                        End Try
+                        Application.ExitThread()
+                    End Sub
+                timer.Start()
+                Application.Run()
+            End Sub)
+        ui.SetApartmentState(Threading.ApartmentState.STA)
+        ui.Start()
+        ui.Join()
+        If failure IsNot Nothing Then Throw failure
     End Sub
 
     ''' <summary>The structure view fills its tree from the document tree and shows a node's list as text or XML (not shown: ShowDialogEx is modal).</summary>
