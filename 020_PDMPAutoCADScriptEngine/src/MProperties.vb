@@ -141,7 +141,16 @@ Module MProperties
             End If
             refDocumentList = documentList
             If refDocumentList IsNot Nothing Then
-                Return updateProperties(refDocumentList, setModifyFlag)
+                ' As in check-in, the open drawings of the list are closed while they are written
+                ' and reopened afterwards, the active one active again.
+                If Not FilterOpenDocuments(refDocumentList) Then
+                    Return False
+                End If
+                Try
+                    Return updateProperties(refDocumentList, setModifyFlag)
+                Finally
+                    ReopenDocuments()
+                End Try
             End If
             Return False
         Catch ex As Exception

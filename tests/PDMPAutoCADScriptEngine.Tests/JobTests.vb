@@ -108,6 +108,8 @@ Public Class JobTests
         Vault("checkoutFiles", file)
         Open(file)
         Run("updateProperties")
+        ' The user's drawing is still open and active.
+        Assert.Equal(file, AcApp.DocumentManager.MdiActiveDocument?.Name)
         Assert.Equal(Details(file).getItemByName2("FileID"), CustomProperty(file, "FileID"))
         Assert.Equal("Work in Progress", CustomProperty(file, "CurrentState"))
         Assert.Equal("P1", CustomProperty(file, "Project"))
