@@ -327,7 +327,7 @@ namespace SelroNex.Tests
                 Assert.Equal((short)0, env.Acad.GetVariable("FILEDIA"));
                 env.Acad.CloseNET(created.Value);
                 Assert.Equal(1, Application.DocumentManager.Count);
-                Assert.ThrowsAny<Exception>(() => env.Acad.GetProcessHandleNET());
+                Assert.Equal(System.Diagnostics.Process.GetCurrentProcess().Id.ToString(), env.Acad.GetProcessHandleNET().Value);
                 env.Acad.CloseAllNET();
                 Assert.Equal(0, Application.DocumentManager.Count);
                 env.Acad.QuitNET();
