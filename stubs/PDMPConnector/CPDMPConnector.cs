@@ -55,7 +55,8 @@
 //   browseFolder       head FolderID|TargetPath|ModelFullName (else the root) -> head TargetPath FolderID ModelFullName
 //   search             head structure Tokens (Edmstok_Recursive), structure SearchParameter (Edmstok_Name pattern, other fields =
 //                      variable patterns), DefaultFolder -> one child (F) per hit
-//   showSearchTool     -> head Result "OK" VaultFullPath
+//   showSearchTool     -> starts the vault's search tool, Search.exe beside this assembly, with /V:<vault name> (no wait);
+//                      head Result "OK" VaultFullPath
 //   createSerialNumbers  SerialNumberName -> SerialNumber (PDMPSerialNumberFormat)
 //   updateCADBOMs      child = BOM root (ModelFullName), its Children = positions (any fields, recursive) -> FileID BomRowCount ResultID
 //   getComputedBoms    file -> F with Children = the stored BOM rows (fields + Level)
@@ -65,6 +66,7 @@
 //   GetGenericPlmInterface  -> head GENERIC_PLM_INTERFACE (the user's, from PDMPGenericPlmInterface) User Vault
 using System;
 using System.Collections.Generic;
+using System.Diagnostics;
 using System.Globalization;
 using System.IO;
 using System.Linq;
@@ -448,7 +450,11 @@ namespace PDMPConnector
                         Set(result, "GENERIC_PLM_INTERFACE", (string)me.Attribute("GenericPlmInterface") ?? "");
                         Set(result, "User", (string)me.Attribute("Name"));
                         break;
-                    case "showsearchtool": Set(result, "Result", "OK"); break;
+                    case "showsearchtool":
+                        string installDir = Path.GetDirectoryName(new Uri(typeof(CPDMPConnector).Assembly.CodeBase).LocalPath);
+                        Process.Start(new ProcessStartInfo(Path.Combine(installDir, "Search.exe"), "/V:" + vault.Name) { UseShellExecute = false }).Dispose();
+                        Set(result, "Result", "OK");
+                        break;
                     case "browsefile": BrowseFile(); break;
                     case "browsefolder": FolderDetails(FolderOf(head, false, true), result); break;
                     case "search": Search(); break;

@@ -150,10 +150,13 @@ namespace DortaNia.Tests
         }
 
         [Fact]
-        public void Search_and_ShowCard_reach_the_vault()
+        public void Search_starts_the_search_tool_and_ShowCard_reaches_the_vault()
         {
+            string log = Path.Combine(env.Root, "search.log");
+            Environment.SetEnvironmentVariable("SEARCH_LOG", log);
             Run("search");
-            Assert.Equal(vaultDir, CGlobal.LocalVaultDir);
+            for (int i = 0; i < 200 && !File.Exists(log); i++) Thread.Sleep(100);
+            Assert.Contains("search tool: vault PDMPVault", File.ReadAllText(log));
             Run("Save");
             Run("ShowCard");
             Assert.Equal(vaultDir, CGlobal.LocalVaultDir);

@@ -128,8 +128,15 @@ Public Class JobTests
     End Sub
 
     <Fact> Public Sub OpensTheSearchTool()
-        Open(Drawing(NewFolder("search"), "search.dwg"))
+        Dim log As String = IO.Path.Combine(NewFolder("search"), "search.log")
+        Environment.SetEnvironmentVariable("SEARCH_LOG", log)
+        Open(Drawing(IO.Path.GetDirectoryName(log), "search.dwg"))
         Run("openPdmpToolForSearching")
+        For i As Integer = 1 To 200
+            If IO.File.Exists(log) Then Exit For
+            Threading.Thread.Sleep(100)
+        Next
+        Assert.Contains("search tool: vault PDMPVault", IO.File.ReadAllText(log))
     End Sub
 
     ''' <summary>The document-created event reaches saveNewAutoCADDocument (its Methods row); without a ModelDoc it ends before its save dialog.</summary>
