@@ -37,7 +37,8 @@
 //   addFiles           ModelFullName (source) TargetPath (else the source's vault folder, else the vault root) NewName -> F of the new file
 //                      (checked out to the user) + SourceFullName TargetFullName Result "added" ResultID 0 (1 = no source, 2 = already in vault)
 //   updateReferences   child = parent file, its Children = referenced files (Quantity, ShowInBOM) -> F + ReferenceCount
-//                      (without explicit references, a file's references are read from its plain model file on add and check-in)
+//                      (without explicit references, a file's references are read from its plain model file on add and check-in;
+//                      a file referenced n times gets Quantity n)
 //   getStructures      file, head Level (0 = all) -> F with Children = referenced files (F + Quantity), recursively
 //   checkoutFiles      file -> gets the latest version when the local copy is older, locks; F + Egflf_* tables
 //   checkinFiles       file locked by the user [Comment] -> new version when the content changed (or none yet), unlocks; F + Euflf_*
@@ -399,9 +400,9 @@ namespace PDMPConnector
                 try { refs = XPlmStubs.ModelFile.Load(vault.FilePath(f)).ReferencePaths.ToList(); }
                 catch (Exception) { return; }
                 f.Elements("Reference").Remove();
-                foreach (string p in refs.Select(Vault.Norm).Where(p => p != null).Distinct(StringComparer.OrdinalIgnoreCase))
-                    f.Add(new XElement("Reference", new XAttribute("FileID", (string)vault.FileByPath(p)?.Attribute("ID") ?? "0"), new XAttribute("Path", p),
-                        new XAttribute("Quantity", 1), new XAttribute("ShowInBOM", true)));
+                foreach (var p in refs.Select(Vault.Norm).Where(p => p != null).GroupBy(p => p, StringComparer.OrdinalIgnoreCase))
+                    f.Add(new XElement("Reference", new XAttribute("FileID", (string)vault.FileByPath(p.Key)?.Attribute("ID") ?? "0"), new XAttribute("Path", p.Key),
+                        new XAttribute("Quantity", p.Count()), new XAttribute("ShowInBOM", true)));
                 vault.Dirty = true;
             }
 

@@ -76,6 +76,18 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub Checkin_keeps_the_count_of_a_part_used_three_times()
+        Dim env As New InventorEnv()
+        env.Run("checkout")
+        env.Inventor.Quit()
+        File.AppendAllLines(env.Asm, {"Reference: p1.ipt"})
+        env.Inventor.Open(env.Asm, Nothing)
+        Assert.Equal("", InventorEnv.ErrorOf(env.Run("checkin")))
+        Dim p1 = InventorEnv.VaultModule("getStructures", env.Asm).Children(1).Children.Cast(Of IXPlmDocument)().Single(Function(d) d.ParameterList.FieldCollection.getItemByName2("ModelFullName") = env.P1)
+        Assert.Equal("3", p1.ParameterList.FieldCollection.getItemByName2("Quantity"))
+    End Sub
+
+    <Fact>
     Public Sub UndoCheckout_unlocks_and_restores_the_local_copy()
         Dim env As New InventorEnv()
         Dim original As String = File.ReadAllText(env.Asm)
