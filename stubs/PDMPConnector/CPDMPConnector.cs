@@ -44,7 +44,8 @@
 //   checkinFiles       file locked by the user [Comment] -> new version when the content changed (or none yet), unlocks; F + Euflf_*
 //   undoCheckoutFiles  file locked by the user -> local copy back to the latest version (a never checked-in file leaves the vault); F + Euflf_*
 //   changeStates       file [State|TargetState|StateName|Transition] -> next workflow state (or the named one); F + Ecsflf_*
-//   showHistories      file [Version] -> Version (the named one, else the latest) + table Versions (Version User Date Comment Revision) + F
+//   showHistories      file [Version] -> Version (the user's pick: env PDMP_HISTORY_VERSION, else the named one, else the latest)
+//                      + table Versions (Version User Date Comment Revision) + F
 //   getVersions        file [Version: 0/empty = latest] [TargetPath: folder to copy to, else the local copy] -> F + Egflf_*
 //   getLatestVersions  file [TargetPath] -> the same with the latest version
 //   getVersionsContent / getLatestVersionsContent  file [Version] -> one child per item (the file, then its references, recursively):
@@ -52,7 +53,8 @@
 //   setVersionsContent / setLatestVersionsContent  file + table IEdmRefItems (rows above) -> gets each row with Edmrip_CheckGet; F + Egflf_*
 //   showFileCards / showFileProperties  file -> F + Result "OK" (head too);  showFolderCards  folder -> folder fields + Result "OK"
 //   browseFile(s)      head ModelFullName | Filter (e.g. "*.zip" or "Zip|*.zip") + folder (FolderID|DefaultFolder|TargetPath, else root)
-//                      -> head ModelFullName (+F) of the named file, else of the newest matching file; "" when none
+//                      -> head ModelFullName (+F) of the user's pick (env PDMP_BROWSE_FILE: a vault file's path), else of the named file,
+//                      else of the newest matching file; "" when none
 //   browseFolder       head FolderID|TargetPath|ModelFullName (else the root) -> head TargetPath FolderID ModelFullName
 //   search             head structure Tokens (Edmstok_Recursive), structure SearchParameter (Edmstok_Name pattern, other fields =
 //                      variable patterns), DefaultFolder -> one child (F) per hit
@@ -720,7 +722,8 @@ namespace PDMPConnector
                 XElement f = FileOf(c, out string p);
                 IXPlmDocument r = Details(f, p);
                 if (f == null) return r;
-                int wanted = Int(F(c, "Version"));
+                string pick = Environment.GetEnvironmentVariable("PDMP_HISTORY_VERSION");
+                int wanted = Int(string.IsNullOrWhiteSpace(pick) ? F(c, "Version") : pick.Trim());
                 int version = vault.VersionOf(f, wanted) != null ? wanted : vault.Latest(f);
                 if (version > 0) Set(r, "Version", version.ToString(CultureInfo.InvariantCulture));
                 var t = new CTableClass { Name = "Versions" };
@@ -952,8 +955,9 @@ namespace PDMPConnector
 
             void BrowseFile()
             {
-                XElement f = vault.FileByPath(Own(head, "ModelFullName"));
-                if (f == null)
+                string pick = Environment.GetEnvironmentVariable("PDMP_BROWSE_FILE");
+                XElement f = vault.FileByPath(string.IsNullOrWhiteSpace(pick) ? Own(head, "ModelFullName") : pick);
+                if (f == null && string.IsNullOrWhiteSpace(pick))
                 {
                     XElement folder = FolderOf(head, false, true) ?? vault.FolderById(1);
                     var pats = Patterns(Own(head, "Filter")).ToList();

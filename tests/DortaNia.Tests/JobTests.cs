@@ -137,6 +137,24 @@ namespace DortaNia.Tests
         }
 
         [Fact]
+        public void Open_unpacks_the_archive_the_user_picks()
+        {
+            Run("Save");
+            string board = InVault("Projects", "Board", "Board.pcbzip"), other = InVault("Projects", "Other", "Other.pcbzip");
+            Directory.CreateDirectory(Path.GetDirectoryName(other));
+            File.Copy(board, other);
+            var add = new CParameterListClass();
+            add.StructureCollection.Add(new CStructureClass { Name = "XPlmHeader" });
+            add.getStructure("XPlmHeader").FieldCollection.AddField("functionmodule", "addFiles");
+            add.FieldCollection.AddField("ModelFullName", other);
+            new PDMPConnector.CPDMPConnector().InvokeMethod(add);
+            Environment.SetEnvironmentVariable("PDMP_BROWSE_FILE", board);
+            try { Run("open"); }
+            finally { Environment.SetEnvironmentVariable("PDMP_BROWSE_FILE", null); }
+            Assert.Contains("View_v1_Board", Focused);
+        }
+
+        [Fact]
         public void Show_starts_explorer_on_the_archive()
         {
             string bin = AppDomain.CurrentDomain.BaseDirectory.TrimEnd(Path.DirectorySeparatorChar);

@@ -62,6 +62,22 @@ Public Class JobTests
         Assert.Equal("2", Details(file).getItemByName2("mlLocalVersion"))
     End Sub
 
+    <Fact> Public Sub GetsTheVersionTheUserPicksInTheHistory()
+        Dim file As String = Drawing(NewFolder("pick"), "pick.dwg")
+        Vault("checkoutFiles", file)
+        Drawing(IO.Path.GetDirectoryName(file), "pick.dwg", False, "P2")
+        Vault("checkinFiles", file)
+        Open(file)
+        Environment.SetEnvironmentVariable("PDMP_HISTORY_VERSION", "1")
+        Try
+            Run("getVersion")
+        Finally
+            Environment.SetEnvironmentVariable("PDMP_HISTORY_VERSION", Nothing)
+        End Try
+        Assert.Equal("P1", CustomProperty(file, "Project"))
+        Assert.Equal("1", Details(file).getItemByName2("mlLocalVersion"))
+    End Sub
+
     <Fact> Public Sub GetsTheLatestVersion()
         Dim file As String = TwoVersionsLocalFirst(NewFolder("latest"), "latest.dwg")
         Open(file)
