@@ -28,39 +28,28 @@ namespace RunMacro
             {
                 string progId = args[0], method = args[1];
                 XElement root = args.Length > 2 ? XDocument.Load(args[2]).Root : new XElement("ParameterList");
-                IParameterList input = ParameterListXml.Read(root);
-                string before = input.toXMLString();
+                bool isDocument = root.Name.LocalName == "Document";
                 IXPlmUtilities utilities = new CXPlmUtilitiesClass();
                 utilities.ReadXmlConfigurationFiles();
-                IParameterList output;
-                if (root.Name.LocalName == "Document" || TakesDocuments(progId, method))
+                if (isDocument || TakesDocuments(progId, method))
                 {
-                    IXPlmDocument inDoc = root.Name.LocalName == "Document" ? ReadDocument(root) : new CXPlmDocumentClass { ParameterList = input };
-                    before = WriteDocument(inDoc).ToString();
+                    IXPlmDocument inDoc = isDocument ? ReadDocument(root) : new CXPlmDocumentClass { ParameterList = ParameterListXml.Read(root) };
+                    string before = WriteDocument(inDoc).ToString();
                     IXPlmDocument outDoc = new CXPlmDocumentClass();
                     var ret = new CStructureClass { Name = "RETURN" };
                     ret.FieldCollection.AddField("TYPE", "S");
                     ret.FieldCollection.AddField("MESSAGE", "");
                     outDoc.ParameterList.StructureCollection.Add(ret);
                     utilities.RunMacro2(progId, method, ref inDoc, ref outDoc);
-                    Console.WriteLine(WriteDocument(outDoc));
-                    if (WriteDocument(inDoc).ToString() != before)
-                    {
-                        Console.WriteLine("<!-- input after the call -->");
-                        Console.WriteLine(WriteDocument(inDoc));
-                    }
-                    return 0;
+                    Print(WriteDocument(outDoc).ToString(), before, WriteDocument(inDoc).ToString());
                 }
                 else
                 {
-                    output = new CParameterListClass();
+                    IParameterList input = ParameterListXml.Read(root);
+                    string before = input.toXMLString();
+                    IParameterList output = new CParameterListClass();
                     utilities.RunMacro(progId, method, ref input, ref output);
-                }
-                Console.WriteLine(output.toXMLString());
-                if (input.toXMLString() != before)
-                {
-                    Console.WriteLine("<!-- input after the call -->");
-                    Console.WriteLine(input.toXMLString());
+                    Print(output.toXMLString(), before, input.toXMLString());
                 }
                 return 0;
             }
@@ -69,6 +58,15 @@ namespace RunMacro
                 Console.Error.WriteLine(e.GetType().Name + ": " + e.Message);
                 return 1;
             }
+        }
+
+        /// <summary>Prints the output, and the input when the engine changed it.</summary>
+        private static void Print(string output, string inputBefore, string inputAfter)
+        {
+            Console.WriteLine(output);
+            if (inputAfter == inputBefore) return;
+            Console.WriteLine("<!-- input after the call -->");
+            Console.WriteLine(inputAfter);
         }
 
         /// <summary>
