@@ -20,6 +20,12 @@ namespace XPlmStubs
         public List<string> References { get; } = new List<string>();
         private readonly List<string> other = new List<string>();
 
+        /// <summary>The existing files that the environment variable names (separated by the path separator): the models a
+        /// stand-in session has open when it starts.</summary>
+        public static string[] OpenAtStart(string variable) =>
+            (Environment.GetEnvironmentVariable(variable) ?? "").Split(new[] { Path.PathSeparator }, StringSplitOptions.RemoveEmptyEntries)
+                .Where(File.Exists).ToArray();
+
         public static ModelFile Load(string fullName)
         {
             var m = new ModelFile { FullName = Path.GetFullPath(fullName) };

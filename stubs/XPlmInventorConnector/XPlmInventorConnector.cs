@@ -99,8 +99,7 @@ namespace XPlmInventorConnector
         /// the tree list view of the add-in XPlmInventorAddin.CXPlmAddin.</summary>
         static CInventorClass()
         {
-            string[] models = (Environment.GetEnvironmentVariable("INVENTOR_STANDIN_MODELS") ?? "")
-                .Split(new[] { Path.PathSeparator }, StringSplitOptions.RemoveEmptyEntries).Where(File.Exists).Select(Path.GetFullPath).ToArray();
+            string[] models = ModelFile.OpenAtStart("INVENTOR_STANDIN_MODELS").Select(Path.GetFullPath).ToArray();
             if (models.Length == 0) return;
             var inventor = new CInventorClass();
             foreach (string m in models.Reverse()) inventor.Open(m, null);

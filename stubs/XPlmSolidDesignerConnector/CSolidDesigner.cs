@@ -90,8 +90,7 @@ namespace XPlmSolidDesignerConnector
         /// (ModelSelItemDispatch) may name; a .mi file among them is the current drawing.</summary>
         static CSolidDesignerClass()
         {
-            string[] files = (Environment.GetEnvironmentVariable("SOLIDDESIGNER_STANDIN_MODELS") ?? "")
-                .Split(new[] { Path.PathSeparator }, StringSplitOptions.RemoveEmptyEntries).Where(File.Exists).ToArray();
+            string[] files = ModelFile.OpenAtStart("SOLIDDESIGNER_STANDIN_MODELS");
             if (files.Length == 0) return;
             var sd = new CSolidDesignerClass();
             foreach (string f in files)

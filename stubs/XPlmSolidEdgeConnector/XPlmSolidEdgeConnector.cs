@@ -66,8 +66,7 @@ namespace XPlmSolidEdgeConnector
         /// list view of the add-in XPlmSolidEdgeAddin.XPlmAddIn (its page "").</summary>
         static CSolidEdge()
         {
-            string[] models = (Environment.GetEnvironmentVariable("SOLIDEDGE_STANDIN_MODELS") ?? "")
-                .Split(new[] { Path.PathSeparator }, StringSplitOptions.RemoveEmptyEntries).Where(File.Exists).ToArray();
+            string[] models = ModelFile.OpenAtStart("SOLIDEDGE_STANDIN_MODELS");
             if (models.Length == 0) return;
             var solidEdge = new CSolidEdge();
             foreach (string m in models.Reverse()) solidEdge.Open(m);
