@@ -37,14 +37,14 @@ namespace GarleVo.FenraTra
 		}
 
         /// <summary>
-        /// Each overload takes its own stack frame, so these must be called directly from the
-        /// method to be attributed rather than through another wrapper in this class.
+        /// Each overload attributes the entry to the nearest method on the stack outside this
+        /// class, so calls through the other wrappers in this class name the real caller.
         /// </summary>
         public void log(int level, string message)
         {
             if (_logImplementation.LogEnabled)
             {
-                var currentMethod = (new StackTrace()).GetFrame(1).GetMethod();
+                var currentMethod = CallingMethod();
                 _logImplementation.log(Assembly.GetExecutingAssembly(), currentMethod, level, message);
             }
         }
@@ -53,9 +53,21 @@ namespace GarleVo.FenraTra
         {
             if (_logImplementation.LogEnabled)
             {
-                var currentMethod = (new StackTrace()).GetFrame(1).GetMethod();
+                var currentMethod = CallingMethod();
                 _logImplementation.log(Assembly.GetExecutingAssembly(), currentMethod, level, exception);
             }
+        }
+
+        private static MethodBase CallingMethod()
+        {
+            var frames = (new StackTrace()).GetFrames();
+            foreach (var frame in frames)
+            {
+                var method = frame.GetMethod();
+                if (method.DeclaringType != typeof(FenraTraLog))
+                    return method;
+            }
+            return frames[frames.Length - 1].GetMethod();
         }
 
         //ILog
