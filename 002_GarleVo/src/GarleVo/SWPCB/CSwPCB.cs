@@ -121,7 +121,8 @@ namespace GarleVo.SWPCB
                 var parameterName = RuleEvaluator.ParseRule(item.Key)[2];
                 SetProjectProperty(prj, parameterName, item.Value);
             }
-            // This saves the focused project, which is only the one edited when prj has focus.
+            // Making prj current first lets the focused-project save act on the edited project.
+            prj.DM_SetAsCurrentProject();
             SaveActiveProject();
         }
 
@@ -358,7 +359,8 @@ namespace GarleVo.SWPCB
 
             if (output.Type.EqualsWith("Project Pdf"))
             {
-                DXP.Utils.RunCommand("WorkspaceManager:Print", $"ObjectKind=OutputParameters|Action=PublishToPDF|OutputName=Schematic Print|DisableDialog=True|PromptOverwrite=FALSE|OpenOutput=FALSE|OutputFilePath=C:\\tmp\\test");
+                DXP.Utils.RunCommand("WorkspaceManager:Print", $"ObjectKind=OutputParameters|Action=PublishToPDF|OutputName=Schematic Print|DisableDialog=True|PromptOverwrite=FALSE|OpenOutput=FALSE|OutputFilePath={outputPath}");
+                generatedFile = outputPath;
             }
             return generatedFile;
         }
