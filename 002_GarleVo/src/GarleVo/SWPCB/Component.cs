@@ -67,7 +67,7 @@ namespace GarleVo.SWPCB
         /// <summary>
         /// Initializes a part
         /// </summary>
-        public Component(Component otherComponent)
+        public Component(Component otherComponent) : this()
         {
             // Copies every public read-write property by reflection before the explicit copies
             // below.
@@ -83,7 +83,7 @@ namespace GarleVo.SWPCB
             PlmLinks.AddRange(otherComponent.PlmLinks);
             // New dictionaries keep later edits on this copy from touching the source component.
             CadProperties = new Dictionary<string, string>(otherComponent.CadProperties);
-            PlmProperties = new Dictionary<string, string>(otherComponent.CadProperties);
+            PlmProperties = new Dictionary<string, string>(otherComponent.PlmProperties);
         }
     }
 }
