@@ -64,6 +64,8 @@ namespace GarleVo.SWPCB
             _canGenerateFiles = copyFrom.CanGenerateFiles;
             _canGenerateReport = copyFrom.CanGenerateReport;
             _requireArchiving = copyFrom.RequireArchiving;
+            _requireCompile = copyFrom.RequireCompile;
+            _outputFolder = copyFrom.OutputFolder;
             // The copy keeps the source's generation mode, so a copied template is generated the
             // same way.
             _manualGeneration = copyFrom.ManualGeneration;
