@@ -37,7 +37,8 @@ namespace DortaNia
 			string logException = FormatExceptionToString(exception);
 			// The log is written from the full exception, so the log keeps the paths that the
 			// path-stripped text drops.
-			log(100, exception);
+			if (CGlobal.pdmpLogging != null)
+				log(100, exception);
 
 			//user aborted we not shwo message box!!!
 			if (exception is UserAbortedException)
@@ -48,11 +49,11 @@ namespace DortaNia
 			//Display Error Messag to User
 			string logMessage = message;
 			// Before initApplication has created the interaction provider, a plain message box is
-			// used instead; its caption comes from xplmApp, so xplmApp must already exist on that
-			// path.
+			// used instead; its caption comes from xplmApp when it exists, otherwise it is left
+			// empty.
 			if (CGlobal.UiProvider == null)
 			{
-				MessageBox.Show(logMessage, CGlobal.xplmApp.GetMessage("0020"), MessageBoxButtons.OK, MessageBoxIcon.Error);
+				MessageBox.Show(logMessage, CGlobal.xplmApp != null ? CGlobal.xplmApp.GetMessage("0020") : string.Empty, MessageBoxButtons.OK, MessageBoxIcon.Error);
 			}
 			else
 			{
