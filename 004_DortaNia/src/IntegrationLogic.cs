@@ -93,7 +93,7 @@ namespace DortaNia
           // A null reference or this specific COM result from the lookup is taken to mean the file
           // is gone from the vault. Any other IntegrationException falls through to the PlmPath
           // check.
-          if (ex.InnerException is NullReferenceException || ex.InnerException.HResult == -2147220927)
+          if (ex.InnerException is NullReferenceException || (ex.InnerException != null && ex.InnerException.HResult == -2147220927))
           {
             flag = true;
             // This flag is what CheckFilesExistInPDM reads to decide which files to unlink.
@@ -182,7 +182,8 @@ namespace DortaNia
       projectArchive.PlmId = project.GetMetadataProperty("projectarchive", "PdmFileId");
       projectArchive.PlmFolderId = project.GetMetadataProperty("projectarchive", "PdmFolderId");
       project.PlmFolderId = project.GetMetadataProperty("project", "PdmFolderId");
-      project.PlmPath = project.GetMetadataProperty("project", "PdmFolderPath");
+      string pdmFolderPath = project.GetMetadataProperty("project", "PdmFolderPath");
+      project.PlmPath = string.IsNullOrWhiteSpace(pdmFolderPath) || string.IsNullOrWhiteSpace(CGlobal.LocalVaultDir) || Path.IsPathRooted(pdmFolderPath) ? pdmFolderPath : Path.Combine(CGlobal.LocalVaultDir, pdmFolderPath);
       bool result = false;
       bool.TryParse(project.GetMetadataProperty("project", "Readonly"), out result);
       project.Readonly = result;

@@ -125,6 +125,8 @@ namespace DortaNia.Tests
             var meta = new SolidworksPCBCommon.Metadata();
             meta.Load(Path.Combine(Path.GetDirectoryName(Focused), "metadata.xml"));
             Assert.Equal("True", meta.GetValue("project", "Readonly"));
+            // The vault folder read from the archive's metadata is written back with the view's.
+            Assert.Equal(Path.Combine("Projects", "Board"), meta.GetValue("project", "PdmFolderPath"));
         }
 
         [Fact]
