@@ -167,6 +167,10 @@ namespace FenteRio.Tests
             {
                 Host.Execute("SetTRUSTEDPATHforxPLMAddin");
                 Assert.Equal(Path.GetDirectoryName(typeof(CXPlmAddin).Assembly.Location), Application.GetSystemVariable("TRUSTEDPATHS"));
+                // Trusted paths set before stay.
+                Application.SetSystemVariable("TRUSTEDPATHS", "/plugins");
+                Host.Execute("SetTRUSTEDPATHforxPLMAddin");
+                Assert.Equal("/plugins;" + Path.GetDirectoryName(typeof(CXPlmAddin).Assembly.Location), Application.GetSystemVariable("TRUSTEDPATHS"));
             }
         }
 

@@ -208,10 +208,10 @@ namespace FenteRio
                             // analyse xref
                             AnalyseXref(ref xGNode, ref dict);
 
-                            // Dictionary.Add throws if the same reference name shows up twice, for
-                            // example when one drawing is attached under two parents; the outer
-                            // catch then stops the whole report.
-                            dict.Add(xGNode.Name, rootNode);
+                            // If the same reference name shows up twice, for example when one
+                            // drawing is attached under two parents, the later parent replaces
+                            // the earlier one.
+                            dict[xGNode.Name] = rootNode;
 
                         }
                     }
@@ -266,7 +266,7 @@ namespace FenteRio
                         AnalyseXref(ref xGNode, ref relations);
                         // The child is recorded after its own subtree, so the deepest pairs go
                         // into the dictionary first.
-                        relations.Add(xGNode.Name, rootNodeXref);
+                        relations[xGNode.Name] = rootNodeXref;
                     }
                 }
             }
@@ -289,7 +289,7 @@ namespace FenteRio
             {
                 // Use a PromptStringOptions object to prompt the user for a string
                 // that allows spaces (as PromptResult object) 
-                PromptStringOptions pso = new PromptStringOptions("\nProvide a string: ");
+                PromptStringOptions pso = new PromptStringOptions("\nProvide a string: ") { AllowSpaces = true };
                 // The first answer becomes the first RunMacro argument and the second answer the
                 // second, so the order of these prompts is the call order.
                 PromptResult pr = ed.GetString("\nProvide a string: ");
@@ -330,7 +330,7 @@ namespace FenteRio
                     xmlrequest += textID+"\n";
     
                     // get next line
-                    pso = new PromptStringOptions("\nProvide a string: ");
+                    pso = new PromptStringOptions("\nProvide a string: ") { AllowSpaces = true };
                     prLine = ed.GetString(pso);
 
                 }
@@ -558,6 +558,12 @@ namespace FenteRio
                 string path = "";
 
                 path = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location);
+
+                string trusted = pmApp.GetSystemVariable("TRUSTEDPATHS") as string;
+                if (!string.IsNullOrEmpty(trusted))
+                {
+                    path = trusted + ";" + path;
+                }
 
                 // TRUSTEDPATHS is run through the native command entry point with four RTSTR
                 // (5005) arguments and closed by RTNONE (5000); the two empty strings end the
