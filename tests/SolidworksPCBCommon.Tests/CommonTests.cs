@@ -129,6 +129,9 @@ namespace SolidworksPCBCommon.Tests
             Assert.All(errors, e => Assert.Equal(ValidationIssue.NameRuleNotSet, e.ValidationIssue));
             swpcb.Files["Output"].NameRule = "{PROJECT.DisplayName}";
             Assert.Single(ConfigValidator.CheckFilesFoldersNameRules(swpcb.Files, swpcb.Folders, ssa));
+            // A collection tag in another letter case is read the same.
+            var lower = (SwpcbConfigurationSection)provider.DeserializeSectionFromString(Swpcb.Replace("Files>", "files>"), "swpcb-swpdm");
+            Assert.Equal(2, lower.Files.ConfigElements.Count);
         }
 
         [Fact]

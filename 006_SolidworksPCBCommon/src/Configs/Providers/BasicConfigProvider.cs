@@ -6,6 +6,7 @@ using System.Xml.Linq;
 using System.Reflection;
 using SolidworksPCBCommon.Configs.Attributes;
 using System.IO;
+using System.Globalization;
 using SolidworksPCBCommon.Rules;
 
 namespace SolidworksPCBCommon.Configs.Providers
@@ -295,7 +296,7 @@ namespace SolidworksPCBCommon.Configs.Providers
                                 property.SetValue(resultClass, propertyInstance, null);
 
                                 // search for a block of xml elements with tag name specified in configuration
-                                var elementsTags = root.Elements().FirstOrDefault(elem => elem.Name.LocalName.Equals(propertyNameInConfig));
+                                var elementsTags = root.Elements().FirstOrDefault(elem => elem.Name.LocalName.Equals(propertyNameInConfig, StringComparison.OrdinalIgnoreCase));
                                 if (elementsTags != null)
                                 {
                                     foreach (XElement elementTag in elementsTags.Elements().Where(tag => tag.Name.LocalName.Equals(collectionElementTagName, StringComparison.OrdinalIgnoreCase)))
@@ -319,9 +320,9 @@ namespace SolidworksPCBCommon.Configs.Providers
 
         protected void SetPropertyValue(PropertyInfo property, object objectInstance, string value)
         {
-            // Uses the current culture for conversion, so number formats in the file depend on the
-            // machine locale.
-            property.SetValue(objectInstance, Convert.ChangeType(value, property.PropertyType), null);
+            // Uses the invariant culture for conversion, so number formats in the file do not depend
+            // on the machine locale.
+            property.SetValue(objectInstance, Convert.ChangeType(value, property.PropertyType, CultureInfo.InvariantCulture), null);
         }
 
         /// <summary>
