@@ -44,7 +44,7 @@ namespace SolidworksPCBCommon.Configs.Providers
             // Creates the parent directory on first save, so a fresh profile folder needs no
             // setup.
             var down = Path.GetDirectoryName(fullPath);
-            if (!Directory.Exists(down))
+            if (!String.IsNullOrEmpty(down) && !Directory.Exists(down))
             {
                 Directory.CreateDirectory(down);
             }
