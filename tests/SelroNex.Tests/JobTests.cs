@@ -60,6 +60,19 @@ namespace SelroNex.Tests
         }
 
         [Fact]
+        public void BomFromTableKeepsTheFirstRowOfAPartListedTwice()
+        {
+            using (var env = new Env())
+            {
+                File.WriteAllText(env.P("parts3.csv"), "POS;PARTNAME;QTY\n1;bolt;4\n2;bolt;5\n");
+                env.Acad.ReplaceAttachmentReferences(env.P("main.dwg"), Env.Fields("parts.csv", env.P("parts3.csv")));
+                var o = new CAutoCADTraverseOptions { BOMType = "Table", SearchString = "BOM", DefinitionRow = 0, PartnameColumn = "PARTNAME" };
+                IXPlmDocument bom = env.Acad.TraverseBOM("", o);
+                Assert.Equal("4", Child(bom, "bolt").ParameterList.getStructure("BOMParameters").getFieldByName("QTY").StringValue);
+            }
+        }
+
+        [Fact]
         public void BomFromAttributeBlocksStartingWithTheSearchString()
         {
             using (var env = new Env())

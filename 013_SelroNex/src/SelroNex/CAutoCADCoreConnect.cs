@@ -917,10 +917,8 @@ namespace SelroNex
                 Autodesk.AutoCAD.DatabaseServices.XrefGraphNode xRefNode = (Autodesk.AutoCAD.DatabaseServices.XrefGraphNode)rootnode.Out(i);
                 if (xRefNode.XrefStatus == Autodesk.AutoCAD.DatabaseServices.XrefStatus.Resolved)
                 {
-                    // BlockTableRecordId of an xref node is a block table record, so this "as
-                    // BlockTable" cast gives null. In that case neither the lookup nor the
-                    // recursion below runs.
-                    BlockTable blockTable = transaction.GetObject(xRefNode.BlockTableRecordId, OpenMode.ForRead) as BlockTable;
+                    // The block table of the xref's own database is searched for blockName.
+                    BlockTable blockTable = transaction.GetObject(xRefNode.Database.BlockTableId, OpenMode.ForRead) as BlockTable;
                     if (blockTable != null)
                     {
                         if (blockTable.Has(blockName))
@@ -1617,9 +1615,16 @@ namespace SelroNex
                                     myBomParameters.AddField(attrDefinition, attrValue);
                                 }
                                 myBomStructure.Add2(myBomParameters);
-                                // Dictionary.Add throws on a part that appears twice in the table.
-                                // In the Table case the exception is not caught here.
-                                BomStructures.Add(part, myBomStructure);
+                                // A part that appears twice in the table is logged and dropped, so
+                                // the first row wins.
+                                if (!BomStructures.ContainsKey(part))
+                                {
+                                    BomStructures.Add(part, myBomStructure);
+                                }
+                                else
+                                {
+                                    WriteLogMessage(10, "BOM structure with duplicate key name " + part + " found ", "inf");
+                                }
                             }
                         }
                     }
@@ -3625,11 +3630,11 @@ namespace SelroNex
                                 dxf = true;
                                 break;
                             case "acR18_dwg":
-                                // "acR18_dwg" maps to AC1024, the same as ac2010, not to AC1018.
-                                acDwgVers = DwgVersion.AC1024;
+                                // "acR18_dwg" maps to AC1018, the 2004 format.
+                                acDwgVers = DwgVersion.AC1018;
                                 break;
                             case "acR18_dxf":
-                                acDwgVers = DwgVersion.AC1024;
+                                acDwgVers = DwgVersion.AC1018;
                                 dxf = true;
                                 break;
                             case "ac2007_dwg":
