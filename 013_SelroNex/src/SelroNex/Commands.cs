@@ -17,7 +17,7 @@ namespace SelroNex
             // reaching the application.
             try
             {
-                PromptResult promptResult = editor.GetString("\nPath to File: ");
+                PromptResult promptResult = editor.GetString(new PromptStringOptions("\nPath to File: ") { AllowSpaces = true });
 
                 // Cancel or any other non-OK status ends the command without writing a file.
                 if (promptResult.Status != PromptStatus.OK)
@@ -88,7 +88,7 @@ namespace SelroNex
             Editor editor = acDoc.Editor;
             try
             {
-                PromptStringOptions pStrOpts = new PromptStringOptions("\nProvide a string: ");
+                PromptStringOptions pStrOpts = new PromptStringOptions("\nProvide a string: ") { AllowSpaces = true };
                 PromptResult pr = editor.GetString("\nProvide a string: ");
                 if (pr.Status != PromptStatus.OK)
                 {
@@ -115,7 +115,7 @@ namespace SelroNex
                     string sImport = sInterfaceSelection.StringResult;
                     if (sImport.Length == 0) break;
                     sXML += sImport + "\n";
-                    pStrOpts = new PromptStringOptions("\nProvide a string: ");
+                    pStrOpts = new PromptStringOptions("\nProvide a string: ") { AllowSpaces = true };
                     sInterfaceSelection = editor.GetString(pStrOpts);
                 }
                 sXML += "</Import>\n</Transaction>\n</FenraTra>\n";
