@@ -6,6 +6,7 @@ namespace XPlmCopyCustomerScriptEngine
 {
     internal sealed class MUtilities
     {
+        private static int appUserCount;
         #region "Error Management"
 
         /// <summary>
@@ -67,6 +68,7 @@ namespace XPlmCopyCustomerScriptEngine
                     MGlobal.xplmLogger?.Create(infoFields);
                 }
                     
+                appUserCount++;
                 initApplication = true;
             }
             catch (Exception ex)
@@ -81,8 +83,8 @@ namespace XPlmCopyCustomerScriptEngine
         }
 
         /// <summary>
-        /// Calls Destroy on a new factory object and then drops the shared reference, so the next
-        /// initApplication creates a fresh application.
+        /// When the last user releases, calls Destroy on a new factory object and then drops the
+        /// shared reference, so the next initApplication creates a fresh application.
         /// </summary>
         public static bool releaseApplication()
         {
@@ -92,9 +94,14 @@ namespace XPlmCopyCustomerScriptEngine
 
             try
             {
-                var xplmCls = new SolmeTro.CXPlmClassFactory();
-                xplmCls.Destroy();
-                MGlobal.xplmApp = null;
+                if (appUserCount > 0)
+                    appUserCount--;
+                if (appUserCount == 0)
+                {
+                    var xplmCls = new SolmeTro.CXPlmClassFactory();
+                    xplmCls.Destroy();
+                    MGlobal.xplmApp = null;
+                }
 
                 releaseApplication = true;
             }
