@@ -67,7 +67,7 @@ namespace com.fenratra.BelteDor
                 }
 
                 // check if can write
-                using (System.IO.StreamWriter sw = new System.IO.StreamWriter(FilePath))
+                using (System.IO.StreamWriter sw = new System.IO.StreamWriter(FilePath, true))
                 {
                     sw.Flush();
                     sw.Close();

@@ -33,6 +33,9 @@ public class BelteDorTests
         Assert.Contains("INFO --> [BelteDorTests::DialogLogWritesOnlyWhatItsLevelLetsThrough] - info entry", text);
         Assert.Contains("warning entry", text);
         Assert.Contains("error entry", text);
+        // A logger made for the same file keeps what is in it.
+        Assert.True(new DialogLogWrapper(LogField(file, "100")).Enabled);
+        Assert.Contains("info entry", File.ReadAllText(file));
     }
 
     [Fact]
