@@ -226,9 +226,12 @@ namespace com.fenratra.BelteDor.Progressbar
                         {
                             pbar.Current = value;
                         }));
-                        ProgressBarIntervallCounter = 0;
                     }
 
+                }
+                if (updateProgressBarIntervall != 0 && updateProgressBarIntervall == ProgressBarIntervallCounter)
+                {
+                    ProgressBarIntervallCounter = 0;
                 }
             }
         }
@@ -324,8 +327,11 @@ namespace com.fenratra.BelteDor.Progressbar
                         {
                             pbar.Current = current;
                         }));
-                        ProgressBarIntervallCounter = 0;
                     }
+                }
+                if (updateProgressBarIntervall != 0 && updateProgressBarIntervall == ProgressBarIntervallCounter)
+                {
+                    ProgressBarIntervallCounter = 0;
                 }
             }
             catch (System.Exception e)
