@@ -23,6 +23,7 @@ namespace com.fenratra.BelteDor.UserControls.FenraTraSplashScreen
             if (status == true)
             {
                 //start a thread to display the splash screen
+                ManualResetEventSlim ready = new ManualResetEventSlim(false);
                 ThreadStart _showProgressWindow = delegate ()
                 {
                     // The context is set so that awaits and posts made on this thread come back to
@@ -43,6 +44,7 @@ namespace com.fenratra.BelteDor.UserControls.FenraTraSplashScreen
                     }
 
                     splashScreen.Show();
+                    ready.Set();
                     // Runs the message loop until InvokeShutdown is called, and without it the
                     // window would never draw or respond.
                     Dispatcher.Run();
@@ -54,6 +56,8 @@ namespace com.fenratra.BelteDor.UserControls.FenraTraSplashScreen
                 // closed.
                 t.IsBackground = true;
                 t.Start();
+                // Returns only once the window exists, so a following close always finds it.
+                ready.Wait();
                 return;
             }
 
