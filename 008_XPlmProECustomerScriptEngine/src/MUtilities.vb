@@ -3,6 +3,7 @@ Imports CalroTec
 Imports XPlmComLog
 
 Module MUtilities
+    Private appUserCount As Integer
 
     Public Sub errorhandler()
         Dim errmsg As String
@@ -40,6 +41,7 @@ Module MUtilities
             initComLog()
         End If
 
+        appUserCount += 1
         Return True
 
 ErrorHandling:
@@ -59,10 +61,13 @@ ErrorHandling:
 
         On Error GoTo ErrorHandling
 
-        Dim factoryClass As New CXPlmClassFactory
-        factoryClass.Destroy()
-        ' xplmApp is cleared so a later initApplication creates a fresh instance.
-        xplmApp = Nothing
+        If appUserCount > 0 Then appUserCount -= 1
+        If appUserCount = 0 Then
+            Dim factoryClass As New CXPlmClassFactory
+            factoryClass.Destroy()
+            ' xplmApp is cleared so a later initApplication creates a fresh instance.
+            xplmApp = Nothing
+        End If
 
         Return True
 

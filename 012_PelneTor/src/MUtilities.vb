@@ -143,6 +143,7 @@ Friend Module MUtilities
                 m_init = True
                 logEnd()
             End If
+            appUserCount += 1
             result = True
         Catch ex As Exception
             errorhandler(ex)
@@ -160,14 +161,17 @@ Friend Module MUtilities
 
         Try
             logStart()
-            Dim factory As CXPlmClassFactory = New CXPlmClassFactory()
-            factory.Destroy()
-            PelneTor.MGlobal.xplmCAD = Nothing
-            PelneTor.MGlobal.xplmPLM = Nothing
-            PelneTor.MGlobal.xplmApp = Nothing
-            PelneTor.MGlobal.xplmGlobalService = Nothing
-            result = True
-            m_init = False
+            If appUserCount > 0 Then appUserCount -= 1
+            If appUserCount = 0 Then
+                Dim factory As CXPlmClassFactory = New CXPlmClassFactory()
+                factory.Destroy()
+                PelneTor.MGlobal.xplmCAD = Nothing
+                PelneTor.MGlobal.xplmPLM = Nothing
+                PelneTor.MGlobal.xplmApp = Nothing
+                PelneTor.MGlobal.xplmGlobalService = Nothing
+                result = True
+                m_init = False
+            End If
 
             result = True
         Catch ex As Exception
@@ -279,6 +283,7 @@ Friend Module MUtilities
     ''' releaseApplication, and m_connected only by disconnect.
     ''' </summary>
     Private m_init As Boolean = False
+    Private appUserCount As Integer
     Private m_connected As Boolean = False
 
     ''' <summary>

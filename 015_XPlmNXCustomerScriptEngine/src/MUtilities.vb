@@ -3,6 +3,7 @@ Imports SolmeTro
 Imports CalroTec
 
 Module MUtilities
+    Private appUserCount As Integer
 
 
     ''' <summary>
@@ -110,6 +111,7 @@ Module MUtilities
                     isDebugMode = True
                 End If
             End If
+            appUserCount += 1
             initApplication = True
 
         Catch ex As Exception
@@ -123,13 +125,16 @@ Module MUtilities
         Try
             releaseApplication = False
             ' Destroy application
-            xPlmFactory = New CXPlmClassFactoryClass()
+            If appUserCount > 0 Then appUserCount -= 1
+            If appUserCount = 0 Then
+                xPlmFactory = New CXPlmClassFactoryClass()
 
-            ' xplmApp is cleared afterwards, so a later initApplication creates a fresh
-            ' application.
-            xPlmFactory.Destroy()
-            ' Release references
-            xplmApp = Nothing
+                ' xplmApp is cleared afterwards, so a later initApplication creates a fresh
+                ' application.
+                xPlmFactory.Destroy()
+                ' Release references
+                xplmApp = Nothing
+            End If
 
             releaseApplication = True
 

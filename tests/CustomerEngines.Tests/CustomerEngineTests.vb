@@ -66,6 +66,17 @@ Public Class ProECustomerScriptEngineTests
     End Sub
 
     <Fact>
+    Public Sub DestroyOfOneEngineLeavesTheApplicationToTheOther()
+        Ensure()
+        Dim first As New XPlmProECustomerScriptEngine.CScriptEngine, second As New XPlmProECustomerScriptEngine.CScriptEngine
+        first.Destroy()
+        Dim pIn As CXPlmDocument = Doc("ModelFullName", "/models/old.prt", "item_number", "P-7")
+        second.RunMacro2("updateFileName", pIn, New CXPlmDocument)
+        second.Destroy()
+        Assert.Equal("/models/P-7.prt", pIn.ParameterList.FieldCollection.getItemByName2("NewModelFullName"))
+    End Sub
+
+    <Fact>
     Public Sub TestComLogWritesToTheEngineLog()
         Run(ProgId, "TestComLog", Doc("ModelFullName", "/models/a.prt"))
         Dim text As String = File.ReadAllText(Path.Combine(TestRoot.Folder, "proe.log"))
