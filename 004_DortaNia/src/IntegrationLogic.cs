@@ -34,13 +34,13 @@ namespace DortaNia
       if (activeProject == null)
       {
         CGlobal.UiProvider.ShowInfo("No active project exists");
-        return (ProjectArchive) null;
+        return null;
       }
       Project project = XplmObjectsConverter.ConvertToProject(activeProject);
       if (project.Location == null)
       {
         CGlobal.UiProvider.ShowInfo("No active project exists");
-        return (ProjectArchive) null;
+        return null;
       }
       CUtilities.log(3, "GetActiveProject complete", false);
       project.LoadMetadata();
@@ -51,7 +51,7 @@ namespace DortaNia
       if (checkLink && string.IsNullOrWhiteSpace(projectArchive.PlmId))
       {
         CGlobal.UiProvider.ShowInfo("Project is not saved to SWPDM. Please execute Check In.");
-        return (ProjectArchive) null;
+        return null;
       }
       return projectArchive;
     }
@@ -97,7 +97,7 @@ namespace DortaNia
           {
             flag = true;
             // This flag is what CheckFilesExistInPDM reads to decide which files to unlink.
-            projectFile.IntegrationContext["DeletedFromVault"] = (object) true;
+            projectFile.IntegrationContext["DeletedFromVault"] = true;
             return flag;
           }
         }
@@ -129,10 +129,10 @@ namespace DortaNia
       if (string.IsNullOrWhiteSpace(localPath))
         return localPath;
       if (string.IsNullOrWhiteSpace(CGlobal.LocalVaultDir))
-        return (string) null;
+        return null;
       int index = localPath.IndexOf(CGlobal.LocalVaultDir);
       if (index < 0)
-        return (string) null;
+        return null;
       // The extra character removed is the separator that follows the vault directory.
       return localPath.Remove(index, CGlobal.LocalVaultDir.Length + 1);
     }
@@ -167,7 +167,7 @@ namespace DortaNia
       {
         if (!string.IsNullOrWhiteSpace(current.PlmId))
         {
-          string str2 = string.Format(format1, (object) num1++);
+          string str2 = string.Format(format1, num1++);
           project.SetMetadataProperty(str2, "CadFileName", current.MetadataId);
           project.SetMetadataProperty(str2, "PdmFileId", current.PlmId);
           project.SetMetadataProperty(str2, "PdmFolderId", current.PlmFolderId);
@@ -193,7 +193,7 @@ namespace DortaNia
         return;
       int num = 1;
       string format = "file_{0}";
-      string str1 = string.Format(format, (object) num);
+      string str1 = string.Format(format, num);
       string fileNameFromMeta = project.GetMetadataProperty(str1, "CadFileName");
       // The loop stops at the first file_N that has no CadFileName. A gap in the numbering hides
       // every entry after it.
@@ -208,7 +208,7 @@ namespace DortaNia
           projectFile.PlmFolderId = project.GetMetadataProperty(str1, "PdmFolderId");
         }
         ++num;
-        str1 = string.Format(format, (object) num);
+        str1 = string.Format(format, num);
         fileNameFromMeta = project.GetMetadataProperty(str1, "CadFileName");
       }
     }
@@ -319,7 +319,7 @@ namespace DortaNia
       // "View_v3_Board_1" is tried next.
       while (Directory.Exists(path1))
       {
-        path1 = tmpPath + string.Format("_{0}", (object) val1);
+        path1 = tmpPath + string.Format("_{0}", val1);
         ++val1;
       }
       return path1;
@@ -387,7 +387,7 @@ namespace DortaNia
         part.PlmPath = path;
         part.PlmFileName = fileName;
       }
-      List<ProjectFile> pdmParts = (List<ProjectFile>) null;
+      List<ProjectFile> pdmParts = null;
       if (Directory.Exists(libraryFolder))
         pdmParts = CGlobal.xplmSwPdm.SearchForFiles("%." + partsList[0].Extension, libraryFolder);
       else

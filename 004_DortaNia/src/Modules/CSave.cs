@@ -443,7 +443,7 @@ namespace DortaNia.Modules
                     // create plmLink
                     foreach (Component part in componentsRepresentatives.FindAll(part => !string.IsNullOrWhiteSpace(part.PlmId)))
                     {
-                        PlmLink plmLink = new PlmLink(part, (int)part.QuantityInBom);
+                        PlmLink plmLink = new PlmLink(part, part.QuantityInBom);
                         plmLink.Attributes["ShowInBom"] = true;
 
                         bom.CadLinks.Add(plmLink);
