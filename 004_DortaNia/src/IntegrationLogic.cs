@@ -162,12 +162,11 @@ namespace DortaNia
       // Linked files are numbered file_1, file_2 and so on with no gaps. Unlinked files are
       // skipped without using up a number, because the reader stops at the first missing number.
       int num1 = 1;
-      string format1 = "file_{0}";
       foreach (ProjectFile current in project.GetProjectFilesList())
       {
         if (!string.IsNullOrWhiteSpace(current.PlmId))
         {
-          string str2 = string.Format(format1, num1++);
+          string str2 = string.Format("file_{0}", num1++);
           project.SetMetadataProperty(str2, "CadFileName", current.MetadataId);
           project.SetMetadataProperty(str2, "PdmFileId", current.PlmId);
           project.SetMetadataProperty(str2, "PdmFolderId", current.PlmFolderId);
@@ -303,10 +302,7 @@ namespace DortaNia
       catch (Exception ex)
       {
         CUtilities.log(1, ex);
-        string path1 = IntegrationLogic.GetTmpProjectFolderBase();
-        string path2 = projectName;
-        string tmpPath = Path.Combine(path1, path2);
-        return tmpPath;
+        return Path.Combine(IntegrationLogic.GetTmpProjectFolderBase(), projectName);
       }
     }
 
@@ -349,8 +345,7 @@ namespace DortaNia
     public static string RenameProjectToReadonlyName(string prjPcbPath, int pdmVersion = 0)
     {
       string extension = Path.GetExtension(prjPcbPath);
-      string str = IntegrationLogic.GetProjectNameForReadonlyCase(StringUtil.GetFileNameWithoutExtensions(prjPcbPath), pdmVersion) + extension;
-      string path2 = str;
+      string path2 = IntegrationLogic.GetProjectNameForReadonlyCase(StringUtil.GetFileNameWithoutExtensions(prjPcbPath), pdmVersion) + extension;
       string destFileName = Path.Combine(Path.GetDirectoryName(prjPcbPath), path2);
       CUtilities.log(50, "Renaming project file " + prjPcbPath + " to " + destFileName, false);
       File.Move(prjPcbPath, destFileName);
