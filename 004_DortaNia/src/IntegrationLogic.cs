@@ -64,13 +64,13 @@ namespace DortaNia
         CUtilities.log(3, "File not checked out", false);
         return false;
       }
-      string str = CGlobal.CurrentUser;
+      string currentUserName = CGlobal.CurrentUser;
       // The reserving name carries a machine suffix in angle brackets when the file is held on a
       // named machine, so the current user name gets the same suffix before comparing.
       if (projectFile.ReservedByUser.Contains("<"))
-        str = str + " <" + Environment.MachineName + ">";
-      CUtilities.log(3, "File reserved by user " + projectFile.ReservedByUser + ". Current user " + str + " ", false);
-      return StringExtension.EqualsWith(projectFile.ReservedByUser, str);
+        currentUserName = currentUserName + " <" + Environment.MachineName + ">";
+      CUtilities.log(3, "File reserved by user " + projectFile.ReservedByUser + ". Current user " + currentUserName + " ", false);
+      return StringExtension.EqualsWith(projectFile.ReservedByUser, currentUserName);
     }
 
     /// <summary>
@@ -161,15 +161,15 @@ namespace DortaNia
       project.SetMetadataProperty("project", "Readonly", projectArchive.Project.Readonly.ToString());
       // Linked files are numbered file_1, file_2 and so on with no gaps. Unlinked files are
       // skipped without using up a number, because the reader stops at the first missing number.
-      int num1 = 1;
+      int fileNumber = 1;
       foreach (ProjectFile current in project.GetProjectFilesList())
       {
         if (!string.IsNullOrWhiteSpace(current.PlmId))
         {
-          string str2 = string.Format("file_{0}", num1++);
-          project.SetMetadataProperty(str2, "CadFileName", current.MetadataId);
-          project.SetMetadataProperty(str2, "PdmFileId", current.PlmId);
-          project.SetMetadataProperty(str2, "PdmFolderId", current.PlmFolderId);
+          string sectionName = string.Format("file_{0}", fileNumber++);
+          project.SetMetadataProperty(sectionName, "CadFileName", current.MetadataId);
+          project.SetMetadataProperty(sectionName, "PdmFileId", current.PlmId);
+          project.SetMetadataProperty(sectionName, "PdmFolderId", current.PlmFolderId);
         }
       }
       project.SaveMetadata();
@@ -190,10 +190,10 @@ namespace DortaNia
       // With no files in the project, the per-file entries are not read at all.
       if (projectFilesList.Count == 0)
         return;
-      int num = 1;
+      int fileNumber = 1;
       string format = "file_{0}";
-      string str1 = string.Format(format, num);
-      string fileNameFromMeta = project.GetMetadataProperty(str1, "CadFileName");
+      string sectionName = string.Format(format, fileNumber);
+      string fileNameFromMeta = project.GetMetadataProperty(sectionName, "CadFileName");
       // The loop stops at the first file_N that has no CadFileName. A gap in the numbering hides
       // every entry after it.
       while (!string.IsNullOrWhiteSpace(fileNameFromMeta))
@@ -203,12 +203,12 @@ namespace DortaNia
         ProjectFile projectFile = projectFilesList.Find(file => file.MetadataId != null && file.MetadataId.Equals(fileNameFromMeta));
         if (projectFile != null)
         {
-          projectFile.PlmId = project.GetMetadataProperty(str1, "PdmFileId");
-          projectFile.PlmFolderId = project.GetMetadataProperty(str1, "PdmFolderId");
+          projectFile.PlmId = project.GetMetadataProperty(sectionName, "PdmFileId");
+          projectFile.PlmFolderId = project.GetMetadataProperty(sectionName, "PdmFolderId");
         }
-        ++num;
-        str1 = string.Format(format, num);
-        fileNameFromMeta = project.GetMetadataProperty(str1, "CadFileName");
+        ++fileNumber;
+        sectionName = string.Format(format, fileNumber);
+        fileNameFromMeta = project.GetMetadataProperty(sectionName, "CadFileName");
       }
     }
 
@@ -309,16 +309,16 @@ namespace DortaNia
     public static string GetTmpProjectFolder(int projectArchiveVersion, string projectName)
     {
       string tmpPath = Path.Combine(IntegrationLogic.GetTmpProjectFolderBase(), IntegrationLogic.GetProjectNameForReadonlyCase(projectName, projectArchiveVersion));
-      string path1 = tmpPath;
-      int val1 = 1;
+      string folderPath = tmpPath;
+      int suffixNumber = 1;
       // Appends _1, _2, ... until the name is unused. Example: "View_v3_Board" exists, so
       // "View_v3_Board_1" is tried next.
-      while (Directory.Exists(path1))
+      while (Directory.Exists(folderPath))
       {
-        path1 = tmpPath + string.Format("_{0}", val1);
-        ++val1;
+        folderPath = tmpPath + string.Format("_{0}", suffixNumber);
+        ++suffixNumber;
       }
-      return path1;
+      return folderPath;
     }
 
     private static string GetTmpProjectFolderBase()
@@ -345,8 +345,8 @@ namespace DortaNia
     public static string RenameProjectToReadonlyName(string prjPcbPath, int pdmVersion = 0)
     {
       string extension = Path.GetExtension(prjPcbPath);
-      string path2 = IntegrationLogic.GetProjectNameForReadonlyCase(StringUtil.GetFileNameWithoutExtensions(prjPcbPath), pdmVersion) + extension;
-      string destFileName = Path.Combine(Path.GetDirectoryName(prjPcbPath), path2);
+      string readonlyFileName = IntegrationLogic.GetProjectNameForReadonlyCase(StringUtil.GetFileNameWithoutExtensions(prjPcbPath), pdmVersion) + extension;
+      string destFileName = Path.Combine(Path.GetDirectoryName(prjPcbPath), readonlyFileName);
       CUtilities.log(50, "Renaming project file " + prjPcbPath + " to " + destFileName, false);
       File.Move(prjPcbPath, destFileName);
       return destFileName;
@@ -401,25 +401,25 @@ namespace DortaNia
       }
       // Parts with no vault match are added as new files. Only already-linked parts have their
       // variables read and updated below.
-      List<Component> componentList1 = partsList.FindAll(part => StringExtension.IsEmpty(part.PlmId));
-      CGlobal.xplmSwPdm.ShowAddFilesDialog<Component>(componentList1, false);
-      CGlobal.xplmSwPdm.AddFiles<Component>(componentList1);
-      List<Component> projectfiles = partsList.FindAll(part => !StringExtension.IsEmpty(part.PlmId));
-      if (projectfiles.Count > 0)
+      List<Component> newParts = partsList.FindAll(part => StringExtension.IsEmpty(part.PlmId));
+      CGlobal.xplmSwPdm.ShowAddFilesDialog<Component>(newParts, false);
+      CGlobal.xplmSwPdm.AddFiles<Component>(newParts);
+      List<Component> linkedParts = partsList.FindAll(part => !StringExtension.IsEmpty(part.PlmId));
+      if (linkedParts.Count > 0)
       {
-        List<string> stringList = new List<string>();
+        List<string> variableNames = new List<string>();
         // The variable list comes from the first part's rules alone, so it is assumed to hold for
         // every part.
-        foreach (PropertyMappingRule rule in IntegrationLogic.GetMappingValues(projectfiles[0], MappingDirection.ToPLM))
+        foreach (PropertyMappingRule rule in IntegrationLogic.GetMappingValues(linkedParts[0], MappingDirection.ToPLM))
         {
           string variableName = RuleEvaluator.ParseRule(rule.Target)[2];
           if (!StringExtension.IsEmpty(variableName))
-            stringList.Add(variableName);
+            variableNames.Add(variableName);
         }
-        CGlobal.xplmSwPdm.GetFilesVariables<Component>(projectfiles, stringList);
+        CGlobal.xplmSwPdm.GetFilesVariables<Component>(linkedParts, variableNames);
       }
-      List<Component> componentList2 = new List<Component>();
-      foreach (Component component in projectfiles)
+      List<Component> changedParts = new List<Component>();
+      foreach (Component component in linkedParts)
       {
         if (!IntegrationLogic.IsUnassignedPart(component.PlmFileName))
         {
@@ -431,17 +431,17 @@ namespace DortaNia
             if (!StringExtension.IsEmpty(variableName) && (!component.PlmProperties.ContainsKey(variableName) || !StringExtension.EqualsWith(component.PlmProperties[variableName], current.Source)))
             {
               component.PlmProperties[variableName] = current.Source;
-              componentList2.Add(component);
+              changedParts.Add(component);
             }
           }
         }
       }
       // Parts the vault already reports as reserved are not checked out again, but they are still
       // written to and checked in.
-      List<Component> list = componentList2.FindAll(part => !part.ReservedInPlm);
-      CGlobal.xplmSwPdm.CheckoutFiles<Component>(list, false);
-      CGlobal.xplmSwPdm.SetFilesVariables<Component>(componentList2);
-      CGlobal.xplmSwPdm.CheckInFiles<Component>(componentList2, false);
+      List<Component> partsToCheckout = changedParts.FindAll(part => !part.ReservedInPlm);
+      CGlobal.xplmSwPdm.CheckoutFiles<Component>(partsToCheckout, false);
+      CGlobal.xplmSwPdm.SetFilesVariables<Component>(changedParts);
+      CGlobal.xplmSwPdm.CheckInFiles<Component>(changedParts, false);
       return true;
     }
 
@@ -452,16 +452,16 @@ namespace DortaNia
 
     public static void UpdateFilesInVault<T>(List<T> projectFiles) where T : ProjectFile
     {
-      List<ProjectFile> projectfiles = new List<ProjectFile>();
+      List<ProjectFile> filesToCheckout = new List<ProjectFile>();
       foreach (T projectFile1 in projectFiles)
       {
         ProjectFile item = projectFile1;
         // Files marked for adding, already reserved, or not linked are not checked out. The copy
         // below still overwrites any linked file that has both paths set.
         if (!item.GetIntegrationContextFlag("AddToVault") && !item.ReservedInPlm && !string.IsNullOrWhiteSpace(item.PlmId))
-          projectfiles.Add(item);
+          filesToCheckout.Add(item);
       }
-      CGlobal.xplmSwPdm.CheckoutFiles<ProjectFile>(projectfiles, false);
+      CGlobal.xplmSwPdm.CheckoutFiles<ProjectFile>(filesToCheckout, false);
       foreach (T projectFile2 in projectFiles)
       {
         ProjectFile item = projectFile2;
