@@ -126,7 +126,6 @@ namespace DortaNia
 		public static bool initApplication()
 		{
 			bool ret = false;
-			ret = false;
 			try
 			{
 				CXPlmClassFactory cxplmCF;
@@ -199,7 +198,6 @@ namespace DortaNia
 		public static bool releaseApplication()
 		{
 			bool ret = false;
-			ret = false;
 			try
 			{
 				logMethodStart(1);
@@ -223,7 +221,6 @@ namespace DortaNia
 				CGlobal.ResourceProvider = null;
 				CGlobal.UiProvider = null;
 
-				ret = true;
 				// pdmpLogging is kept, so logMethodEnd in the finally block and later log calls
 				// still have a logger.
 				m_init = false;
