@@ -126,7 +126,7 @@ namespace GarleVo.SWPCB
             SaveActiveProject();
         }
 
-        //setting properties need only for generating output. V1.0
+        //setting properties need only for generating output.
         public void SetProjectProperty(IProject pcbProject, string propertyName, string propertyValue)
         {
             //idmobject has parameters
@@ -529,7 +529,7 @@ namespace GarleVo.SWPCB
                 var requireCompile = output.RequireCompile;
                 //generating souce output and put it in to the pool of files
                 var sourceOutputFile = GenerateOutput(projectId, output);
-                //Do we need to archive the output files in the single zip. V2
+                //Do we need to archive the output files in the single zip.
                 try
                 {
                     // The whole output folder is zipped into CadPath.
