@@ -350,9 +350,9 @@ namespace GarleVo.SWPCB
                Directory.CreateDirectory(outputPath);
             
             //get the project
-            var wMg = DXP.GlobalVars.DXPWorkSpace;
+            var workspace = DXP.GlobalVars.DXPWorkSpace;
             var client = DXP.GlobalVars.Client;
-            var prj = (IProject)DXP.IDXPWorkSpaceHelper.DM_GetProjectFromPath(wMg, projectId);
+            var prj = (IProject)DXP.IDXPWorkSpaceHelper.DM_GetProjectFromPath(workspace, projectId);
             // The project is compiled only when the workspace reports it out of date.
             if (prj.DM_NeedsCompile())
                 prj.DM_Compile();
@@ -384,9 +384,9 @@ namespace GarleVo.SWPCB
                 Directory.CreateDirectory(outputPath);
 
             //get the project
-            var wMg = DXP.GlobalVars.DXPWorkSpace;
+            var workspace = DXP.GlobalVars.DXPWorkSpace;
             var client = DXP.GlobalVars.Client;
-            var prj = (IProject)DXP.IDXPWorkSpaceHelper.DM_GetProjectFromPath(wMg, projectId);
+            var prj = (IProject)DXP.IDXPWorkSpaceHelper.DM_GetProjectFromPath(workspace, projectId);
             if (prj.DM_NeedsCompile())
                 prj.DM_Compile();
 
@@ -408,10 +408,10 @@ namespace GarleVo.SWPCB
                 // ShowDocument loads the job into the client so the workspace commands below can
                 // run against it.
                 client.ShowDocument(serverDocument); //this line forcing to open the document but the client window is not activated
-                var outputJormal = (IWSM_OutputJobDocument)serverDocument;
-                for (var j = 0; j < outputJormal.GetState_OutputMediumCount(); j++)
+                var outputJobDocument = (IWSM_OutputJobDocument)serverDocument;
+                for (var j = 0; j < outputJobDocument.GetState_OutputMediumCount(); j++)
                 {
-                    var outputMedium = outputJormal.GetState_OutputMedium(j);
+                    var outputMedium = outputJobDocument.GetState_OutputMedium(j);
 
                     //choose correct command
                     if (outputMedium.GetState_TypeString().EqualsWith("PDF"))
