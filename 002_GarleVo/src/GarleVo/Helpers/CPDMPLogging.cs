@@ -201,8 +201,7 @@ namespace GarleVo.Helpers
         {
             try
             {
-                string str = aParam.toXMLString();
-                return str;
+                return aParam.toXMLString();
             }
             catch (Exception ex)
             {

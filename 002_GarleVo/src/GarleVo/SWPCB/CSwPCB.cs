@@ -574,8 +574,7 @@ namespace GarleVo.SWPCB
 
         private string[] GetConfiguredOutputs(IProject pcbProject)
         {
-            var outputs = new string[0];
-            return outputs;
+            return new string[0];
         }
         #endregion
     }
