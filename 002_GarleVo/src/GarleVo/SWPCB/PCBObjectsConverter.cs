@@ -71,8 +71,7 @@ namespace GarleVo.SWPCB
             }
             
             Project manufProject = ConvertToProject(pcbProject);
-            Variant manufVariant = new Variant(pcbVariant.DM_Description(), manufProject);
-            return manufVariant;
+            return new Variant(pcbVariant.DM_Description(), manufProject);
         }
 
         /// <summary>

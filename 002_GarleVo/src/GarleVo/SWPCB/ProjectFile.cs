@@ -288,8 +288,7 @@ namespace GarleVo.SWPCB
         /// </summary>
         public override object GetFieldValue(string context, string field)
         {
-            object retVal = null;
-            retVal = base.GetFieldValue(context, field);
+            object retVal = base.GetFieldValue(context, field);
 
             string fieldValue = null;
             Dictionary<string, string> properties;
