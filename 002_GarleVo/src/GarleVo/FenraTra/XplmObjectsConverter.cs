@@ -79,10 +79,10 @@ namespace GarleVo.FenraTra
             pProject.Readonly = Convert.ToBoolean(pFieldCollection?.getItemByName("ProjectReadonly")?.Value);
             if (pInput.ParameterList.StructureCollection != null)
             {
-                IStructure structProperties = pInput.ParameterList.StructureCollection.getItemByName("VariantName");
-                if (structProperties?.FieldCollection != null)
+                IStructure structDataVariant = pInput.ParameterList.StructureCollection.getItemByName("VariantName");
+                if (structDataVariant?.FieldCollection != null)
                 {
-                    foreach (object value in structProperties.FieldCollection)
+                    foreach (object value in structDataVariant.FieldCollection)
                     {
                         // Fields whose value is not a Variant object are skipped silently instead
                         // of failing the conversion.
@@ -92,11 +92,11 @@ namespace GarleVo.FenraTra
                         pProject.Variants.Add(pVariant);
                     }
                 }
-                IStructure mobjCadProperties = pInput.ParameterList.StructureCollection.getItemByName("CadProperties");
+                IStructure structCadProperties = pInput.ParameterList.StructureCollection.getItemByName("CadProperties");
 
-                if (mobjCadProperties?.FieldCollection != null)
+                if (structCadProperties?.FieldCollection != null)
                 {
-                    foreach (IField field in mobjCadProperties.FieldCollection)
+                    foreach (IField field in structCadProperties.FieldCollection)
                     {
                         if (string.IsNullOrWhiteSpace(field.Name))
                             continue;
