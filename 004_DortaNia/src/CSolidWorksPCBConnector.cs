@@ -128,7 +128,7 @@ namespace DortaNia
             }
             catch (IntegrationException ex)
             {
-                CUtilities.log(1, ex);
+                CUtilities.log(INFORMATIONLEVEL.ERROR, ex);
                 CGlobal.UiProvider.ShowError("Outputs Error : " + ex.Message + " ");
                 // Callers get null on failure, not an empty list.
                 return null;

@@ -301,7 +301,7 @@ namespace DortaNia
       }
       catch (Exception ex)
       {
-        CUtilities.log(1, ex);
+        CUtilities.log(INFORMATIONLEVEL.ERROR, ex);
         return Path.Combine(IntegrationLogic.GetTmpProjectFolderBase(), projectName);
       }
     }
