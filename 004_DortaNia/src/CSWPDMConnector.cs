@@ -552,13 +552,13 @@ namespace DortaNia
 
             try
             {
-                var x = new CXPlmUtilitiesClass();
+                var utilities = new CXPlmUtilitiesClass();
                 // Double quotes are stripped from the path so it cannot end the quoted argument
                 // early. Example: a"b.pcb becomes ab.pcb.
                 var cmd = $"explorer /select,\"{path?.Replace("\"", string.Empty)}\"";
 
                 // Non-blocking, so the method returns while Explorer is still opening.
-                x.Exec(cmd, SWPdmExecType.SwPdmExec_NonBlocking);
+                utilities.Exec(cmd, SWPdmExecType.SwPdmExec_NonBlocking);
                 CUtilities.log(TraceLevel.Detail, $"explorer was started with cmd '{cmd}'", false);
             }
             catch (Exception e)

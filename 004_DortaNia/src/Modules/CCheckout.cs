@@ -14,25 +14,25 @@ namespace DortaNia.Modules
       {
         // Checkout needs a project that is already checked in. The vault named in its metadata is
         // connected before the state check.
-        ProjectArchive activeProjectAndCheckLink = IntegrationLogic.GetActiveProjectAndCheckLink(true);
-        if (activeProjectAndCheckLink == null)
+        ProjectArchive projectArchive = IntegrationLogic.GetActiveProjectAndCheckLink(true);
+        if (projectArchive == null)
           return;
-        if (!IntegrationLogic.connect(activeProjectAndCheckLink.Project, null))
+        if (!IntegrationLogic.connect(projectArchive.Project, null))
           return;
-        if (IntegrationLogic.IsFileDeletedFromPDM(activeProjectAndCheckLink))
+        if (IntegrationLogic.IsFileDeletedFromPDM(projectArchive))
         {
           CGlobal.UiProvider.ShowError("Project archive has been deleted from SWPDM.");
           // A deleted archive has its vault link metadata cleared in memory. It is not saved here.
-          activeProjectAndCheckLink.Project.ClearMetadata();
+          projectArchive.Project.ClearMetadata();
         }
         else
         {
           // The state is read again so the reservation check reflects the vault as of now.
-          CGlobal.xplmSwPdm.GetFileStateFromPdm(activeProjectAndCheckLink);
-          if (activeProjectAndCheckLink.ReservedInPlm)
-            CGlobal.UiProvider.ShowWarn("Operation is not possible." + Environment.NewLine + "Project container file already checked out by user " + activeProjectAndCheckLink.ReservedByUser);
+          CGlobal.xplmSwPdm.GetFileStateFromPdm(projectArchive);
+          if (projectArchive.ReservedInPlm)
+            CGlobal.UiProvider.ShowWarn("Operation is not possible." + Environment.NewLine + "Project container file already checked out by user " + projectArchive.ReservedByUser);
           else
-            CGlobal.xplmSwPdm.CheckoutFile(activeProjectAndCheckLink, true);
+            CGlobal.xplmSwPdm.CheckoutFile(projectArchive, true);
         }
       }
       finally
