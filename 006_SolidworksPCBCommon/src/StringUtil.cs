@@ -14,16 +14,14 @@ namespace SolidworksPCBCommon
         public static string DictionaryToString(Dictionary<string, object> dictionary)
         {
             // A null value throws NullReferenceException; e.g. {a:1,b:2} gives "a:1, b:2".
-            string dictionaryString = string.Join(", ", dictionary
+            return string.Join(", ", dictionary
                 .Select(m => m.Key + ":" + m.Value.ToString()).ToArray());
-            return dictionaryString;
         }
 
         public static string DictionaryToString(Dictionary<string, string> dictionary)
         {
-            string dictionaryString = string.Join(", ", dictionary
+            return string.Join(", ", dictionary
                 .Select(m => m.Key + ":" + m.Value.ToString()).ToArray());
-            return dictionaryString;
         }
 
         public static string ListToString<T>(this List<T> list, string separator = ",")
@@ -33,8 +31,7 @@ namespace SolidworksPCBCommon
                 return string.Empty;
             }
 
-            string dictionaryString = string.Join(separator, list);
-            return dictionaryString;
+            return string.Join(separator, list);
         }
 
         /// <summary>
@@ -62,8 +59,7 @@ namespace SolidworksPCBCommon
         /// </summary>
         public static Dictionary<string, object> CompareDictionaries(Dictionary<string, object> newValues, Dictionary<string, object> currentValues)
         {
-            var except = newValues.Except(currentValues, new PropertyComparer()).ToDictionary(o => o.Key, o => o.Value);
-            return except;
+            return newValues.Except(currentValues, new PropertyComparer()).ToDictionary(o => o.Key, o => o.Value);
         }
 
         public static string MakeValidFileName(this string name)
