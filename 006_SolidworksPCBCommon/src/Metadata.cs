@@ -79,15 +79,15 @@ namespace SolidworksPCBCommon
             // the old data is dropped.
             var loadedContainer = XElement.Load(fullName);
             container = new Dictionary<string, Dictionary<string, string>>();
-            foreach (var element1 in loadedContainer.Elements())
+            foreach (var metasetElement in loadedContainer.Elements())
             {
                 Dictionary<string, string> dict = new Dictionary<string, string>();
-                foreach (var element2 in element1.Elements())
+                foreach (var propertyElement in metasetElement.Elements())
                 {
                     // Repeated child names throw ArgumentException from Dictionary.Add.
-                    dict.Add(element2.Name.LocalName, element2.Value);
+                    dict.Add(propertyElement.Name.LocalName, propertyElement.Value);
                 }
-                container.Add(element1.Name.LocalName, dict);
+                container.Add(metasetElement.Name.LocalName, dict);
             }
         }
     }

@@ -86,13 +86,13 @@ namespace SolidworksPCBCommon.Helpers
         /// </summary>
         public void SaveToFile(string fileName)
         {
-            FileStream str = null;
+            FileStream fileStream = null;
             if (!File.Exists(fileName))
             {
-                str = File.Create(fileName);
+                fileStream = File.Create(fileName);
             }
             // An existing file is overwritten from the start rather than appended to.
-            StreamWriter writer = str != null ? new StreamWriter(str) : new StreamWriter(fileName);
+            StreamWriter writer = fileStream != null ? new StreamWriter(fileStream) : new StreamWriter(fileName);
             foreach (var section in _configData.Values.ToArray())
             {
                 writer.WriteLine(String.Format("[{0}]", section.SectionName));

@@ -22,9 +22,9 @@ namespace SolidworksPCBCommon.Helpers
                 try
                 {
                     // Assembly.GetExecutingAssembly() in VSTO causes some unexplained exceptions. Use EntryAssembly if possible instead
-                    var path = Assembly.GetEntryAssembly() ?? Assembly.GetExecutingAssembly();
+                    var assembly = Assembly.GetEntryAssembly() ?? Assembly.GetExecutingAssembly();
                     // CodeBase is a file URI, and Uri.LocalPath converts it to a local path.
-                    var dir = new Uri(Path.GetDirectoryName(path.CodeBase)).LocalPath;
+                    var dir = new Uri(Path.GetDirectoryName(assembly.CodeBase)).LocalPath;
                     directoryPath = directoryPath.Replace(DIR_EXE_KEY, dir);
                     directoryPath = directoryPath.Replace(DIR_EXE_KEY.ToUpperInvariant(), dir); 
                     directoryPath = directoryPath.Replace(DIR_EXE_KEY.ToLowerInvariant(), dir); 
