@@ -239,7 +239,7 @@ namespace PDMPFileOpener
                         logData.AddField("LogLevel", logLevelInt);
                         logData.AddField("IncludeDate", includeDate);
                         logData.AddField("Title", Assembly.GetExecutingAssembly().FullName);
-                        logData.AddField("Version", string.Format("V.{0}", (object)Assembly.GetAssembly(typeof(MainModule)).GetName().Version));
+                        logData.AddField("Version", string.Format("V.{0}", Assembly.GetAssembly(typeof(MainModule)).GetName().Version));
                         // The tag must be registered before Create so that later writes under this
                         // tag are accepted.
                         MGlobal.xplmComLogging.RegisterName(MGlobal.pdmpLoggingTagName, MGlobal.pdmpLoggingTagName);

@@ -41,10 +41,10 @@ namespace PDMPFileOpener
             try
             {
                 MUtilities.logStart();
-                IParameterList iParameterList = (IParameterList)new CParameterListClass();
-                IField iField = (IField)new CFieldClass();
-                ITable iTable = (ITable)new CTableClass();
-                IParameterList iParameterList1 = (IParameterList)new CParameterListClass();
+                IParameterList iParameterList = new CParameterListClass();
+                IField iField = new CFieldClass();
+                ITable iTable = new CTableClass();
+                IParameterList iParameterList1 = new CParameterListClass();
                 string schriptEngine = string.Empty;
                 string methodName = string.Empty;
                 bool exProcToInProc = false;
@@ -127,8 +127,8 @@ namespace PDMPFileOpener
                         // ".EXE" is still passed on.
                         if (!selectedFile.EndsWith(".exe"))
                         {
-                            IFieldCollection iFieldCollection = (IFieldCollection)new CFieldCollectionClass();
-                            IField iField1 = (IField)new CFieldClass();
+                            IFieldCollection iFieldCollection = new CFieldCollectionClass();
+                            IField iField1 = new CFieldClass();
                             iField1.Name = "ModelFullName";
                             iField1.Value = selectedFile;
                             iFieldCollection.Add(iField1);
@@ -324,8 +324,8 @@ namespace PDMPFileOpener
                     new CXPlmDocumentClass();
                     // The service (CLSID E6F61E29-17CA-43FE-B1C1-462488342224) is created as its class.
                     // Assigning its FieldCollection is what passes the request on.
-                    object instance1 = new CGlobalService();
-                    ((CGlobalService)instance1).FieldCollection = iXPlmDocument.ParameterList.FieldCollection;
+                    CGlobalService globalService = new CGlobalService();
+                    globalService.FieldCollection = iXPlmDocument.ParameterList.FieldCollection;
                 }
                 catch (Exception exception1)
                 {
