@@ -44,8 +44,8 @@ namespace PDMPFileOpener
                 IParameterList iParameterList = new CParameterListClass();
                 IField iField = new CFieldClass();
                 ITable iTable = new CTableClass();
-                IParameterList iParameterList1 = new CParameterListClass();
-                string schriptEngine = string.Empty;
+                IParameterList outputParameterList = new CParameterListClass();
+                string scriptEngine = string.Empty;
                 string methodName = string.Empty;
                 bool exProcToInProc = false;
                 string exProcToInProcMethod = string.Empty;
@@ -80,10 +80,10 @@ namespace PDMPFileOpener
 
                     // An empty or blank setting falls back to the built-in default. The same
                     // pattern is used for functionmodule and ExProcToInProcMethod.
-                    schriptEngine = defData.StructureCollection.getItemByName("SOLIDDESIGNER").FieldCollection.getItemByName2("scriptengine");
-                    if (schriptEngine.Trim().Length == 0)
+                    scriptEngine = defData.StructureCollection.getItemByName("SOLIDDESIGNER").FieldCollection.getItemByName2("scriptengine");
+                    if (scriptEngine.Trim().Length == 0)
                     {
-                        schriptEngine = "TelviDex.CScriptEngine";
+                        scriptEngine = "TelviDex.CScriptEngine";
                     }
 
                     methodName = defData.StructureCollection.getItemByName("SOLIDDESIGNER").FieldCollection.getItemByName2("functionmodule");
@@ -108,8 +108,8 @@ namespace PDMPFileOpener
 
                     // The connector is late bound by ProgID and must be initialised before the
                     // macro runs.
-                    object obj = RuntimeHelpers.GetObjectValue(Interaction.CreateObject("XPlmSolidDesignerConnector.CSolidDesigner", string.Empty));
-                    NewLateBinding.LateCall(obj, null, "InitSolidDesigner", new object[0], null, null, null, true);
+                    object connector = RuntimeHelpers.GetObjectValue(Interaction.CreateObject("XPlmSolidDesignerConnector.CSolidDesigner", string.Empty));
+                    NewLateBinding.LateCall(connector, null, "InitSolidDesigner", new object[0], null, null, null, true);
 
 
                     // methodName is always sent as MethodName, even when the ExProcToInProc method
@@ -142,11 +142,11 @@ namespace PDMPFileOpener
                     // same in both cases.
                     if (exProcToInProc)
                     {
-                        MGlobal.iUtilities.RunMacro(schriptEngine, exProcToInProcMethod, ref iParameterList, ref iParameterList1);
+                        MGlobal.iUtilities.RunMacro(scriptEngine, exProcToInProcMethod, ref iParameterList, ref outputParameterList);
                     }
                     else
                     {
-                        MGlobal.iUtilities.RunMacro(schriptEngine, methodName, ref iParameterList, ref iParameterList1);
+                        MGlobal.iUtilities.RunMacro(scriptEngine, methodName, ref iParameterList, ref outputParameterList);
                     }
                 }
             }
@@ -175,8 +175,8 @@ namespace PDMPFileOpener
                 try
                 {
                     MUtilities.logStart();
-                    string str = string.Empty;
-                    string method = string.Empty;
+                    string functionModule = string.Empty;
+                    string showCommandWindowSetting = string.Empty;
                     bool showCommandWindow = false;
                     string timeOut = string.Empty;
                     int maxTimeOut = 60000;
@@ -227,16 +227,16 @@ namespace PDMPFileOpener
                     // by this method.
                     _ = defData.StructureCollection.getItemByName("CREOPARAMETRIC").FieldCollection.getItemByName2("scriptengine").Trim().Length;
 
-                    str = defData.StructureCollection.getItemByName("CREOPARAMETRIC").FieldCollection.getItemByName2("functionmodule");
-                    if (str.Trim().Length == 0)
+                    functionModule = defData.StructureCollection.getItemByName("CREOPARAMETRIC").FieldCollection.getItemByName2("functionmodule");
+                    if (functionModule.Trim().Length == 0)
                     {
-                        str = "loadFromPDMP";
+                        functionModule = "loadFromPDMP";
                     }
 
-                    method = defData.StructureCollection.getItemByName("CREOPARAMETRIC").FieldCollection.getItemByName2("ShowCommandWindow");
-                    if (method.Trim().Length > 0)
+                    showCommandWindowSetting = defData.StructureCollection.getItemByName("CREOPARAMETRIC").FieldCollection.getItemByName2("ShowCommandWindow");
+                    if (showCommandWindowSetting.Trim().Length > 0)
                     {
-                        if ("TRUE".Equals(method.ToUpper()))
+                        if ("TRUE".Equals(showCommandWindowSetting.ToUpper()))
                         {
                             showCommandWindow = true;
                         }
@@ -306,8 +306,8 @@ namespace PDMPFileOpener
                     iXPlmDocument.ParameterList = new CParameterListClass();
                     // The same function module name is sent both as the method and as the callback
                     // input method.
-                    iXPlmDocument.ParameterList.FieldCollection.AddField("MethodName", str);
-                    iXPlmDocument.ParameterList.FieldCollection.AddField("CALLBACKINPUTMETHOD", str);
+                    iXPlmDocument.ParameterList.FieldCollection.AddField("MethodName", functionModule);
+                    iXPlmDocument.ParameterList.FieldCollection.AddField("CALLBACKINPUTMETHOD", functionModule);
 
                     ITable iTable = new CTableClass();
                     iTable.Name = "EdmCmdDataCollection";
