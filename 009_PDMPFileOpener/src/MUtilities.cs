@@ -49,7 +49,7 @@ namespace PDMPFileOpener
         {
             checked
             {
-                string FormatExceptionToString;
+                string result;
                 try
                 {
                     StringBuilder sb = new StringBuilder();
@@ -94,16 +94,16 @@ namespace PDMPFileOpener
                         }
                         sb.Append(line);
                     }
-                    FormatExceptionToString = sb.ToString();
+                    result = sb.ToString();
                 }
                 catch (Exception ex1)
                 {
                     ProjectData.SetProjectError(ex1);
                     Exception ex2 = ex1;
-                    FormatExceptionToString = ex.Message;
+                    result = ex.Message;
                     ProjectData.ClearProjectError();
                 }
-                return FormatExceptionToString;
+                return result;
             }
         }
 
@@ -189,7 +189,7 @@ namespace PDMPFileOpener
         /// </summary>
         public static bool initXPlmComLog()
         {
-            bool initXPlmComLog = false;
+            bool result = false;
 
             try
             {
@@ -243,7 +243,7 @@ namespace PDMPFileOpener
                         // The tag must be registered before Create so that later writes under this
                         // tag are accepted.
                         MGlobal.xplmComLogging.RegisterName(MGlobal.pdmpLoggingTagName, MGlobal.pdmpLoggingTagName);
-                        initXPlmComLog = MGlobal.xplmComLogging.Create(logData);
+                        result = MGlobal.xplmComLogging.Create(logData);
                     }
                 }
             }
@@ -254,7 +254,7 @@ namespace PDMPFileOpener
                 errorhandler(ref ex);
                 ProjectData.ClearProjectError();
             }
-            return initXPlmComLog;
+            return result;
         }
     }
 }
