@@ -24,7 +24,7 @@ namespace evtetec
     {
         public void execute(ref string argParameters)
         {
-            string xplmJobParam = string.Empty;
+            string xplmScriptEngine = string.Empty;
             string xplmMacroName = string.Empty;
 
             // If initialization fails, the user has already been shown the error and the command
@@ -40,7 +40,7 @@ namespace evtetec
             {
                 if(xplmDictParams.ContainsKey("se"))
                 {
-                    xplmJobParam = xplmDictParams["se"];
+                    xplmScriptEngine = xplmDictParams["se"];
                 }
                 if (xplmDictParams.ContainsKey("imod"))
                 {
@@ -49,7 +49,7 @@ namespace evtetec
             }
             // Both "se" and "imod" must be present and non-empty; otherwise the command returns
             // silently without running anything.
-            if ((xplmJobParam.Length <= 0) || (xplmMacroName.Length <= 0))
+            if ((xplmScriptEngine.Length <= 0) || (xplmMacroName.Length <= 0))
                 return;
 
             try
@@ -58,7 +58,7 @@ namespace evtetec
                 IParameterList outParams = null;
                 // RunMacro takes both parameter lists by reference and both start as null, so
                 // nothing is passed in.
-                CAddinGlobal.xplmUtil.RunMacro(xplmJobParam, xplmMacroName, ref inParams, ref outParams);
+                CAddinGlobal.xplmUtil.RunMacro(xplmScriptEngine, xplmMacroName, ref inParams, ref outParams);
             }
             catch (Exception objException)
             {
