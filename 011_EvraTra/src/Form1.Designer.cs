@@ -527,8 +527,7 @@ namespace EvraTra
 				}
 				else
 				{
-					string str;
-					str = u.EncryptLogon2(name, @value);
+					string str = u.EncryptLogon2(name, @value);
 					if (str == null)
 					{
 						throw new Exception("Cannot encrypt data.");
