@@ -514,25 +514,25 @@ namespace EvraTra
 						return;
 					}
 				}
-				SolmeTro.CXPlmUtilities u = new SolmeTro.CXPlmUtilitiesClass();
+				SolmeTro.CXPlmUtilities utilities = new SolmeTro.CXPlmUtilitiesClass();
 				string xml = null;
 				if (this.RadioButtonTransaction.Checked)
 				{
-					CalroTec.IField f = u.Encrypt(name, @value);
-					if (f == null)
+					CalroTec.IField encryptedField = utilities.Encrypt(name, @value);
+					if (encryptedField == null)
 					{
 						throw new Exception("Cannot encrypt data.");
 					}
-					xml = f.toXMLString().Trim();
+					xml = encryptedField.toXMLString().Trim();
 				}
 				else
 				{
-					string str = u.EncryptLogon2(name, @value);
-					if (str == null)
+					string encryptedValue = utilities.EncryptLogon2(name, @value);
+					if (encryptedValue == null)
 					{
 						throw new Exception("Cannot encrypt data.");
 					}
-					xml = string.Format("<{0} x3nc=\"true\">{1}</{2}>", name, str, name).Trim();
+					xml = string.Format("<{0} x3nc=\"true\">{1}</{2}>", name, encryptedValue, name).Trim();
 				}
 				this.RichTextBox1.Text = xml;
 				Clipboard.SetText(xml);
