@@ -163,19 +163,19 @@ namespace com.fenratra.BelteDor.Progressbar
                 current = value;
                 ProgressBarIntervallCounter++;
 
-                bool flag = false;
+                bool passesThrottle = false;
                 // The first value after a reset is always shown; after that only the value on
                 // which the counter reaches the interval gets through.
                 if (ProgressBarIntervallCounter == 1)
                 {
                     //Always update the first entry
-                    flag = true;
+                    passesThrottle = true;
                 }
                 if (updateProgressBarIntervall == ProgressBarIntervallCounter)
                 {
-                    flag = true;
+                    passesThrottle = true;
                 }
-                if (flag == false) return;
+                if (passesThrottle == false) return;
 
                 foreach (IProgressBar pbar in bars)
                 {
@@ -249,17 +249,17 @@ namespace com.fenratra.BelteDor.Progressbar
 
                 ProgressBarIntervallCounter++;
 
-                bool flag = false;
+                bool passesThrottle = false;
                 if (ProgressBarIntervallCounter == 1)
                 {
                     //Always update the first entry
-                    flag = true;
+                    passesThrottle = true;
                 }
                 if (updateProgressBarIntervall == ProgressBarIntervallCounter)
                 {
-                    flag = true;
+                    passesThrottle = true;
                 }
-                if (flag == false) return;
+                if (passesThrottle == false) return;
 
                 foreach (IProgressBar pbar in bars)
                 {
