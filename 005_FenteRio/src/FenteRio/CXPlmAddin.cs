@@ -379,7 +379,7 @@ namespace FenteRio
 
             // The old value is saved and written back after the catch, so it is restored even when
             // plotting throws.
-            object origBackgroundPlove = pmApp.GetSystemVariable("BACKGROUNDPLOT");
+            object origBackgroundPlot = pmApp.GetSystemVariable("BACKGROUNDPLOT");
 
             pmApp.SetSystemVariable("BACKGROUNDPLOT", 0);
 
@@ -537,7 +537,7 @@ namespace FenteRio
 
             }
 
-            pmApp.SetSystemVariable("BACKGROUNDPLOT", origBackgroundPlove);
+            pmApp.SetSystemVariable("BACKGROUNDPLOT", origBackgroundPlot);
 
         }
 
@@ -864,10 +864,10 @@ namespace FenteRio
                         // runs it in-process through the utilities.
                         if (iUtilities.GetProperty("AutoCADScriptEngine") == "extern")
                         {
-                            XPlmComService.CGlobalService test = new XPlmComService.CGlobalService();
+                            XPlmComService.CGlobalService globalService = new XPlmComService.CGlobalService();
                             CalroTec.IParameterList inparalist = parlst;
-                            CalroTec.IParameterList outparalie = outparlst;
-                            test.RunMacro(this.m_pProgIDs.ElementAt(i), "handleEvent", ref inparalist, ref outparalie);
+                            CalroTec.IParameterList outparalist = outparlst;
+                            globalService.RunMacro(this.m_pProgIDs.ElementAt(i), "handleEvent", ref inparalist, ref outparalist);
                         }
                         else
                         {
@@ -972,10 +972,10 @@ namespace FenteRio
 
                                         if (iUtilities.GetProperty("AutoCADScriptEngine") == "extern")
                                         {
-                                            XPlmComService.CGlobalService test = new XPlmComService.CGlobalService();
+                                            XPlmComService.CGlobalService globalService = new XPlmComService.CGlobalService();
                                             CalroTec.IParameterList inparalist = parlst;
-                                            CalroTec.IParameterList outparalie = outparlst;
-                                            test.RunMacro(this.m_pProgIDs.ElementAt((int)j), "handleEvent", ref inparalist, ref outparalie);
+                                            CalroTec.IParameterList outparalist = outparlst;
+                                            globalService.RunMacro(this.m_pProgIDs.ElementAt((int)j), "handleEvent", ref inparalist, ref outparalist);
 
                                         }
                                         else
@@ -1044,10 +1044,10 @@ namespace FenteRio
                             parlst.StructureCollection = outerstrcl;
                             if (iUtilities.GetProperty("AutoCADScriptEngine") == "extern")
                             {
-                                XPlmComService.CGlobalService test = new XPlmComService.CGlobalService();
+                                XPlmComService.CGlobalService globalService = new XPlmComService.CGlobalService();
                                 CalroTec.IParameterList inparalist = parlst;
-                                CalroTec.IParameterList outparalie = outparlst;
-                                test.RunMacro(this.m_pProgIDs.ElementAt((int)j), "handleEvent", ref inparalist, ref outparalie);
+                                CalroTec.IParameterList outparalist = outparlst;
+                                globalService.RunMacro(this.m_pProgIDs.ElementAt((int)j), "handleEvent", ref inparalist, ref outparalist);
                             }
                             else
                             {
@@ -1318,15 +1318,15 @@ namespace FenteRio
                                                     RibbonButton currentbutton = null;
                                                     // get first button
                                                     string firstelement = subbuttondict.Keys.ElementAt(0);
-                                                    System.Collections.Generic.Dictionary<string, string> fistbuttondict = subbuttondict[firstelement];
+                                                    System.Collections.Generic.Dictionary<string, string> firstbuttondict = subbuttondict[firstelement];
 
                                                     string currentElement = string.Empty;
                                                     // dict is null when the button section failed to
                                                     // read; this then throws and the catch at the end
                                                     // reports it.
-                                                    if (dict.ContainsKey(fistbuttondict["internalName"]))
+                                                    if (dict.ContainsKey(firstbuttondict["internalName"]))
                                                     {
-                                                        System.Collections.Generic.Dictionary<string, string> internalbuttondict = dict[fistbuttondict["internalName"]];
+                                                        System.Collections.Generic.Dictionary<string, string> internalbuttondict = dict[firstbuttondict["internalName"]];
                                                         if (internalbuttondict.ContainsKey("current"))
                                                         {
                                                             currentElement = internalbuttondict["current"];
@@ -1577,10 +1577,10 @@ namespace FenteRio
                                     string callback = this.m_buttondict["precallback"];
                                     if (autoCADScriptEngine == "extern")
                                     {
-                                        XPlmComService.CGlobalService test = new XPlmComService.CGlobalService();
+                                        XPlmComService.CGlobalService globalService = new XPlmComService.CGlobalService();
                                         CalroTec.IParameterList inparalist = parlst;
-                                        CalroTec.IParameterList outparalie = outparlst;
-                                        test.RunMacro(scriptengine, callback, ref inparalist, ref outparalie);
+                                        CalroTec.IParameterList outparalist = outparlst;
+                                        globalService.RunMacro(scriptengine, callback, ref inparalist, ref outparalist);
                                     }
                                     else
                                     {
@@ -1604,10 +1604,10 @@ namespace FenteRio
                             {
                                 if (autoCADScriptEngine == "extern")
                                 {
-                                    XPlmComService.CGlobalService test = new XPlmComService.CGlobalService();
+                                    XPlmComService.CGlobalService globalService = new XPlmComService.CGlobalService();
                                     CalroTec.IParameterList inparalist = parlst;
-                                    CalroTec.IParameterList outparalie = outparlst;
-                                    test.RunMacro(scriptengine, RibbonButton.CommandParameter.ToString(), ref inparalist, ref outparalie);
+                                    CalroTec.IParameterList outparalist = outparlst;
+                                    globalService.RunMacro(scriptengine, RibbonButton.CommandParameter.ToString(), ref inparalist, ref outparalist);
                                 }
                                 else
                                 {
@@ -1623,10 +1623,10 @@ namespace FenteRio
                             {
                                 if (autoCADScriptEngine == "extern")
                                 {
-                                    XPlmComService.CGlobalService test = new XPlmComService.CGlobalService();
+                                    XPlmComService.CGlobalService globalService = new XPlmComService.CGlobalService();
                                     CalroTec.IParameterList inparalist = parlst;
-                                    CalroTec.IParameterList outparalie = outparlst;
-                                    test.RunMacro(RibbonButton.GroupName, RibbonButton.CommandParameter.ToString(), ref inparalist, ref outparalie);
+                                    CalroTec.IParameterList outparalist = outparlst;
+                                    globalService.RunMacro(RibbonButton.GroupName, RibbonButton.CommandParameter.ToString(), ref inparalist, ref outparalist);
                                 }
                                 else
                                 {
@@ -1645,10 +1645,10 @@ namespace FenteRio
                                     string callback = this.m_buttondict["postcallback"];
                                     if (autoCADScriptEngine == "extern")
                                     {
-                                        XPlmComService.CGlobalService test = new XPlmComService.CGlobalService();
+                                        XPlmComService.CGlobalService globalService = new XPlmComService.CGlobalService();
                                         CalroTec.IParameterList inparalist = parlst;
-                                        CalroTec.IParameterList outparalie = outparlst;
-                                        test.RunMacro(scriptengine, callback, ref inparalist, ref outparalie);
+                                        CalroTec.IParameterList outparalist = outparlst;
+                                        globalService.RunMacro(scriptengine, callback, ref inparalist, ref outparalist);
                                     }
                                     else
                                     {
