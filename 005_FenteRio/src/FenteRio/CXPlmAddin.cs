@@ -555,9 +555,7 @@ namespace FenteRio
         {
             try
             {
-                string path = "";
-
-                path = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location);
+                string path = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location);
 
                 string trusted = pmApp.GetSystemVariable("TRUSTEDPATHS") as string;
                 if (!string.IsNullOrEmpty(trusted))
@@ -592,8 +590,7 @@ namespace FenteRio
 
                 string productRootKey = HostApplicationServices.Current.MachineRegistryProductRootKey;
 
-                string appName = "FenteRio";
-                appName = Appname;
+                string appName = Appname;
                 // OpenSubKey returns null when the key is missing; the following call then throws
                 // and ends up in the message box.
                 rKey = rKey.OpenSubKey(productRootKey).OpenSubKey("Applications", true);
@@ -634,9 +631,7 @@ namespace FenteRio
 
                 string productRootKey = HostApplicationServices.Current.MachineRegistryProductRootKey;
 
-                string appName = "FenteRio";
-
-                appName = Appname;
+                string appName = Appname;
                 rKey = rKey.OpenSubKey(productRootKey).OpenSubKey("Applications", true);
                 foreach (string s in rKey.GetSubKeyNames())
                 {
