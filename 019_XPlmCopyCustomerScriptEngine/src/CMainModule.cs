@@ -41,8 +41,8 @@ namespace XPlmCopyCustomerScriptEngine
             try
             {
                 Interaction.MsgBox("testAbort", MsgBoxStyle.OkOnly, null);
-                ((CalroTec.IXPlmDocument)pOutput).ParameterList.StructureCollection.getItemByName("RETURN").FieldCollection.getItemByName("TYPE").Value = "A";
-                ((CalroTec.IXPlmDocument)pOutput).ParameterList.StructureCollection.getItemByName("RETURN").FieldCollection.getItemByName("MESSAGE").Value = "Abort Message";
+                pOutput.ParameterList.StructureCollection.getItemByName("RETURN").FieldCollection.getItemByName("TYPE").Value = "A";
+                pOutput.ParameterList.StructureCollection.getItemByName("RETURN").FieldCollection.getItemByName("MESSAGE").Value = "Abort Message";
             }
             catch (Exception ex)
             {
@@ -59,8 +59,8 @@ namespace XPlmCopyCustomerScriptEngine
             try
             {
                 Interaction.MsgBox("testError", MsgBoxStyle.OkOnly, null);
-                ((CalroTec.IXPlmDocument)pOutput).ParameterList.StructureCollection.getItemByName("RETURN").FieldCollection.getItemByName("TYPE").Value = "E";
-                ((CalroTec.IXPlmDocument)pOutput).ParameterList.StructureCollection.getItemByName("RETURN").FieldCollection.getItemByName("MESSAGE").Value = "Error Message";
+                pOutput.ParameterList.StructureCollection.getItemByName("RETURN").FieldCollection.getItemByName("TYPE").Value = "E";
+                pOutput.ParameterList.StructureCollection.getItemByName("RETURN").FieldCollection.getItemByName("MESSAGE").Value = "Error Message";
             }
             catch (Exception ex)
             {
@@ -102,8 +102,8 @@ namespace XPlmCopyCustomerScriptEngine
                 try
                 {
                     // Without the field, the existing application reference is kept unchanged.
-                    if (((CalroTec.IXPlmDocument)pInput).ParameterList.FieldCollection.getItemByName("XPlmApp") != null)
-                        MGlobal.xplmApp = (SolmeTro.CXPlmComApplication)((CalroTec.IXPlmDocument)pInput).ParameterList.FieldCollection.getItemByName("XPlmApp").Value;
+                    if (pInput.ParameterList.FieldCollection.getItemByName("XPlmApp") != null)
+                        MGlobal.xplmApp = (SolmeTro.CXPlmComApplication)pInput.ParameterList.FieldCollection.getItemByName("XPlmApp").Value;
                 }
                 catch (Exception ex)
                 {
@@ -143,7 +143,7 @@ namespace XPlmCopyCustomerScriptEngine
                 MGlobal.xplmLogger?.WriteInfo(MGlobal.xplmLoggerTag, (int)MGlobal.xplmLogLevels.InfoLevel, "Test log message from CSE");
                 // The parameter list is written at DebugLevel (1000), so it appears only when the
                 // configured level lets debug entries through.
-                MGlobal.xplmLogger?.WriteParameterList(MGlobal.xplmLoggerTag, (int)MGlobal.xplmLogLevels.DebugLevel, ((CalroTec.IXPlmDocument)pInput).ParameterList);
+                MGlobal.xplmLogger?.WriteParameterList(MGlobal.xplmLoggerTag, (int)MGlobal.xplmLogLevels.DebugLevel, pInput.ParameterList);
             }
             catch (Exception ex)
             {

@@ -19,7 +19,7 @@ namespace XPlmCopyCustomerScriptEngine
         public static long errorHandlerType;
 
         #region XPlmComLog
-        public static XPlmComLog.ILogManager xplmLogger = (XPlmComLog.ILogManager)null;
+        public static XPlmComLog.ILogManager xplmLogger = null;
         public static string xplmLoggerTag = "XPlmCopyCSE";
         /// <summary>
         /// These values are passed as the level of each log call; a higher number marks more
