@@ -28,7 +28,6 @@ namespace XPlmCopyCustomerScriptEngine
                 // Records the exception in the Visual Basic Err object before rethrowing; the
                 // original stack trace is kept by the bare throw.
                 ProjectData.SetProjectError(ex);
-                Exception ex2 = ex;
                 throw;
             }
         }
@@ -47,7 +46,6 @@ namespace XPlmCopyCustomerScriptEngine
             catch (Exception ex)
             {
                 ProjectData.SetProjectError(ex);
-                Exception ex2 = ex;
                 throw;
             }
         }
@@ -65,7 +63,6 @@ namespace XPlmCopyCustomerScriptEngine
             catch (Exception ex)
             {
                 ProjectData.SetProjectError(ex);
-                Exception ex2 = ex;
                 throw;
             }
         }
@@ -83,7 +80,6 @@ namespace XPlmCopyCustomerScriptEngine
             catch (Exception ex)
             {
                 ProjectData.SetProjectError(ex);
-                Exception ex2 = ex;
                 throw;
             }
         }
@@ -110,16 +106,14 @@ namespace XPlmCopyCustomerScriptEngine
                     // A failed lookup or cast is logged and swallowed, so the copy run goes on
                     // with the earlier reference.
                     ProjectData.SetProjectError(ex);
-                    var ex1 = ex;
                     if (MGlobal.xplmLogger != null)
-                        MGlobal.xplmLogger.WriteError(MGlobal.xplmLoggerTag, (int)MGlobal.xplmLogLevels.ErrorLevel, ex1.ToString());
+                        MGlobal.xplmLogger.WriteError(MGlobal.xplmLoggerTag, (int)MGlobal.xplmLogLevels.ErrorLevel, ex.ToString());
                     ProjectData.ClearProjectError();
                 }
             }
             catch (Exception ex)
             {
                 ProjectData.SetProjectError(ex);
-                Exception ex2 = ex;
                 throw;
             }
         }
@@ -148,8 +142,7 @@ namespace XPlmCopyCustomerScriptEngine
             catch (Exception ex)
             {
                 ProjectData.SetProjectError(ex);
-                Exception ex2 = ex;
-                MGlobal.xplmLogger?.WriteError(MGlobal.xplmLoggerTag, (int)MGlobal.xplmLogLevels.ErrorLevel, ex2.ToString());
+                MGlobal.xplmLogger?.WriteError(MGlobal.xplmLoggerTag, (int)MGlobal.xplmLogLevels.ErrorLevel, ex.ToString());
                 throw;
             }
             finally

@@ -62,7 +62,6 @@ namespace XPlmCopyCustomerScriptEngine
             catch (Exception ex)
             {
                 ProjectData.SetProjectError(ex);
-                Exception ex2 = ex;
                 throw;
             }
         }
@@ -76,7 +75,6 @@ namespace XPlmCopyCustomerScriptEngine
             catch (Exception ex)
             {
                 ProjectData.SetProjectError(ex);
-                Exception ex2 = ex;
                 throw;
             }
         }
