@@ -80,8 +80,6 @@ ErrorHandling:
 
     Public Function initComLog() As Boolean
 
-        Dim returnValue As Boolean = False
-
         If xplmLogger Is Nothing Then
             xplmLogger = New LogManager
             xplmLogger?.RegisterName(xplmLoggerTag, "XPlmProECustomerScriptEngine")
@@ -90,9 +88,7 @@ ErrorHandling:
             xplmLogger?.Create(fieldCollection)
         End If
 
-        returnValue = True
-
-        Return returnValue
+        Return True
 
     End Function
 
