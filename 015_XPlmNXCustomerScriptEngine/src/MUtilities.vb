@@ -69,13 +69,13 @@ Module MUtilities
     ''' </summary>
     Public Function initApplication() As Boolean
         Dim xPlmFactory As CXPlmClassFactory
-        Dim strNotEmpty As String
+        Dim strEnableLogging As String
 
         Try
             initApplication = False
             ' Create application object
             xPlmFactory = New CXPlmClassFactoryClass()
-            strNotEmpty = ""
+            strEnableLogging = ""
 
 
             If xplmApp Is Nothing Then
@@ -102,12 +102,12 @@ Module MUtilities
                 DebugFileName = Path.Combine(Environment.GetEnvironmentVariable("TEMP"), "XPlmNXCustomerScriptEngine.log")
             End Try
 
-            strNotEmpty = xplmApp.GetProperty("EnableNXLogging")
+            strEnableLogging = xplmApp.GetProperty("EnableNXLogging")
 
-            If Not strNotEmpty Is Nothing Then
+            If Not strEnableLogging Is Nothing Then
                 ' The comparison ignores case. Any other value leaves isDebugMode as it was rather
                 ' than clearing it.
-                If strNotEmpty.ToUpper = "TRUE" Then
+                If strEnableLogging.ToUpper = "TRUE" Then
                     isDebugMode = True
                 End If
             End If
