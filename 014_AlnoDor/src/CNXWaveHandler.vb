@@ -106,7 +106,7 @@ errorHandler:
 
         'create list of already processed models with same name, but other paths
         Dim fc As CFieldCollection
-        Dim extModelFullName2 As String
+        Dim extModelName As String
         Dim extModelFullName As String
 
         ' Seeds the list with names already in the table, so parts added by earlier calls are not
@@ -114,11 +114,11 @@ errorHandler:
         For Each fc In references.fct
 
             extModelFullName = fc.getItemByName2("ModelFullName")
-            extModelFullName2 = Utilities.GetNameByPath(extModelFullName)
+            extModelName = Utilities.GetNameByPath(extModelFullName)
 
             ' For equal names with different paths, the first path is kept.
-            If Not references.externalReferencesList.ContainsKey((extModelFullName2.ToLower)) Then
-                references.externalReferencesList.Add(extModelFullName2.ToLower, extModelFullName)
+            If Not references.externalReferencesList.ContainsKey((extModelName.ToLower)) Then
+                references.externalReferencesList.Add(extModelName.ToLower, extModelFullName)
             End If
 
         Next
