@@ -480,23 +480,23 @@ namespace SelroNex
                 parent.ParameterList = new CalroTec.CParameterListClass();
                 parent.Children = new CalroTec.CXPlmDocumentCollectionClass();
                 
-                Database acBlkRef = node.Database;
+                Database xrefDb = node.Database;
 
-                string fullname = acBlkRef.Filename;
+                string fullname = xrefDb.Filename;
 
                 parent.ParameterList.FieldCollection.AddField("XRefFullName", fullname);
                 var filename = System.IO.Path.GetFileName(fullname);
 
                 parent.ParameterList.FieldCollection.AddField("ModelName", filename);
 
-                parent.ParameterList.FieldCollection.AddField("OriginalFileName", acBlkRef.OriginalFileName);
+                parent.ParameterList.FieldCollection.AddField("OriginalFileName", xrefDb.OriginalFileName);
                 // The graph node object itself is stored as a field value and handed on to the COM
                 // side.
                 parent.ParameterList.FieldCollection.AddField("XRefGraphNode", node);
            
-                GetProperties(acBlkRef.SummaryInfo, parent);
+                GetProperties(xrefDb.SummaryInfo, parent);
 
-                GetAttachements(ref acBlkRef, ref parent, level);
+                GetAttachements(ref xrefDb, ref parent, level);
                 // Compares the file name only, so two different folders with a drawing of the same
                 // name are treated as a cycle and the second one is not expanded.
                 if (findPresence(parent.Father, filename) == false)
@@ -506,7 +506,7 @@ namespace SelroNex
                         // Level is raised here and again in the called getChildren, so each
                         // nesting step adds 2 to the level.
                         level++;
-                        this.getChildren(fullname, ref acBlkRef, ref parent, ref dict, level);
+                        this.getChildren(fullname, ref xrefDb, ref parent, ref dict, level);
                     }
                 }
             }
