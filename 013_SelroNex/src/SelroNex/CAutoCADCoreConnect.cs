@@ -1314,7 +1314,7 @@ namespace SelroNex
                     child.ParameterList = new CalroTec.CParameterListClass();
                     child.Children = new CalroTec.CXPlmDocumentCollectionClass();
 
-                    CalroTec.IXPlmDocument myFenraTraDocument = (CalroTec.IXPlmDocument)child;
+                    CalroTec.IXPlmDocument myFenraTraDocument = child;
 
                     myFenraTraDocument.ParameterList.FieldCollection.AddField("XRefFullName", xRefNode.Database.Filename);    
                     myFenraTraDocument.ParameterList.FieldCollection.AddField("OriginalFileName", xRefNode.Database.OriginalFileName);
