@@ -149,7 +149,7 @@ L0:
                 utilities = New SolmeTro.CXPlmUtilities
                 utilities.ReadXmlConfigurationFiles()
             End If
-            Dim bEnabled As String = utilities?.GetProperty("EnablePDMPLogging")
+            Dim strEnabled As String = utilities?.GetProperty("EnablePDMPLogging")
             Dim strLogLevel As String = utilities?.GetProperty("PDMPLogLevel")
             Dim strLogFile As String = utilities?.GetProperty("PDMPLogFile")
             Dim strIncludeDate As String = utilities?.GetProperty("PDMPLogIncludeDate")
@@ -157,7 +157,7 @@ L0:
             Dim enabled As Boolean = False
             ' Convert.ToBoolean accepts only "True" or "False" in any case. Other text throws and
             ' ends in the error handler, which returns False.
-            If Not String.IsNullOrEmpty(bEnabled) Then enabled = Convert.ToBoolean(bEnabled)
+            If Not String.IsNullOrEmpty(strEnabled) Then enabled = Convert.ToBoolean(strEnabled)
             Dim iLogLevel As Integer = 0
             If Not String.IsNullOrEmpty(strLogLevel) Then iLogLevel = Convert.ToInt32(strLogLevel)
 
