@@ -30,7 +30,6 @@ Partial Friend Module MGlobal
     ''' </summary>
     Public errorHandlerType As Long = 0
     Public errorMessage As String
-    'MZ2017S 20161108
     Public g_sErrorMsg As String
 
     ''' <summary>

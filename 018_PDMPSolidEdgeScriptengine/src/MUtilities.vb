@@ -117,7 +117,7 @@ Friend Module MUtilities
                 xplmSolidEdge.QuitRevManager()
                 xplmSolidEdge = Nothing
 
-                'MZ2013 - PDMPConnector must be released due it will include logging and logging object must be released
+                'PDMPConnector must be released due it will include logging and logging object must be released
                 pdmpConnector = Nothing
 
                 pUtilities = Nothing
@@ -153,7 +153,7 @@ Friend Module MUtilities
         Dim pOutput As IXPlmDocument
         Dim pOutputCh As CXPlmDocument
 
-        ' MZ2013: The ContextIdentifier switches the g_CommandIdentifier
+        ' The ContextIdentifier switches the g_CommandIdentifier
         Dim tmpContext As g_ContextIdentifierEnum = g_ContextIdentifier
 
         Try
@@ -275,7 +275,6 @@ Friend Module MUtilities
                         Not String.IsNullOrEmpty(LocalVaultDir) AndAlso
                         Not modelFullName.StartsWith(LocalVaultDir, StringComparison.InvariantCultureIgnoreCase) Then
                     g_sErrorMsg = String.Format("Connect failed {0}Model ({1}) not in current vault: ({2}).", vbCrLf, modelFullName, LocalVaultDir)
-                    'MZ:
                     disconnect()
                 End If
 
@@ -443,7 +442,7 @@ Friend Module MUtilities
         End If
     End Sub
 
-    ' MZ: 20100901 fast workaround for VDM_BUG-2260...
+    ' fast workaround
     Private Function getVaultViews() As IXPlmDocument
 
         ' Asks the connector again on every call. isDocumentInVault2 keeps its own copy in
@@ -459,7 +458,7 @@ Friend Module MUtilities
     End Function
 
 
-    ' MZ: 20100901 fast workaround for VDM_BUG-2260...
+    ' fast workaround
     Public Function isDirectoryInAVault(baseDirectory As String) As Boolean
         logStart(System.Reflection.MethodBase.GetCurrentMethod(), 3)
         Dim [structure] As IStructure = getVaultViews().ParameterList.getStructure("Result")
@@ -525,7 +524,7 @@ Friend Module MUtilities
 
 #Region "Session Management"
 
-    ' MZ CurrentSessionName = 1. param for call of ReserveDocument....
+    ' CurrentSessionName = 1. param for call of ReserveDocument....
     Private Sub setCurrentSessionName()
 
         ' Each name is built only while it is empty, so an existing one is never overwritten.
@@ -533,7 +532,7 @@ Friend Module MUtilities
         logStart(System.Reflection.MethodBase.GetCurrentMethod(), 10)
 
         If Not String.IsNullOrEmpty(LocalVaultDir) Then
-            'MZ2019SP5: build differs: CurrentSessionName with Username - CurrentSessionNameWithFullName with UserFullName(FirstName + Lastname)
+            'build differs: CurrentSessionName with Username - CurrentSessionNameWithFullName with UserFullName(FirstName + Lastname)
             If String.IsNullOrEmpty(CurrentSessionName) Then
                 CurrentSessionName = buildSessionName(Dns.GetHostName(), CurrentUser, LocalVaultDir)
                 log(10, "Current session name is set to " + CurrentSessionName)
@@ -593,8 +592,7 @@ Friend Module MUtilities
 
 #Region "Builder Methods"
 
-    ' MZ 20050801 build a standard session name
-    ' MZ 20041219 build a standard session name
+    ' build a standard session name
     Private Function buildSessionName(ByVal machine As String, ByVal user As String, ByVal dir As String) As String
         ' For example, machine "PC1", user "user1" and dir "C:\Vault\" give
         ' "|pc1|user1|c:\vault|". Only one trailing backslash is removed, and the result is always
@@ -829,7 +827,7 @@ Friend Module MUtilities
 
                 _CheckRecursion = True
                 If Not IsNothing(pDoc.Children) Then
-                    ' MZ: pDoc can be a dummy piSubModel => dummy documents have no recrusion
+                    ' pDoc can be a dummy piSubModel => dummy documents have no recrusion
                     For Each pChild As IXPlmDocument In pDoc.Children
                         Dim lowerChildName As String = pChild.ParameterList.FieldCollection.getItemByName2("ModelName").ToLower()
                         pField = New CField
@@ -961,13 +959,12 @@ Friend Module MUtilities
         End If
     End Function
 
-    'MZ2017S 20160412 new
     Friend Function isCheckedOut(ByVal pDoc As IXPlmDocument) As Boolean
         ' True only for "1" or "true" in IsLocked, and an empty value counts as not checked out.
         isCheckedOut = GetBoolFromStringVal(pDoc.ParameterList.FieldCollection.getItemByName2("IsLocked"))
     End Function
 
-    'MZ2019SP2: new check if no update of connected PDMP assemblies
+    'check if no update of connected PDMP assemblies
     Friend Function isAnnihilateInterPartForPerformance() As Boolean
         Return GetBoolFromStringVal(pUtilities?.GetProperty("AnnihilateInterPartForPerformance"))
     End Function
@@ -1122,7 +1119,6 @@ Friend Module MUtilities
                 Exit Function
             End If
             ' is it a valid file name ?
-            'MZ2018SP1: VDM_BUG-3532:
             If Not String.IsNullOrEmpty(cfgModelName) AndAlso System.IO.File.Exists(cfgModelName) Then
                 Dim quantityOfModel As String = "0"
 
@@ -1398,7 +1394,7 @@ Friend Module MUtilities
         End Try
     End Function
 
-    ' MZ200210907: small helper function
+    ' small helper function
     Friend Function GetBoolFromStringVal(ByVal booleanString As String) As Boolean
         ' Accepts only "1" or "true" in any case. For example, "TRUE" gives True, while "0",
         ' "yes", " true" and "" give False.
@@ -1506,11 +1502,11 @@ Friend Module MUtilities
                 pOptions.Components = False
                 pOptions.Properties = False
                 pOptions.ShowProgressControl = True
-                'MZ20150224: Workaound for "VDM_BUG-210"
+                'Workaound
                 pOptions.Level = 2
 
                 pOptions.Filter = New CFieldCollection
-                'MZ2010 20091130 new: models reserved in current vault but not in current session are cancelled without traverse
+                'models reserved in current vault but not in current session are cancelled without traverse
                 ' controversy way as cancel all models reserved in other vaults
                 pOptions.Filter.AddField("CancelBelowParts", "true")
 
@@ -1712,7 +1708,7 @@ Friend Module MUtilities
     ''' </summary>
     Friend Function CheckStructureForFOP(ByVal pDoc As IXPlmDocument) As Boolean
         logStart(System.Reflection.MethodBase.GetCurrentMethod(), 5)
-        'MZ2017SP4: VDM_BUG-8944 set initial true -> because every added child
+        'set initial true -> because every added child
         'will be set false, and AND-log. fucks up the truth
         CheckStructureForFOP = True
         Try
@@ -1726,7 +1722,7 @@ Friend Module MUtilities
                 pRecursionFlag.Name = "ModelRecursionFlag"
                 pRecursionFlag.Value = "0" ' default
                 pDoc.ParameterList.FieldCollection.Update2(pRecursionFlag)
-                'MZ2015SP1 -> VDM_BUG-5271: no traverse if option AnnihilateInterPartForPerformance is true
+                'no traverse if option AnnihilateInterPartForPerformance is true
                 If Not isAnnihilateInterPartForPerformance() AndAlso _
                         (pDoc.ParameterList.FieldCollection.getItemByName2("ModelIsDocumentFOP") = "2" Or _
                             pDoc.ParameterList.FieldCollection.getItemByName2("ModelIsDocumentFOP") = "6") Then
@@ -1747,7 +1743,7 @@ Friend Module MUtilities
         ' Works like CheckStructureForFOP for each node. An exception makes this subtree, and so
         ' the AND above it, False.
         logStart(System.Reflection.MethodBase.GetCurrentMethod(), 5)
-        'MZ2017SP4: VDM_BUG-8944 set initial true -> because every added child
+        'set initial true -> because every added child
         'will be set false, and AND-log. fucks up the truth
         _CheckStructureForFOP = True
         Try
@@ -1761,7 +1757,7 @@ Friend Module MUtilities
                 pRecursionFlag.Name = "ModelRecursionFlag"
                 pRecursionFlag.Value = "0" ' default
                 pDoc.ParameterList.FieldCollection.Update2(pRecursionFlag)
-                'MZ2015SP1 -> VDM_BUG-5271: no traverse if option AnnihilateInterPartForPerformance is true
+                'no traverse if option AnnihilateInterPartForPerformance is true
                 If Not isAnnihilateInterPartForPerformance() AndAlso _
                         (pDoc.ParameterList.FieldCollection.getItemByName2("ModelIsDocumentFOP") = "2" Or _
                             pDoc.ParameterList.FieldCollection.getItemByName2("ModelIsDocumentFOP") = "6") Then
