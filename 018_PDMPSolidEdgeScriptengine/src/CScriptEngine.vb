@@ -29,7 +29,7 @@ Public Class CScriptEngine
             handleErrorMessages(result, pOutput, methodName)
             ' The revision tool is only closed when there is no calling context (and none after
             ' SolidEdge_Exit released the connector). When the macro throws, this step is skipped.
-            If MGlobal.g_ContextIdentifier = 0 Then
+            If MGlobal.g_ContextIdentifier = MGlobal.g_ContextIdentifierEnum.noContext Then
                 MGlobal.xplmSolidEdge?.QuitRevManager()
             End If
         Catch exc As Exception
@@ -44,7 +44,7 @@ Public Class CScriptEngine
             MGlobal.errorHandlerType = MUtilities.getErrorHandlerType()
             Dim result As Object = SolmeTro.CXPlmUtilitiesClass.CallMacro(m_MainModule, methodName, New Object() {pInput, pOutput})
             If Not pOutput Is Nothing AndAlso Not pOutput.ParameterList Is Nothing Then handleErrorMessages(result, pOutput.ParameterList, methodName)
-            If MGlobal.g_ContextIdentifier = 0 Then
+            If MGlobal.g_ContextIdentifier = MGlobal.g_ContextIdentifierEnum.noContext Then
                 MGlobal.xplmSolidEdge.QuitRevManager()
             End If
         Catch exc As Exception

@@ -45,7 +45,7 @@ Module MHistory
 
             ' The user must confirm here before the local file is replaced. Yes makes the document
             ' read-only in Solid Edge first, and No leaves it untouched.
-            If pUtilities.FileAccess(DocumentPath, 2) Then
+            If pUtilities.FileAccess(DocumentPath, g_FileAccess.W) Then
                 Dim isCheckedOutLocallyBySelf = MAccess.isCheckedOut(pDoc)
                 'Msgbox, German suported
                 Dim AInfo As String = String.Format(xplmApp.GetMessage("PDMP0085"), DocumentPath) & vbNewLine & xplmApp.GetMessage("PDMP0086")
@@ -164,7 +164,7 @@ exit_function:
                 GoTo exit_function
             End If
 
-            If pUtilities.FileAccess(DocumentPath, 2) Then
+            If pUtilities.FileAccess(DocumentPath, g_FileAccess.W) Then
                 Dim isCheckedOutLocallyBySelf = MAccess.isCheckedOut(pDoc)
                 'Msgbox, German suitable
                 Dim AInfo As String = String.Format(xplmApp.GetMessage("PDMP0085"), DocumentPath) & vbNewLine & xplmApp.GetMessage("PDMP0086")

@@ -615,7 +615,7 @@ Friend Module MUtilities
         isDrawing = False
 
         Try
-            If getModelType(pDoc) = 2 Then
+            If getModelType(pDoc) = SolidEdgeDocumentTypeConstants.DraftDocument Then
                 isDrawing = True
             End If
         Catch ex As Exception
@@ -627,7 +627,7 @@ Friend Module MUtilities
         isPart = False
 
         Try
-            If getModelType(pDoc) = 1 Then
+            If getModelType(pDoc) = SolidEdgeDocumentTypeConstants.PartDocument Then
                 isPart = True
             End If
         Catch ex As Exception
@@ -639,7 +639,7 @@ Friend Module MUtilities
         isAssembly = False
 
         Try
-            If getModelType(pDoc) = 3 Then
+            If getModelType(pDoc) = SolidEdgeDocumentTypeConstants.AssemblyDocument Then
                 isAssembly = True
 
             End If
@@ -1091,7 +1091,7 @@ Friend Module MUtilities
     ''' also gives 5.
     ''' </summary>
     Friend Function getModelType(ByVal pDoc As IXPlmDocument) As Integer
-        getModelType = 5
+        getModelType = SolidEdgeDocumentTypeConstants.UnknownDocument
 
         Try
             Dim modelType As String = pDoc.ParameterList.FieldCollection.getItemByName2("ModelType")
@@ -1114,7 +1114,7 @@ Friend Module MUtilities
         Try
             Dim cfgModelName As String = pDoc.ParameterList.FieldCollection.getItemByName2("ModelCfgFullName")
             Dim modelType As Integer = getModelType(pDoc)
-            If modelType <> 3 Then
+            If modelType <> SolidEdgeDocumentTypeConstants.AssemblyDocument Then
                 log(7, "No Config file for this type:" + modelType.ToString())
                 Exit Function
             End If
