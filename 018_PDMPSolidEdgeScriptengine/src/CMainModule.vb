@@ -1384,7 +1384,7 @@ ErrorHandler: errorhandler()
             ' TargetFormat and a non-empty EdmCmdDataCollection table are both required. Either
             ' missing ends the call with False.
             Dim sTargetFormat As String = pInput.FieldCollection.getItemByName2("TargetFormat")
-            Dim sSourceFormat As String = String.Empty
+            Dim sSourceFullName As String = String.Empty
             Dim oEdmCmdDataTable As ITable = pInput.getTable("EdmCmdDataCollection")
 
 
@@ -1414,14 +1414,14 @@ ErrorHandler: errorhandler()
             For Each fcEdmCmdData In oEdmCmdDataTable.FieldCollectionTable
                 log(9, "Field: ", fcEdmCmdData)
 
-                sSourceFormat = fcEdmCmdData.getItemByName2("ModelFullName")
-                log(5, "Convert (" & sSourceFormat & ") to " & sTargetFormat)
-                MUtilities.connect(sSourceFormat)
+                sSourceFullName = fcEdmCmdData.getItemByName2("ModelFullName")
+                log(5, "Convert (" & sSourceFullName & ") to " & sTargetFormat)
+                MUtilities.connect(sSourceFullName)
 
                 ' Each entry overwrites bRetVal, so the result reflects only the last entry. For
                 ' example, with three entries where the second fails and the third succeeds, the
                 ' command returns True.
-                bRetVal = MConvert.convert(sSourceFormat, sTargetFormat)
+                bRetVal = MConvert.convert(sSourceFullName, sTargetFormat)
             Next fcEdmCmdData
 
             'close all documents made open
@@ -1728,10 +1728,10 @@ ErrorHandler: errorhandler()
             ' The edge bar identifiers are cached globally on the first call that carries them.
             ' Later calls do not replace them, even with different input.
             If IsNothing(g_EdgeBarPageIdentifier) Then
-                Dim field As CStructure
-                field = pInput.getStructure("EdgeBarPageIdentifier")
-                If Not field Is Nothing Then
-                    g_EdgeBarPageIdentifier = field.FieldCollection
+                Dim edgeBarStructure As CStructure
+                edgeBarStructure = pInput.getStructure("EdgeBarPageIdentifier")
+                If Not edgeBarStructure Is Nothing Then
+                    g_EdgeBarPageIdentifier = edgeBarStructure.FieldCollection
                 End If
             End If
 

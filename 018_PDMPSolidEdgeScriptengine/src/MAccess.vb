@@ -172,12 +172,12 @@ Module MAccess
 
             Dim pConfigDoc As CalroTec.CXPlmDocument = MUtilities.makeConfigDoc(doc)
             If Not pConfigDoc Is Nothing Then
-                Dim xmlString As CalroTec.IXPlmDocument = New CalroTec.CXPlmDocument
-                xmlString.ParameterList = pUtilities.GetXmlParameterList(transactionFile, "checkoutFile", pConfigDoc)
-                If xmlString.ParameterList Is Nothing Then
+                Dim pConfigCheckoutDoc As CalroTec.IXPlmDocument = New CalroTec.CXPlmDocument
+                pConfigCheckoutDoc.ParameterList = pUtilities.GetXmlParameterList(transactionFile, "checkoutFile", pConfigDoc)
+                If pConfigCheckoutDoc.ParameterList Is Nothing Then
                     Exit Function
                 Else
-                    XmlParameterList.Children.Add(xmlString)
+                    XmlParameterList.Children.Add(pConfigCheckoutDoc)
                 End If
             End If
             doCheckout = MUtilities.pdmpConnectorInvoke(XmlParameterList, g_ContextIdentifierEnum.checkoutContext)
@@ -227,12 +227,12 @@ Module MAccess
             Dim pConfigDoc As CalroTec.CXPlmDocument = MUtilities.makeConfigDoc(pDoc)
             Dim sModelFullName As String = (pDoc.ParameterList.FieldCollection.getItemByName2("ModelFullName"))
             Dim sModelCfgFullName As String = (pDoc.ParameterList.FieldCollection.getItemByName2("ModelCfgFullName"))
-            ' bRelooad is the value passed to SetReadOnlyState2, not a reload flag. It is True
+            ' bReadOnlyState is the value passed to SetReadOnlyState2. It is True
             ' before the request, and False for each checked-in file and on cancel, so the cancel
             ' branch passes the opposite of this first call.
-            Dim bRelooad As Boolean = True
+            Dim bReadOnlyState As Boolean = True
             'Set the ReadonlyState to false to avoid a VBA error
-            xplmSolidEdge.SetReadOnlyState2(sModelFullName, bRelooad)
+            xplmSolidEdge.SetReadOnlyState2(sModelFullName, bReadOnlyState)
             ' A failure here is only logged and the checkin goes on.
             If Not SetReadOnlyStateOpenDocs(sModelFullName, pDocColl) Then
                 MUtilities.log(2, "Error SetReadOnlyStateOpenDocs()")
@@ -263,12 +263,12 @@ Module MAccess
 
             'We add also the cfg file
             If Not pConfigDoc Is Nothing Then
-                Dim xmlString As CalroTec.IXPlmDocument = New CXPlmDocument
-                xmlString.ParameterList = pUtilities.GetXmlParameterList(transactionFile, "checkinFile", pConfigDoc)
-                If xmlString.ParameterList Is Nothing Then
+                Dim pConfigCheckinDoc As CalroTec.IXPlmDocument = New CXPlmDocument
+                pConfigCheckinDoc.ParameterList = pUtilities.GetXmlParameterList(transactionFile, "checkinFile", pConfigDoc)
+                If pConfigCheckinDoc.ParameterList Is Nothing Then
                     Exit Function
                 End If
-                XmlParameterList.Children.Add(xmlString)
+                XmlParameterList.Children.Add(pConfigCheckinDoc)
             End If
 
             'The new connector is concerned, don't do connection over phenotype
@@ -312,7 +312,7 @@ Module MAccess
                         For Each pUnlockedDoc As IXPlmDocument In pDocCollUnlockedFiles
                             'bugfix: Error SetReadOnlyStateOpenDocs()	"Type mismatch"
                             If isReservedInCurrentVault(pUnlockedDoc) Then
-                                bRelooad = False
+                                bReadOnlyState = False
                                 Dim filename As String = pUnlockedDoc.ParameterList.FieldCollection.getItemByName2("ModelFullName")
                                 ' A file missing locally is only logged and its state is still
                                 ' set. Any exception for one file is logged and the loop goes on
@@ -329,7 +329,7 @@ Module MAccess
                                         End If
                                         bReloadResult = reload(sModelFullName, True)
                                     Else
-                                        xplmSolidEdge.SetReadOnlyState2(filename, bRelooad)
+                                        xplmSolidEdge.SetReadOnlyState2(filename, bReadOnlyState)
                                     End If
                                 Catch ex As Exception
                                     MUtilities.log(1, filename & ControlChars.NewLine & ex.Message)
@@ -347,11 +347,11 @@ Module MAccess
             Else 'canceled by user
                 MUtilities.log(1, "checkin not successfully returned (Cancel)")
                 'Set the ReadonlyState to true again for the pDoc document
-                bRelooad = False
+                bReadOnlyState = False
                 ' An exception while restoring the state is ignored, so the cancel path always
                 ' exits without reaching errorhandler.
                 Try
-                    xplmSolidEdge.SetReadOnlyState2(sModelFullName, bRelooad)
+                    xplmSolidEdge.SetReadOnlyState2(sModelFullName, bReadOnlyState)
                 Catch ex As Exception
                 End Try
                 ' Unlike checkout, checkin returns False on cancel.
@@ -403,9 +403,9 @@ Module MAccess
                     Exit Function
                 End If
 
-                Dim xmlString As CalroTec.IXPlmDocument = New CalroTec.CXPlmDocument
-                xmlString.ParameterList = pUtilities.GetXmlParameterList(transactionFile, "undoCheckoutFile", pDoc)
-                If xmlString.ParameterList Is Nothing Then
+                Dim pUndoCheckoutDoc As CalroTec.IXPlmDocument = New CalroTec.CXPlmDocument
+                pUndoCheckoutDoc.ParameterList = pUtilities.GetXmlParameterList(transactionFile, "undoCheckoutFile", pDoc)
+                If pUndoCheckoutDoc.ParameterList Is Nothing Then
                     MUtilities.log(2, "undoCheckoutFile is not available")
                     undoCheckOut = False
                     Exit Function
@@ -414,7 +414,7 @@ Module MAccess
                 If XmlParameterList.Children Is Nothing Then
                     XmlParameterList.Children = New CXPlmDocumentCollection
                 End If
-                XmlParameterList.Children.Add(xmlString)
+                XmlParameterList.Children.Add(pUndoCheckoutDoc)
 
                 Dim pOutput As CalroTec.IXPlmDocument
                 pOutput = MUtilities.pdmpConnectorInvoke(XmlParameterList, g_ContextIdentifierEnum.undoCheckoutContext)
@@ -464,8 +464,8 @@ Module MAccess
                         End If
                         For Each kvp As KeyValuePair(Of String, IXPlmDocument) In dicLocalMissingFiles
                             Dim pChildDoc As CalroTec.IXPlmDocument = New CXPlmDocument
-                            Dim xmlString2 As CalroTec.IParameterList = pUtilities.GetXmlParameterList(transactionFile, "getFileInLocalCache", kvp.Value)
-                            pChildDoc.ParameterList = xmlString2
+                            Dim pFileInLocalCacheList As CalroTec.IParameterList = pUtilities.GetXmlParameterList(transactionFile, "getFileInLocalCache", kvp.Value)
+                            pChildDoc.ParameterList = pFileInLocalCacheList
                             If pDocument.Children Is Nothing Then
                                 pDocument.Children = New CXPlmDocumentCollection
                             End If

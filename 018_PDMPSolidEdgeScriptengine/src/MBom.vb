@@ -16,7 +16,7 @@ Friend Module MBom
         ' input: control for CAD app user interface
         ' output: XML BOM created
 
-        Dim doCheckout As Boolean = False
+        Dim restoreCheckoutAgain As Boolean = False
 
         MUtilities.logStart(System.Reflection.MethodBase.GetCurrentMethod, 2)
         Try
@@ -69,7 +69,7 @@ Friend Module MBom
                 ' CheckoutAgain stays cleared for the run and is restored in Finally, also when an
                 ' exception leaves the loop.
                 If CheckoutAgain Then
-                    doCheckout = True
+                    restoreCheckoutAgain = True
                     CheckoutAgain = False
                 End If
 
@@ -145,9 +145,9 @@ Friend Module MBom
             log(2, ex)
             Throw
         Finally
-            If doCheckout Then
+            If restoreCheckoutAgain Then
                 CheckoutAgain = True
-                doCheckout = False
+                restoreCheckoutAgain = False
             End If
             MUtilities.logEnd(2)
         End Try

@@ -101,10 +101,10 @@ Friend Module MConvert
         logStart(System.Reflection.MethodBase.GetCurrentMethod, 5)
 
         Try
-            Dim newFormat As String = "igs;iges;pdf;sev;dwg;dxf"
+            Dim draftFormat As String = "igs;iges;pdf;sev;dwg;dxf"
             Dim partFormat As String = "x_t;jt;sat;igs;iges;stp;step;pdf"
             If stringEqualsIgnoreCase(modelExtension, "dft") Then
-                For Each str As String In newFormat.Split(";")
+                For Each str As String In draftFormat.Split(";")
                     If stringEqualsIgnoreCase(str, targetFormat) Then
                         retValue = True
                         Exit For

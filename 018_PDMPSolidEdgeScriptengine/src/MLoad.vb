@@ -143,14 +143,14 @@ Module MLoad
             If (undoCheckoutResultTable IsNot Nothing) AndAlso
                 (undoCheckoutResultTable.FieldCollectionTable IsNot Nothing) Then
 
-                Dim doMdl As String = doc.ParameterList.FieldCollection.getItemByName2("ModelFullName")
+                Dim docModelFullName As String = doc.ParameterList.FieldCollection.getItemByName2("ModelFullName")
 
                 For Each coll As IFieldCollection In undoCheckoutResultTable.FieldCollectionTable
-                    Dim ctMdl As String = coll.getItemByName2("ModelFullName")
+                    Dim rowModelFullName As String = coll.getItemByName2("ModelFullName")
 
-                    If (String.IsNullOrEmpty(ctMdl) = False) AndAlso
-                        (String.IsNullOrEmpty(doMdl) = False) AndAlso
-                        stringEqualsIgnoreCase(doMdl, ctMdl) Then
+                    If (String.IsNullOrEmpty(rowModelFullName) = False) AndAlso
+                        (String.IsNullOrEmpty(docModelFullName) = False) AndAlso
+                        stringEqualsIgnoreCase(docModelFullName, rowModelFullName) Then
 
                         undoCheckOutPerformed = True
                     End If

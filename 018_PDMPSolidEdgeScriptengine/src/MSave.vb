@@ -465,7 +465,7 @@ Module MSave
 
                     Dim fullTrav As Boolean = True
 
-                    Dim missfiles As IFieldCollection
+                    Dim missingFiles As IFieldCollection
 
                     ' The pre-traversal reads a shallow tree: grandchildren for model type "2",
                     ' direct children otherwise. The full traversal is skipped only when the bulk
@@ -526,9 +526,9 @@ Module MSave
                     End If
 
                     'Continue on error and show missing file list 
-                    missfiles = xplmSolidEdge.GetMissingFiles()
-                    If Not IsNothing(missfiles) Then
-                        MUtilities.log(1, String.Format("Missing Files: {0}", vbNewLine), missfiles, False)
+                    missingFiles = xplmSolidEdge.GetMissingFiles()
+                    If Not IsNothing(missingFiles) Then
+                        MUtilities.log(1, String.Format("Missing Files: {0}", vbNewLine), missingFiles, False)
                     End If
 
                     Dim pInPresenterDoc As IXPlmDocument = Nothing
@@ -641,10 +641,10 @@ Module MSave
     Public Function GetRefConfigInfo(pInput As IXPlmDocument, pOutput As IXPlmDocument) As Boolean
         Try
             MUtilities.logStart(MethodBase.GetCurrentMethod, 4)
-            Dim baseDirectory As String
+            Dim modelFullName As String
 
-            baseDirectory = pInput.ParameterList.FieldCollection.getItemByName2(g_ParamKeys.ModelFullName)
-            If String.IsNullOrEmpty(baseDirectory) = False Then
+            modelFullName = pInput.ParameterList.FieldCollection.getItemByName2(g_ParamKeys.ModelFullName)
+            If String.IsNullOrEmpty(modelFullName) = False Then
                 m_Documents = New CXPlmDocumentCollection()
                 m_DocumentMultiMap = New CXPlmMultiMapDocumentCollection()
             End If

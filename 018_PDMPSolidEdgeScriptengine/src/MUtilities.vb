@@ -1836,8 +1836,8 @@ Friend Module MUtilities
                 comLog = New LogManager
             End If
 
-            Dim currentMetod As Reflection.MethodBase = Nothing
-            currentMetod = System.Reflection.MethodBase.GetCurrentMethod()
+            Dim currentMethod As Reflection.MethodBase = Nothing
+            currentMethod = System.Reflection.MethodBase.GetCurrentMethod()
 
             Dim ErrorStr As String = Nothing
             If comLog?.Enabled Then
@@ -1896,7 +1896,7 @@ Friend Module MUtilities
                 End If
             End If
             'Log.Enabled
-            logStart(currentMetod, 2)
+            logStart(currentMethod, 2)
             log(3, ErrorStr)
             logEnd(2)
             initLogging = True
