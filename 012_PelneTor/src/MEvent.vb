@@ -28,7 +28,7 @@ Module MEvent
             ' MainAction, Save, Cancel, Open, PostLogin, PreLogin, NewVault, CheckOut, UndoCheckOut, CheckIn, GetLatest,
             ' Relations, ViewFile, Load, Create, NewFile, NewDataCard, SaveAs, ShowHistory, CheckStatus, User Exit1, UserExit2...
 
-            Dim objUtility As SolmeTro.CXPlmUtilities = CType(New SolmeTro.CXPlmUtilities, SolmeTro.CXPlmUtilities)
+            Dim objUtility As SolmeTro.CXPlmUtilities = New SolmeTro.CXPlmUtilities
 
             ' we have an entry in the PDMPNXTransaction.xml
             Dim pTransactionParam As CalroTec.CParameterList
@@ -88,25 +88,25 @@ Module MEvent
 
         Try
             logStart()
-            Dim objUtility As SolmeTro.CXPlmUtilities = CType(New SolmeTro.CXPlmUtilities, SolmeTro.CXPlmUtilities)
+            Dim objUtility As SolmeTro.CXPlmUtilities = New SolmeTro.CXPlmUtilities
             Dim pTransactionParam As CalroTec.CParameterList = Nothing
             Dim pTransactionTable As CalroTec.CTable
             ' return object
-            Dim pStructure As CalroTec.CStructure = CType(New CalroTec.CStructure, CalroTec.CStructure)
+            Dim pStructure As CalroTec.CStructure = New CalroTec.CStructure
             ' The RETURN structure, with TYPE S and an empty MESSAGE, is built before any macro
             ' runs. It replaces whatever ParameterList pOutput held, so every macro starts from a
             ' success result.
             pStructure.Name = "RETURN"
-            pOutput.ParameterList = CType(New CalroTec.CParameterList, CalroTec.CParameterList)
+            pOutput.ParameterList = New CalroTec.CParameterList
             pOutput.ParameterList.StructureCollection.Add(pStructure)
 
-            Dim pField As CalroTec.CField = CType(New CalroTec.CField, CalroTec.CField)
+            Dim pField As CalroTec.CField = New CalroTec.CField
             pField.Name = "TYPE"
             pField.Value = "S"
 
             pStructure.FieldCollection.Add(pField)
 
-            Dim returnMessage As CalroTec.CField = CType(New CalroTec.CField, CalroTec.CField)
+            Dim returnMessage As CalroTec.CField = New CalroTec.CField
             returnMessage.Name = "MESSAGE"
             returnMessage.Value = ""
             pStructure.FieldCollection.Add(returnMessage)
@@ -161,18 +161,18 @@ Module MEvent
             ' To get the the macro name from the XML
             ' Only used in special cases to manipulate variables or documents on a intermediate state im PDMP_NX transaction
             ' if there is an error in the debug function the whole transaction is canceled
-            Dim objUtility As SolmeTro.CXPlmUtilities = CType(New SolmeTro.CXPlmUtilities, SolmeTro.CXPlmUtilities)
+            Dim objUtility As SolmeTro.CXPlmUtilities = New SolmeTro.CXPlmUtilities
             Dim pTransactionParam As CalroTec.CParameterList = Nothing
             Dim pTransactionTable As CalroTec.CTable
 
-            Dim pStructure As CalroTec.CStructure = CType(New CalroTec.CStructure, CalroTec.CStructure)
-            Dim pField As CalroTec.CField = CType(New CalroTec.CField, CalroTec.CField)
-            Dim returnMessage As CalroTec.CField = CType(New CalroTec.CField, CalroTec.CField)
+            Dim pStructure As CalroTec.CStructure = New CalroTec.CStructure
+            Dim pField As CalroTec.CField = New CalroTec.CField
+            Dim returnMessage As CalroTec.CField = New CalroTec.CField
 
             ' return object
 
             pStructure.Name = "RETURN"
-            pOutput.ParameterList = CType(New CalroTec.CParameterList, CalroTec.CParameterList)
+            pOutput.ParameterList = New CalroTec.CParameterList
             pOutput.ParameterList.StructureCollection.Add(pStructure)
 
             pField.Name = "TYPE"

@@ -9,7 +9,7 @@ Module MHistory
 
         Try
             logStart()
-            Dim objUtility As SolmeTro.CXPlmUtilities = CType(New SolmeTro.CXPlmUtilities, SolmeTro.CXPlmUtilities)
+            Dim objUtility As SolmeTro.CXPlmUtilities = New SolmeTro.CXPlmUtilities
 
             Dim doc As CalroTec.IXPlmDocument
             Dim documentAsm As CalroTec.CXPlmDocument
@@ -26,7 +26,7 @@ Module MHistory
             Dim pTraverseOptions As CalroTec.CTraverseOptions
             Dim formatedMessage As String
 
-            pTraverseOptions = CType(New CalroTec.CTraverseOptions, CalroTec.CTraverseOptions)
+            pTraverseOptions = New CalroTec.CTraverseOptions
 
             If Not connect(Nothing) Then
                 getVersion = False
@@ -64,7 +64,7 @@ Module MHistory
 
                     ' The request is a head document from showHistories with one child built from
                     ' showHistory and filled from documentAsm. The pair is sent through xplmPLM.
-                    doc = CType(New CalroTec.CXPlmDocument, CalroTec.CXPlmDocument)
+                    doc = New CalroTec.CXPlmDocument
                     doc.ParameterList = objUtility.GetXmlParameterList(transactionXmlFile, "showHistories", Nothing)
 
                     ' Exit Function here skips the final assignment, so False is returned with no
@@ -77,7 +77,7 @@ Module MHistory
                     log(3, "HEADDOCUMENT")
                     log(3, doc)
 
-                    child = CType(New CalroTec.CXPlmDocument, CalroTec.CXPlmDocument)
+                    child = New CalroTec.CXPlmDocument
                     child.ParameterList = objUtility.GetXmlParameterList(transactionXmlFile, "showHistory", documentAsm)
                     If child.ParameterList Is Nothing Then
                         getVersion = False
@@ -85,7 +85,7 @@ Module MHistory
                     End If 'child.ParameterList
                     ' Children is created only when absent, so a collection the head document
                     ' already holds keeps its entries.
-                    If doc.Children Is Nothing Then doc.Children = CType(New CalroTec.CXPlmDocumentCollection, CalroTec.CXPlmDocumentCollection)
+                    If doc.Children Is Nothing Then doc.Children = New CalroTec.CXPlmDocumentCollection
                     doc.Children.Add(child)
 
 
@@ -112,7 +112,7 @@ Module MHistory
                         documentAsm.ParameterList.FieldCollection.Add(version)
 
 
-                        nextDoc = CType(New CalroTec.CXPlmDocument, CalroTec.CXPlmDocument)
+                        nextDoc = New CalroTec.CXPlmDocument
                         nextDoc.ParameterList = objUtility.GetXmlParameterList(transactionXmlFile, "getVersions", Nothing)
 
                         If nextDoc.ParameterList Is Nothing Then
@@ -124,13 +124,13 @@ Module MHistory
                         log(3, "HEADDOCUMENT")
                         log(3, nextDoc)
 
-                        child = CType(New CalroTec.CXPlmDocument, CalroTec.CXPlmDocument)
+                        child = New CalroTec.CXPlmDocument
                         child.ParameterList = objUtility.GetXmlParameterList(transactionXmlFile, "getVersion", documentAsm)
                         If child.ParameterList Is Nothing Then
                             getVersion = False
                             Exit Function
                         End If 'child.ParameterList
-                        If nextDoc.Children Is Nothing Then nextDoc.Children = CType(New CalroTec.CXPlmDocumentCollection, CalroTec.CXPlmDocumentCollection)
+                        If nextDoc.Children Is Nothing Then nextDoc.Children = New CalroTec.CXPlmDocumentCollection
                         nextDoc.Children.Add(child)
 
                         log(3, "CHILDDOCUMENT")
@@ -172,7 +172,7 @@ Module MHistory
         getLatestVersion = False
         Try
             logStart()
-            Dim objUtility As SolmeTro.CXPlmUtilities = CType(New SolmeTro.CXPlmUtilities, SolmeTro.CXPlmUtilities)
+            Dim objUtility As SolmeTro.CXPlmUtilities = New SolmeTro.CXPlmUtilities
 
             Dim doc As CalroTec.CXPlmDocument
             Dim nextDoc As CalroTec.CXPlmDocument
@@ -191,7 +191,7 @@ Module MHistory
             Dim pTraverseOptions As CalroTec.CTraverseOptions
             Dim formatedMessage As String
 
-            pTraverseOptions = CType(New CalroTec.CTraverseOptions, CalroTec.CTraverseOptions)
+            pTraverseOptions = New CalroTec.CTraverseOptions
 
             If Not connect(Nothing) Then
                 getLatestVersion = False
@@ -224,7 +224,7 @@ Module MHistory
 
                     ' The first request uses getFileDetails to read GetLocalVersionNo from the
                     ' first child of the reply.
-                    doc = CType(New CalroTec.CXPlmDocument, CalroTec.CXPlmDocument)
+                    doc = New CalroTec.CXPlmDocument
                     doc.ParameterList = objUtility.GetXmlParameterList(transactionXmlFile, "getFileDetails", Nothing)
 
                     If doc.ParameterList Is Nothing Then
@@ -235,13 +235,13 @@ Module MHistory
                     log(3, "HEADDOCUMENT")
                     log(3, doc)
 
-                    child = CType(New CalroTec.CXPlmDocument, CalroTec.CXPlmDocument)
+                    child = New CalroTec.CXPlmDocument
                     child.ParameterList = objUtility.GetXmlParameterList(transactionXmlFile, "getFileDetail", documentAsm)
                     If child.ParameterList Is Nothing Then
                         getLatestVersion = False
                         Exit Function
                     End If 'child.ParameterList
-                    If doc.Children Is Nothing Then doc.Children = CType(New CalroTec.CXPlmDocumentCollection, CalroTec.CXPlmDocumentCollection)
+                    If doc.Children Is Nothing Then doc.Children = New CalroTec.CXPlmDocumentCollection
                     doc.Children.Add(child)
 
 
@@ -258,7 +258,7 @@ Module MHistory
                     log(3, "locale version (" & If(localField Is Nothing, "", localField.toString) & ")")
 
                     ' get the lates version
-                    nextDoc = CType(New CalroTec.CXPlmDocument, CalroTec.CXPlmDocument)
+                    nextDoc = New CalroTec.CXPlmDocument
                     ' The second request uses getFileDetails_Bulk with the same getFileDetail
                     ' child and reads mlLatestVersion from the first child of the reply.
                     nextDoc.ParameterList = objUtility.GetXmlParameterList(transactionXmlFile, "getFileDetails_Bulk", Nothing)
@@ -270,13 +270,13 @@ Module MHistory
                     log(3, "HEADDOCUMENT")
                     log(3, nextDoc)
 
-                    child = CType(New CalroTec.CXPlmDocument, CalroTec.CXPlmDocument)
+                    child = New CalroTec.CXPlmDocument
                     child.ParameterList = objUtility.GetXmlParameterList(transactionXmlFile, "getFileDetail", documentAsm)
                     If child.ParameterList Is Nothing Then
                         getLatestVersion = False
                         Exit Function
                     End If 'child.ParameterList
-                    If nextDoc.Children Is Nothing Then nextDoc.Children = CType(New CalroTec.CXPlmDocumentCollection, CalroTec.CXPlmDocumentCollection)
+                    If nextDoc.Children Is Nothing Then nextDoc.Children = New CalroTec.CXPlmDocumentCollection
                     nextDoc.Children.Add(child)
 
 
@@ -301,7 +301,7 @@ Module MHistory
                         ' documentAsm, so that request carries the latest version number.
                         documentAsm.ParameterList.FieldCollection.AddField("Version", nxLatestField.Value)
 
-                        doc = CType(New CalroTec.CXPlmDocument, CalroTec.CXPlmDocument)
+                        doc = New CalroTec.CXPlmDocument
                         doc.ParameterList = objUtility.GetXmlParameterList(transactionXmlFile, "getVersions", Nothing)
 
                         If doc.ParameterList Is Nothing Then
@@ -313,13 +313,13 @@ Module MHistory
                         log(3, "HEADDOCUMENT")
                         log(3, doc)
 
-                        child = CType(New CalroTec.CXPlmDocument, CalroTec.CXPlmDocument)
+                        child = New CalroTec.CXPlmDocument
                         child.ParameterList = objUtility.GetXmlParameterList(transactionXmlFile, "getVersion", documentAsm)
                         If child.ParameterList Is Nothing Then
                             getLatestVersion = False
                             Exit Function
                         End If 'child.ParameterList
-                        If doc.Children Is Nothing Then doc.Children = CType(New CalroTec.CXPlmDocumentCollection, CalroTec.CXPlmDocumentCollection)
+                        If doc.Children Is Nothing Then doc.Children = New CalroTec.CXPlmDocumentCollection
                         doc.Children.Add(child)
 
 

@@ -14,10 +14,10 @@ Module MLoad
             ' A failed connect returns False here without any message.
             If Not connect(Nothing) Then Exit Function
 
-            Dim objUtility As SolmeTro.CXPlmUtilities = CType(New SolmeTro.CXPlmUtilities, SolmeTro.CXPlmUtilities)
+            Dim objUtility As SolmeTro.CXPlmUtilities = New SolmeTro.CXPlmUtilities
             Dim [structure] As CalroTec.CFieldCollection = Nothing
 
-            Dim data As CalroTec.CXPlmDocument = CType(New CalroTec.CXPlmDocument, CalroTec.CXPlmDocument)
+            Dim data As CalroTec.CXPlmDocument = New CalroTec.CXPlmDocument
             data.ParameterList = CType(objUtility.GetXmlParameterList(transactionXmlFile, "browseFiles", Nothing), CalroTec.CParameterList)
             If data Is Nothing Then Exit Function
             Dim results As CalroTec.CXPlmDocument = CType(xplmPLM.InvokeMethod(data), CalroTec.CXPlmDocument)
