@@ -114,24 +114,24 @@ Module MSave
                     If iDocuments IsNot Nothing Then
                         iDoc = iDocuments.GetHeadElement()
                         While iDoc IsNot Nothing
-                            Dim iField As CField
-                            Dim iField2 As CField
-                            Dim iField3 As CField
+                            Dim modelTypeField As CField
+                            Dim modelType2Field As CField
+                            Dim modelMustNotSaveField As CField
 
-                            iField = iDoc.ParameterList.FieldCollection.getItemByName("ModelType")
-                            iField2 = iDoc.ParameterList.FieldCollection.getItemByName("ModelType2")
-                            iField3 = iDoc.ParameterList.FieldCollection.getItemByName("ModelMustNotSave")
+                            modelTypeField = iDoc.ParameterList.FieldCollection.getItemByName("ModelType")
+                            modelType2Field = iDoc.ParameterList.FieldCollection.getItemByName("ModelType2")
+                            modelMustNotSaveField = iDoc.ParameterList.FieldCollection.getItemByName("ModelMustNotSave")
                             ' Only fields the occurrence already has are overwritten; none are
                             ' added. The flat document must then carry the same field, or .Value
                             ' on Nothing throws.
-                            If iField IsNot Nothing Then
-                                iField.Value = iChildDoc.ParameterList.FieldCollection.getItemByName("ModelType").Value
+                            If modelTypeField IsNot Nothing Then
+                                modelTypeField.Value = iChildDoc.ParameterList.FieldCollection.getItemByName("ModelType").Value
                             End If
-                            If iField2 IsNot Nothing Then
-                                iField2.Value = iChildDoc.ParameterList.FieldCollection.getItemByName("ModelType2").Value
+                            If modelType2Field IsNot Nothing Then
+                                modelType2Field.Value = iChildDoc.ParameterList.FieldCollection.getItemByName("ModelType2").Value
                             End If
-                            If iField3 IsNot Nothing Then
-                                iField3.Value = iChildDoc.ParameterList.FieldCollection.getItemByName("ModelMustNotSave").Value
+                            If modelMustNotSaveField IsNot Nothing Then
+                                modelMustNotSaveField.Value = iChildDoc.ParameterList.FieldCollection.getItemByName("ModelMustNotSave").Value
                             End If
                             iDoc = iDocuments.GetNextElement()
                         End While

@@ -787,18 +787,18 @@ Friend Module MUtilities
 
                             'Now also check all Multidocumentlist entries and add collaboration field
                             If multidocumentList IsNot Nothing Then
-                                Dim d1 As CXPlmMultiMapDocumentCollection = multidocumentList.Find(modelFullname.ToLower)
-                                If d1 IsNot Nothing Then
-                                    Dim d As CXPlmDocument = d1.GetHeadElement
-                                    Do While Not (d Is Nothing)
-                                        Dim StructCollab As CStructure = d.ParameterList.StructureCollection.getItemByName("XPlmCollaboration")
+                                Dim occurrences As CXPlmMultiMapDocumentCollection = multidocumentList.Find(modelFullname.ToLower)
+                                If occurrences IsNot Nothing Then
+                                    Dim occurrence As CXPlmDocument = occurrences.GetHeadElement
+                                    Do While Not (occurrence Is Nothing)
+                                        Dim StructCollab As CStructure = occurrence.ParameterList.StructureCollection.getItemByName("XPlmCollaboration")
                                         If StructCollab Is Nothing Then
                                             StructCollab = New CStructure
                                             StructCollab.Name = "XPlmCollaboration"
-                                            d.ParameterList.StructureCollection.Add(StructCollab)
+                                            occurrence.ParameterList.StructureCollection.Add(StructCollab)
                                         End If
                                         StructCollab.FieldCollection.Update(documentToUpdate.ParameterList.StructureCollection.getItemByName("XPlmCollaboration").FieldCollection.clone)
-                                        d = d1.GetNextElement
+                                        occurrence = occurrences.GetNextElement
                                     Loop
                                 End If
                             End If
@@ -843,14 +843,14 @@ Friend Module MUtilities
     ''' is stored in the document's XPlmCollaboration structure. If the script gives back Nothing,
     ''' the document is left unchanged and False is returned.
     ''' </summary>
-    Public Function SetCollaboration(ByVal iDoc As CXPlmDocument, ByVal IParameterList As CParameterList) As Boolean
+    Public Function SetCollaboration(ByVal iDoc As CXPlmDocument, ByVal fileDetails As CParameterList) As Boolean
 
         Dim retVal As Boolean = False
         Try
             logStart()
 
-            Dim xefu As CXPlmUtilities
-            xefu = New CXPlmUtilities
+            Dim plmUtilities As CXPlmUtilities
+            plmUtilities = New CXPlmUtilities
 
             'Now prepare Input Parameter List for the TransactionScript "setCollaboration"
 
@@ -873,18 +873,18 @@ Friend Module MUtilities
             Dim oField As CField
             oField = New CField
             oField.Name = "ModelStamp"
-            oField.Value = xefu.GetFileStamp(iModelFullName)
+            oField.Value = plmUtilities.GetFileStamp(iModelFullName)
             iFieldCol.Add(iField)
             iFieldCol.Add(oField)
-            iFieldCol.Add(IParameterList.FieldCollection.getItemByName("FileID"))
-            iFieldCol.Add(IParameterList.FieldCollection.getItemByName("FolderID"))
+            iFieldCol.Add(fileDetails.FieldCollection.getItemByName("FileID"))
+            iFieldCol.Add(fileDetails.FieldCollection.getItemByName("FolderID"))
 
 
             iParList = New CParameterList
-            iParList.FieldCollection.Update(IParameterList.FieldCollection)
+            iParList.FieldCollection.Update(fileDetails.FieldCollection)
             iParList.FieldCollection.Update(iFieldCol)
 
-            oParList = xefu.GetXmlParameterList(PelneTor.MGlobal.transactionXmlFile, "setCollaboration", iParList)
+            oParList = plmUtilities.GetXmlParameterList(PelneTor.MGlobal.transactionXmlFile, "setCollaboration", iParList)
 
             Dim structCollab As CStructure = New CStructure
 
@@ -980,14 +980,14 @@ Friend Module MUtilities
             End If
 
             Dim newModelType As String = String.Empty
-            Dim c2 As CField = Nothing
+            Dim modelType2Field As CField = Nothing
 
             ' Every "PRT" inside ModelType2 is replaced by ModelType. For example, ModelType "ASM"
             ' with ModelType2 "PRT" gives "ASM".
             newModelType = iDoc.ParameterList.FieldCollection.getItemByName2("ModelType2").Replace("PRT", iDoc.ParameterList.FieldCollection.getItemByName2("ModelType")) 'Take care of PRT-File Types and resolve this to the source model type automatically
-            c2 = iDoc.ParameterList.FieldCollection.getItemByName("ModelType2")
-            If c2 IsNot Nothing Then
-                c2.Value = newModelType
+            modelType2Field = iDoc.ParameterList.FieldCollection.getItemByName("ModelType2")
+            If modelType2Field IsNot Nothing Then
+                modelType2Field.Value = newModelType
             End If
 
             'Also bring the new model type infos to the multidoclist entries
@@ -1005,14 +1005,14 @@ Friend Module MUtilities
 
                     Do While Not (iD Is Nothing)
 
-                        Dim c1 As CField = iD.ParameterList.FieldCollection.getItemByName("ModelType")
-                        c2 = iD.ParameterList.FieldCollection.getItemByName("ModelType2")
+                        Dim modelTypeField As CField = iD.ParameterList.FieldCollection.getItemByName("ModelType")
+                        modelType2Field = iD.ParameterList.FieldCollection.getItemByName("ModelType2")
 
-                        If c1 IsNot Nothing Then
-                            c1.Value = iDoc.ParameterList.FieldCollection.getItemByName("ModelType").Value
+                        If modelTypeField IsNot Nothing Then
+                            modelTypeField.Value = iDoc.ParameterList.FieldCollection.getItemByName("ModelType").Value
                         End If
-                        If c2 IsNot Nothing Then
-                            c2.Value = newModelType
+                        If modelType2Field IsNot Nothing Then
+                            modelType2Field.Value = newModelType
                         End If
 
                         iD = iDocList.GetNextElement
@@ -1190,12 +1190,12 @@ Friend Module MUtilities
                             log(2, "Search process is not found.")
                         End If
 
-                        Dim pdmpproc2 As New Process()
+                        Dim searchToolProcess As New Process()
                         ' The vault name comes from connect, which must have run before this
                         ' point.
-                        pdmpproc2.StartInfo.Arguments = String.Format("/V:{0} /HP", MGlobal.CurrentVaultName)
-                        pdmpproc2.StartInfo.FileName = pdmpPath
-                        pdmpproc2.Start()
+                        searchToolProcess.StartInfo.Arguments = String.Format("/V:{0} /HP", MGlobal.CurrentVaultName)
+                        searchToolProcess.StartInfo.FileName = pdmpPath
+                        searchToolProcess.Start()
                         result = True
                     End If
                 End If
@@ -1216,7 +1216,7 @@ Friend Module MUtilities
         Try
             logStart()
             If connect() Then
-                Dim xefu As New CXPlmUtilities
+                Dim plmUtilities As New CXPlmUtilities
                 If IO.Directory.Exists(MGlobal.LocalVaultDir) Then
                     'Default
                     Dim selectFile As String = MGlobal.LocalVaultDir & "\."
@@ -1229,7 +1229,7 @@ Friend Module MUtilities
                         ' exists.
                         Dim modelFullName As String = tbl.FieldCollectionTable(1).getItemByName2("ModelFullName")
                         If Not String.IsNullOrEmpty(modelFullName) Then
-                            If xefu.FileExist2(modelFullName) Then
+                            If plmUtilities.FileExist2(modelFullName) Then
                                 log(2, "Open PDMP Vault for file " + modelFullName)
                                 selectFile = modelFullName
                             Else
@@ -1240,8 +1240,8 @@ Friend Module MUtilities
                         End If
                     End If
                     'open folder and set focus
-                    Dim cmdp As String = String.Format("explorer /select,""{0}""", selectFile)
-                    xefu.Exec(cmdp, 5)
+                    Dim explorerCommand As String = String.Format("explorer /select,""{0}""", selectFile)
+                    plmUtilities.Exec(explorerCommand, 5)
                     result = True
                 End If
             End If
@@ -1261,13 +1261,13 @@ Friend Module MUtilities
     Public Function getFileDetails(aDocs As CXPlmDocumentCollection) As CXPlmDocumentCollection
         Dim result As CXPlmDocumentCollection
         Try
-            Dim xefu = New CXPlmUtilities()
+            Dim plmUtilities = New CXPlmUtilities()
 
             Dim rootDoc As CXPlmDocument = New CXPlmDocument()
-            rootDoc.ParameterList = xefu.GetXmlParameterList(PelneTor.MGlobal.transactionXmlFile, "getFileDetails")
+            rootDoc.ParameterList = plmUtilities.GetXmlParameterList(PelneTor.MGlobal.transactionXmlFile, "getFileDetails")
             For Each d As CXPlmDocument In aDocs
                 Dim childDoc As CXPlmDocument = New CXPlmDocument()
-                childDoc.ParameterList = xefu.GetXmlParameterList(PelneTor.MGlobal.transactionXmlFile, "getFileDetail", d)
+                childDoc.ParameterList = plmUtilities.GetXmlParameterList(PelneTor.MGlobal.transactionXmlFile, "getFileDetail", d)
                 If (rootDoc.Children Is Nothing) Then
                     rootDoc.Children = New CXPlmDocumentCollection()
                 End If

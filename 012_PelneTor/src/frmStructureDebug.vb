@@ -25,17 +25,17 @@
     End Property
 
     ''' <summary>
-    ''' Recursive and depth-first. With fahterNode Nothing the document becomes a root node;
-    ''' otherwise it becomes a child of fahterNode. Each child document is added below its own node.
+    ''' Recursive and depth-first. With parentNode Nothing the document becomes a root node;
+    ''' otherwise it becomes a child of parentNode. Each child document is added below its own node.
     ''' </summary>
-    Private Sub _AddStructureElements(ByRef iDoc As CalroTec.CXPlmDocument, ByRef fahterNode As TreeNode)
+    Private Sub _AddStructureElements(ByRef iDoc As CalroTec.CXPlmDocument, ByRef parentNode As TreeNode)
         Dim NewNode As TreeNode
-        If fahterNode Is Nothing Then
+        If parentNode Is Nothing Then
             NewNode = tvStructure.Nodes.Add(iDoc.ParameterList.FieldCollection.getItemByName2("ModelFullName"))
             ' The click handler reads the document back from Tag.
             NewNode.Tag = iDoc
         Else
-            NewNode = fahterNode.Nodes.Add(iDoc.ParameterList.FieldCollection.getItemByName2("ModelFullName"))
+            NewNode = parentNode.Nodes.Add(iDoc.ParameterList.FieldCollection.getItemByName2("ModelFullName"))
             NewNode.Tag = iDoc
         End If
         'BOM Elements
