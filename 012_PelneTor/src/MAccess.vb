@@ -74,8 +74,8 @@ Module MAccess
                     Return False
                 End If
 
-                log(3, "HEADDOCUMENT")
-                log(3, headDocument)
+                log(LogLevel.Trace, "HEADDOCUMENT")
+                log(LogLevel.Trace, headDocument)
 
                 'Create check-in document
                 Dim pdmDocument As CXPlmDocument = New CXPlmDocument()
@@ -84,8 +84,8 @@ Module MAccess
                     Return False
                 End If
 
-                log(3, "CHILDDOCUMENT")
-                log(3, pdmDocument)
+                log(LogLevel.Trace, "CHILDDOCUMENT")
+                log(LogLevel.Trace, pdmDocument)
 
                 If headDocument.Children Is Nothing Then
                     headDocument.Children = New CXPlmDocumentCollection()
@@ -97,10 +97,10 @@ Module MAccess
                 ' The reply is only logged, and the return value does not depend on it.
                 Dim pOutput As CXPlmDocument = xplmPLM.InvokeMethod(headDocument)
 
-                log(3, "OUTPUT")
-                log(3, pOutput)
+                log(LogLevel.Trace, "OUTPUT")
+                log(LogLevel.Trace, pOutput)
             Else
-                log(3, "Root document for checkin is nothing after save!")
+                log(LogLevel.Trace, "Root document for checkin is nothing after save!")
             End If
 
 
@@ -163,7 +163,7 @@ Module MAccess
                 MUtilities.GetPlmKnownStatusForDocument(rootDocument)
                 If (rootDocument.ParameterList.StructureCollection.getItemByName("XPlmCollaboration") Is Nothing) Then
                     ShowMessageBox(String.Format(GetResourceText("0040", "PDMP"), rootDocument.ParameterList.FieldCollection.getItemByName2("ModelName")), "", MessageBoxButtons.OK, MessageBoxIcon.Information, DialogResult.OK)
-                    log(3, String.Format(GetResourceText("0040", "PDMP"), rootDocument.ParameterList.FieldCollection.getItemByName2("ModelName")))
+                    log(LogLevel.Trace, String.Format(GetResourceText("0040", "PDMP"), rootDocument.ParameterList.FieldCollection.getItemByName2("ModelName")))
                     Return True
                 End If
                 headDocument = New CXPlmDocument()
@@ -172,17 +172,17 @@ Module MAccess
                     Return False
                 End If
 
-                log(3, "HEADDOCUMENT")
+                log(LogLevel.Trace, "HEADDOCUMENT")
 
-                log(3, headDocument)
+                log(LogLevel.Trace, headDocument)
 
                 Dim pdmDocument As IXPlmDocument = New CXPlmDocument()
                 pdmDocument.ParameterList = utility.GetXmlParameterList(transactionXmlFile, "checkoutFile", rootDocument)
                 If pdmDocument.ParameterList Is Nothing Then
                     Return False
                 End If
-                log(3, "CHILDDOCUMENT")
-                log(3, pdmDocument)
+                log(LogLevel.Trace, "CHILDDOCUMENT")
+                log(LogLevel.Trace, pdmDocument)
 
                 If headDocument.Children Is Nothing Then
                     headDocument.Children = New CXPlmDocumentCollection()
@@ -193,15 +193,15 @@ Module MAccess
                 ' returns True.
                 pOutput = xplmPLM.InvokeMethod(headDocument)
 
-                log(3, "OUTPUT")
+                log(LogLevel.Trace, "OUTPUT")
 
-                log(3, pOutput)
+                log(LogLevel.Trace, pOutput)
 
                 ' Close and reopen so the session holds the model again after the server call.
                 xplmCAD.Close(modelFullname, True, True)
                 xplmCAD.Open(modelFullname, True)
             Else
-                log(1, "Error getting active/selected document as ModelFullName is empty/null")
+                log(LogLevel.Error, "Error getting active/selected document as ModelFullName is empty/null")
             End If
 
 
@@ -261,7 +261,7 @@ Module MAccess
                 If (rootDocument.ParameterList.StructureCollection.getItemByName("XPlmCollaboration") Is Nothing) Then
                     Dim message As String = String.Format(GetResourceText("0040", "PDMP"), rootDocument.ParameterList.FieldCollection.getItemByName2("ModelName"))
                     ShowMessageBox(message, "", MessageBoxButtons.OK, MessageBoxIcon.Information, DialogResult.OK)
-                    log(3, message)
+                    log(LogLevel.Trace, message)
                     Return True
                 End If
 
@@ -270,12 +270,12 @@ Module MAccess
                 If isCheckedOut(rootDocument) = False Then
                     Dim message As String = String.Format(GetResourceText("0042", "PDMP"), rootDocument.ParameterList.FieldCollection.getItemByName2("ModelName"))
                     ShowMessageBox(message, "", MessageBoxButtons.OK, MessageBoxIcon.Information, DialogResult.OK)
-                    log(3, message)
+                    log(LogLevel.Trace, message)
                     Return True
                 End If
                 ' Only No aborts, and any other dialog result continues with the undo.
                 If ShowMessageBox(GetResourceText("0041", "PDMP"), "", MessageBoxButtons.YesNo, MessageBoxIcon.Question, DialogResult.OK) = DialogResult.No Then
-                    log(3, "User aborted UndoCheckout. So leaving positiv")
+                    log(LogLevel.Trace, "User aborted UndoCheckout. So leaving positiv")
                     Return True
                 End If
 
@@ -290,17 +290,17 @@ Module MAccess
                     Return False
                 End If
 
-                log(3, "HEADDOCUMENT")
+                log(LogLevel.Trace, "HEADDOCUMENT")
 
-                log(3, headDocument)
+                log(LogLevel.Trace, headDocument)
 
                 Dim pdmDocument As IXPlmDocument = New CXPlmDocument()
                 pdmDocument.ParameterList = utility.GetXmlParameterList(transactionXmlFile, "undoCheckoutFile", rootDocument)
                 If pdmDocument.ParameterList Is Nothing Then
                     Return False
                 End If
-                log(3, "CHILDDOCUMENT")
-                log(3, pdmDocument)
+                log(LogLevel.Trace, "CHILDDOCUMENT")
+                log(LogLevel.Trace, pdmDocument)
 
                 If headDocument.Children Is Nothing Then
                     headDocument.Children = New CXPlmDocumentCollection()
@@ -309,8 +309,8 @@ Module MAccess
 
                 pOutput = xplmPLM.InvokeMethod(headDocument)
 
-                log(3, "OUTPUT")
-                log(3, pOutput)
+                log(LogLevel.Trace, "OUTPUT")
+                log(LogLevel.Trace, pOutput)
 
                 fieldCollection = New CFieldCollection()
                 With fieldCollection

@@ -135,7 +135,7 @@ Module MDebug
                 ModelFullName = xplmCAD.GetWorkPart()
                 If (ModelFullName.Trim.Length = 0) Then
                     ' No work part: only a log entry is written, and iRoot is left unset.
-                    log(3, xplmApp.GetMessage("M0007"))
+                    log(LogLevel.Trace, xplmApp.GetMessage("M0007"))
                     Exit Sub
                 End If
             End If

@@ -74,8 +74,8 @@ Module MHistory
                         Exit Function
                     End If 'doc.ParameterList
 
-                    log(3, "HEADDOCUMENT")
-                    log(3, doc)
+                    log(LogLevel.Trace, "HEADDOCUMENT")
+                    log(LogLevel.Trace, doc)
 
                     child = New CalroTec.CXPlmDocument
                     child.ParameterList = objUtility.GetXmlParameterList(transactionXmlFile, "showHistory", documentAsm)
@@ -89,19 +89,19 @@ Module MHistory
                     doc.Children.Add(child)
 
 
-                    log(3, "CHILDDOCUMENT")
-                    log(3, child)
+                    log(LogLevel.Trace, "CHILDDOCUMENT")
+                    log(LogLevel.Trace, child)
 
                     reply = xplmPLM.InvokeMethod(doc)
 
-                    log(3, "OUTPUT")
-                    log(3, reply)
+                    log(LogLevel.Trace, "OUTPUT")
+                    log(LogLevel.Trace, reply)
 
 
                     ' The user have selected a history version in the dialog.
                     version = reply.Children.Item(1).ParameterList.FieldCollection.getItemByName("Version")
 
-                    log(3, "Version (" & If(version Is Nothing, "", version.toString) & ") was selected")
+                    log(LogLevel.Trace, "Version (" & If(version Is Nothing, "", version.toString) & ") was selected")
 
                     'If a version was selected, we are going to show this version.
 
@@ -121,8 +121,8 @@ Module MHistory
                         End If 'nextDoc.ParameterList
 
 
-                        log(3, "HEADDOCUMENT")
-                        log(3, nextDoc)
+                        log(LogLevel.Trace, "HEADDOCUMENT")
+                        log(LogLevel.Trace, nextDoc)
 
                         child = New CalroTec.CXPlmDocument
                         child.ParameterList = objUtility.GetXmlParameterList(transactionXmlFile, "getVersion", documentAsm)
@@ -133,13 +133,13 @@ Module MHistory
                         If nextDoc.Children Is Nothing Then nextDoc.Children = New CalroTec.CXPlmDocumentCollection
                         nextDoc.Children.Add(child)
 
-                        log(3, "CHILDDOCUMENT")
-                        log(3, child)
+                        log(LogLevel.Trace, "CHILDDOCUMENT")
+                        log(LogLevel.Trace, child)
 
                         nextReply = xplmPLM.InvokeMethod(nextDoc)
 
-                        log(3, "OUTPUT")
-                        log(3, nextReply)
+                        log(LogLevel.Trace, "OUTPUT")
+                        log(LogLevel.Trace, nextReply)
 
                         ' The getVersions reply is only logged. The model is then closed and
                         ' opened again under the same full name, with no extra structure.
@@ -151,7 +151,7 @@ Module MHistory
                 Else
                     formatedMessage = String.Format(GetResourceText("0040", "PDMP"), documentAsm.ParameterList.FieldCollection.getItemByName2("ModelName"))
                     ShowMessageBox(formatedMessage, "", MessageBoxButtons.OK, MessageBoxIcon.Asterisk, DialogResult.OK)
-                    log(3, formatedMessage)
+                    log(LogLevel.Trace, formatedMessage)
                 End If 'xplmcollaboration
             End If
 
@@ -232,8 +232,8 @@ Module MHistory
                         Exit Function
                     End If 'doc.ParameterList
 
-                    log(3, "HEADDOCUMENT")
-                    log(3, doc)
+                    log(LogLevel.Trace, "HEADDOCUMENT")
+                    log(LogLevel.Trace, doc)
 
                     child = New CalroTec.CXPlmDocument
                     child.ParameterList = objUtility.GetXmlParameterList(transactionXmlFile, "getFileDetail", documentAsm)
@@ -245,17 +245,17 @@ Module MHistory
                     doc.Children.Add(child)
 
 
-                    log(3, "CHILDDOCUMENT")
-                    log(3, child)
+                    log(LogLevel.Trace, "CHILDDOCUMENT")
+                    log(LogLevel.Trace, child)
 
                     reply = CType(xplmPLM.InvokeMethod(doc), CalroTec.CXPlmDocument)
 
-                    log(3, "OUTPUT")
-                    log(3, reply)
+                    log(LogLevel.Trace, "OUTPUT")
+                    log(LogLevel.Trace, reply)
 
                     localField = reply.Children.Item(1).ParameterList.FieldCollection.getItemByName("GetLocalVersionNo")
 
-                    log(3, "locale version (" & If(localField Is Nothing, "", localField.toString) & ")")
+                    log(LogLevel.Trace, "locale version (" & If(localField Is Nothing, "", localField.toString) & ")")
 
                     ' get the lates version
                     nextDoc = New CalroTec.CXPlmDocument
@@ -267,8 +267,8 @@ Module MHistory
                         getLatestVersion = False
                         Exit Function
                     End If 'nextDoc.ParameterList
-                    log(3, "HEADDOCUMENT")
-                    log(3, nextDoc)
+                    log(LogLevel.Trace, "HEADDOCUMENT")
+                    log(LogLevel.Trace, nextDoc)
 
                     child = New CalroTec.CXPlmDocument
                     child.ParameterList = objUtility.GetXmlParameterList(transactionXmlFile, "getFileDetail", documentAsm)
@@ -280,17 +280,17 @@ Module MHistory
                     nextDoc.Children.Add(child)
 
 
-                    log(3, "CHILDDOCUMENT")
-                    log(3, child)
+                    log(LogLevel.Trace, "CHILDDOCUMENT")
+                    log(LogLevel.Trace, child)
 
                     nextReply = CType(xplmPLM.InvokeMethod(nextDoc), CalroTec.CXPlmDocument)
 
-                    log(3, "OUTPUT")
-                    log(3, nextReply)
+                    log(LogLevel.Trace, "OUTPUT")
+                    log(LogLevel.Trace, nextReply)
 
                     nxLatestField = nextReply.Children.Item(1).ParameterList.FieldCollection.getItemByName("mlLatestVersion")
 
-                    log(3, "latest version (" & If(nxLatestField Is Nothing, "", nxLatestField.toString) & ")")
+                    log(LogLevel.Trace, "latest version (" & If(nxLatestField Is Nothing, "", nxLatestField.toString) & ")")
 
 
                     ' Both fields must be present. The local version is only logged and never
@@ -310,8 +310,8 @@ Module MHistory
                         End If 'doc.ParameterList
 
 
-                        log(3, "HEADDOCUMENT")
-                        log(3, doc)
+                        log(LogLevel.Trace, "HEADDOCUMENT")
+                        log(LogLevel.Trace, doc)
 
                         child = New CalroTec.CXPlmDocument
                         child.ParameterList = objUtility.GetXmlParameterList(transactionXmlFile, "getVersion", documentAsm)
@@ -323,14 +323,14 @@ Module MHistory
                         doc.Children.Add(child)
 
 
-                        log(3, "CHILDDOCUMENT")
-                        log(3, child)
+                        log(LogLevel.Trace, "CHILDDOCUMENT")
+                        log(LogLevel.Trace, child)
 
                         reply = CType(xplmPLM.InvokeMethod(doc), CalroTec.CXPlmDocument)
 
 
-                        log(3, "OUTPUT")
-                        log(3, reply)
+                        log(LogLevel.Trace, "OUTPUT")
+                        log(LogLevel.Trace, reply)
 
                         ' As in getVersion, the reply is only logged before the model is closed
                         ' and reopened under the same full name.
@@ -342,7 +342,7 @@ Module MHistory
                 Else
                     formatedMessage = String.Format(GetResourceText("0040", "PDMP"), documentAsm.ParameterList.FieldCollection.getItemByName2("ModelName"))
                     ShowMessageBox(formatedMessage, "", MessageBoxButtons.OK, MessageBoxIcon.Asterisk, DialogResult.OK)
-                    log(3, formatedMessage)
+                    log(LogLevel.Trace, formatedMessage)
                 End If 'xplmcollaboration
             End If
 

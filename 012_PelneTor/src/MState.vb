@@ -45,14 +45,14 @@ Module MState
                 If rootDocument.ParameterList.StructureCollection.getItemByName("XPlmCollaboration") Is Nothing Then
                     Dim msg As String = String.Format(MUtilities.GetResourceText("0040", "PDMP"), rootDocument.ParameterList.FieldCollection.getItemByName2("ModelName"))
                     MUtilities.ShowMessageBox(msg, "", MessageBoxButtons.OK, MessageBoxIcon.Asterisk, DialogResult.OK)
-                    MUtilities.log(3, msg)
+                    MUtilities.log(LogLevel.Trace, msg)
                     ' An untracked model is reported but not treated as a failure.
                     Return True
                 End If
                 If MUtilities.isCheckedOut(rootDocument) Then
                     Dim msg As String = String.Format(MUtilities.GetResourceText("0082", "PDMP"), rootDocument.ParameterList.FieldCollection.getItemByName2("ModelName"))
                     MUtilities.ShowMessageBox(msg, "", MessageBoxButtons.OK, MessageBoxIcon.Asterisk, DialogResult.OK)
-                    MUtilities.log(3, msg)
+                    MUtilities.log(LogLevel.Trace, msg)
                     Return True
                 End If
 

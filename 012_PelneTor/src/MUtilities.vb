@@ -42,18 +42,18 @@ Friend Module MUtilities
         ' other than 0 or 1 falls to Case Else, which only logs.
         Select Case MGlobal.errorHandlerType
             Case ErrorHandlerType.NonSilent 'nonsilent
-                log(1, exDdetailsWithoutFullPath)
+                log(LogLevel.Error, exDdetailsWithoutFullPath)
                 ' Message text is resource 0021, a blank line, then the exception message; the
                 ' caption is 0020. With the default prefix, these are looked up as "NX0021" and
                 ' "NX0020".
                 Windows.Forms.MessageBox.Show(String.Format("{0}{1}{1}{2}", MUtilities.GetResourceText("0021"), Environment.NewLine, errorMessage), MUtilities.GetResourceText("0020"), MessageBoxButtons.OK, MessageBoxIcon.Error)
             Case ErrorHandlerType.Silent 'silent
-                log(1, exDdetailsWithoutFullPath)
+                log(LogLevel.Error, exDdetailsWithoutFullPath)
                 ' In silent mode, only the short message is kept for callers to read; the full
                 ' details, without paths, go to the log.
                 MGlobal.errorMessage = errorMessage
             Case Else
-                log(1, exDdetailsWithoutFullPath)
+                log(LogLevel.Error, exDdetailsWithoutFullPath)
         End Select
     End Sub
 
@@ -207,7 +207,7 @@ Friend Module MUtilities
 
                 If PelneTor.MGlobal.PDMPMock Then
                     m_connected = True
-                    log(2, "PDMPMock - NO Connect dialog")
+                    log(LogLevel.Debug, "PDMPMock - NO Connect dialog")
                 Else
 
                     Dim xplmUtil = New CXPlmUtilities
@@ -469,7 +469,7 @@ Friend Module MUtilities
 
 
         Catch e As Exception
-            log(1, e)
+            log(LogLevel.Error, e)
         Finally
             logEnd()
         End Try
@@ -496,7 +496,7 @@ Friend Module MUtilities
             value = prop
             log(1, String.Format("Looking for Property: {0} - Result: {1}", key, prop))
         Catch ex As Exception
-            log(1, String.Format("Missing XPlm-Property: {0}", key))
+            log(LogLevel.Error, String.Format("Missing XPlm-Property: {0}", key))
             Throw ex
         Finally
             logEnd()
@@ -514,7 +514,7 @@ Friend Module MUtilities
         Try
             logStart()
             If MGlobal.errorHandlerType = ErrorHandlerType.Silent Then
-                log(3, "ErrorHandlerType = Silent! No messages will be displayed!")
+                log(LogLevel.Trace, "ErrorHandlerType = Silent! No messages will be displayed!")
                 Return defaultDlgResult
             Else
                 Dim runningEnv As Integer = 1
@@ -656,7 +656,7 @@ Friend Module MUtilities
             value = xplmCAD.Save2(modelFullName, saveOptions, saveFileResults)
         Catch ex As Exception
             Dim message As String = FormatExceptionToString(ex)
-            log(1, message)
+            log(LogLevel.Error, message)
         Finally
             PelneTor.MGlobal.PostSaveEventEnabled = PostSaveEventEnabled
         End Try
@@ -689,7 +689,7 @@ Friend Module MUtilities
             value = xplmCAD.SaveAs2(modelFullName, newModelFullName, saveFileResults)
         Catch ex As Exception
             Dim message As String = FormatExceptionToString(ex)
-            log(1, message)
+            log(LogLevel.Error, message)
         Finally
             PelneTor.MGlobal.PostSaveEventEnabled = PostSaveEventEnabled
         End Try
@@ -814,12 +814,12 @@ Friend Module MUtilities
                             For Each k As String In documentDictionary.Keys
                                 errMessage.AppendLine(k)
                             Next
-                            log(1, errMessage.ToString)
+                            log(LogLevel.Error, errMessage.ToString)
                             Throw New Exception("During check in PDMP ModelFullName was modified! See Details in Log!")
                         End If
 
                     Else
-                        log(3, String.Format("PLM Unknown: {0}", docDetails.ParameterList.FieldCollection.getItemByName2("ModelFullName")))
+                        log(LogLevel.Trace, String.Format("PLM Unknown: {0}", docDetails.ParameterList.FieldCollection.getItemByName2("ModelFullName")))
                     End If
                 Next
 
@@ -1117,7 +1117,7 @@ Friend Module MUtilities
             logStart()
             Dim missingFiles As CFieldCollection = Nothing
             If GetXPlmProperty("NXIgnoreMissingParts", True) = "TRUE" Then
-                log(3, "NXIgnoreMissingParts switched on. So, no handling of missing files allowed (missing files should be ignored!)")
+                log(LogLevel.Trace, "NXIgnoreMissingParts switched on. So, no handling of missing files allowed (missing files should be ignored!)")
                 Exit Sub
             End If
 
@@ -1187,7 +1187,7 @@ Friend Module MUtilities
                                 End If
                             Next
                         Else
-                            log(2, "Search process is not found.")
+                            log(LogLevel.Debug, "Search process is not found.")
                         End If
 
                         Dim searchToolProcess As New Process()
@@ -1230,13 +1230,13 @@ Friend Module MUtilities
                         Dim modelFullName As String = tbl.FieldCollectionTable(1).getItemByName2("ModelFullName")
                         If Not String.IsNullOrEmpty(modelFullName) Then
                             If plmUtilities.FileExist2(modelFullName) Then
-                                log(2, "Open PDMP Vault for file " + modelFullName)
+                                log(LogLevel.Debug, "Open PDMP Vault for file " + modelFullName)
                                 selectFile = modelFullName
                             Else
-                                log(2, String.Format("Open PDMP Vault fails since file {0} does not exist", modelFullName))
+                                log(LogLevel.Debug, String.Format("Open PDMP Vault fails since file {0} does not exist", modelFullName))
                             End If
                         Else
-                            log(2, "Open PDMP Vault fails since ModelFullName is NOTHING")
+                            log(LogLevel.Debug, "Open PDMP Vault fails since ModelFullName is NOTHING")
                         End If
                     End If
                     'open folder and set focus
