@@ -111,7 +111,7 @@ err:
         ' History:
         ' Date		    Modification
         ' 28.03.2018	Initial version
-        ' 16.02.2020    PDMP-614: Command 'Undo Checkout' works also if file is not checked out + refresh
+        ' 16.02.2020    Command 'Undo Checkout' works also if file is not checked out + refresh
         '*********************************************************************************
         On Error GoTo err
         ' initialize Application Object
@@ -119,7 +119,6 @@ err:
         ' initialize Inventor Connector
         If Not initInventorConnector() Then Exit Sub
 
-        ' PDMP-614
         If MAccess.checkout(True) Then
             ' refresh Workspace Browser
             If Not MUtilities.refreshWorkspaceBrowser(AddinContext, True) Then Exit Sub
@@ -145,7 +144,7 @@ err:
         '
         ' History:
         ' Date		    Modification
-        ' 2020-02-16    PDMP-614: Command 'Undo Checkout' works also if file is not checked out + refresh
+        ' 2020-02-16    Command 'Undo Checkout' works also if file is not checked out + refresh
         '*********************************************************************************
         On Error GoTo err
         ' initialize Application Object
@@ -153,7 +152,6 @@ err:
         ' initialize Inventor Connector
         If Not initInventorConnector() Then Exit Sub
 
-        ' PDMP-614
         If MAccess.checkout(True) Then
             ' refresh Workspace Browser
             If Not MUtilities.refreshWorkspaceBrowser(AddinContext, True) Then Exit Sub
@@ -178,7 +176,7 @@ err:
         ' History:
         ' Date		    Modification
         ' 28.03.2018	Initial version
-        ' 16.02.2020    PDMP-614: Command 'Undo Checkout' works also if file is not checked out + refresh
+        ' 16.02.2020    Command 'Undo Checkout' works also if file is not checked out + refresh
         '*********************************************************************************
         On Error GoTo err
         ' initialize Application Object
@@ -186,7 +184,6 @@ err:
         ' initialize Inventor Connector
         If Not initInventorConnector() Then Exit Sub
 
-        ' PDMP-614
         If MAccess.undoCheckout() Then
             ' refresh Workspace Browser
             If Not MUtilities.refreshWorkspaceBrowser(AddinContext, True) Then Exit Sub
@@ -212,7 +209,7 @@ err:
         ' History:
         ' Date		    Modification
         ' 28.03.2018	Initial version
-        ' 16.02.2020    PDMP-614: Command 'Undo Checkout' works also if file is not checked out + refresh
+        ' 16.02.2020    Command 'Undo Checkout' works also if file is not checked out + refresh
         '*********************************************************************************
         On Error GoTo err
         ' initialize Application Object
@@ -220,7 +217,6 @@ err:
         ' initialize Inventor Connector
         If Not initInventorConnector() Then Exit Sub
 
-        ' PDMP-614
         If MAccess.undoCheckout() Then
             ' refresh Workspace Browser
             If Not MUtilities.refreshWorkspaceBrowser(AddinContext, True) Then Exit Sub
@@ -243,7 +239,7 @@ err:
         ' History:
         ' Date		    Modification
         ' 28.03.2018	Initial version
-        ' 16.02.2020    PDMP-614: Command 'Undo Checkout' works also if file is not checked out + refresh
+        ' 16.02.2020    Command 'Undo Checkout' works also if file is not checked out + refresh
         '*********************************************************************************
         On Error GoTo err
         ' initialize Application Object
@@ -274,7 +270,7 @@ err:
         ' History:
         ' Date		    Modification
         ' 28.03.2018	Initial version
-        ' 16.02.2020    PDMP-614: Command 'Undo Checkout' works also if file is not checked out + refresh
+        ' 16.02.2020    Command 'Undo Checkout' works also if file is not checked out + refresh
         '*********************************************************************************
         On Error GoTo err
         ' initialize Application Object
@@ -369,7 +365,7 @@ err:
         ' History:
         ' Date		    Modification
         ' 28.03.2018	Initial version
-        ' 16.02.2020    PDMP-614: Command 'Undo Checkout' works also if file is not checked out + refresh
+        ' 16.02.2020    Command 'Undo Checkout' works also if file is not checked out + refresh
         '*********************************************************************************
         On Error GoTo err
         ' initialize Application Object
@@ -377,7 +373,6 @@ err:
         ' initialize Inventor Connector
         If Not initInventorConnector() Then Exit Sub
 
-        ' PDMP-614
         If MHistory.getVersion() Then
             ' refresh Workspace Browser
             If Not MUtilities.refreshWorkspaceBrowser(AddinContext, True) Then Exit Sub
@@ -400,7 +395,7 @@ err:
         '
         ' History:
         ' Date		    Modification
-        ' 2020-02-16    PDMP-614: Command 'Undo Checkout' works also if file is not checked out + refresh
+        ' 2020-02-16    Command 'Undo Checkout' works also if file is not checked out + refresh
         '*********************************************************************************
         On Error GoTo err
         ' initialize Application Object
@@ -408,7 +403,6 @@ err:
         ' initialize Inventor Connector
         If Not initInventorConnector() Then Exit Sub
 
-        ' PDMP-614
         If MHistory.getVersion() Then
             ' refresh Workspace Browser
             If Not MUtilities.refreshWorkspaceBrowser(AddinContext, True) Then Exit Sub
@@ -433,7 +427,7 @@ err:
         ' History:
         ' Date		    Modification
         ' 02.07.2017	Initial version
-        ' 16.02.2020    PDMP-614: Command 'Undo Checkout' works also if file is not checked out + refresh
+        ' 16.02.2020    Command 'Undo Checkout' works also if file is not checked out + refresh
         '*********************************************************************************
         On Error GoTo err
         ' initialize Application Object
@@ -441,7 +435,6 @@ err:
         ' initialize Inventor Connector
         If Not initInventorConnector() Then Exit Sub
 
-        ' PDMP-614
         If MHistory.getLatestVersion() Then
             ' refresh Workspace Browser
             If Not MUtilities.refreshWorkspaceBrowser(AddinContext, True) Then Exit Sub
@@ -461,7 +454,7 @@ err:
         '
         ' History:
         ' Date		    Modification
-        ' 2020-02-16    PDMP-614: Command 'Undo Checkout' works also if file is not checked out + refresh
+        ' 2020-02-16    Command 'Undo Checkout' works also if file is not checked out + refresh
         '*********************************************************************************
         On Error GoTo err
         ' initialize Application Object
@@ -469,7 +462,6 @@ err:
         ' initialize Inventor Connector
         If Not initInventorConnector() Then Exit Sub
 
-        ' PDMP-614
         If MHistory.getLatestVersion() Then
             ' refresh Workspace Browser
             If Not MUtilities.refreshWorkspaceBrowser(AddinContext, True) Then Exit Sub
@@ -569,7 +561,7 @@ err:
         ' History:
         ' Date		    Modification
         ' 03.07.2017	Initial version
-        ' 16.02.2020    PDMP-614: Command 'Undo Checkout' works also if file is not checked out + refresh
+        ' 16.02.2020    Command 'Undo Checkout' works also if file is not checked out + refresh
         '*********************************************************************************
         On Error GoTo err
         ' initialize Application Object
@@ -577,7 +569,6 @@ err:
         ' initialize Inventor Connector
         If Not initInventorConnector() Then Exit Sub
 
-        ' PDMP-614
         If changeState() Then
             ' refresh Workspace Browser
             If Not MUtilities.refreshWorkspaceBrowser(AddinContext, True) Then Exit Sub
@@ -597,7 +588,7 @@ err:
         '
         ' History:
         ' Date		    Modification
-        ' 2020-02-16    PDMP-614: Command 'Undo Checkout' works also if file is not checked out + refresh
+        ' 2020-02-16    Command 'Undo Checkout' works also if file is not checked out + refresh
         '*********************************************************************************
         On Error GoTo err
         ' initialize Application Object
@@ -605,7 +596,6 @@ err:
         ' initialize Inventor Connector
         If Not initInventorConnector() Then Exit Sub
 
-        ' PDMP-614
         If changeState() Then
             ' refresh Workspace Browser
             If Not MUtilities.refreshWorkspaceBrowser(AddinContext, True) Then Exit Sub
@@ -629,7 +619,7 @@ err:
         '
         ' History:
         ' Date		    Modification
-        ' 2020-02-16    PDMP-614: Command 'Undo Checkout' works also if file is not checked out + refresh
+        ' 2020-02-16    Command 'Undo Checkout' works also if file is not checked out + refresh
         '*********************************************************************************
         On Error GoTo err
         ' initialize Application Object
@@ -656,7 +646,7 @@ err:
         '
         ' History:
         ' Date		    Modification
-        ' 2020-02-16    PDMP-614: Command 'Undo Checkout' works also if file is not checked out + refresh
+        ' 2020-02-16    Command 'Undo Checkout' works also if file is not checked out + refresh
         '*********************************************************************************
         On Error GoTo err
         ' initialize Application Object
@@ -689,7 +679,7 @@ err:
         ' History:
         ' Date		    Modification
         ' 09.07.2017	Initial version
-        ' 16.02.2020    PDMP-614: Command 'Undo Checkout' works also if file is not checked out + refresh
+        ' 16.02.2020    Command 'Undo Checkout' works also if file is not checked out + refresh
         '*********************************************************************************
         On Error GoTo err
         ' initialize Application Object
@@ -716,7 +706,7 @@ err:
         ' History:
         ' Date		    Modification
         ' 09.07.2017	Initial version
-        ' 16.02.2020    PDMP-614: Command 'Undo Checkout' works also if file is not checked out + refresh
+        ' 16.02.2020    Command 'Undo Checkout' works also if file is not checked out + refresh
         '*********************************************************************************
         On Error GoTo err
         ' initialize Application Object
