@@ -1310,7 +1310,7 @@ err:
         Dim oldHandler As Long = errorHandlerType
         Try
             Call logStart(System.Reflection.MethodBase.GetCurrentMethod(), 1)
-            errorHandlerType = 1 ' forced to handle PDM errors
+            errorHandlerType = EErrorHandlerType.ENonInteractive ' forced to handle PDM errors
             ' initialize Application Object
             If Not initApplication() Then Exit Sub
             ' initialize Inventor Connector
@@ -1472,7 +1472,7 @@ err:
         Dim oldHandler As Integer = errorHandlerType
         ' Handler type 1 is used while the server call runs, as in convert. oldHandler holds the
         ' value to put back afterwards.
-        errorHandlerType = 1 ' forced to handle PDM errors
+        errorHandlerType = EErrorHandlerType.ENonInteractive ' forced to handle PDM errors
 
         If Not MSave.RefGetAll(pInput, pOutput) Then
             Exit Sub
@@ -1491,7 +1491,7 @@ err:
 
         ' error handling in the server is already made internal
         Dim oldHandler As Integer = errorHandlerType
-        errorHandlerType = 1 ' forced to handle PDM errors
+        errorHandlerType = EErrorHandlerType.ENonInteractive ' forced to handle PDM errors
 
         If Not MConfiguration.GetConfigurations(pInput, pOutput) Then
             Exit Sub
@@ -1510,7 +1510,7 @@ err:
 
         ' error handling in the server is already made internal
         Dim oldHandler As Integer = errorHandlerType
-        errorHandlerType = 1 ' forced to handle PDM errors
+        errorHandlerType = EErrorHandlerType.ENonInteractive ' forced to handle PDM errors
 
         If Not MSave.GetRefConfigInfo(pInput, pOutput) Then
             Exit Sub
@@ -1528,7 +1528,7 @@ err:
 
         ' error handling in the server is already made internal
         Dim oldHandler As Integer = errorHandlerType
-        errorHandlerType = 1 ' forced to handle PDM errors
+        errorHandlerType = EErrorHandlerType.ENonInteractive ' forced to handle PDM errors
 
         If Not MConfiguration.GetActiveConfiguration(pInput, pOutput) Then
             Exit Sub
@@ -1546,7 +1546,7 @@ err:
 
         ' error handling in the server is already made internal
         Dim oldHandler As Integer = errorHandlerType
-        errorHandlerType = 1 ' forced to handle PDM errors
+        errorHandlerType = EErrorHandlerType.ENonInteractive ' forced to handle PDM errors
 
         If Not MProperties.AttribGet(pInput, pOutput) Then
             Exit Sub
@@ -1564,7 +1564,7 @@ err:
 
         ' error handling in the server is already made internal
         Dim oldHandler As Integer = errorHandlerType
-        errorHandlerType = 1 ' forced to handle PDM errors
+        errorHandlerType = EErrorHandlerType.ENonInteractive ' forced to handle PDM errors
 
         If Not MProperties.AttribSet(pInput, pOutput) Then
             Exit Sub
@@ -1583,7 +1583,7 @@ err:
 
         ' error handling in the server is already made internal
         Dim oldHandler As Integer = errorHandlerType
-        errorHandlerType = 1 ' forced to handle PDM errors
+        errorHandlerType = EErrorHandlerType.ENonInteractive ' forced to handle PDM errors
 
         If Not MSave.RefSetPath(pInput, pOutput) Then
             Exit Sub
