@@ -48,12 +48,12 @@ Module MAccess
 					Exit Function
 				End If
 
-				Dim htmDoc As IXPlmDocument
-				htmDoc = getSelection(inventorConnector.GetAddInObject("XPlmInventorAddin.CXPlmAddin"))
+				Dim selDoc As IXPlmDocument
+				selDoc = getSelection(inventorConnector.GetAddInObject("XPlmInventorAddin.CXPlmAddin"))
 
 				Dim docColl As IXPlmDocumentCollection
-				If Not htmDoc Is Nothing AndAlso Not htmDoc.Children Is Nothing AndAlso htmDoc.Children.Count > 0 Then
-					docColl = htmDoc.Children
+				If Not selDoc Is Nothing AndAlso Not selDoc.Children Is Nothing AndAlso selDoc.Children.Count > 0 Then
+					docColl = selDoc.Children
 				Else
 					docColl = getSelectedModels_Inventor()
 				End If
@@ -89,13 +89,13 @@ Module MAccess
 
 			If Not pDocColl Is Nothing Then
 				Dim pdmpDocHead As CalroTec.IXPlmDocument
-				Dim htmDocHead As CalroTec.IXPlmDocument
-				htmDocHead = getParentWindowHandleDoc()
+				Dim hWndParent As CalroTec.IXPlmDocument
+				hWndParent = getParentWindowHandleDoc()
 
 				pdmpDocHead = New CXPlmDocumentClass
 				' If no head parameter list can be built, the method returns False and sends no
 				' request.
-				pdmpDocHead.ParameterList = getXMLParameterList("checkinFiles", htmDocHead)
+				pdmpDocHead.ParameterList = getXMLParameterList("checkinFiles", hWndParent)
 				If pdmpDocHead.ParameterList Is Nothing Then
 					checkin = False
 					Exit Function
@@ -303,12 +303,12 @@ Module MAccess
 					Exit Function
 				End If
 
-				Dim htmDoc As IXPlmDocument
-				htmDoc = getSelection(inventorConnector.GetAddInObject("XPlmInventorAddin.CXPlmAddin"))
+				Dim selDoc As IXPlmDocument
+				selDoc = getSelection(inventorConnector.GetAddInObject("XPlmInventorAddin.CXPlmAddin"))
 
 				Dim docColl As IXPlmDocumentCollection
-				If Not htmDoc Is Nothing AndAlso Not htmDoc.Children Is Nothing AndAlso htmDoc.Children.Count > 0 Then
-					docColl = htmDoc.Children
+				If Not selDoc Is Nothing AndAlso Not selDoc.Children Is Nothing AndAlso selDoc.Children.Count > 0 Then
+					docColl = selDoc.Children
 				Else
 					docColl = getSelectedModels_Inventor()
 				End If
@@ -327,11 +327,11 @@ Module MAccess
 			logStart(MethodBase.GetCurrentMethod, 2)
 			If Not pDocColl Is Nothing Then
 				Dim pdmpDocHead As CalroTec.IXPlmDocument
-				Dim htmDocHead As CalroTec.IXPlmDocument
-				htmDocHead = getParentWindowHandleDoc()
+				Dim hWndParent As CalroTec.IXPlmDocument
+				hWndParent = getParentWindowHandleDoc()
 
 				pdmpDocHead = New CXPlmDocumentClass
-				pdmpDocHead.ParameterList = getXMLParameterList("checkoutFiles", htmDocHead)
+				pdmpDocHead.ParameterList = getXMLParameterList("checkoutFiles", hWndParent)
 				If pdmpDocHead.ParameterList Is Nothing Then
 					checkout = False
 					Exit Function
@@ -407,22 +407,22 @@ Module MAccess
 					Exit Function
 				End If
 
-				Dim htmDoc As IXPlmDocument
-				htmDoc = getSelection(inventorConnector.GetAddInObject("XPlmInventorAddin.CXPlmAddin"))
+				Dim selDoc As IXPlmDocument
+				selDoc = getSelection(inventorConnector.GetAddInObject("XPlmInventorAddin.CXPlmAddin"))
 
-				If Not htmDoc Is Nothing AndAlso Not htmDoc.Children Is Nothing AndAlso htmDoc.Children.Count > 0 Then
-					pdmpDocs = htmDoc.Children
+				If Not selDoc Is Nothing AndAlso Not selDoc.Children Is Nothing AndAlso selDoc.Children.Count > 0 Then
+					pdmpDocs = selDoc.Children
 				Else
 					pdmpDocs = getSelectedModels_Inventor()
 				End If
 
 				If Not pdmpDocs Is Nothing Then
 					Dim pdmpDocHead As CalroTec.IXPlmDocument
-					Dim htmDocHead As CalroTec.IXPlmDocument
-					htmDocHead = getParentWindowHandleDoc()
+					Dim hWndParent As CalroTec.IXPlmDocument
+					hWndParent = getParentWindowHandleDoc()
 
 					pdmpDocHead = New CXPlmDocumentClass
-					pdmpDocHead.ParameterList = getXMLParameterList("undoCheckoutFiles", htmDocHead)
+					pdmpDocHead.ParameterList = getXMLParameterList("undoCheckoutFiles", hWndParent)
 					If pdmpDocHead.ParameterList Is Nothing Then
 						undoCheckout = False
 						Exit Function

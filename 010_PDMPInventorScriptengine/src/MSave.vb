@@ -358,8 +358,8 @@ Module MSave
                                 aNewFilename = aDoc.ParameterList.getStructure("XPlmCollaboration").FieldCollection.getItemByName2("ModelFullName")
                                 MUtilities.log(5, "replace inventor reference of (" & aOldFilename & ") to (" & aNewFilename & ")")
                                 If Not aDoc.ParameterList.FieldCollection.getItemByName("ModelOccurrenceDispatch") Is Nothing Then
-                                    Dim aModelOccDispacth As Object = aDoc.ParameterList.FieldCollection.getItemByName("ModelOccurrenceDispatch").Value
-                                    inventorConnector.Replace(aModelOccDispacth, aNewFilename, False)
+                                    Dim aModelOccDispatch As Object = aDoc.ParameterList.FieldCollection.getItemByName("ModelOccurrenceDispatch").Value
+                                    inventorConnector.Replace(aModelOccDispatch, aNewFilename, False)
                                     ' Documents are reloaded after each single replacement, before
                                     ' the next occurrence is handled.
                                     inventorConnector.ReloadDocumentsFromDisk()
@@ -1104,8 +1104,8 @@ L1:
                             ' rewritten.
                             If Not isDocumentInVault2(aModelFullname) Then
                                 If IO.File.Exists(aOldFilename) Then
-                                    Dim chg As New IO.FileInfo(aOldFilename)
-                                    chg.Attributes = IO.FileAttributes.Normal
+                                    Dim oldFileInfo As New IO.FileInfo(aOldFilename)
+                                    oldFileInfo.Attributes = IO.FileAttributes.Normal
                                     IO.File.Delete(aOldFilename)
                                     MUtilities.log(4, String.Format("File '{0}' was deleted", aOldFilename))
                                 End If

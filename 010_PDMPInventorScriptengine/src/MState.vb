@@ -17,7 +17,7 @@ Module MState
             If Not connect("") Then
                 Return False
             End If
-            Dim doc2 As IXPlmDocument
+            Dim modelDoc As IXPlmDocument
             Dim docs As IXPlmDocumentCollection
             Dim selDoc As IXPlmDocument = getSelection(inventorConnector.GetAddInObject("XPlmInventorAddin.CXPlmAddin"))
             ' The selection's children take precedence, and the selected models are used only when
@@ -39,9 +39,9 @@ Module MState
 
                 ' Only the first entry of the 1-based collection is checked and sent; any further
                 ' selected models are ignored.
-                doc2 = docs(1)
+                modelDoc = docs(1)
                 Dim checkedOutByMe As Boolean = False
-                Dim docCheckedOut As Boolean = isCheckedOut(doc2, checkedOutByMe)
+                Dim docCheckedOut As Boolean = isCheckedOut(modelDoc, checkedOutByMe)
                 If checkedOutByMe Then
                     If MsgBox(utilities.GetMessage("PDMP0094"), vbQuestion Or vbYesNo, utilities.GetMessage("PDMP0023")) = MsgBoxResult.Yes Then
                         If Not checkin(True) Then
@@ -49,7 +49,7 @@ Module MState
                         End If
                         ' Checks again after the check-in, because the check-in may report success
                         ' while the model is still checked out.
-                        If isCheckedOut(doc2, checkedOutByMe) Then
+                        If isCheckedOut(modelDoc, checkedOutByMe) Then
                             Return False
                         End If
                     Else
@@ -61,20 +61,20 @@ Module MState
                     Throw New Exception("changeState: file was checked out from another user")
                 End If
 
-                Dim doc6 As IXPlmDocument = New CXPlmDocument()
-                doc6.ParameterList = getXMLParameterList("changeState", doc2)
-                If doc6.ParameterList Is Nothing Then
+                Dim childDoc As IXPlmDocument = New CXPlmDocument()
+                childDoc.ParameterList = getXMLParameterList("changeState", modelDoc)
+                If childDoc.ParameterList Is Nothing Then
                     Return False
                 End If
-                log(3, "CHILDDOCUMENT", doc6)
+                log(3, "CHILDDOCUMENT", childDoc)
 
                 ' The request has one head document with the "changeStates" parameters and one
                 ' child with the "changeState" parameters.
                 doc.Children = New CXPlmDocumentCollection()
-                doc.Children.Add(doc6)
+                doc.Children.Add(childDoc)
 
-                Dim doc7 As IXPlmDocument = pdmpConnector.InvokeMethod(doc)
-                log(3, "OUTPUT", doc7)
+                Dim resultDoc As IXPlmDocument = pdmpConnector.InvokeMethod(doc)
+                log(3, "OUTPUT", resultDoc)
                 success = True
             End If
             Return success

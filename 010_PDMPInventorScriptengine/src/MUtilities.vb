@@ -138,8 +138,8 @@ err:
                 comLog = New XPlmComLog.LogManager
             End If
 
-            Dim mthod As Reflection.MethodBase = Nothing
-            mthod = System.Reflection.MethodBase.GetCurrentMethod
+            Dim currentMethod As Reflection.MethodBase = Nothing
+            currentMethod = System.Reflection.MethodBase.GetCurrentMethod
 
             Dim log_msg As String = Nothing
             If (comLog?.Enabled = True) Then
@@ -208,7 +208,7 @@ err:
 
             End If
 
-            logStart(mthod, EventLogEntryType.Warning)
+            logStart(currentMethod, EventLogEntryType.Warning)
             log(3, log_msg)
             logEnd(EventLogEntryType.Warning)
 
