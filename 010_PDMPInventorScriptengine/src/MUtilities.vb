@@ -91,7 +91,7 @@ Module MUtilities
 
         If (Not m_init) Then
 
-            logStart(System.Reflection.MethodBase.GetCurrentMethod, EventLogEntryType.Warning)
+            logStart(System.Reflection.MethodBase.GetCurrentMethod, LOGLEVELS.LOGPROC)
             log(1, String.Format("ScriptengineID = {0}", m_ScriptengineID))
 
             ' The factory must exist before app, because app is created by it. If any step throws,
@@ -111,7 +111,7 @@ Module MUtilities
             inventorConnector = New XPlmInventorConnector.CInventorClass()
             log(1, "XPlmInventorConnectors was instantiated")
 
-            logEnd(EventLogEntryType.Warning)
+            logEnd(LOGLEVELS.LOGPROC)
 
             ' This is set only after all five objects exist; later calls skip creation and return
             ' True.
@@ -208,9 +208,9 @@ err:
 
             End If
 
-            logStart(currentMethod, EventLogEntryType.Warning)
+            logStart(currentMethod, LOGLEVELS.LOGPROC)
             log(3, log_msg)
-            logEnd(EventLogEntryType.Warning)
+            logEnd(LOGLEVELS.LOGPROC)
 
             initLogging = True
 
@@ -236,7 +236,7 @@ err:
             comLog = New XPlmComLog.LogManager
         End If
 
-        logStart(System.Reflection.MethodBase.GetCurrentMethod, EventLogEntryType.Warning)
+        logStart(System.Reflection.MethodBase.GetCurrentMethod, LOGLEVELS.LOGPROC)
         log(1, String.Format("m_initInventorConnector = {0}", Convert.ToString(m_initInventorConnector)))
 
         ' The window handle is read once and kept in ParentWindowHandle for
@@ -253,13 +253,13 @@ err:
 
         End If
 
-        logEnd(EventLogEntryType.Warning)
+        logEnd(LOGLEVELS.LOGPROC)
 
         Return True
 err:
         errorhandler()
         ' This balances the logStart above when an error occurs.
-        logEnd(EventLogEntryType.Warning)
+        logEnd(LOGLEVELS.LOGPROC)
         Exit Function
 
     End Function
@@ -272,11 +272,11 @@ err:
     Friend Function releaseLogging() As Boolean
         releaseLogging = False
         On Error GoTo err
-        logStart(System.Reflection.MethodBase.GetCurrentMethod, EventLogEntryType.Warning)
+        logStart(System.Reflection.MethodBase.GetCurrentMethod, LOGLEVELS.LOGPROC)
 
         log(1, "PDMPLog will be released")
 
-        logEnd(EventLogEntryType.Warning)
+        logEnd(LOGLEVELS.LOGPROC)
 
         comLog.Close()
         comLog = Nothing
@@ -299,7 +299,7 @@ err:
         On Error GoTo err
         If m_init Then
 
-            logStart(System.Reflection.MethodBase.GetCurrentMethod, EventLogEntryType.Warning)
+            logStart(System.Reflection.MethodBase.GetCurrentMethod, LOGLEVELS.LOGPROC)
 
             'XplmInventorConnectors 
             inventorConnector.Quit()
@@ -323,7 +323,7 @@ err:
             End If
             log(1, "XPlmFactory was released")
 
-            logEnd(EventLogEntryType.Warning)
+            logEnd(LOGLEVELS.LOGPROC)
 
             m_init = False
             m_initInventorConnector = False
@@ -344,7 +344,7 @@ err:
     Public Function connect(Optional ByVal strFileName As String = "") As Boolean
         ' Errors are logged and rethrown, and logEnd in Finally balances logStart on every path.
         Try
-            logStart(MethodBase.GetCurrentMethod, EventLogEntryType.Warning)
+            logStart(MethodBase.GetCurrentMethod, LOGLEVELS.LOGPROC)
 
             Dim pDoc As IXPlmDocument
             Dim pHeadDoc As IXPlmDocument = New CXPlmDocumentClass()
@@ -399,7 +399,7 @@ err:
             log(2, ex)
             Throw
         Finally
-            logEnd(EventLogEntryType.Warning)
+            logEnd(LOGLEVELS.LOGPROC)
         End Try
 
     End Function
@@ -410,7 +410,7 @@ err:
     ''' <returns>True or False.</returns>
     Public Function disconnect() As Boolean
         Try
-            logStart(MethodBase.GetCurrentMethod, EventLogEntryType.Warning)
+            logStart(MethodBase.GetCurrentMethod, LOGLEVELS.LOGPROC)
 
             Dim pHeadDoc As IXPlmDocument = New CXPlmDocumentClass()
 
@@ -439,7 +439,7 @@ err:
             log(2, ex)
             Throw
         Finally
-            logEnd(EventLogEntryType.Warning)
+            logEnd(LOGLEVELS.LOGPROC)
         End Try
     End Function
 
@@ -757,7 +757,7 @@ err:
         ' missing. The exception is logged and rethrown.
         Try
 
-            logStart(System.Reflection.MethodBase.GetCurrentMethod(), EventLogEntryType.Warning)
+            logStart(System.Reflection.MethodBase.GetCurrentMethod(), LOGLEVELS.LOGPROC)
 
             If (pActiveDoc Is Nothing) Then Throw New Exception("pActiveDoc is null")
             If (pActiveDoc.ParameterList Is Nothing) Then Throw New Exception("Parameterlist of pActiveDoc is null")
@@ -779,7 +779,7 @@ err:
             log(2, ex)
             Throw
         Finally
-            logEnd(EventLogEntryType.Warning)
+            logEnd(LOGLEVELS.LOGPROC)
         End Try
     End Function
 
@@ -794,7 +794,7 @@ err:
         ' ParameterList.
         Try
 
-            logStart(System.Reflection.MethodBase.GetCurrentMethod(), EventLogEntryType.Warning)
+            logStart(System.Reflection.MethodBase.GetCurrentMethod(), LOGLEVELS.LOGPROC)
 
             Dim pSelectedModels As IXPlmDocumentCollection = Nothing
 
@@ -841,7 +841,7 @@ err:
             log(2, ex)
             Throw
         Finally
-            logEnd(EventLogEntryType.Warning)
+            logEnd(LOGLEVELS.LOGPROC)
         End Try
     End Function
 
@@ -856,7 +856,7 @@ err:
         ' lower-case paths, and on duplicate paths the first document stays in the dictionary
         ' while every document still goes into the returned collection.
         Try
-            logStart(System.Reflection.MethodBase.GetCurrentMethod(), EventLogEntryType.Warning)
+            logStart(System.Reflection.MethodBase.GetCurrentMethod(), LOGLEVELS.LOGPROC)
 
             Dim pTrueSelection As IXPlmDocumentCollection = Nothing
 
@@ -897,7 +897,7 @@ err:
             log(2, ex)
             Throw
         Finally
-            logEnd(EventLogEntryType.Warning)
+            logEnd(LOGLEVELS.LOGPROC)
         End Try
     End Function
 
@@ -1140,7 +1140,7 @@ err:
     Public Function refreshWorkspaceBrowser(pInput As IParameterList, Optional ByVal forceGetMetadata As Boolean = False) As Boolean
 
         Try
-            logStart(MethodBase.GetCurrentMethod, EventLogEntryType.Warning)
+            logStart(MethodBase.GetCurrentMethod, LOGLEVELS.LOGPROC)
 
             'if command got triggered by right clicking on an item in workspacebrowser, the context will be transferred via param
             If Not (pInput Is Nothing) Then
@@ -1254,10 +1254,10 @@ err:
             Return True
 
         Catch ex As Exception
-            log(EventLogEntryType.Warning, ex)
+            log(LOGLEVELS.LOGPROC, ex)
             Throw
         Finally
-            logEnd(EventLogEntryType.Warning)
+            logEnd(LOGLEVELS.LOGPROC)
         End Try
 
     End Function
@@ -1424,7 +1424,7 @@ err:
     ''' </summary>
     Public Function createSerialNumber(ByVal strSerialNumberName As String) As String
         Try
-            logStart(MethodBase.GetCurrentMethod, EventLogEntryType.Warning)
+            logStart(MethodBase.GetCurrentMethod, LOGLEVELS.LOGPROC)
 
             Dim pDoc As New CXPlmDocumentClass
             pDoc.ParameterList = New CParameterListClass
@@ -1449,7 +1449,7 @@ err:
             log(2, ex)
             Throw
         Finally
-            logEnd(EventLogEntryType.Warning)
+            logEnd(LOGLEVELS.LOGPROC)
         End Try
     End Function
 
@@ -1804,7 +1804,7 @@ err:
 
     ''' <summary>
     ''' Every log helper is a no-op while comLog is Nothing or disabled. Levels are integers, so
-    ''' EventLogEntryType.Warning passes as 2 and EventLogEntryType.Error as 1.
+    ''' EventLogEntryType.Error passes as 1.
     ''' </summary>
     Public Sub logStart(ByVal methodBase As Reflection.MethodBase, ByVal level As Integer)
         If (comLog?.Enabled = True) Then
