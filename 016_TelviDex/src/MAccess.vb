@@ -134,14 +134,14 @@ Module MAccess
         Try
             logStart(System.Reflection.MethodBase.GetCurrentMethod, 3)
             If Not xplmDocumentColl Is Nothing Then
-                Dim arbeitsDoc As CalroTec.IXPlmDocument = xplmDocumentColl.Item(1)
+                Dim firstDocument As CalroTec.IXPlmDocument = xplmDocumentColl.Item(1)
                 Dim topDocument As CalroTec.IXPlmDocument = New CalroTec.CXPlmDocument()
                 topDocument.ParameterList = utilities.GetXmlParameterList(transactionFile, "checkinFiles", Nothing)
                 If topDocument.ParameterList Is Nothing Then
                     Return False
                 End If
                 Dim childDocument As CalroTec.IXPlmDocument = New CalroTec.CXPlmDocument
-                childDocument.ParameterList = utilities.GetXmlParameterList(transactionFile, "checkinFile", arbeitsDoc)
+                childDocument.ParameterList = utilities.GetXmlParameterList(transactionFile, "checkinFile", firstDocument)
                 If childDocument.ParameterList Is Nothing Then
                     Return False
                 End If
@@ -198,14 +198,14 @@ Module MAccess
         Try
             logStart(System.Reflection.MethodBase.GetCurrentMethod, 2)
             If Not xplmDocumentColl Is Nothing Then
-                Dim arbeitsDoc As CalroTec.IXPlmDocument = xplmDocumentColl.Item(1)
+                Dim firstDocument As CalroTec.IXPlmDocument = xplmDocumentColl.Item(1)
                 Dim topDocument As CalroTec.IXPlmDocument = New CalroTec.CXPlmDocument()
                 topDocument.ParameterList = utilities.GetXmlParameterList(transactionFile, "undoCheckoutFiles", Nothing)
                 If topDocument.ParameterList Is Nothing Then
                     Return Nothing
                 End If
                 Dim childDocument As CalroTec.IXPlmDocument = New CalroTec.CXPlmDocument
-                childDocument.ParameterList = utilities.GetXmlParameterList(transactionFile, "undoCheckoutFile", arbeitsDoc)
+                childDocument.ParameterList = utilities.GetXmlParameterList(transactionFile, "undoCheckoutFile", firstDocument)
                 If childDocument.ParameterList Is Nothing Then
                     Return Nothing
                 End If
@@ -226,21 +226,21 @@ Module MAccess
                 If (successfullyPerformedAccessOperation(outputTop, "Euflf_GetUndoLocked", undoLocked, "Euflf_GetUnprocessed", notRetrieved, Nothing, failed, "Euflf_GetUnLocked", ok)) Then
                     If (Not undoLocked Is Nothing AndAlso undoLocked.Count > 0) Then
                         ' retrieve latest version for all files where undo lock was successfully
-                        Dim xplmDocumentColl2 As CalroTec.IXPlmDocumentCollection = New CalroTec.CXPlmDocumentCollection()
+                        Dim undoneDocuments As CalroTec.IXPlmDocumentCollection = New CalroTec.CXPlmDocumentCollection()
                         ' Each request document carries only ModelFullName. Rows with an empty
-                        ' name are skipped, so xplmDocumentColl2 can end up empty.
+                        ' name are skipped, so undoneDocuments can end up empty.
                         For Each fc As CalroTec.IFieldCollection In undoLocked
                             Dim modelFullName As String = fc.getItemByName2("ModelFullName")
                             If Not String.IsNullOrEmpty(modelFullName) Then
                                 Dim retrievedObject As CalroTec.IXPlmDocument = New CalroTec.CXPlmDocument
                                 retrievedObject.ParameterList = New CalroTec.CParameterList
                                 retrievedObject.ParameterList.FieldCollection.AddField("ModelFullName", modelFullName)
-                                xplmDocumentColl2.Add(retrievedObject)
+                                undoneDocuments.Add(retrievedObject)
                             End If
                         Next
                         ' The result of the cache retrieval is only logged. It does not change
                         ' what this function returns.
-                        If (getFilesInLocalCache(xplmDocumentColl2)) Then
+                        If (getFilesInLocalCache(undoneDocuments)) Then
                             log(System.Reflection.MethodBase.GetCurrentMethod, 3, "Retrieving latest version was successful!")
 
                         Else

@@ -680,13 +680,13 @@ Friend Module MProperties
 
             ' The timings are printed through the host's format command. The text is wrapped in
             ' double quotes via Chr(34), and "~%" ends the output line.
-            Dim costxt As String = "---> getProperties via Transaction: " + secGetXmlParameterList.ToString("F1") + " sec. ~%"
-            Dim comgcmd As String = "(format T " & Chr(34) & costxt & Chr(34) & ")"
-            sde.SendCommand(comgcmd)
+            Dim getPropertiesText As String = "---> getProperties via Transaction: " + secGetXmlParameterList.ToString("F1") + " sec. ~%"
+            Dim getPropertiesCommand As String = "(format T " & Chr(34) & getPropertiesText & Chr(34) & ")"
+            sde.SendCommand(getPropertiesCommand)
 
-            Dim sdsptxt As String = "---> SetSDProperties: " + secSetSDProperties.ToString("F1") + " sec. ~%"
-            Dim sdspcmd As String = "(format T " & Chr(34) & sdsptxt & Chr(34) & ")"
-            sde.SendCommand(sdspcmd)
+            Dim setPropertiesText As String = "---> SetSDProperties: " + secSetSDProperties.ToString("F1") + " sec. ~%"
+            Dim setPropertiesCommand As String = "(format T " & Chr(34) & setPropertiesText & Chr(34) & ")"
+            sde.SendCommand(setPropertiesCommand)
         End If
 
         ' True is returned once all documents have been visited, even if single SetSDProperties

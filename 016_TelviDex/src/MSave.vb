@@ -569,13 +569,13 @@ Module MSave
         'debug
         MUtilities.logStart(MethodBase.GetCurrentMethod(), 10)
         ' A missing or empty property leaves the duplicate check off.
-        Dim c As String = app.GetProperty("SolidDesignerPDMPRepairDuplicateFilenamesBeforeCheckinToPDMP")
-        If String.IsNullOrEmpty(c) Then
+        Dim repairSetting As String = app.GetProperty("SolidDesignerPDMPRepairDuplicateFilenamesBeforeCheckinToPDMP")
+        If String.IsNullOrEmpty(repairSetting) Then
             'debug
             MUtilities.logEnd(MethodBase.GetCurrentMethod(), 10)
             Return False
         Else
-            Dim isActive As Boolean = MUtilities.GetBoolFromStringVal(c)
+            Dim isActive As Boolean = MUtilities.GetBoolFromStringVal(repairSetting)
             'debug
             MUtilities.logEnd(MethodBase.GetCurrentMethod(), 10)
             Return isActive

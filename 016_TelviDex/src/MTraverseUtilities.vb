@@ -143,7 +143,7 @@ Module MTraverseUtilities
                 Return Nothing
             End If
 
-            Dim doer As String = ""
+            Dim sdCallName As String = ""
             Dim sw As Stopwatch = Nothing
             If doPerformanceMeasurement Then
                 sw = Stopwatch.StartNew
@@ -154,7 +154,7 @@ Module MTraverseUtilities
             If pRecursive Then
                 Dim xd As CXPlmDocument
 
-                doer = "TraverseModel"
+                sdCallName = "TraverseModel"
 
                 Dim tOptions As CTraverseOptions = New CTraverseOptions
                 tOptions.Level = 0
@@ -173,7 +173,7 @@ Module MTraverseUtilities
                 End If
                 multiMapDocumentCollection = Nothing
             Else
-                doer = "CreateDocument"
+                sdCallName = "CreateDocument"
 
                 log(System.Reflection.MethodBase.GetCurrentMethod, 5, "SD: calling CreateDocument")
                 Dim xd As IXPlmDocument = sde.CreateDocument(disp, 1, Nothing)
@@ -189,7 +189,7 @@ Module MTraverseUtilities
             End If
 
             If doPerformanceMeasurement Then
-                doPerformanceOutput(sw, doer, "Execute SD call")
+                doPerformanceOutput(sw, sdCallName, "Execute SD call")
             End If
             Return documents
 
