@@ -587,7 +587,7 @@ Module MSave
         Dim objHasDuplicates As Boolean = False
         ' For saveMode 1 with an active annotation, each field value is checked and the loop stops
         ' at the first duplicate. Otherwise the object is checked as a whole.
-        If saveMode = 1 AndAlso sde.IsAnnotationActive() Then
+        If saveMode = MGlobal.SaveMode.CheckInDrawingAnd3D AndAlso sde.IsAnnotationActive() Then
             If TypeOf (pDocument) Is CalroTec.IFieldCollection Then
                 Dim pFieldColl As CalroTec.IFieldCollection = DirectCast(pDocument, CalroTec.IFieldCollection)
                 For Each pField As CalroTec.IField In pFieldColl
