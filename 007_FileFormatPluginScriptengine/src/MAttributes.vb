@@ -117,12 +117,13 @@ Module MAttributes
                     lNewStructure.FieldCollection.AddField("mbsAttribName", lField.Name)
 
                     Try
+                        Dim lValueType As Type = lField.Value.GetType()
                         lNewStructure.FieldCollection.AddField("moValue", lField.Value)
                         log(3, String.Format("moValue = {0}", lField.Value))
 
                         ' The type is matched on the .NET runtime type name. Int16 and Int64
                         ' are also reported as VT_I4.
-                        Select Case lField.Value.GetType().Name
+                        Select Case lValueType.Name
                             Case "String"
                                 lNewStructure.FieldCollection.AddField("moValueType", "VT_BSTR")
                                 log(3, String.Format("type = {0}", lField.Value.GetType().Name))
