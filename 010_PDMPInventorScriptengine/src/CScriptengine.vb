@@ -147,6 +147,8 @@ Public Class CScriptEngine
             releaseLogging()
         Catch ex As Exception
             Call errorhandler()
+        Finally
+            RemoveHandler AppDomain.CurrentDomain.AssemblyResolve, AddressOf CurrentDomain_AssemblyResolve
         End Try
     End Sub
 
