@@ -463,9 +463,12 @@ Module MAccess
 										FieldColl = New CFieldCollection
 										FieldColl.AddField("OpenVisible", "FALSE")
 										openDoc = inventorConnector.Open(parentDocName, FieldColl)
-										inventorConnector.Save(openDoc)
-										openDoc = Nothing
-										inventorConnector.Close(parentDocName)
+										Try
+											inventorConnector.Save(openDoc)
+										Finally
+											openDoc = Nothing
+											inventorConnector.Close(parentDocName)
+										End Try
 									Else
 										log(3, "parent doc was found in open documents")
 										inventorConnector.Save(openDoc)
@@ -539,13 +542,16 @@ Module MAccess
 							pCurrentDocPar = New CXPlmDocument
 							pCurrentDocPar.ParameterList = getXMLParameterList("getFilesInLocalCache", Nothing)
 							Dim ActiveCADModel As IXPlmDocument
-							' The first child of the cache request is the first selected model.
-							' After it comes one child for each file returned by the undo.
-							ActiveCADModel = getSelectedModels_Inventor()(1)
-							If pCurrentDocPar.Children Is Nothing Then
-								pCurrentDocPar.Children = New CXPlmDocumentCollection
+							' The first child of the cache request is the first selected model, if
+							' any. After it comes one child for each file returned by the undo.
+							Dim selectedModels As IXPlmDocumentCollection = getSelectedModels_Inventor()
+							If Not selectedModels Is Nothing AndAlso selectedModels.Count > 0 Then
+								ActiveCADModel = selectedModels(1)
+								If pCurrentDocPar.Children Is Nothing Then
+									pCurrentDocPar.Children = New CXPlmDocumentCollection
+								End If
+								pCurrentDocPar.Children.Add(ActiveCADModel)
 							End If
-							pCurrentDocPar.Children.Add(ActiveCADModel)
 							If Not pResultDocColl Is Nothing Then
 								For Each pLoopDocument As IXPlmDocument In pResultDocColl
 									Dim pCurrentDocPar_New As IXPlmDocument
