@@ -194,6 +194,9 @@ Module MBom
                     Case "100675072" 'kAdaptivePartComponentDefinitionObject
                         'AdaptiveComponent
                         paramList = getXMLParameterList(strSecName & "_" & strComponentType, pDoc)
+                        If paramList Is Nothing Then
+                            paramList = getXMLParameterList(strSecName, pDoc)
+                        End If
 
                     Case "100673280" 'kWeldmentMemberComponentDefinitionObject
                         paramList = getXMLParameterList(strSecName, pDoc)
@@ -214,6 +217,10 @@ Module MBom
                         Throw New System.Exception(String.Format("component defintion type '{0}' is not supported", compDefType))
                 End Select
 
+
+                If paramList Is Nothing Then
+                    Throw New System.Exception(String.Format("no configuration section found for component defintion type '{0}'", compDefType))
+                End If
 
                 ' The field is overwritten when the section already defines it. getPosType has no
                 ' mapping for an empty type, so the top node gets an empty Component Type.
