@@ -299,8 +299,8 @@ Module MHistory
                         Dim fieldLocaleVersion As IField = pDocToGetHistory.ParameterList.FieldCollection.getItemByName("mlLocalVersion")
                         Dim fieldLatestVersion As IField = pDocToGetHistory.ParameterList.FieldCollection.getItemByName("mlLatestVersion")
 
-                        log(3, "locale version :" & fieldLocaleVersion.toString)
-                        log(3, "latest version :" & fieldLatestVersion.toString)
+                        log(3, "locale version :" & fieldLocaleVersion?.toString)
+                        log(3, "latest version :" & fieldLatestVersion?.toString)
 
                         If (Not fieldLocaleVersion Is Nothing AndAlso
                             Not fieldLatestVersion Is Nothing) Then
