@@ -297,7 +297,7 @@ Module MSave
                         If String.IsNullOrEmpty(aPath) Then
                             Dim aFullNameDoc As CalroTec.IXPlmDocument = New CalroTec.CXPlmDocumentClass
                             aFullNameDoc.ParameterList = MUtilities.getXMLParameterList("browseFolder", Nothing)
-                            If aFullNameDoc Is Nothing Then
+                            If aFullNameDoc.ParameterList Is Nothing Then
                                 Return False
                             End If
                             aFullNameDoc = MGlobal.pdmpConnector.InvokeMethod(aFullNameDoc)
@@ -564,6 +564,7 @@ Module MSave
         If aViewableExportParams IsNot Nothing Then
             If aViewableExportParams.getStructure("Translator") Is Nothing Then
                 errorMessage = "Missing Translator Parameter for Job"
+                inventorConnector.Close(aModelFullName)
                 Return False
             End If
         Else
@@ -602,10 +603,21 @@ Module MSave
 L1:
         MUtilities.log(4, Err.Description)
         errorhandler()
+        If Not aModel Is Nothing Then
+            closeModelQuietly(aModelFullName)
+        End If
         MUtilities.logEnd(4)
         Exit Function
 
     End Function
+
+    Private Sub closeModelQuietly(pModelFullName As String)
+        Try
+            inventorConnector.Close(pModelFullName)
+        Catch ex As Exception
+            MUtilities.log(4, ex)
+        End Try
+    End Sub
 
     ''' <summary>
     ''' Function to get a given Translation Exporter Parameter form XML file
@@ -688,6 +700,10 @@ L1:
 
             If action.ToUpper = "JPEG" Then
                 aExtension = "jpg"
+            End If
+
+            If action.ToUpper = "SINGLESHEET-PDF" Then
+                aExtension = "pdf"
             End If
 
             ' A non-blank FileExtension under Translator overrides all the renames above.
