@@ -904,7 +904,7 @@ err:
     ''' <summary>
     ''' When the result table has rows, only documents whose lower-cased paths appear in it are
     ''' refreshed; otherwise every document in the dictionary is refreshed. Keys must be lower-case
-    ''' paths, as built by getSelectedModels_WorkspaceBrowser. Any exception ends in the empty
+    ''' paths, as built by getSelectedModels_WorkspaceBrowser. Any exception is logged in the
     ''' Catch, so the function then returns False.
     ''' </summary>
     Public Function updateInputDocuments(ByVal pResultTable As ITable, ByVal pModelFullName_Doc_Dictionary As Dictionary(Of String, IXPlmDocument)) As Boolean
@@ -954,21 +954,23 @@ err:
                 pResultDocsColl = getFileDetails_Bulk(pGetFileDetailsColl)
 
                 ' update docs in dictionary
-                For Each doc As IXPlmDocument In pResultDocsColl
-                    strModelFullName = doc.ParameterList.FieldCollection.getItemByName2("ModelFullName").ToLower()
+                If (pResultDocsColl IsNot Nothing) Then
+                    For Each doc As IXPlmDocument In pResultDocsColl
+                        strModelFullName = doc.ParameterList.FieldCollection.getItemByName2("ModelFullName").ToLower()
 
-                    ' Dictionary.Item throws KeyNotFoundException when a returned path is not a
-                    ' key, which makes the function return False. The fields are merged into the
-                    ' caller's document objects in place.
-                    pDoc = pModelFullName_Doc_Dictionary.Item(strModelFullName)
-                    pDoc.ParameterList.FieldCollection.Update(doc.ParameterList.FieldCollection)
-                Next
+                        ' Dictionary.Item throws KeyNotFoundException when a returned path is not a
+                        ' key, which makes the function return False. The fields are merged into the
+                        ' caller's document objects in place.
+                        pDoc = pModelFullName_Doc_Dictionary.Item(strModelFullName)
+                        pDoc.ParameterList.FieldCollection.Update(doc.ParameterList.FieldCollection)
+                    Next
+                End If
             End If
 
             Return True
 
         Catch ex As Exception
-
+            log(2, ex)
         End Try
     End Function
 
