@@ -19,7 +19,7 @@ Module MLoad
 
             Dim data As CalroTec.CXPlmDocument = New CalroTec.CXPlmDocument
             data.ParameterList = CType(objUtility.GetXmlParameterList(transactionXmlFile, "browseFiles", Nothing), CalroTec.CParameterList)
-            If data Is Nothing Then Exit Function
+            If data.ParameterList Is Nothing Then Exit Function
             Dim results As CalroTec.CXPlmDocument = CType(xplmPLM.InvokeMethod(data), CalroTec.CXPlmDocument)
 
             If Not results Is Nothing Then
