@@ -155,6 +155,7 @@ Module MUtilities
                     ' If the parameter is absent, xplmAras keeps its previous value.
                     If pInput.ParameterList.FieldCollection.getItemByName("XPlmArasConnector") IsNot Nothing Then
                         xplmAras = pInput.ParameterList.FieldCollection.getItemByName("XPlmArasConnector").Value
+                        SetArasConnector = True
                     End If
                 End If
             End If
