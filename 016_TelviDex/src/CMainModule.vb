@@ -76,9 +76,9 @@ Public Class CMainModule
 
     'Open corresponding file in PDMP
     Public Function openPDMPVault(ByRef pInput As CalroTec.CParameterList, ByRef pOutput As CalroTec.CParameterList) As Boolean
-        ' Starts True, so every early return below, and a missing vault directory, also report
-        ' True.
-        Dim retVal As Boolean = True
+        ' Starts False, so every early return below, and a missing vault directory, report
+        ' False.
+        Dim retVal As Boolean = False
         Try
             If Not initApplication() Then
                 Return retVal
@@ -852,12 +852,12 @@ Public Class CMainModule
     End Function
 
     Private Function convert_exProcToInproc(ByRef pInput As CalroTec.CParameterList, ByRef pOutput As CalroTec.CParameterList) As Boolean
-        ' Starts True, so a missing pInput or a failed initApplication returns True without
+        ' Starts True. A missing pInput or a failed initApplication returns False without
         ' logging and without releasing the application.
         Dim retVal As Boolean = True
 
         ' connect to PDMP
-        If pInput Is Nothing OrElse Not initApplication() Then Return retVal
+        If pInput Is Nothing OrElse Not initApplication() Then Return False
 
         logStart(System.Reflection.MethodBase.GetCurrentMethod(), 2)
         Try
