@@ -144,6 +144,7 @@ Module MConvert
         End If
 
         Dim targetFileName = getTargetFile(sourceFileName, targetDirectory)
+        Dim result As String = ""
 
         ' getPdfFormat must run before the save, because it also sets the PDF options property
         ' that the export reads.
@@ -153,16 +154,18 @@ Module MConvert
             If Not (pl Is Nothing) Then
                 typeStr = getPdfFormat(pl)
             End If
-            sde.SaveAsViewFile2("", targetFileName, targetFormat, typeStr)
+            result = sde.SaveAsViewFile2("", targetFileName, targetFormat, typeStr)
         Else
-            sde.SaveAsViewFile2("", targetFileName, targetFormat, "")
+            result = sde.SaveAsViewFile2("", targetFileName, targetFormat, "")
         End If
 
         sde.SendCommand("(am_drawing_delete :dwg)")
 
         logEnd(System.Reflection.MethodBase.GetCurrentMethod(), 5)
 
-        convertDrawing = True
+        If Not String.IsNullOrEmpty(result) Then
+            convertDrawing = True
+        End If
 
     End Function
 
