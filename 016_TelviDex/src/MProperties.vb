@@ -575,6 +575,7 @@ Friend Module MProperties
 
         Dim secSetSDProperties As Double = 0.0
         Dim secGetXmlParameterList As Double = 0.0
+        Dim allPropertiesWritten As Boolean = True
 
 
         For Each curDoc As CXPlmDocument In docColl
@@ -663,7 +664,8 @@ Friend Module MProperties
                     End If
 
                 Catch ex As Exception
-
+                    log(System.Reflection.MethodBase.GetCurrentMethod, 5, "SetSDProperties error for parcel path " + parcelPath + ": " + ex.Message)
+                    allPropertiesWritten = False
                 End Try
 
             Else
@@ -689,9 +691,9 @@ Friend Module MProperties
             sde.SendCommand(setPropertiesCommand)
         End If
 
-        ' True is returned once all documents have been visited, even if single SetSDProperties
-        ' calls failed.
-        updatePropertiesDoer = True
+        ' True is returned once all documents have been visited, unless a single SetSDProperties
+        ' call threw an exception.
+        updatePropertiesDoer = allPropertiesWritten
 
         logEnd(System.Reflection.MethodBase.GetCurrentMethod, 5)
 
