@@ -12,6 +12,7 @@ Module MSave
     ''' failed step or on a caught exception.
     ''' </summary>
     Public Function save(pInput As CParameterList, saveMode As MGlobal.SaveMode) As Boolean
+        Dim cursorBusy As Boolean = False
         Try
             MUtilities.logStart(MethodBase.GetCurrentMethod(), 2)
             Dim dispObject As Object = getDispatchObject(pInput, saveMode)
@@ -108,6 +109,7 @@ Module MSave
             End If
 
             sde.SendCommand("(frame2::set-cursor-busy)")
+            cursorBusy = True
             If Not MProperties.getFileDetailsBulk(xplmDocumentColl) Then
                 Return False
             End If
@@ -129,11 +131,15 @@ Module MSave
             xplmDocumentColl = Nothing
             sde.SendCommand("(g-browser::rebuild-browser-tree ""parcel-gbrowser"" )")
             sde.SendCommand("(frame2::set-cursor-interactive)")
+            cursorBusy = False
             Return True
         Catch ex As Exception
             MUtilities.errorhandler(ex)
             Return False
         Finally
+            If cursorBusy Then
+                sde.SendCommand("(frame2::set-cursor-interactive)")
+            End If
             MUtilities.logEnd(MethodBase.GetCurrentMethod(), 2)
         End Try
     End Function
@@ -552,18 +558,20 @@ Module MSave
             End If
         End If
 
-        If saveAllMode Then
-            MUtilities.log(MethodBase.GetCurrentMethod(), 3, "SD: calling SaveAll")
-            sde.SaveAll(obj, baseDirectory)
-        Else
-            MUtilities.log(MethodBase.GetCurrentMethod(), 3, "SD: calling Save")
-            sde.Save(obj, baseDirectory)
-        End If
-
-        'Wenn gefunden und ReadOnly gesetzt war, also SD den read-only status ebenfalss entfernt hat, dann wider setzen
-        If isReadOnly And Not String.IsNullOrEmpty(fullFilename) Then
-            System.IO.File.SetAttributes(fullFilename, System.IO.FileAttributes.ReadOnly)
-        End If
+        Try
+            If saveAllMode Then
+                MUtilities.log(MethodBase.GetCurrentMethod(), 3, "SD: calling SaveAll")
+                sde.SaveAll(obj, baseDirectory)
+            Else
+                MUtilities.log(MethodBase.GetCurrentMethod(), 3, "SD: calling Save")
+                sde.Save(obj, baseDirectory)
+            End If
+        Finally
+            'Wenn gefunden und ReadOnly gesetzt war, also SD den read-only status ebenfalss entfernt hat, dann wider setzen
+            If isReadOnly And Not String.IsNullOrEmpty(fullFilename) Then
+                System.IO.File.SetAttributes(fullFilename, System.IO.FileAttributes.ReadOnly)
+            End If
+        End Try
     End Sub
     Private Function checkForDuplicateFilenameActive() As Boolean
         'debug
