@@ -10,7 +10,7 @@ Module MUtilities
 
     Public Declare Function IsIconic Lib "user32" (ByVal hwnd As Integer) As Boolean
 
-    Private Declare Function AllowSetForegroundWindow Lib "user32" (ByVal dwProcessId As Long) As Long
+    Private Declare Function AllowSetForegroundWindow Lib "user32" (ByVal dwProcessId As Integer) As Integer
 
 
     Dim m_init As Boolean = False
@@ -479,6 +479,7 @@ Module MUtilities
             ' session becomes read-only.
             sde.SetReadStatus(parcelPath, Not isReserved)
         Catch ex As Exception
+            errorhandler(ex)
         Finally
             logEnd(System.Reflection.MethodBase.GetCurrentMethod, 5)
         End Try
@@ -497,7 +498,7 @@ Module MUtilities
         ' "|pc1|user1|c:\vault\sub|". Both sides come from buildSessionName and are lower case, so
         ' an ordinal StartsWith is enough here.
         If Not String.IsNullOrEmpty(currentSessionDirectory) AndAlso currentSessionDirectory.Length > 1 Then currentSessionDirectory = currentSessionDirectory.Remove(currentSessionDirectory.Length - 1)
-        If (Not String.IsNullOrEmpty(currentSessionDirectory)) AndAlso (currentName.StartsWith(currentSessionDirectory)) = True Then
+        If (Not String.IsNullOrEmpty(currentSessionDirectory)) AndAlso (currentName.StartsWith(currentSessionDirectory & "|") OrElse currentName.StartsWith(currentSessionDirectory & "\")) = True Then
             isReserverdInCurrentVault = True
         Else
             Dim currentSessionDirectoryFullName As String = getCurrentSessionNameWithFullName()
@@ -505,7 +506,7 @@ Module MUtilities
             ' The second try compares against the session name built from the user's full name,
             ' because the lock user may hold either the login or the full name. This comparison
             ' ignores case.
-            If (Not String.IsNullOrEmpty(currentSessionDirectoryFullName)) AndAlso (currentName.StartsWith(currentSessionDirectoryFullName, True, Nothing)) = True Then
+            If (Not String.IsNullOrEmpty(currentSessionDirectoryFullName)) AndAlso (currentName.StartsWith(currentSessionDirectoryFullName & "|", True, Nothing) OrElse currentName.StartsWith(currentSessionDirectoryFullName & "\", True, Nothing)) = True Then
                 isReserverdInCurrentVault = True
             Else
                 isReserverdInCurrentVault = False
