@@ -49,7 +49,7 @@ Public Class CScriptEngine
             End If
         Catch exc As Exception
             MUtilities.errorhandler(exc)
-            addErrorMessageField(pOutput.ParameterList, "Exception in RunMacro of function " & methodName & ": " & exc.ToString())
+            If Not pOutput Is Nothing AndAlso Not pOutput.ParameterList Is Nothing Then addErrorMessageField(pOutput.ParameterList, "Exception in RunMacro of function " & methodName & ": " & exc.ToString())
         End Try
     End Sub
 
