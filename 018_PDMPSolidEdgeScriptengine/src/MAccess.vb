@@ -40,9 +40,9 @@ Module MAccess
             Dim olUnprocessedFiles As IFieldCollectionTable = New CFieldCollectionTable()
             Dim olFailedFiles As IFieldCollectionTable = New CFieldCollectionTable()
             Dim olRetrievedFiles As IFieldCollectionTable = New CFieldCollectionTable()
-            ' Any table with rows counts as a result. A run that returns no rows in any table is
-            ' treated as a cancel.
-            If getOutputTables(pOutput, "Egflf_GetLocked", olLockedFiles, "Egflf_GetUnprocessed", olUnprocessedFiles, "Egflf_GetFailed", olFailedFiles, "Egflf_GetRetrieved", olRetrievedFiles) Then 'If pOutput is nothing, nothing selected
+            ' Only rows in the locked table count as a result. A run that returns no locked rows is
+            ' treated as a cancel or failure.
+            If getOutputTables(pOutput, "Egflf_GetLocked", olLockedFiles, "Egflf_GetUnprocessed", olUnprocessedFiles, "Egflf_GetFailed", olFailedFiles, "Egflf_GetRetrieved", olRetrievedFiles) AndAlso olLockedFiles.Count > 0 Then 'If pOutput is nothing, nothing selected
                 If Not olLockedFiles Is Nothing Then 'Checked out OK; we have a table in Table 2 
                     'Set the ReadonlyState to false to avoid a VBA error
                     Dim bReloadResult As Boolean = False
@@ -76,11 +76,13 @@ Module MAccess
                 If Not olFailedFiles Is Nothing Then
                     If olFailedFiles.Count > 0 Then
                         g_sErrorMsg = (String.Format(xplmApp.GetMessage("PDMP0084"), sModelfullName))
+                        Exit Function
                     End If
                 End If
             End If
             ' True once the connector call has returned, including a cancel. False only for a
-            ' missing document, a model outside the vault, a failed connect or an exception.
+            ' missing document, a model outside the vault, a failed connect, a checkout the vault
+            ' reports as failed or an exception.
             checkout = True
         Catch ex As Exception
             MUtilities.errorhandler(ex)
@@ -474,7 +476,7 @@ Module MAccess
                         ' The connector is called directly here and its result is not read.
                         pdmpConnector.InvokeMethod(pDocument)
                     End If
-                    If sModelFullName = xplmSolidEdge.GetFullName(xplmSolidEdge.GetActiveDocument()) Then
+                    If stringEqualsIgnoreCase(sModelFullName, xplmSolidEdge.GetFullName(xplmSolidEdge.GetActiveDocument())) Then
                         ' Reopened without changing the read-only state.
                         reload(sModelFullName, False)
                     Else
