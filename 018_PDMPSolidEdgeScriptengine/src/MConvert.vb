@@ -152,7 +152,7 @@ Friend Module MConvert
             log(10, "Target Directory = " & targetPath)
 
             ' A folder that does not exist falls back to the user's temp path. After an exception
-            ' the result stays empty, so Path.Combine in convert yields the bare file name.
+            ' the temp path is returned as well.
             If IO.Directory.Exists(targetPath) Then
                 functionReturnValue = targetPath
 
@@ -162,6 +162,7 @@ Friend Module MConvert
 
         Catch ex As Exception
             log(10, ex)
+            functionReturnValue = IO.Path.GetTempPath
         Finally
             logEnd(10)
 
