@@ -200,7 +200,7 @@ exit_function:
             Dim pFieldFileActualVersion As IField = docColl(1).ParameterList.FieldCollection.getItemByName("GetLocalVersionNo")
             ' Read after getFileDetails, which fills the local version of the first document in
             ' docColl.
-            log(2, "LocalVersion=" & pFieldFileActualVersion.StringValue)
+            If pFieldFileActualVersion IsNot Nothing Then log(2, "LocalVersion=" & pFieldFileActualVersion.StringValue)
 
             ' get File Details for latest version
             If Not getFileDetailsBulk(docColl) Then
@@ -211,11 +211,11 @@ exit_function:
             ' Latest version is the "last version" 
             Dim pFieldLastVersion As IField = docColl(1).ParameterList.FieldCollection.getItemByName("mlLatestVersion")
             ' mlLatestVersion is read only after getFileDetailsBulk has run.
-            log(2, "LatestVersion=" & pFieldLastVersion.StringValue)
+            If pFieldLastVersion IsNot Nothing Then log(2, "LatestVersion=" & pFieldLastVersion.StringValue)
 
             ' Equal versions are only logged. The version is still fetched and the model still
             ' reloaded.
-            If (String.Compare(pFieldFileActualVersion.StringValue, pFieldLastVersion.StringValue) = 0) Then
+            If (pFieldFileActualVersion IsNot Nothing) AndAlso (pFieldLastVersion IsNot Nothing) AndAlso (String.Compare(pFieldFileActualVersion.StringValue, pFieldLastVersion.StringValue) = 0) Then
 	            log(2, "LocalVersion (" & pFieldFileActualVersion.StringValue & ") equal to LatestVersion (" & pFieldLastVersion.StringValue & ")")
             End If
 
@@ -224,7 +224,7 @@ exit_function:
 
                 ' restore newer version
                 Dim result as IXPlmDocument = getVersion(pDoc)
-                log(2, "PDMP getLatestVersion: ", result.ParameterList, True)
+                If result IsNot Nothing Then log(2, "PDMP getLatestVersion: ", result.ParameterList, True)
 
                 ' Unlike replaceByVersion, this reload does not depend on the retrieved table
                 ' having rows.
@@ -238,6 +238,7 @@ exit_function:
 
             docColl = Nothing
 
+            retVal = True
 exit_function:
         Catch e As Exception
             errorhandler(e)
