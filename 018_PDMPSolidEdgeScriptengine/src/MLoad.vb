@@ -38,6 +38,8 @@ Module MLoad
                 Dim idx As Object = pField.Value
             End If
 
+            postProcessAfterLoad = True
+
         Catch e As Exception
             errorhandler(e)
         Finally
