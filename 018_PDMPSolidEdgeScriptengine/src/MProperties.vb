@@ -488,6 +488,8 @@ Module MProperties
             pOutputDoc = CType(xplmSolidEdge, XPlmSolidEdgeConnector.ISolidEdge).TraverseModel2(aModelFullName, aTraverseOpt)
             If pOutputDoc Is Nothing OrElse pOutputDoc.ParameterList Is Nothing Then
                 log(2, "SolidEdge.TraverseModel2(" & aModelFullName & ") returns Nothing")
+                pOutputDoc = Nothing
+                Exit Try
             End If
 
             aConfigurationName = pOutputDoc.ParameterList.FieldCollection.getItemByName2("ModelConfigurationName")
