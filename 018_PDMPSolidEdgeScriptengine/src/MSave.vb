@@ -481,7 +481,7 @@ Module MSave
                         pOutput = CType(xplmSolidEdge, XPlmSolidEdgeConnector.ISolidEdge).TraverseModel21(docName, pSeTraverseOptions)
 
                         Dim docLevelColl As CXPlmDocumentCollection = New CXPlmDocumentCollection()
-                        If Not pOutput.Children Is Nothing Then
+                        If pOutput IsNot Nothing AndAlso pOutput.Children IsNot Nothing Then
                             For Each pDoc As IXPlmDocument In pOutput.Children
                                 If pSeTraverseOptions.Level = 3 Then
                                     If pDoc.Children IsNot Nothing Then
@@ -495,7 +495,7 @@ Module MSave
                             Next
                         End If
 
-                        If MProperties.getFileDetailsBulk(docLevelColl) Then
+                        If pOutput IsNot Nothing AndAlso MProperties.getFileDetailsBulk(docLevelColl) Then
                             ' If getFileDetailsBulk fails, fullTrav stays True and the full
                             ' traversal runs.
                             fullTrav = False
