@@ -175,7 +175,7 @@ Friend Module MUtilities
                     log(9, "Output(ParameterList) is nothing")
                 End If
 
-                If pOutput.Children IsNot Nothing AndAlso pOutput.Children.Count > 0 Then
+                If pOutput IsNot Nothing AndAlso pOutput.Children IsNot Nothing AndAlso pOutput.Children.Count > 0 Then
                     For Each pOutputCh In pOutput.Children
                         log(5, "Result child:", pOutputCh.ParameterList, True)
                     Next
@@ -467,7 +467,7 @@ Friend Module MUtilities
             Dim ifield As CalroTec.IField
 
             For Each ifield In [structure].FieldCollection
-                If Not String.IsNullOrEmpty(ifield.StringValue) AndAlso baseDirectory.ToUpper().Contains(ifield.StringValue.ToUpper()) Then
+                If Not String.IsNullOrEmpty(ifield.StringValue) AndAlso (baseDirectory.TrimEnd(IO.Path.DirectorySeparatorChar) + IO.Path.DirectorySeparatorChar).ToUpper().Contains(ifield.StringValue.ToUpper().TrimEnd(IO.Path.DirectorySeparatorChar) + IO.Path.DirectorySeparatorChar) Then
                     log(3, "Directory is in vault")
                     logEnd(3)
                     Return True
@@ -796,7 +796,6 @@ Friend Module MUtilities
         Catch ex As Exception
             log(1, ex)
         End Try
-        _CheckForAssemblyDrivenGeometry = True
 
     End Function
 
@@ -890,7 +889,7 @@ Friend Module MUtilities
     Private Declare Function ShowWindow Lib "user32" (ByVal hwnd As Integer, ByVal nCmdShow As Integer) As Integer
     Private Declare Function SetForegroundWindow Lib "user32" (ByVal handle As IntPtr) As Integer
     Public Declare Function IsIconic Lib "user32" (ByVal hwnd As Integer) As Boolean
-    Private Declare Function AllowSetForegroundWindow Lib "user32" (ByVal dwProcessId As Long) As Long
+    Private Declare Function AllowSetForegroundWindow Lib "user32" (ByVal dwProcessId As Integer) As Integer
 
     ' bring process app. to foreground
     Friend Function ShowPDMPSearchUI() As Boolean
@@ -1485,7 +1484,7 @@ Friend Module MUtilities
                     modelDoc = xplmSolidEdge.GetActiveDocument
                 End If
 
-                Dim sModelFullName As String = xplmSolidEdge.GetFullName(pModelDoc)
+                Dim sModelFullName As String = xplmSolidEdge.GetFullName(modelDoc)
                 log(1, "FullName: " & sModelFullName)
 
                 If Not modelInVault(sModelFullName) Then
@@ -1524,12 +1523,13 @@ Friend Module MUtilities
 
                 If addin Is Nothing Then
                     messageboxhandler("XPlmSolidEdgeAddin.XPlmAddIn not found", , vbCritical Or vbMsgBoxSetForeground)
+                    Exit Sub
                 End If
 
                 Dim plmAddin As Object = addin.Object
 
                 For Each pItem As IField In g_EdgeBarPageIdentifier
-                    plmAddin.SetDataTreeListView(pModelDoc, pItem.Value, pDoc)
+                    plmAddin.SetDataTreeListView(modelDoc, pItem.Value, pDoc)
                 Next
 
             End If
