@@ -205,8 +205,8 @@ Module MSave
                 log(5, "aModelPath = " & aModelPath)
 
                 ' The prefix test against VaultFullPath decides between a new and an existing
-                ' file. It is case-sensitive, unlike the lower-cased multimap keys.
-                If Not aModelPath.StartsWith(VaultFullPath) Then
+                ' file. It ignores case, like the lower-cased multimap keys.
+                If Not aModelPath.StartsWith(VaultFullPath, StringComparison.OrdinalIgnoreCase) Then
 
                     log(5, "file does not exist in vault")
                     log(5, "CHILDDOCUMENT", aDoc)
@@ -772,7 +772,12 @@ Module MSave
                         pHeadDoc.Children = New CXPlmDocumentCollection()
                         pHeadDoc.Children.Add(pSecondChildDoc)
 
-                        Dim pResult As IXPlmDocument = pdmpConnector.InvokeMethod(pHeadDoc)
+                        Dim pResult As IXPlmDocument
+                        Try
+                            pResult = pdmpConnector.InvokeMethod(pHeadDoc)
+                        Finally
+                            IO.Directory.Delete(System.IO.Path.GetDirectoryName(tmpFilePath), True)
+                        End Try
                         ' ResultID "0" means success. Any other value throws with the server's
                         ' Result text. Children is 1-based.
                         If Not pResult.Children(1).ParameterList.FieldCollection.getItemByName2("ResultID") = "0" Then
