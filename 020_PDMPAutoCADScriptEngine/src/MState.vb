@@ -25,6 +25,8 @@ Module MState
                 'If input data is nothing, reads the selected models
                 If pInputData Is Nothing Then
                     selectedModels = autoCADConnector.GetSelectedModels()
+                Else
+                    selectedModels = pInputData.Children
                 End If
 
                 If selectedModels IsNot Nothing Then
