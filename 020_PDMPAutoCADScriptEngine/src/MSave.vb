@@ -496,7 +496,7 @@ Module MSave
                             If String.IsNullOrEmpty(strTargetPath) Then
                                 Dim pDoc As IXPlmDocument = New CXPlmDocument()
                                 pDoc.ParameterList = utilities.GetXmlParameterList(transactionFile, "browseFolder", Nothing)
-                                If pDoc Is Nothing Then Return False
+                                If pDoc.ParameterList Is Nothing Then Return False
 
                                 strTargetPath = pdmpConnector.InvokeMethod(pDoc).ParameterList.FieldCollection.getItemByName2("TargetPath")
                                 log(5, "TargetPath was determined")
