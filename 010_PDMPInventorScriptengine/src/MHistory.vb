@@ -291,6 +291,7 @@ Module MHistory
                     ' Version details come from one bulk call, and the loop runs over its result
                     ' rather than over the selection.
                     Dim pDocs As IXPlmDocumentCollection = getFileDetails_Bulk(pSelectedDocs)
+                    If pDocs Is Nothing Then Return Result
 
 
                     For Each pDocToGetHistory As IXPlmDocument In pDocs
