@@ -127,6 +127,20 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub GetLatestVersion_passes_over_a_selected_model_not_yet_in_the_vault()
+        Dim env As New InventorEnv()
+        SecondVersionLocalFirst(env.P1)
+        Dim p3 As String = Path.Combine(env.Dir, "p3.ipt"), asm2 As String = Path.Combine(env.Dir, "asm2.iam")
+        File.WriteAllLines(p3, {"Type: Part"})
+        File.WriteAllLines(asm2, {"Type: Assembly", "Reference: p3.ipt", "Reference: p1.ipt"})
+        env.Inventor.Open(asm2, Nothing)
+        env.Run("InventorEvent_BrowserPane_OnActivate", InventorEnv.AddinContext("TreeListView"))
+        Assert.Equal(2, Addin(env).SelectInTreeListView("p3.ipt", "p1.ipt"))
+        Assert.Equal("", InventorEnv.ErrorOf(env.Run("getLatestVersion")))
+        Assert.Equal("2", InventorEnv.Details(env.P1).getItemByName2("mlLocalVersion"))
+    End Sub
+
+    <Fact>
     Public Sub ChangeStates_moves_the_assembly_to_the_next_state()
         Dim env As New InventorEnv()
         Dim before As String = InventorEnv.Details(env.Asm).getItemByName2("CurrentState")
