@@ -1,5 +1,6 @@
 Imports System.IO
 Imports System.Threading
+Imports System.Xml.Linq
 Imports CalroTec
 Imports Xunit
 
@@ -18,6 +19,25 @@ Public Class JobTests
         InventorEnv.Vault("checkinFiles", "checkinFile", model)
         InventorEnv.VaultModule("getVersions", model, "Version=1")
     End Sub
+
+    ''' <summary>Runs a job on the engine's transactions as edited (a copy of the shipped file), then goes back to the shipped file.</summary>
+    Private Shared Function RunWithTransactions(env As InventorEnv, edit As Action(Of XElement), method As String, Optional input As IParameterList = Nothing) As IParameterList
+        Dim config As XDocument = XDocument.Load(Path.Combine(SolmeTro.XPlmConfiguration.XmlDir, InventorEnv.TransactionFile))
+        edit(config.Root)
+        Dim edited As String = Path.Combine(InventorEnv.Root, Path.GetFileName(env.Dir) & ".xml")
+        config.Save(edited)
+        Dim shipped As Object = InventorEnv.GetGlobal("transactionFile")
+        InventorEnv.SetGlobal("transactionFile", edited)
+        Try
+            Return env.Run(method, input)
+        Finally
+            InventorEnv.SetGlobal("transactionFile", shipped)
+        End Try
+    End Function
+
+    Private Shared Function Transaction(config As XElement, aliasName As String) As XElement
+        Return config.Elements("Transaction").Single(Function(t) CStr(t.Element("Aliasname")) = aliasName)
+    End Function
 
     <Fact>
     Public Sub Info_shows_the_product_and_the_engine()
@@ -158,6 +178,22 @@ Public Class JobTests
         Assert.Equal(2, rows.Count)
         Assert.Equal("2", rows(env.P1).getItemByName2("ItemQuantity"))
         Assert.Equal("P-1", rows(env.P1).getItemByName2("Part Number"))
+    End Sub
+
+    <Fact>
+    Public Sub UpdateCADBOM_takes_the_position_section_for_an_adaptive_part_without_its_own()
+        Dim env As New InventorEnv()
+        Dim a3 As String = Path.Combine(env.Dir, "a3.ipt")
+        File.WriteAllLines(a3, {"Type: VirtualComponent", "Property: Part Number=A-3"})
+        env.Run("checkout")
+        env.Inventor.Quit()
+        File.AppendAllLines(env.Asm, {"Reference: a3.ipt"})
+        env.Inventor.Open(env.Asm, Nothing)
+        Dim out = RunWithTransactions(env, Sub(c) Transaction(c, "updateCADBOMPosition_VirtualComponent").Remove(), "updateCADBOM")
+        Assert.Equal("", InventorEnv.ErrorOf(out))
+        Dim rows = InventorEnv.Bom(env.Asm)
+        Assert.Equal("VirtualComponent", rows(a3).getItemByName2("Component Type"))
+        Assert.Equal("A-3", rows(a3).getItemByName2("Part Number"))
     End Sub
 
     <Fact>
