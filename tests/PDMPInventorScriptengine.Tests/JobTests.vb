@@ -305,6 +305,20 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub Convert_names_a_single_sheet_PDF_by_its_format()
+        Dim env As New InventorEnv()
+        Dim out = RunWithTransactions(env, Sub(c)
+                                               Transaction(c, "INVENTOR_getPDFType").Descendants("Field").Single().Value = "True"
+                                               Transaction(c, "INVENTOR_ViewableExportParameter_PDF").Descendants("Field").Single(Function(f) CStr(f.Attribute("Name")) = "FileExtension").Value = ""
+                                           End Sub, "convert", ConvertInput("PDF", env.Idw))
+        Assert.Equal("", InventorEnv.ErrorOf(out))
+        Dim pdf As String() = File.ReadAllLines(env.Idw & ".pdf")
+        Assert.Equal("Format: PDF", pdf(0))
+        Assert.Contains("Property: Sheet1=Assembly", pdf)
+        Assert.DoesNotContain("Property: Sheet2=Parts", pdf)
+    End Sub
+
+    <Fact>
     Public Sub ExProcToInProc_runs_the_method_in_the_addin()
         Dim env As New InventorEnv()
         Dim p As CParameterList = New CParameterList
