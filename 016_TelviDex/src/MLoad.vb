@@ -25,7 +25,7 @@ Module MLoad
 
             ' The vault prefix is compared case-insensitively. A model outside the current vault
             ' drops that connection first. With no vault connected, nothing is dropped.
-            If Not (String.IsNullOrEmpty(LocalVaultDir)) AndAlso Not (modelFullName.StartsWith(LocalVaultDir, True, Nothing)) Then
+            If Not (String.IsNullOrEmpty(LocalVaultDir)) AndAlso Not (modelFullName.Replace("/", "\").StartsWith(LocalVaultDir.Replace("/", "\").TrimEnd("\"c) & "\", True, Nothing)) Then
 
                 Call MUtilities.disconnect()
 
@@ -141,7 +141,7 @@ Module MLoad
 
                 End If
 
-            ElseIf Not (loadDirectory.ToUpper.Contains(LocalVaultDir.ToUpper)) Then
+            ElseIf Not ((loadDirectory & "\").ToUpper.Contains(LocalVaultDir.Replace("/", "\").TrimEnd("\"c).ToUpper & "\")) Then
 
                 ' A containment test, case-insensitive, unlike the prefix test in loadFromPDMP.
                 Call MUtilities.disconnect()

@@ -348,7 +348,7 @@ Module MUtilities
         getBaseDirectory = Nothing
 
         ' The vault prefix test ignores case. A Nothing culture means the current culture.
-        If aModelFullName.StartsWith(LocalVaultDir, True, Nothing) = True Then
+        If aModelFullName.Replace("/", "\").StartsWith(LocalVaultDir.Replace("/", "\").TrimEnd("\"c) & "\", True, Nothing) = True Then
             getBaseDirectory = utilities.GetPathByFullname(aModelFullName)
         End If
         logEnd(System.Reflection.MethodBase.GetCurrentMethod, 10)
