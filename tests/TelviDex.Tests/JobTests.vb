@@ -23,6 +23,15 @@ Public Class JobTests
         Ok(Run("openPDMPVaultDrawing", Input()))
     End Sub
 
+    <Fact> Public Sub OpenPDMPVaultReportsAModelOutsideTheVault()
+        NewFolder("openVaultOutside")
+        Dim dir As String = IO.Path.Combine(VaultRoot, "outside")
+        IO.Directory.CreateDirectory(dir)
+        IO.File.WriteAllText(F(dir, "part.pkg"), "Type: Part" & vbLf)
+        ' Nothing is opened for a model that lies in no vault directory, and the call says so.
+        Assert.NotEqual("", Run("openPDMPVault", Input("OptionRecursive", "0", "ModelSelItemDispatch", Sel(F(dir, "part.pkg")))).FieldCollection.getItemByName2("ErrorMessage"))
+    End Sub
+
     <Fact> Public Sub OpenPdmpToolForSearchingFallsBackToTheVaultsSearchTool()
         NewFolder("search")
         ' Without a running search window and without PDMPPathToSearchTool the vault's showSearchTool is sent.
