@@ -18,10 +18,10 @@ Public Module Fixture
         Return root
     End Function
 
-    ''' <summary>A new folder in the vault holding the model and its drawing, checked in unless asked not to; the session starts empty.</summary>
-    Public Function NewFolder(name As String, Optional checkedIn As Boolean = True) As String
+    ''' <summary>A new folder in the vault (by default the one the engine connects to) holding the model and its drawing, checked in unless asked not to; the session starts empty.</summary>
+    Public Function NewFolder(name As String, Optional checkedIn As Boolean = True, Optional vaultName As String = "PDMPVault") As String
         Sd.Quit()
-        Dim dir As String = IO.Path.Combine(VaultRoot, "PDMPVault", name)
+        Dim dir As String = IO.Path.Combine(VaultRoot, vaultName, name)
         IO.Directory.CreateDirectory(dir)
         IO.File.WriteAllText(IO.Path.Combine(dir, "plate.pkg"), "Type: Part" & vbLf & "Property: Material=Steel" & vbLf)
         IO.File.WriteAllText(IO.Path.Combine(dir, "asm.pkg"), "Type: Assembly" & vbLf & "Reference: plate.pkg" & vbLf)

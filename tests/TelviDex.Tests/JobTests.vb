@@ -81,6 +81,17 @@ Public Class JobTests
         Assert.Contains("Property: Title=Plate assembly", IO.File.ReadAllText(F(dir, "asm.mi")))
     End Sub
 
+    <Fact> Public Sub CheckinDrawingRefusesADrawingCheckedOutInAnotherVaultFolderOfALongerName()
+        ' PDMPVault2 begins with the name of the vault the engine connects to, PDMPVault.
+        Dim dir As String = NewFolder("siblingVault", vaultName:="PDMPVault2")
+        Vault("checkoutFiles", F(dir, "asm.mi"))
+        Dim asm As Object = Sel(F(dir, "asm.pkg"))
+        Sd.Open3(F(dir, "asm.mi"))
+        ' The lock is held in the other vault folder, so the drawing is not reserved in this session.
+        Assert.Contains("not checked out from the active vault", Run("checkinDrawing", Input("Owner", asm)).FieldCollection.getItemByName2("ErrorMessage"))
+        Assert.Equal("True", Details(F(dir, "asm.mi")).getItemByName2("IsLocked"))
+    End Sub
+
     <Fact> Public Sub UndoCheckoutUnlocksAndReloadsTheModel()
         Dim dir As String = NewFolder("undoCheckout")
         Vault("checkoutFiles", F(dir, "asm.pkg"))
