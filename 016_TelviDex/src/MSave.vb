@@ -190,7 +190,7 @@ Module MSave
             Else
                 Dim pDocument As IXPlmDocument = New CXPlmDocument
                 pDocument.ParameterList = MGlobal.utilities.GetXmlParameterList(MGlobal.transactionFile, "browseFolder", Nothing)
-                If pDocument Is Nothing Then
+                If pDocument.ParameterList Is Nothing Then
                     'debug
                     MUtilities.logEnd(MethodBase.GetCurrentMethod(), 10)
                     Return Nothing
