@@ -273,7 +273,7 @@ Friend Module MUtilities
                 ' returns False. An empty model name skips the test.
                 If Not String.IsNullOrEmpty(modelFullName) AndAlso
                         Not String.IsNullOrEmpty(LocalVaultDir) AndAlso
-                        Not modelFullName.StartsWith(LocalVaultDir, StringComparison.InvariantCultureIgnoreCase) Then
+                        Not (modelFullName & "/").Replace("\"c, "/"c).StartsWith(LocalVaultDir.Replace("\"c, "/"c).TrimEnd("/"c) & "/", StringComparison.InvariantCultureIgnoreCase) Then
                     g_sErrorMsg = String.Format("Connect failed {0}Model ({1}) not in current vault: ({2}).", vbCrLf, modelFullName, LocalVaultDir)
                     disconnect()
                 End If
