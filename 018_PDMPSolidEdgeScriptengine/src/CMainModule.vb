@@ -729,9 +729,9 @@ Public Class CMainModule
             If Not String.IsNullOrEmpty(sEdgeBarIdentifier) Then
                 Dim sAddin As String = "XPlmSolidEdgeAddin.XPlmAddIn"
                 Dim oAddinObj As Object = xplmSolidEdge.GetAddInObject(sAddin)
-                Dim iOAddin As Object = oAddinObj.Object
-                iOAddin.GetType()
                 If Not oAddinObj Is Nothing Then
+                    Dim iOAddin As Object = oAddinObj.Object
+                    iOAddin.GetType()
                     iOAddin.SetDataPropertyGrid(oView, sEdgeBarIdentifier, oRootDocument)
                 End If
             End If
