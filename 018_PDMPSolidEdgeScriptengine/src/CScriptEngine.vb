@@ -34,7 +34,7 @@ Public Class CScriptEngine
             End If
         Catch exc As Exception
             MUtilities.errorhandler(exc)
-            addErrorMessageField(pOutput, "Exception in RunMacro of function " & methodName & ": " & exc.ToString())
+            If Not pOutput Is Nothing Then addErrorMessageField(pOutput, "Exception in RunMacro of function " & methodName & ": " & exc.ToString())
         End Try
     End Sub
 
