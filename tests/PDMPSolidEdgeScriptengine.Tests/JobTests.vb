@@ -309,6 +309,17 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub Checkout_of_a_file_checked_out_by_another_user_fails()
+        Dim m = NewModel("cob")
+        Dim state As String = Path.Combine(VaultDir, ".pdmp", "vault.xml")
+        Dim x = Xml.Linq.XElement.Load(state)
+        x.Elements("File").First(Function(f) f.@Name = "cob_p1.par").@LockUser = "someone"
+        x.Save(state)
+        Open(m.Part1)
+        Assert.Contains("could not be checked out", ErrorOf(Run("checkout")))
+    End Sub
+
+    <Fact>
     Public Sub Start_with_SOLIDEDGE_STANDIN_MODELS_checks_out_and_keeps_the_document_open()
         Dim m = NewModel("Start")
         Vault("checkinFiles", m.Asm, m.Cfg)
