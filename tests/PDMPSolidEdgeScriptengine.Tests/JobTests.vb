@@ -320,6 +320,23 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub Checkout_tells_a_vault_subfolder_from_a_sibling_folder_with_the_same_prefix()
+        Dim inSub As String = InVault(Path.Combine("sub", "sub_p.par"))
+        Directory.CreateDirectory(Path.GetDirectoryName(inSub))
+        File.WriteAllLines(inSub, {"Type: Part"})
+        Vault("addFiles", inSub)
+        Vault("checkinFiles", inSub)
+        Open(inSub)
+        NoError(Run("checkout"))
+        Assert.Equal("True", Detail(inSub, "IsLocked"))
+        Dim sibling As String = Path.Combine(VaultDir & "2", "sib_p.par")
+        Directory.CreateDirectory(Path.GetDirectoryName(sibling))
+        File.WriteAllLines(sibling, {"Type: Part"})
+        Open(sibling)
+        Assert.NotEqual("", ErrorOf(Run("checkout")))
+    End Sub
+
+    <Fact>
     Public Sub Start_with_SOLIDEDGE_STANDIN_MODELS_checks_out_and_keeps_the_document_open()
         Dim m = NewModel("Start")
         Vault("checkinFiles", m.Asm, m.Cfg)
