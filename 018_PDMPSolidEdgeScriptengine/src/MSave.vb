@@ -161,7 +161,7 @@ Module MSave
             If traverseInto Then
                 Dim pInput As IXPlmDocument = New CXPlmDocument()
                 pInput.ParameterList = pUtilities.GetXmlParameterList(MGlobal.transactionFile, MGlobal.Mode.browseFolder, Nothing)
-                If pInput Is Nothing Then
+                If pInput.ParameterList Is Nothing Then
                     MUtilities.log(1, "browseFolder not set")
                     Return basePath
                 End If
