@@ -30,17 +30,17 @@ Module MAttributes
             Dim lResult As CalroTec.IXPlmDocument = Nothing
 
             If pInput IsNot Nothing Then
-                Dim pModelFullName As String = pInput.ParameterList.FieldCollection.getItemByName2("ModelFullName")
-                log(2, "ModelFullName '" + pModelFullName + "' was found")
+                Dim lModelFullName As String = pInput.ParameterList.FieldCollection.getItemByName2("ModelFullName")
+                log(2, "ModelFullName '" + lModelFullName + "' was found")
 
-                If Not String.IsNullOrEmpty(pModelFullName) Then
+                If Not String.IsNullOrEmpty(lModelFullName) Then
                     ' get the Scriptengine for this type
-                    Dim pModelExtension As String = utilities.GetExtension(pModelFullName)
+                    Dim lModelExtension As String = utilities.GetExtension(lModelFullName)
 
                     ' The lookup transaction is keyed by extension. getStructure is asked for
                     ' a structure named after the extension returned by GetExtension.
                     Dim lExtensionList As CalroTec.IParameterList = utilities.GetXmlParameterList(transactionFile, "getScriptengineAndMethod_AttribGet", Nothing)
-                    Dim lExtensionStructure As CalroTec.IStructure = lExtensionList.getStructure(pModelExtension)
+                    Dim lExtensionStructure As CalroTec.IStructure = lExtensionList.getStructure(lModelExtension)
                     log(2, "read transaction 'getScriptengineAndMethod_AttribGet':", lExtensionList)
 
                     If lExtensionStructure IsNot Nothing Then
@@ -190,15 +190,15 @@ Module MAttributes
             logStart(MethodBase.GetCurrentMethod, 2)
 
             If pInput IsNot Nothing Then
-                Dim pModelFullName As String = pInput.ParameterList.FieldCollection.getItemByName2("ModelFullName")
-                log(2, "ModelFullName '" + pModelFullName + "' was found")
+                Dim lModelFullName As String = pInput.ParameterList.FieldCollection.getItemByName2("ModelFullName")
+                log(2, "ModelFullName '" + lModelFullName + "' was found")
 
-                If Not String.IsNullOrEmpty(pModelFullName) Then
+                If Not String.IsNullOrEmpty(lModelFullName) Then
                     ' get the Scriptengine for this type
-                    Dim pModelExtension As String = utilities.GetExtension(pModelFullName)
+                    Dim lModelExtension As String = utilities.GetExtension(lModelFullName)
 
                     Dim lExtensionList As CalroTec.IParameterList = utilities.GetXmlParameterList(transactionFile, "getScriptengineAndMethod_AttribSet", Nothing)
-                    Dim lExtensionStructure As CalroTec.IStructure = lExtensionList.getStructure(pModelExtension)
+                    Dim lExtensionStructure As CalroTec.IStructure = lExtensionList.getStructure(lModelExtension)
                     Dim lAttributes As CalroTec.ITable = lExtensionList.getTable("Attributes")
                     log(2, "read transaction 'getScriptengineAndMethod_AttribSet':", lExtensionList)
 
