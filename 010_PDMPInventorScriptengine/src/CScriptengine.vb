@@ -101,9 +101,9 @@ Public Class CScriptEngine
         Try
 
             Dim pAssembly As Assembly = Nothing
-            Dim fullName As String = args.Name.Split(","c)(0)
+            Dim simpleName As String = args.Name.Split(","c)(0)
 
-            Dim files As String() = Directory.GetFiles(Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location), String.Format("{0}.dll", fullName), SearchOption.AllDirectories)
+            Dim files As String() = Directory.GetFiles(Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location), String.Format("{0}.dll", simpleName), SearchOption.AllDirectories)
             ' An assembly already loaded under the exact requested full name is reused rather than
             ' loaded a second time. When no file matches, the loaded assemblies are not checked.
             If files IsNot Nothing AndAlso files.Length > 0 AndAlso Not Me.IsAssemblyLoaded(args.Name, pAssembly) Then
