@@ -136,7 +136,7 @@ Module MAccess
 									Dim openDocs_Coll As IFieldCollection
 									Dim oDocName As String
 									Dim filesToAdd As Dictionary(Of String, String) = Nothing
-									Dim pdmpDocResult As IXPlmDocument = Nothing
+									Dim pdmpAddFilesDoc As IXPlmDocument = Nothing
 									openDocs_Coll = inventorConnector.GetOpenDocuments2
 									For Each pCurrentField As IField In openDocs_Coll
 										oDocName = pCurrentField.Name
@@ -157,11 +157,11 @@ Module MAccess
 									Next
 									If Not filesToAdd Is Nothing AndAlso filesToAdd.Count > 0 Then
 										log(3, "files to add existing")
-										pdmpDocResult = prepareAddFiles(filesToAdd)
+										pdmpAddFilesDoc = prepareAddFiles(filesToAdd)
 										log(3, "files now added")
 
 										Dim pResult As IXPlmDocument
-										pResult = pdmpConnector.InvokeMethod(pdmpDocResult)
+										pResult = pdmpConnector.InvokeMethod(pdmpAddFilesDoc)
 										' Children are indexed from 1. Any ResultID other than "0"
 										' throws with the server's Result text, and that aborts
 										' the whole check-in.
@@ -196,10 +196,10 @@ Module MAccess
 								' check-in.
 								If openDoc Is Nothing Then
 									log(3, "parent doc was not found in open documents")
-									Dim FieldColl As IFieldCollection
-									FieldColl = New CFieldCollection
-									FieldColl.AddField("OpenVisible", "FALSE")
-									openDoc = inventorConnector.Open(parentDocName, FieldColl)
+									Dim openOptions As IFieldCollection
+									openOptions = New CFieldCollection
+									openOptions.AddField("OpenVisible", "FALSE")
+									openDoc = inventorConnector.Open(parentDocName, openOptions)
 									Try
 										inventorConnector.Save(openDoc)
 									Catch ex As Exception
@@ -244,13 +244,13 @@ Module MAccess
 
 				' The request goes out only if at least one document qualified.
 				If Not pdmpDocHead.Children Is Nothing Then
-					Dim pdmpDoc As IXPlmDocument
-					pdmpDoc = pdmpConnector.InvokeMethod(pdmpDocHead)
+					Dim pdmpResult As IXPlmDocument
+					pdmpResult = pdmpConnector.InvokeMethod(pdmpDocHead)
 					inventorConnector.SetStatusBarText(utilities.GetMessage("PDMP0102"))
-					log(3, "OUTPUT", pdmpDoc)
+					log(3, "OUTPUT", pdmpResult)
 					inventorConnector.SetStatusBarText(utilities.GetMessage("PDMP0099"))
 					' The BOM is rebuilt only when the user did not cancel the check-in dialog.
-					If isInvokeCanceled(pdmpDoc.Children.Item(1).ParameterList.TableCollection.getItemByName("Euflf_GetUnlocked")) Then
+					If isInvokeCanceled(pdmpResult.Children.Item(1).ParameterList.TableCollection.getItemByName("Euflf_GetUnlocked")) Then
 						'Canceled
 						log(2, "check in canceled")
 					Else
@@ -459,10 +459,10 @@ Module MAccess
 									Next
 									If openDoc Is Nothing Then
 										log(3, "parent doc was not found in open documents")
-										Dim FieldColl As IFieldCollection
-										FieldColl = New CFieldCollection
-										FieldColl.AddField("OpenVisible", "FALSE")
-										openDoc = inventorConnector.Open(parentDocName, FieldColl)
+										Dim openOptions As IFieldCollection
+										openOptions = New CFieldCollection
+										openOptions.AddField("OpenVisible", "FALSE")
+										openDoc = inventorConnector.Open(parentDocName, openOptions)
 										Try
 											inventorConnector.Save(openDoc)
 										Finally
@@ -505,7 +505,7 @@ Module MAccess
 						pTable = pdmpResult.Children.Item(1).ParameterList.TableCollection.getItemByName("Euflf_GetUndoLocked")
 
 						If Not isInvokeCanceled(pTable) Then
-							Dim pCurrentField As IFieldCollection
+							Dim pCurrentRow As IFieldCollection
 							Dim pCurrentDoc As IXPlmDocument
 							Dim pResultDocColl As IXPlmDocumentCollection = Nothing
 							Dim modelFullName As String
@@ -514,11 +514,11 @@ Module MAccess
 
 							' Rows whose FileID is empty or "0" are skipped. Each remaining row's
 							' field collection becomes the parameter list of a new document.
-							For Each pCurrentField In pTable.FieldCollectionTable
-								fileID = pCurrentField.getItemByName2("FileID")
+							For Each pCurrentRow In pTable.FieldCollectionTable
+								fileID = pCurrentRow.getItemByName2("FileID")
 								If Not String.IsNullOrEmpty(fileID) Then
 									If fileID <> "0" Then
-										modelFullName = pCurrentField.getItemByName2("ModelFullName")
+										modelFullName = pCurrentRow.getItemByName2("ModelFullName")
 										' A missing local file is only logged. The row is still
 										' queued, so the file gets fetched into the cache below.
 										If Not System.IO.File.Exists(modelFullName) Then
@@ -527,7 +527,7 @@ Module MAccess
 
 										pCurrentDoc = New CXPlmDocument
 										pCurrentDoc.ParameterList = New CParameterList
-										pCurrentDoc.ParameterList.FieldCollection = pCurrentField
+										pCurrentDoc.ParameterList.FieldCollection = pCurrentRow
 
 										If pResultDocColl Is Nothing Then
 											pResultDocColl = New CXPlmDocumentCollection
@@ -538,38 +538,36 @@ Module MAccess
 							Next
 
 							'let make measure to reload the CAD Model completely 
-							Dim pCurrentDocPar As IXPlmDocument
-							pCurrentDocPar = New CXPlmDocument
-							pCurrentDocPar.ParameterList = getXMLParameterList("getFilesInLocalCache", Nothing)
+							Dim pCacheDocHead As IXPlmDocument
+							pCacheDocHead = New CXPlmDocument
+							pCacheDocHead.ParameterList = getXMLParameterList("getFilesInLocalCache", Nothing)
 							Dim ActiveCADModel As IXPlmDocument
 							' The first child of the cache request is the first selected model, if
 							' any. After it comes one child for each file returned by the undo.
 							Dim selectedModels As IXPlmDocumentCollection = getSelectedModels_Inventor()
 							If Not selectedModels Is Nothing AndAlso selectedModels.Count > 0 Then
 								ActiveCADModel = selectedModels(1)
-								If pCurrentDocPar.Children Is Nothing Then
-									pCurrentDocPar.Children = New CXPlmDocumentCollection
+								If pCacheDocHead.Children Is Nothing Then
+									pCacheDocHead.Children = New CXPlmDocumentCollection
 								End If
-								pCurrentDocPar.Children.Add(ActiveCADModel)
+								pCacheDocHead.Children.Add(ActiveCADModel)
 							End If
 							If Not pResultDocColl Is Nothing Then
 								For Each pLoopDocument As IXPlmDocument In pResultDocColl
-									Dim pCurrentDocPar_New As IXPlmDocument
-									pCurrentDocPar_New = New CXPlmDocument
-									Dim pCurrentDocParList As IParameterList
-									pCurrentDocParList = getXMLParameterList("getFileInLocalCache", pLoopDocument)
-									pCurrentDocPar_New.ParameterList = pCurrentDocParList
+									Dim pCacheDocChild As IXPlmDocument
+									pCacheDocChild = New CXPlmDocument
+									pCacheDocChild.ParameterList = getXMLParameterList("getFileInLocalCache", pLoopDocument)
 
-									If pCurrentDocPar.Children Is Nothing Then
-										pCurrentDocPar.Children = New CXPlmDocumentCollection
+									If pCacheDocHead.Children Is Nothing Then
+										pCacheDocHead.Children = New CXPlmDocumentCollection
 									End If
 
-									pCurrentDocPar.Children.Add(pCurrentDocPar_New)
+									pCacheDocHead.Children.Add(pCacheDocChild)
 
 								Next
 							End If
 
-							pdmpConnector.InvokeMethod(pCurrentDocPar)
+							pdmpConnector.InvokeMethod(pCacheDocHead)
 
 							' The reload runs only after the cache fetch, so that the restored
 							' vault versions are on disk when documents are reopened.
