@@ -13,7 +13,7 @@ Module MBom
     Friend Function createCADBOM() As Boolean
         Dim docCollection As IXPlmDocumentCollection
         Dim transResult As Boolean
-        Dim bAgain As Boolean = False
+        Dim bClearedCheckoutAgain As Boolean = False
 
         Try
             transResult = False
@@ -32,12 +32,12 @@ Module MBom
                 If connect("") = False Then
                     Return False
                 End If
-                Dim doc As IXPlmDocument = GetSelection(inventorConnector.GetAddInObject("XPlmInventorAddin.CXPlmAddin"))
+                Dim selDoc As IXPlmDocument = GetSelection(inventorConnector.GetAddInObject("XPlmInventorAddin.CXPlmAddin"))
 
                 ' A selection that has children stands for the models to process. A selection
                 ' without children falls back to the models selected in Inventor.
-                If Not doc Is Nothing AndAlso Not doc.Children Is Nothing AndAlso doc.Children.Count > 0 Then
-                    docCollection = doc.Children
+                If Not selDoc Is Nothing AndAlso Not selDoc.Children Is Nothing AndAlso selDoc.Children.Count > 0 Then
+                    docCollection = selDoc.Children
                 Else
                     docCollection = getSelectedModels_Inventor()
                 End If
@@ -62,11 +62,11 @@ Module MBom
 
                 log(LOGLEVELS.LOGMEDIUM, "HEADDOCUMENT", mainDoc)
 
-                ' CheckoutAgain is cleared while the BOM is built. bAgain records that this call
-                ' cleared it, so the Finally block sets it back to True only in that case, even
-                ' after an exception.
+                ' CheckoutAgain is cleared while the BOM is built. bClearedCheckoutAgain records that
+                ' this call cleared it, so the Finally block sets it back to True only in that case,
+                ' even after an exception.
                 If CheckoutAgain Then
-                    bAgain = True
+                    bClearedCheckoutAgain = True
                     CheckoutAgain = False
                 End If
 
@@ -75,7 +75,7 @@ Module MBom
 
                     'traverse each  doc in order to create a sub document containing the bom
                     Dim oOpenDocs As IFieldCollection
-                    Dim oFieldValue As String
+                    Dim oModelFullName As String
                     Dim oModDoc As Object
                     Dim oTraverseOptions As ITraverseOptions
                     Dim pSourceDoc As IXPlmDocument
@@ -83,10 +83,10 @@ Module MBom
 
                     oOpenDocs = inventorConnector.GetOpenDocuments2
 
-                    oFieldValue = doc.ParameterList.FieldCollection.getItemByName2("ModelFullName")
+                    oModelFullName = doc.ParameterList.FieldCollection.getItemByName2("ModelFullName")
                     ' Models that are not among the open documents get no dispatch pointer and are
                     ' skipped without a log entry.
-                    oModDoc = getDispatchpointer(oOpenDocs, oFieldValue)
+                    oModDoc = getDispatchpointer(oOpenDocs, oModelFullName)
 
                     If Not oModDoc Is Nothing Then
                         oTraverseOptions = createTraverseLiteOptions()
@@ -128,7 +128,7 @@ Module MBom
 
         Finally
 
-            If bAgain Then
+            If bClearedCheckoutAgain Then
                 CheckoutAgain = True
             End If
 
