@@ -25,7 +25,7 @@ Module MHistory
             If isDocumentInVault1(Nothing) = True Then
 
                 Dim pSelectedDocs As IXPlmDocumentCollection
-                Dim pDocInvActive As IXPlmDocument = getSelection(inventorConnector.GetAddInObject("XPlmInventorAddin.CXPlmAddin"))
+                Dim selDoc As IXPlmDocument = getSelection(inventorConnector.GetAddInObject("XPlmInventorAddin.CXPlmAddin"))
 
                 If connect("") = False Then
                     Return False
@@ -37,10 +37,10 @@ Module MHistory
 
                 ' A selected item with children stands for its children. Otherwise the models
                 ' selected in Inventor are used.
-                If (Not pDocInvActive Is Nothing AndAlso
-                    Not pDocInvActive.Children Is Nothing AndAlso
-                    pDocInvActive.Children.Count > 0) Then
-                    pSelectedDocs = pDocInvActive.Children
+                If (Not selDoc Is Nothing AndAlso
+                    Not selDoc.Children Is Nothing AndAlso
+                    selDoc.Children.Count > 0) Then
+                    pSelectedDocs = selDoc.Children
                 Else
                     pSelectedDocs = getSelectedModels_Inventor()
                 End If
@@ -98,14 +98,14 @@ Module MHistory
                         ' below are built from it.
                         pDocToGetHistory.ParameterList.FieldCollection.Update2(fieldVersion)
 
-                        Dim parentDocument As IXPlmDocument = New CXPlmDocument
-                        parentDocument.ParameterList = getXMLParameterList("getVersionsContent", hWndParent)
+                        Dim getContentHead As IXPlmDocument = New CXPlmDocument
+                        getContentHead.ParameterList = getXMLParameterList("getVersionsContent", hWndParent)
 
-                        If (parentDocument.ParameterList Is Nothing) Then
+                        If (getContentHead.ParameterList Is Nothing) Then
                             Return False
                         End If
 
-                        log(3, "HEADDOCUMENT for 'getVersionsContent'", parentDocument)
+                        log(3, "HEADDOCUMENT for 'getVersionsContent'", getContentHead)
 
                         childDocument = New CXPlmDocument
                         childDocument.ParameterList = getXMLParameterList("getVersion", pDocToGetHistory)
@@ -114,20 +114,20 @@ Module MHistory
                             Return False
                         End If
 
-                        If parentDocument.Children Is Nothing Then
-                            parentDocument.Children = New CXPlmDocumentCollection
+                        If getContentHead.Children Is Nothing Then
+                            getContentHead.Children = New CXPlmDocumentCollection
                         End If
 
-                        parentDocument.Children.Add(childDocument)
+                        getContentHead.Children.Add(childDocument)
 
                         log(3, "CHILDDOCUMENT for 'getVersionsContent'", childDocument)
 
                         ' The answer holds one child per referenced file row.
-                        Dim returnParentDocument As IXPlmDocument = pdmpConnector.InvokeMethod(parentDocument)
+                        Dim getContentResult As IXPlmDocument = pdmpConnector.InvokeMethod(getContentHead)
 
-                        If Not returnParentDocument Is Nothing AndAlso
-                            Not returnParentDocument.Children Is Nothing AndAlso
-                                returnParentDocument.Children.Count > 0 Then
+                        If Not getContentResult Is Nothing AndAlso
+                            Not getContentResult.Children Is Nothing AndAlso
+                                getContentResult.Children.Count > 0 Then
 
                             ' versions are known
                             Dim pTable As ITable = Nothing
@@ -135,7 +135,7 @@ Module MHistory
                             ' A row with Edmrip_CheckGet "true" (any case) and Edmrip_VersionLocal
                             ' "-1" needs a decision from the user. A "no" sets its CheckGet to
                             ' False before it goes back.
-                            For Each child As IXPlmDocument In returnParentDocument.Children
+                            For Each child As IXPlmDocument In getContentResult.Children
 
                                 Dim strFileName As String = child.ParameterList.FieldCollection.getItemByName2("Edmrip_FileName")
                                 Dim strFoundPath As String = child.ParameterList.FieldCollection.getItemByName2("Edmrip_FoundPath")
@@ -179,14 +179,14 @@ Module MHistory
 
                             ' The edited rows go back under a fresh 'getVersion' child built from
                             ' the same document.
-                            Dim parentDocument2 As IXPlmDocument = New CXPlmDocument
-                            parentDocument2.ParameterList = getXMLParameterList("setVersionsContent", hWndParent)
+                            Dim setContentHead As IXPlmDocument = New CXPlmDocument
+                            setContentHead.ParameterList = getXMLParameterList("setVersionsContent", hWndParent)
 
-                            If (parentDocument2.ParameterList Is Nothing) Then
+                            If (setContentHead.ParameterList Is Nothing) Then
                                 Return False
                             End If
 
-                            log(3, "HEADDOCUMENT for 'setVersionsContent'", parentDocument2)
+                            log(3, "HEADDOCUMENT for 'setVersionsContent'", setContentHead)
 
                             childDocument = New CXPlmDocument
                             childDocument.ParameterList = getXMLParameterList("getVersion", pDocToGetHistory)
@@ -200,23 +200,23 @@ Module MHistory
 
                             log(3, "CHILDDOCUMENT for 'setVersionsContent'", childDocument)
 
-                            parentDocument2.Children = New CXPlmDocumentCollection
-                            parentDocument2.Children.Add(childDocument)
-                            Dim returnDocVersion2 As IXPlmDocument = pdmpConnector.InvokeMethod(parentDocument2)
+                            setContentHead.Children = New CXPlmDocumentCollection
+                            setContentHead.Children.Add(childDocument)
+                            Dim setContentResult As IXPlmDocument = pdmpConnector.InvokeMethod(setContentHead)
 
                             ' Success also requires that the first child's "Egflf_GetRetrieved"
                             ' table does not report a cancel. Only then is True returned.
-                            If Not returnDocVersion2 Is Nothing AndAlso
-                                Not returnDocVersion2.ParameterList Is Nothing AndAlso
-                                Not isInvokeCanceled(returnDocVersion2.Children.Item(1).ParameterList.TableCollection.getItemByName("Egflf_GetRetrieved")) Then
+                            If Not setContentResult Is Nothing AndAlso
+                                Not setContentResult.ParameterList Is Nothing AndAlso
+                                Not isInvokeCanceled(setContentResult.Children.Item(1).ParameterList.TableCollection.getItemByName("Egflf_GetRetrieved")) Then
 
-                                log(3, "OUTPUT", returnParentDocument)
+                                log(3, "OUTPUT", getContentResult)
 
-                                ' returnParentDocument was already checked to have children, so
+                                ' getContentResult was already checked to have children, so
                                 ' the reload runs whenever its first child has a parameter list.
-                                If Not returnParentDocument.Children Is Nothing AndAlso
-                                        Not returnParentDocument.Children.Item(1) Is Nothing AndAlso
-                                        Not returnParentDocument.Children.Item(1).ParameterList Is Nothing Then
+                                If Not getContentResult.Children Is Nothing AndAlso
+                                        Not getContentResult.Children.Item(1) Is Nothing AndAlso
+                                        Not getContentResult.Children.Item(1).ParameterList Is Nothing Then
 
                                     'All Dokuemnts updaten
                                     ReloadDocumentsFromDisk()
@@ -263,7 +263,7 @@ Module MHistory
 
 
                 Dim pSelectedDocs As IXPlmDocumentCollection
-                Dim pDocInvActive As IXPlmDocument = getSelection(inventorConnector.GetAddInObject("XPlmInventorAddin.CXPlmAddin"))
+                Dim selDoc As IXPlmDocument = getSelection(inventorConnector.GetAddInObject("XPlmInventorAddin.CXPlmAddin"))
 
                 If connect("") = False Then
                     Return False
@@ -271,10 +271,10 @@ Module MHistory
 
                 Dim childDocument As IXPlmDocument
 
-                If (Not pDocInvActive Is Nothing AndAlso
-                    Not pDocInvActive.Children Is Nothing AndAlso
-                    pDocInvActive.Children.Count > 0) Then
-                    pSelectedDocs = pDocInvActive.Children
+                If (Not selDoc Is Nothing AndAlso
+                    Not selDoc.Children Is Nothing AndAlso
+                    selDoc.Children.Count > 0) Then
+                    pSelectedDocs = selDoc.Children
                 Else
                     pSelectedDocs = getSelectedModels_Inventor()
                 End If
@@ -296,19 +296,18 @@ Module MHistory
 
                     For Each pDocToGetHistory As IXPlmDocument In pDocs
 
-                        Dim fieldFullName As String = pDocToGetHistory.ParameterList.FieldCollection.getItemByName2("ModelFullName")
-                        Dim fieldLocaleVersion As IField = pDocToGetHistory.ParameterList.FieldCollection.getItemByName("mlLocalVersion")
+                        Dim fieldLocalVersion As IField = pDocToGetHistory.ParameterList.FieldCollection.getItemByName("mlLocalVersion")
                         Dim fieldLatestVersion As IField = pDocToGetHistory.ParameterList.FieldCollection.getItemByName("mlLatestVersion")
 
-                        log(3, "locale version :" & fieldLocaleVersion?.toString)
+                        log(3, "locale version :" & fieldLocalVersion?.toString)
                         log(3, "latest version :" & fieldLatestVersion?.toString)
 
-                        If (Not fieldLocaleVersion Is Nothing AndAlso
+                        If (Not fieldLocalVersion Is Nothing AndAlso
                             Not fieldLatestVersion Is Nothing) Then
 
                             ' Example: mlLocalVersion 3 and mlLatestVersion 5 fetch version 5.
                             ' Equal values only log.
-                            If (Not fieldLocaleVersion.Value = fieldLatestVersion.Value) Then
+                            If (Not fieldLocalVersion.Value = fieldLatestVersion.Value) Then
 
                                 Dim hWndParent As IXPlmDocument
                                 hWndParent = getParentWindowHandleDoc()
@@ -321,14 +320,14 @@ Module MHistory
                                 fieldVersion.Value = fieldLatestVersion.Value
                                 pDocToGetHistory.ParameterList.FieldCollection.Update2(fieldVersion)
 
-                                Dim headDocument1 As IXPlmDocument = New CXPlmDocument
-                                headDocument1.ParameterList = getXMLParameterList("getLatestVersionsContent", hWndParent)
+                                Dim getContentHead As IXPlmDocument = New CXPlmDocument
+                                getContentHead.ParameterList = getXMLParameterList("getLatestVersionsContent", hWndParent)
 
-                                If (headDocument1.ParameterList Is Nothing) Then
+                                If (getContentHead.ParameterList Is Nothing) Then
                                     Return False
                                 End If
 
-                                log(3, "HEADDOCUMENT for 'getLatestVersionsContent'", headDocument1)
+                                log(3, "HEADDOCUMENT for 'getLatestVersionsContent'", getContentHead)
 
                                 childDocument = New CXPlmDocument
                                 childDocument.ParameterList = getXMLParameterList("getVersion", pDocToGetHistory)
@@ -336,28 +335,28 @@ Module MHistory
                                 If (childDocument.ParameterList Is Nothing) Then
                                     Return False
                                 End If
-                                If headDocument1.Children Is Nothing Then
-                                    headDocument1.Children = New CXPlmDocumentCollection
+                                If getContentHead.Children Is Nothing Then
+                                    getContentHead.Children = New CXPlmDocumentCollection
                                 End If
 
-                                headDocument1.Children.Add(childDocument)
+                                getContentHead.Children.Add(childDocument)
 
                                 log(3, "CHILDDOCUMENT3 for 'getLatestVersionsContent'", childDocument)
 
-                                Dim returnDocVersion As IXPlmDocument = pdmpConnector.InvokeMethod(headDocument1)
+                                Dim getContentResult As IXPlmDocument = pdmpConnector.InvokeMethod(getContentHead)
 
-                                log(3, "OUTPUT1", returnDocVersion)
+                                log(3, "OUTPUT1", getContentResult)
 
-                                If Not returnDocVersion Is Nothing AndAlso
-                                    Not returnDocVersion.Children Is Nothing AndAlso
-                                        returnDocVersion.Children.Count > 0 Then
+                                If Not getContentResult Is Nothing AndAlso
+                                    Not getContentResult.Children Is Nothing AndAlso
+                                        getContentResult.Children.Count > 0 Then
 
                                     ' versions are known
                                     Dim pTable As ITable = Nothing
 
                                     ' Rows are handled as in getVersion. A "no" clears
                                     ' Edmrip_CheckGet for that row.
-                                    For Each child As IXPlmDocument In returnDocVersion.Children
+                                    For Each child As IXPlmDocument In getContentResult.Children
 
                                         Dim strFileName As String = child.ParameterList.FieldCollection.getItemByName2("Edmrip_FileName")
                                         Dim strFoundPath As String = child.ParameterList.FieldCollection.getItemByName2("Edmrip_FoundPath")
@@ -393,14 +392,14 @@ Module MHistory
 
                                     ' The edited table is sent back under a new 'getVersion' child
                                     ' of the same document.
-                                    Dim headDocument2 As IXPlmDocument = New CXPlmDocument
-                                    headDocument2.ParameterList = getXMLParameterList("setLatestVersionsContent", hWndParent)
+                                    Dim setContentHead As IXPlmDocument = New CXPlmDocument
+                                    setContentHead.ParameterList = getXMLParameterList("setLatestVersionsContent", hWndParent)
 
-                                    If (headDocument2.ParameterList Is Nothing) Then
+                                    If (setContentHead.ParameterList Is Nothing) Then
                                         Return False
                                     End If
 
-                                    log(3, "HEADDOCUMENT for 'setLatestVersionsContent'", headDocument2)
+                                    log(3, "HEADDOCUMENT for 'setLatestVersionsContent'", setContentHead)
 
                                     childDocument = New CXPlmDocument
                                     childDocument.ParameterList = getXMLParameterList("getVersion", pDocToGetHistory)
@@ -414,21 +413,21 @@ Module MHistory
 
                                     log(3, "CHILDDOCUMENT for 'setLatestVersionsContent' was set")
 
-                                    headDocument2.Children = New CXPlmDocumentCollection
-                                    headDocument2.Children.Add(childDocument)
-                                    Dim returnDocVersion2 As IXPlmDocument = pdmpConnector.InvokeMethod(headDocument2)
+                                    setContentHead.Children = New CXPlmDocumentCollection
+                                    setContentHead.Children.Add(childDocument)
+                                    Dim setContentResult As IXPlmDocument = pdmpConnector.InvokeMethod(setContentHead)
 
                                     ' The cancel check reads the "Egflf_GetRetrieved" table of the
                                     ' first returned child.
-                                    If Not returnDocVersion2 Is Nothing AndAlso
-                                        Not returnDocVersion2.ParameterList Is Nothing AndAlso
-                                        Not isInvokeCanceled(returnDocVersion2.Children.Item(1).ParameterList.TableCollection.getItemByName("Egflf_GetRetrieved")) Then
+                                    If Not setContentResult Is Nothing AndAlso
+                                        Not setContentResult.ParameterList Is Nothing AndAlso
+                                        Not isInvokeCanceled(setContentResult.Children.Item(1).ParameterList.TableCollection.getItemByName("Egflf_GetRetrieved")) Then
 
-                                        log(3, "OUTPUT", returnDocVersion)
+                                        log(3, "OUTPUT", getContentResult)
 
-                                        If Not returnDocVersion.Children Is Nothing AndAlso
-                                                Not returnDocVersion.Children.Item(1) Is Nothing AndAlso
-                                                Not returnDocVersion.Children.Item(1).ParameterList Is Nothing Then
+                                        If Not getContentResult.Children Is Nothing AndAlso
+                                                Not getContentResult.Children.Item(1) Is Nothing AndAlso
+                                                Not getContentResult.Children.Item(1).ParameterList Is Nothing Then
 
                                             'All Dokuemnts updaten
                                             ReloadDocumentsFromDisk()
@@ -472,10 +471,9 @@ Module MHistory
     ''' Returns the "IsOK" answer. The second argument receives the "ApplyForAll" checkbox state,
     ''' and callers pass their boolApplyForAll here.
     ''' </summary>
-    Private Function showCustomMessageBox(ByRef strMessage As String, ByRef boolGetAgain As Boolean) As Boolean
+    Private Function showCustomMessageBox(ByRef strMessage As String, ByRef boolApplyForAll As Boolean) As Boolean
         Try
 
-            Dim lstResultKey As String = "IsOK"
             Dim strTitle As String = utilities.GetMessage("PDMP0023")
 
             Dim lstOptionalCheckBox As Dictionary(Of String, String) = New Dictionary(Of String, String)
@@ -485,8 +483,8 @@ Module MHistory
 
             Dim result As Dictionary(Of String, Boolean) = XPlmMessageBox.Show(strMessage, strTitle, True, lstOptionalCheckBox, 0, IntPtr.Zero)
 
-            Dim boolAnswer As Boolean = result.Item(lstResultKey)
-            boolGetAgain = result.Item("ApplyForAll")
+            Dim boolAnswer As Boolean = result.Item("IsOK")
+            boolApplyForAll = result.Item("ApplyForAll")
 
             Return boolAnswer
         Catch ex As Exception
