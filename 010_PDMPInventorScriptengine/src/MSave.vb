@@ -228,30 +228,30 @@ Module MSave
                             ' The parent entry carries an empty Quantity; only the child entries
                             ' are counted.
                             aParamList.FieldCollection.AddField("Quantity", "")
-                            Dim aResultDoc As CalroTec.IXPlmDocument = New CalroTec.CXPlmDocumentClass
-                            aResultDoc.ParameterList = MUtilities.getXMLParameterList("updateReference", aParamList)
-                            If aResultDoc.ParameterList Is Nothing Then
+                            Dim aParentRefDoc As CalroTec.IXPlmDocument = New CalroTec.CXPlmDocumentClass
+                            aParentRefDoc.ParameterList = MUtilities.getXMLParameterList("updateReference", aParamList)
+                            If aParentRefDoc.ParameterList Is Nothing Then
                                 Return False
                             End If
-                            aResultDoc.Children = New CalroTec.CXPlmDocumentCollectionClass
+                            aParentRefDoc.Children = New CalroTec.CXPlmDocumentCollectionClass
 
                             For Each aKVP As KeyValuePair(Of String, CalroTec.IXPlmDocument) In aConvertedDocs
                                 Dim aChildParamList As CalroTec.IParameterList = New CalroTec.CParameterListClass
                                 aChildParamList.FieldCollection.AddField("ModelFullName", aKVP.Key)
                                 aChildParamList.FieldCollection.AddField("Quantity", aQuantities(aKVP.Key))
 
-                                Dim aDoc1 As CalroTec.IXPlmDocument = New CalroTec.CXPlmDocumentClass
-                                aDoc1.ParameterList = MUtilities.getXMLParameterList("updateReference", aChildParamList)
+                                Dim aChildRefDoc As CalroTec.IXPlmDocument = New CalroTec.CXPlmDocumentClass
+                                aChildRefDoc.ParameterList = MUtilities.getXMLParameterList("updateReference", aChildParamList)
 
-                                MUtilities.log(5, "CHILDDOC", aDoc1)
-                                aResultDoc.Children.Add(aDoc1)
+                                MUtilities.log(5, "CHILDDOC", aChildRefDoc)
+                                aParentRefDoc.Children.Add(aChildRefDoc)
                             Next
 
                             If aHeadDocument.Children Is Nothing Then
                                 aHeadDocument.Children = New CalroTec.CXPlmDocumentCollectionClass
                             End If
-                            aHeadDocument.Children.Add(aResultDoc)
-                            MUtilities.log(5, "PARENTDOC", aResultDoc)
+                            aHeadDocument.Children.Add(aParentRefDoc)
+                            MUtilities.log(5, "PARENTDOC", aParentRefDoc)
 
 
                         End If
@@ -295,13 +295,13 @@ Module MSave
                     If String.IsNullOrEmpty(aDoc.ParameterList.FieldCollection.getItemByName2("TargetPath")) Then
                         MUtilities.log(5, "TargetPath does not exist in document")
                         If String.IsNullOrEmpty(aPath) Then
-                            Dim aFullNameDoc As CalroTec.IXPlmDocument = New CalroTec.CXPlmDocumentClass
-                            aFullNameDoc.ParameterList = MUtilities.getXMLParameterList("browseFolder", Nothing)
-                            If aFullNameDoc.ParameterList Is Nothing Then
+                            Dim aBrowseFolderDoc As CalroTec.IXPlmDocument = New CalroTec.CXPlmDocumentClass
+                            aBrowseFolderDoc.ParameterList = MUtilities.getXMLParameterList("browseFolder", Nothing)
+                            If aBrowseFolderDoc.ParameterList Is Nothing Then
                                 Return False
                             End If
-                            aFullNameDoc = MGlobal.pdmpConnector.InvokeMethod(aFullNameDoc)
-                            aPath = aFullNameDoc.ParameterList.FieldCollection.getItemByName2("TargetPath")
+                            aBrowseFolderDoc = MGlobal.pdmpConnector.InvokeMethod(aBrowseFolderDoc)
+                            aPath = aBrowseFolderDoc.ParameterList.FieldCollection.getItemByName2("TargetPath")
                             MUtilities.log(5, "TargetPath was determined")
                             ' Directory.Exists is also False for an empty or null path, so an
                             ' empty browse result ends the loop with False.
@@ -347,9 +347,9 @@ Module MSave
             If aDocs IsNot Nothing Then
                 Dim aDocCollection As CalroTec.CXPlmMultiMapDocumentCollection
                 Dim aDoc As CalroTec.CXPlmDocument
-                For Each aDoc1 As CalroTec.IXPlmDocument In aDocs
-                    MUtilities.log(5, "ADOC", aDoc1)
-                    aOldFilename = aDoc1.ParameterList.FieldCollection.getItemByName2("SourceFullName").ToLower
+                For Each aAddDoc As CalroTec.IXPlmDocument In aDocs
+                    MUtilities.log(5, "ADOC", aAddDoc)
+                    aOldFilename = aAddDoc.ParameterList.FieldCollection.getItemByName2("SourceFullName").ToLower
                     aDocCollection = m_DocumentMultiMap.Find(aOldFilename)
                     If Not aDocCollection Is Nothing Then
                         aDoc = aDocCollection.GetHeadElement
@@ -372,8 +372,7 @@ Module MSave
                 Next
                 ' The root is saved once, after all replacements, so the redirected references are
                 ' written to disk. The root is taken as the first entry of m_Documents.
-                Dim aObjModelDoc As Object = getModelDispatch(m_Documents(1))
-                inventorConnector.Save(aObjModelDoc)
+                inventorConnector.Save(getModelDispatch(m_Documents(1)))
                 MUtilities.log(5, "model was saved after replacing")
             End If
 
@@ -1000,8 +999,8 @@ L1:
                     aResult = inventorConnector.TraverseModelLite2(aModelFullname, aOptions)
                     MUtilities.log(5, "TraverseModelLite2 end")
                     If Not aResult Is Nothing Then
-                        Dim psResult As CalroTec.IXPlmDocumentCollection
-                        psResult = aResult.Flat
+                        Dim aFlatDocs As CalroTec.IXPlmDocumentCollection
+                        aFlatDocs = aResult.Flat
                         Dim aIsSubstitutePart As String
                         Dim aRecursionflag As String
                         Dim aDoCaching As String = "false"
@@ -1015,7 +1014,7 @@ L1:
                         Else
                             aDoCaching = "true"
                         End If
-                        For Each aDoc As CalroTec.IXPlmDocument In psResult
+                        For Each aDoc As CalroTec.IXPlmDocument In aFlatDocs
                             Dim aFieldCollection As CalroTec.IFieldCollection = aDoc.ParameterList.FieldCollection
                             aModelFullname = aFieldCollection.getItemByName2("ModelFullName")
 
