@@ -454,20 +454,20 @@ err:
         ' A Nothing input throws.
         Try
 
-            Dim pHDoc As IXPlmDocument = New CXPlmDocument
-            pHDoc.ParameterList = getXMLParameterList("getFileDetails", Nothing)
+            Dim pHeadDoc As IXPlmDocument = New CXPlmDocument
+            pHeadDoc.ParameterList = getXMLParameterList("getFileDetails", Nothing)
 
             For Each doc As IXPlmDocument In aDocs
 
                 Dim pChildDoc As IXPlmDocument = New CXPlmDocument
                 pChildDoc.ParameterList = getXMLParameterList("getFileDetail", doc)
 
-                If (pHDoc.Children Is Nothing) Then pHDoc.Children = New CXPlmDocumentCollection
-                pHDoc.Children.Add(pChildDoc)
+                If (pHeadDoc.Children Is Nothing) Then pHeadDoc.Children = New CXPlmDocumentCollection
+                pHeadDoc.Children.Add(pChildDoc)
 
             Next
 
-            Dim result As IXPlmDocument = pdmpConnector.InvokeMethod(pHDoc)
+            Dim result As IXPlmDocument = pdmpConnector.InvokeMethod(pHeadDoc)
             If (result Is Nothing) Then Return Nothing
             ' The returned value is result.Children, which may itself be Nothing.
             Return result.Children
@@ -489,21 +489,21 @@ err:
 
             Dim pResultColl As IXPlmDocumentCollection = Nothing
 
-            Dim pHDoc As IXPlmDocument = New CXPlmDocument
-            pHDoc.ParameterList = getXMLParameterList("getFileDetails_Bulk", Nothing)
+            Dim pHeadDoc As IXPlmDocument = New CXPlmDocument
+            pHeadDoc.ParameterList = getXMLParameterList("getFileDetails_Bulk", Nothing)
 
             For Each doc As IXPlmDocument In aDocs
 
                 Dim pChildDoc As IXPlmDocument = New CXPlmDocument
                 pChildDoc.ParameterList = getXMLParameterList("getFileDetail", doc)
 
-                If (pHDoc.Children Is Nothing) Then pHDoc.Children = New CXPlmDocumentCollection
-                pHDoc.Children.Add(pChildDoc)
+                If (pHeadDoc.Children Is Nothing) Then pHeadDoc.Children = New CXPlmDocumentCollection
+                pHeadDoc.Children.Add(pChildDoc)
 
             Next
 
 
-            Dim result As IXPlmDocument = pdmpConnector.InvokeMethod(pHDoc)
+            Dim result As IXPlmDocument = pdmpConnector.InvokeMethod(pHeadDoc)
             If (result IsNot Nothing) Then
                 If (result.Children IsNot Nothing) Then
                     pResultColl = result.Children
@@ -585,12 +585,10 @@ err:
                 ' m_pViews. Nothing in this module clears it, so later calls, even after
                 ' disconnect or releaseApplication, reuse the first answer.
                 If (m_pViews Is Nothing) Then
-                    Dim strInDoc As String
                     Dim pDoc As IXPlmDocument
                     pDoc = New CXPlmDocumentClass
-                    strInDoc = "getVaultViews"
 
-                    pDoc.ParameterList = getXMLParameterList(strInDoc, Nothing)
+                    pDoc.ParameterList = getXMLParameterList("getVaultViews", Nothing)
                     If (pDoc.ParameterList Is Nothing) Then
                         Return False
                     End If
@@ -603,13 +601,13 @@ err:
 
                 If (Not m_pViews Is Nothing) Then
                     If (Not m_pViews.ParameterList Is Nothing) Then
-                        Dim strStructure As IStructure
+                        Dim pStructure As IStructure
 
-                        strStructure = m_pViews.ParameterList.getStructure("Result")
+                        pStructure = m_pViews.ParameterList.getStructure("Result")
 
 
-                        If (Not strStructure Is Nothing) Then
-                            For Each field As IField In strStructure.FieldCollection
+                        If (Not pStructure Is Nothing) Then
+                            For Each field As IField In pStructure.FieldCollection
                                 Dim strView As String = field.StringValue.ToLower
                                 If (strLowModelFullName.Contains(String.Format("{0}{1}", strView, IO.Path.DirectorySeparatorChar))) Then
                                     bResult = True
@@ -646,15 +644,15 @@ err:
 
             If (Not aDoc Is Nothing) Then
                 Dim aDocs As New CXPlmDocumentCollectionClass
-                Dim pCol As IXPlmDocumentCollection = Nothing
+                Dim pFileDetails As IXPlmDocumentCollection = Nothing
                 aDocs.Add(aDoc)
-                pCol = getFileDetails_Bulk(aDocs)
+                pFileDetails = getFileDetails_Bulk(aDocs)
 
-                If (Not pCol Is Nothing) Then
-                    If (pCol.Count > 0) Then
+                If (Not pFileDetails Is Nothing) Then
+                    If (pFileDetails.Count > 0) Then
                         ' get first document
 
-                        Dim doc As IXPlmDocument = pCol(1)
+                        Dim doc As IXPlmDocument = pFileDetails(1)
                         log(3, String.Format("check for '{0}'", doc.ParameterList.FieldCollection.getItemByName2("ModelFullName")))
 
                         ' get User
@@ -681,14 +679,14 @@ err:
                         ' computer.
                         Dim sessionId_verOne As String = String.Format("{0}|{1}|{2}{3}", User, Dns.GetHostName(), VaultFullPath, "\")
                         Dim sessionId_verTwo As String = String.Format("{0}|{1}|{2}{3}", UserFullName, Dns.GetHostName(), VaultFullPath, "\")
-                        Dim processId As String = String.Format("{0}|{1}|{2}", CheckedOutUser, CheckedOutComputer, CheckedOutPath)
+                        Dim lockSessionId As String = String.Format("{0}|{1}|{2}", CheckedOutUser, CheckedOutComputer, CheckedOutPath)
 
                         log(3, String.Format("sessionstrings are '{0}' and '{1}'", sessionId_verOne, sessionId_verTwo))
 
                         ' is checked out by me
-                        If (sessionId_verOne.ToLower = processId.ToLower) Then
+                        If (sessionId_verOne.ToLower = lockSessionId.ToLower) Then
                             byMe = True
-                        ElseIf (sessionId_verTwo.ToLower = processId.ToLower) Then
+                        ElseIf (sessionId_verTwo.ToLower = lockSessionId.ToLower) Then
                             byMe = True
                         Else
                             byMe = False
@@ -940,11 +938,11 @@ err:
 
             Else
                 ' fill pGetFileDetailsColl
-                For Each fieldVal As IXPlmDocument In pModelFullName_Doc_Dictionary.Values
+                For Each doc As IXPlmDocument In pModelFullName_Doc_Dictionary.Values
                     If (pGetFileDetailsColl Is Nothing) Then
                         pGetFileDetailsColl = New CXPlmDocumentCollectionClass
                     End If
-                    pGetFileDetailsColl.Add(fieldVal)
+                    pGetFileDetailsColl.Add(doc)
                 Next
             End If
 
@@ -1043,9 +1041,9 @@ err:
             Dim returnValue As Boolean = False
 
             Dim pTraverseOptions As ITraverseOptions = createTraverseLiteOptions()
-            Dim pActiveDoc_TraverseModelLite As IXPlmDocument = inventorConnector.TraverseModelLite(iDispatch, pTraverseOptions)
+            Dim pTraversedDoc As IXPlmDocument = inventorConnector.TraverseModelLite(iDispatch, pTraverseOptions)
 
-            For Each doc As IXPlmDocument In pActiveDoc_TraverseModelLite.Flat
+            For Each doc As IXPlmDocument In pTraversedDoc.Flat
 
                 Dim strTempModifiedCAD As String = doc.ParameterList.FieldCollection.getItemByName2("ModelModifiedCAD")
                 Dim strTempFullName As String = doc.ParameterList.FieldCollection.getItemByName2("ModelFullName")
@@ -1284,17 +1282,17 @@ err:
 
 
                 If (Not pParList Is Nothing) Then
-                    Dim strStructure As IStructure
-                    strStructure = pParList.getStructure("IgnoredFolderNames")
+                    Dim pStructure As IStructure
+                    pStructure = pParList.getStructure("IgnoredFolderNames")
 
-                    If Not (strStructure Is Nothing) Then
+                    If Not (pStructure Is Nothing) Then
 
-                        Dim filePrefix As String = IO.Path.DirectorySeparatorChar
-                        For Each field As IField In strStructure.FieldCollection
+                        Dim dirSeparator As String = IO.Path.DirectorySeparatorChar
+                        For Each field As IField In pStructure.FieldCollection
 
                             Dim folderName As String = field.StringValue
 
-                            Dim toIgnore As String = String.Format("{0}{1}{2}", filePrefix, folderName, filePrefix)
+                            Dim toIgnore As String = String.Format("{0}{1}{2}", dirSeparator, folderName, dirSeparator)
 
                             ' String.Contains is ordinal and case-sensitive. Folder "Backup"
                             ' matches "C:\Vault\Backup\a.ipt" but neither "C:\Vault\Backups\a.ipt"
@@ -1432,17 +1430,17 @@ err:
             pDoc.ParameterList = New CParameterListClass
             pDoc.ParameterList.FieldCollection.AddField("SerialNumberName", strSerialNumberName)
 
-            Dim pDocResult As New CXPlmDocumentClass
-            pDocResult.ParameterList = getXMLParameterList("createSerialNumbers", pDoc)
+            Dim pHeadDoc As New CXPlmDocumentClass
+            pHeadDoc.ParameterList = getXMLParameterList("createSerialNumbers", pDoc)
 
-            pDocResult.Children = New CXPlmDocumentCollectionClass
-            Dim pDocResultWriteProp As New CXPlmDocumentClass
-            pDocResultWriteProp.ParameterList = getXMLParameterList("createSerialNumber", Nothing)
-            pDocResult.Children.Add(pDocResultWriteProp)
+            pHeadDoc.Children = New CXPlmDocumentCollectionClass
+            Dim pChildDoc As New CXPlmDocumentClass
+            pChildDoc.ParameterList = getXMLParameterList("createSerialNumber", Nothing)
+            pHeadDoc.Children.Add(pChildDoc)
 
 
-            Dim aResDoc As IXPlmDocument = pdmpConnector.InvokeMethod(pDocResult)
-            Dim strSerialNumber As String = aResDoc.Children.Item(1).ParameterList.FieldCollection.getItemByName2("SerialNumber")
+            Dim pResult As IXPlmDocument = pdmpConnector.InvokeMethod(pHeadDoc)
+            Dim strSerialNumber As String = pResult.Children.Item(1).ParameterList.FieldCollection.getItemByName2("SerialNumber")
 
             log(3, String.Format("serial number '{0}' was created", strSerialNumber))
             Return strSerialNumber
@@ -1494,9 +1492,9 @@ err:
 
                         ' The form explorer /select,"path" opens the folder with the file
                         ' highlighted, and the quotes keep paths with spaces intact.
-                        Dim strToolStripItem As String = String.Format("{0}{1}{2}", "explorer /select,""", strFullname, """")
-                        utilities.Exec(strToolStripItem, 5)
-                        log(1, "explorer was started with cmd :" & strToolStripItem)
+                        Dim strExplorerCmd As String = String.Format("{0}{1}{2}", "explorer /select,""", strFullname, """")
+                        utilities.Exec(strExplorerCmd, 5)
+                        log(1, "explorer was started with cmd :" & strExplorerCmd)
                     End If
                 End If
             End If
@@ -1627,13 +1625,13 @@ err:
                         ' check vault version
                         Dim pDocColl As New CXPlmDocumentCollectionClass
                         pDocColl.Add(pDoc)
-                        Dim pCol As IXPlmDocumentCollection = Nothing
-                        pCol = getFileDetails_Bulk(pDocColl)
+                        Dim pFileDetails As IXPlmDocumentCollection = Nothing
+                        pFileDetails = getFileDetails_Bulk(pDocColl)
 
-                        If (Not pCol Is Nothing) Then
+                        If (Not pFileDetails Is Nothing) Then
                             ' Only the first returned document is checked. Local version "0"
                             ' counts as modified even when the document is not dirty.
-                            If (pCol.Item(1).ParameterList.FieldCollection.getItemByName2("mlLocalVersion") = "0") Then
+                            If (pFileDetails.Item(1).ParameterList.FieldCollection.getItemByName2("mlLocalVersion") = "0") Then
                                 log(10, String.Format("local version number is 0"))
                                 bResult = True
                             End If
@@ -1753,7 +1751,7 @@ err:
             If Not (pFilesDic Is Nothing) Then
                 If (pFilesDic.Count > 0) Then
 
-                    Dim pCHFiles As IXPlmDocument = Nothing
+                    Dim pChildDoc As IXPlmDocument = Nothing
 
                     pInputDoc = New CXPlmDocumentClass
                     pInputDoc.ParameterList = utilities.GetXmlParameterList(transactionFile, "addFiles", Nothing)
@@ -1777,18 +1775,18 @@ err:
                         End Using
                         log(4, String.Format("tmp file '{0}' was created", tempFilePath))
 
-                        Dim pCHDoc As IXPlmDocument = New CXPlmDocumentClass
-                        pCHDoc.ParameterList = New CParameterListClass
-                        pCHDoc.ParameterList.FieldCollection.AddField("ModelFullName", tempFilePath)
-                        pCHDoc.ParameterList.FieldCollection.AddField("TargetPath", System.IO.Path.GetDirectoryName(kvp.Value))
-                        pCHDoc.ParameterList.FieldCollection.AddField("NewName", "")
+                        Dim pFileDoc As IXPlmDocument = New CXPlmDocumentClass
+                        pFileDoc.ParameterList = New CParameterListClass
+                        pFileDoc.ParameterList.FieldCollection.AddField("ModelFullName", tempFilePath)
+                        pFileDoc.ParameterList.FieldCollection.AddField("TargetPath", System.IO.Path.GetDirectoryName(kvp.Value))
+                        pFileDoc.ParameterList.FieldCollection.AddField("NewName", "")
 
 
-                        pCHFiles = New CXPlmDocumentClass
-                        pCHFiles.ParameterList = utilities.GetXmlParameterList(transactionFile, "addFile", pCHDoc)
+                        pChildDoc = New CXPlmDocumentClass
+                        pChildDoc.ParameterList = utilities.GetXmlParameterList(transactionFile, "addFile", pFileDoc)
 
                         If (pInputDoc.Children Is Nothing) Then pInputDoc.Children = New CXPlmDocumentCollection
-                        pInputDoc.Children.Add(pCHFiles)
+                        pInputDoc.Children.Add(pChildDoc)
                     Next
 
                 End If
