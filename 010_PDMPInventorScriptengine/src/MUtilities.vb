@@ -1463,7 +1463,7 @@ err:
         Dim pDocColl As IXPlmDocumentCollection = Nothing
         Dim strFullname As String
         Try
-            logStart(System.Reflection.MethodBase.GetCurrentMethod, EventLogEntryType.Error)
+            logStart(System.Reflection.MethodBase.GetCurrentMethod, 1)
 
             ' check if document is in vault
             If (isDocumentInVault1(Nothing)) Then
@@ -1505,7 +1505,7 @@ err:
             errorhandler()
             Return False
         Finally
-            logEnd(EventLogEntryType.Error)
+            logEnd(1)
         End Try
     End Function
 
@@ -1803,8 +1803,7 @@ err:
 #Region "Logging"
 
     ''' <summary>
-    ''' Every log helper is a no-op while comLog is Nothing or disabled. Levels are integers, so
-    ''' EventLogEntryType.Error passes as 1.
+    ''' Every log helper is a no-op while comLog is Nothing or disabled.
     ''' </summary>
     Public Sub logStart(ByVal methodBase As Reflection.MethodBase, ByVal level As Integer)
         If (comLog?.Enabled = True) Then
