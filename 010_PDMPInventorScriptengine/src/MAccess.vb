@@ -11,7 +11,7 @@ Module MAccess
 	Public Function checkin(pInput As IXPlmDocument, boolVisible As Boolean) As Boolean
 		Try
 			checkin = False
-			logStart(MethodBase.GetCurrentMethod, 2)
+			logStart(MethodBase.GetCurrentMethod, LOGLEVELS.LOGPROC)
 			If Not pInput Is Nothing Then
 				Dim docColl As IXPlmDocumentCollection = Nothing
 				If isDocumentInVault2(pInput.ParameterList.FieldCollection.getItemByName2("ModelFullName")) Then
@@ -28,10 +28,10 @@ Module MAccess
 				End If
 			End If
 		Catch ex As Exception
-			log(2, ex)
+			log(LOGLEVELS.LOGPROC, ex)
 			Throw
 		Finally
-			logEnd(2)
+			logEnd(LOGLEVELS.LOGPROC)
 		End Try
 	End Function
 	''' <summary>
@@ -41,7 +41,7 @@ Module MAccess
 	Public Function checkin(boolVisible As Boolean) As Boolean
 		Try
 			checkin = False
-			logStart(MethodBase.GetCurrentMethod, 2)
+			logStart(MethodBase.GetCurrentMethod, LOGLEVELS.LOGPROC)
 			If isDocumentInVault1(Nothing) Then
 				If Not connect("") Then
 					checkin = False
@@ -63,10 +63,10 @@ Module MAccess
 				End If
 			End If
 		Catch ex As Exception
-			log(2, ex)
+			log(LOGLEVELS.LOGPROC, ex)
 			Throw
 		Finally
-			logEnd(2)
+			logEnd(LOGLEVELS.LOGPROC)
 		End Try
 	End Function
 
@@ -76,7 +76,7 @@ Module MAccess
 	''' </summary>
 	Public Function checkin(pDocColl As IXPlmDocumentCollection, boolVisible As Boolean) As Boolean
 		Try
-			logStart(MethodBase.GetCurrentMethod, 2)
+			logStart(MethodBase.GetCurrentMethod, LOGLEVELS.LOGPROC)
 			Dim activeDoc As Object
 			' The active document is read once, before the loop, so that every item is compared
 			' against the same document.
@@ -105,7 +105,7 @@ Module MAccess
 				If Not pdmpDocHead.ParameterList.FieldCollection.getItemByName("ShowDlg") Is Nothing Then
 					pdmpDocHead.ParameterList.FieldCollection.getItemByName("ShowDlg").Value = boolVisible.ToString
 				End If
-				log(3, "HEADDOCUMENT", pdmpDocHead)
+				log(LOGLEVELS.LOGMEDIUM, "HEADDOCUMENT", pdmpDocHead)
 
 				For Each pdmpDocChild As IXPlmDocument In pDocColl
 					Dim isCheckedOutByMe As Boolean
@@ -116,7 +116,7 @@ Module MAccess
 					' only logged and never sent.
 					If isCheckedOut(parentDoc, isCheckedOutByMe) Then
 						If isCheckedOutByMe Then
-							log(3, "parent document was checked out by me")
+							log(LOGLEVELS.LOGMEDIUM, "parent document was checked out by me")
 							Dim activeDocName As String
 							Dim parentDocName As String
 
@@ -128,7 +128,7 @@ Module MAccess
 								Try
 									activeDoc_IsDirty = isDirty(activeDoc)
 								Catch ex As Exception
-									log(3, "catch error during isDirty")
+									log(LOGLEVELS.LOGMEDIUM, "catch error during isDirty")
 									activeDoc_IsDirty = True
 
 									'check if new file 
@@ -156,9 +156,9 @@ Module MAccess
 										End If
 									Next
 									If Not filesToAdd Is Nothing AndAlso filesToAdd.Count > 0 Then
-										log(3, "files to add existing")
+										log(LOGLEVELS.LOGMEDIUM, "files to add existing")
 										pdmpAddFilesDoc = prepareAddFiles(filesToAdd)
-										log(3, "files now added")
+										log(LOGLEVELS.LOGMEDIUM, "files now added")
 
 										Dim pResult As IXPlmDocument
 										pResult = pdmpConnector.InvokeMethod(pdmpAddFilesDoc)
@@ -180,7 +180,7 @@ Module MAccess
 										docSaved = False
 									End Try
 								End If
-								log(3, "root document was saved")
+								log(LOGLEVELS.LOGMEDIUM, "root document was saved")
 							Else
 								Dim openDocs_Coll As IFieldCollection
 								Dim openDoc As Object = Nothing
@@ -195,7 +195,7 @@ Module MAccess
 								' closed again, so that its file on disk is current before
 								' check-in.
 								If openDoc Is Nothing Then
-									log(3, "parent doc was not found in open documents")
+									log(LOGLEVELS.LOGMEDIUM, "parent doc was not found in open documents")
 									Dim openOptions As IFieldCollection
 									openOptions = New CFieldCollection
 									openOptions.AddField("OpenVisible", "FALSE")
@@ -209,14 +209,14 @@ Module MAccess
 									openDoc = Nothing
 									inventorConnector.Close(parentDocName)
 								Else
-									log(3, "parent doc was found in open documents")
+									log(LOGLEVELS.LOGMEDIUM, "parent doc was found in open documents")
 									Try
 										inventorConnector.Save(openDoc)
 									Catch ex As Exception
 										docSaved = False
 									End Try
 								End If
-								log(3, "parent doc was saved")
+								log(LOGLEVELS.LOGMEDIUM, "parent doc was saved")
 							End If
 							If docSaved Then
 								Dim pdmpDocChild_New As IXPlmDocument
@@ -228,17 +228,17 @@ Module MAccess
 									checkin = False
 									Exit Function
 								End If
-								log(3, "CHILDDOCUMENT", pdmpDocChild_New)
+								log(LOGLEVELS.LOGMEDIUM, "CHILDDOCUMENT", pdmpDocChild_New)
 								If pdmpDocHead.Children Is Nothing Then
 									pdmpDocHead.Children = New CXPlmDocumentCollection
 								End If
 								pdmpDocHead.Children.Add(pdmpDocChild_New)
 							End If
 						Else
-							log(3, "parent document is not  checked out by me")
+							log(LOGLEVELS.LOGMEDIUM, "parent document is not  checked out by me")
 						End If
 					Else
-						log(3, "parent document is not  checked out by me")
+						log(LOGLEVELS.LOGMEDIUM, "parent document is not  checked out by me")
 					End If
 				Next
 
@@ -247,24 +247,24 @@ Module MAccess
 					Dim pdmpResult As IXPlmDocument
 					pdmpResult = pdmpConnector.InvokeMethod(pdmpDocHead)
 					inventorConnector.SetStatusBarText(utilities.GetMessage("PDMP0102"))
-					log(3, "OUTPUT", pdmpResult)
+					log(LOGLEVELS.LOGMEDIUM, "OUTPUT", pdmpResult)
 					inventorConnector.SetStatusBarText(utilities.GetMessage("PDMP0099"))
 					' The BOM is rebuilt only when the user did not cancel the check-in dialog.
 					If isInvokeCanceled(pdmpResult.Children.Item(1).ParameterList.TableCollection.getItemByName("Euflf_GetUnlocked")) Then
 						'Canceled
-						log(2, "check in canceled")
+						log(LOGLEVELS.LOGPROC, "check in canceled")
 					Else
 						Call createCADBOM()
-						log(2, "Inventor BOM updated")
+						log(LOGLEVELS.LOGPROC, "Inventor BOM updated")
 					End If
 				End If
 			End If
 			checkin = True
 		Catch ex As Exception
-			log(2, ex)
+			log(LOGLEVELS.LOGPROC, ex)
 			Throw
 		Finally
-			logEnd(2)
+			logEnd(LOGLEVELS.LOGPROC)
 		End Try
 
 	End Function
@@ -324,7 +324,7 @@ Module MAccess
 
 	Public Function checkout(pDocColl As IXPlmDocumentCollection, boolVisible As Boolean) As Boolean
 		Try
-			logStart(MethodBase.GetCurrentMethod, 2)
+			logStart(MethodBase.GetCurrentMethod, LOGLEVELS.LOGPROC)
 			If Not pDocColl Is Nothing Then
 				Dim pdmpDocHead As CalroTec.IXPlmDocument
 				Dim hWndParent As CalroTec.IXPlmDocument
@@ -339,7 +339,7 @@ Module MAccess
 				If Not pdmpDocHead.ParameterList.FieldCollection.getItemByName("ShowDlg") Is Nothing Then
 					pdmpDocHead.ParameterList.FieldCollection.getItemByName("ShowDlg").Value = boolVisible.ToString
 				End If
-				log(3, "HEADDOCUMENT", pdmpDocHead)
+				log(LOGLEVELS.LOGMEDIUM, "HEADDOCUMENT", pdmpDocHead)
 
 				For Each pdmpDocChild As IXPlmDocument In pDocColl
 					Dim isCheckedOutByMe As Boolean
@@ -353,16 +353,16 @@ Module MAccess
 							checkout = False
 							Exit Function
 						End If
-						log(3, "CHILDDOCUMENT", pdmpDocChild_New)
+						log(LOGLEVELS.LOGMEDIUM, "CHILDDOCUMENT", pdmpDocChild_New)
 						If pdmpDocHead.Children Is Nothing Then
 							pdmpDocHead.Children = New CXPlmDocumentCollection
 						End If
 						pdmpDocHead.Children.Add(pdmpDocChild_New)
 					Else
 						If isCheckedOutByMe Then
-							log(3, "parent document is check out by me", pdmpDocChild)
+							log(LOGLEVELS.LOGMEDIUM, "parent document is check out by me", pdmpDocChild)
 						Else
-							log(3, "parent document is check out", pdmpDocChild)
+							log(LOGLEVELS.LOGMEDIUM, "parent document is check out", pdmpDocChild)
 						End If
 					End If
 				Next
@@ -370,23 +370,23 @@ Module MAccess
 				If Not pdmpDocHead.Children Is Nothing Then
 					Dim pdmpResult As IXPlmDocument
 					pdmpResult = pdmpConnector.InvokeMethod(pdmpDocHead)
-					log(3, "OUTPUT", pdmpResult)
+					log(LOGLEVELS.LOGMEDIUM, "OUTPUT", pdmpResult)
 					' After a completed check-out, documents are reloaded from disk so that
 					' Inventor shows the files the vault has just written.
 					If Not isInvokeCanceled(pdmpResult.Children.Item(1).ParameterList.TableCollection.getItemByName("Egflf_GetLocked")) Then
 						Call ReloadDocumentsFromDisk()
-						log(3, "workspace was updated")
+						log(LOGLEVELS.LOGMEDIUM, "workspace was updated")
 					End If
 				Else
-					log(3, "no children do process")
+					log(LOGLEVELS.LOGMEDIUM, "no children do process")
 				End If
 			End If
 			checkout = True
 		Catch ex As Exception
-			log(2, ex)
+			log(LOGLEVELS.LOGPROC, ex)
 			Throw
 		Finally
-			logEnd(2)
+			logEnd(LOGLEVELS.LOGPROC)
 		End Try
 	End Function
 	''' <summary>
@@ -396,7 +396,7 @@ Module MAccess
 	''' </summary>
 	Public Function undoCheckout() As Boolean
 		Try
-			logStart(MethodBase.GetCurrentMethod, 2)
+			logStart(MethodBase.GetCurrentMethod, LOGLEVELS.LOGPROC)
 			Dim pdmpDocs As IXPlmDocumentCollection
 			Dim activeDoc As Object
 			activeDoc = inventorConnector.GetActiveDocument
@@ -427,14 +427,14 @@ Module MAccess
 						undoCheckout = False
 						Exit Function
 					End If
-					log(3, "HEADDOCUMENT", pdmpDocHead)
+					log(LOGLEVELS.LOGMEDIUM, "HEADDOCUMENT", pdmpDocHead)
 
 					For Each pdmpDocChild As IXPlmDocument In pdmpDocs
 						Dim isCheckedOutByMe As Boolean
 						Dim parentDoc As IXPlmDocument = pdmpDocChild
 						If isCheckedOut(parentDoc, isCheckedOutByMe) Then
 							If isCheckedOutByMe Then
-								log(3, "parent document was checked out by me")
+								log(LOGLEVELS.LOGMEDIUM, "parent document was checked out by me")
 								Dim activeDocName As String
 								Dim parentDocName As String
 
@@ -445,7 +445,7 @@ Module MAccess
 									If isDirty(activeDoc) Then
 										Save(activeDoc)
 									End If
-									log(3, "root document was saved")
+									log(LOGLEVELS.LOGMEDIUM, "root document was saved")
 								Else
 									Dim openDocs_Coll As IFieldCollection
 									Dim openDoc As Object = Nothing
@@ -458,7 +458,7 @@ Module MAccess
 										End If
 									Next
 									If openDoc Is Nothing Then
-										log(3, "parent doc was not found in open documents")
+										log(LOGLEVELS.LOGMEDIUM, "parent doc was not found in open documents")
 										Dim openOptions As IFieldCollection
 										openOptions = New CFieldCollection
 										openOptions.AddField("OpenVisible", "FALSE")
@@ -470,10 +470,10 @@ Module MAccess
 											inventorConnector.Close(parentDocName)
 										End Try
 									Else
-										log(3, "parent doc was found in open documents")
+										log(LOGLEVELS.LOGMEDIUM, "parent doc was found in open documents")
 										inventorConnector.Save(openDoc)
 									End If
-									log(3, "parent doc was saved")
+									log(LOGLEVELS.LOGMEDIUM, "parent doc was saved")
 								End If
 
 								Dim pdmpDocChild_New As IXPlmDocument
@@ -483,23 +483,23 @@ Module MAccess
 									undoCheckout = False
 									Exit Function
 								End If
-								log(3, "CHILDDOCUMENT", pdmpDocChild_New)
+								log(LOGLEVELS.LOGMEDIUM, "CHILDDOCUMENT", pdmpDocChild_New)
 								If pdmpDocHead.Children Is Nothing Then
 									pdmpDocHead.Children = New CXPlmDocumentCollection
 								End If
 								pdmpDocHead.Children.Add(pdmpDocChild_New)
 							Else
-								log(3, "parent document is not  checked out by me")
+								log(LOGLEVELS.LOGMEDIUM, "parent document is not  checked out by me")
 							End If
 						Else
-							log(3, "parent document is not  checked out by me")
+							log(LOGLEVELS.LOGMEDIUM, "parent document is not  checked out by me")
 						End If
 					Next
 
 					If Not pdmpDocHead.Children Is Nothing Then
 						Dim pdmpResult As IXPlmDocument
 						pdmpResult = pdmpConnector.InvokeMethod(pdmpDocHead)
-						log(3, "OUTPUT", pdmpResult)
+						log(LOGLEVELS.LOGMEDIUM, "OUTPUT", pdmpResult)
 						'undo checkout was performed; we need the list of locked files
 						Dim pTable As ITable
 						pTable = pdmpResult.Children.Item(1).ParameterList.TableCollection.getItemByName("Euflf_GetUndoLocked")
@@ -522,7 +522,7 @@ Module MAccess
 										' A missing local file is only logged. The row is still
 										' queued, so the file gets fetched into the cache below.
 										If Not System.IO.File.Exists(modelFullName) Then
-											log(3, String.Format("file '{0}' is not local available", modelFullName))
+											log(LOGLEVELS.LOGMEDIUM, String.Format("file '{0}' is not local available", modelFullName))
 										End If
 
 										pCurrentDoc = New CXPlmDocument
@@ -572,18 +572,18 @@ Module MAccess
 							' The reload runs only after the cache fetch, so that the restored
 							' vault versions are on disk when documents are reopened.
 							Call ReloadDocumentsFromDisk()
-							log(3, "model was complete reloaded")
-							log(3, "workspace was updated")
+							log(LOGLEVELS.LOGMEDIUM, "model was complete reloaded")
+							log(LOGLEVELS.LOGMEDIUM, "workspace was updated")
 						End If
 					End If
 				End If
 			End If
 			undoCheckout = True
 		Catch ex As Exception
-			log(2, ex)
+			log(LOGLEVELS.LOGPROC, ex)
 			Throw
 		Finally
-			logEnd(2)
+			logEnd(LOGLEVELS.LOGPROC)
 		End Try
 	End Function
 End Module

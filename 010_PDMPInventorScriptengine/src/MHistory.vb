@@ -18,7 +18,7 @@ Module MHistory
         Try
             Dim Result As Boolean = False
 
-            logStart(MethodBase.GetCurrentMethod, 2) 'save active method
+            logStart(MethodBase.GetCurrentMethod, LOGLEVELS.LOGPROC) 'save active method
 
 
             ' Outside the vault nothing is done and the result stays False.
@@ -59,7 +59,7 @@ Module MHistory
                         Return False
                     End If
 
-                    log(3, "HEADDOCUMENT", headDocument)
+                    log(LOGLEVELS.LOGMEDIUM, "HEADDOCUMENT", headDocument)
 
                     ' The collection is 1-based, and only the first selected document gets a
                     ' version chosen. Any others are ignored.
@@ -73,7 +73,7 @@ Module MHistory
                         Return False
                     End If
 
-                    log(3, "CHILDDOCUMENT", childDocument)
+                    log(LOGLEVELS.LOGMEDIUM, "CHILDDOCUMENT", childDocument)
 
                     headDocument.Children = New CXPlmDocumentCollection
                     headDocument.Children.Add(childDocument)
@@ -82,14 +82,14 @@ Module MHistory
                     ' "Version" field, nothing further is sent and False is returned.
                     Dim returnDoc As IXPlmDocument = pdmpConnector.InvokeMethod(headDocument)
 
-                    log(3, "OUTPUT", returnDoc)
+                    log(LOGLEVELS.LOGMEDIUM, "OUTPUT", returnDoc)
 
 
                     Dim fieldVersion As IField
                     fieldVersion = returnDoc.Children.Item(1).ParameterList.FieldCollection.getItemByName("Version")
                     If fieldVersion IsNot Nothing Then
 
-                        log(3, "Version (" & fieldVersion.toString & ") was selected")
+                        log(LOGLEVELS.LOGMEDIUM, "Version (" & fieldVersion.toString & ") was selected")
 
                         Dim hWndParent As IXPlmDocument
                         hWndParent = getParentWindowHandleDoc()
@@ -105,7 +105,7 @@ Module MHistory
                             Return False
                         End If
 
-                        log(3, "HEADDOCUMENT for 'getVersionsContent'", getContentHead)
+                        log(LOGLEVELS.LOGMEDIUM, "HEADDOCUMENT for 'getVersionsContent'", getContentHead)
 
                         childDocument = New CXPlmDocument
                         childDocument.ParameterList = getXMLParameterList("getVersion", pDocToGetHistory)
@@ -120,7 +120,7 @@ Module MHistory
 
                         getContentHead.Children.Add(childDocument)
 
-                        log(3, "CHILDDOCUMENT for 'getVersionsContent'", childDocument)
+                        log(LOGLEVELS.LOGMEDIUM, "CHILDDOCUMENT for 'getVersionsContent'", childDocument)
 
                         ' The answer holds one child per referenced file row.
                         Dim getContentResult As IXPlmDocument = pdmpConnector.InvokeMethod(getContentHead)
@@ -186,7 +186,7 @@ Module MHistory
                                 Return False
                             End If
 
-                            log(3, "HEADDOCUMENT for 'setVersionsContent'", setContentHead)
+                            log(LOGLEVELS.LOGMEDIUM, "HEADDOCUMENT for 'setVersionsContent'", setContentHead)
 
                             childDocument = New CXPlmDocument
                             childDocument.ParameterList = getXMLParameterList("getVersion", pDocToGetHistory)
@@ -198,7 +198,7 @@ Module MHistory
                                 childDocument.ParameterList.TableCollection.Add(pTable)
                             End If
 
-                            log(3, "CHILDDOCUMENT for 'setVersionsContent'", childDocument)
+                            log(LOGLEVELS.LOGMEDIUM, "CHILDDOCUMENT for 'setVersionsContent'", childDocument)
 
                             setContentHead.Children = New CXPlmDocumentCollection
                             setContentHead.Children.Add(childDocument)
@@ -210,7 +210,7 @@ Module MHistory
                                 Not setContentResult.ParameterList Is Nothing AndAlso
                                 Not isInvokeCanceled(setContentResult.Children.Item(1).ParameterList.TableCollection.getItemByName("Egflf_GetRetrieved")) Then
 
-                                log(3, "OUTPUT", getContentResult)
+                                log(LOGLEVELS.LOGMEDIUM, "OUTPUT", getContentResult)
 
                                 ' getContentResult was already checked to have children, so
                                 ' the reload runs whenever its first child has a parameter list.
@@ -220,7 +220,7 @@ Module MHistory
 
                                     'All Dokuemnts updaten
                                     ReloadDocumentsFromDisk()
-                                    log(3, "model was complete reloaded and workspace was updated")
+                                    log(LOGLEVELS.LOGMEDIUM, "model was complete reloaded and workspace was updated")
 
                                 End If
 
@@ -241,10 +241,10 @@ Module MHistory
             Return Result
 
         Catch ex As Exception
-            log(2, ex)
+            log(LOGLEVELS.LOGPROC, ex)
             Throw
         Finally
-            logEnd(2)
+            logEnd(LOGLEVELS.LOGPROC)
         End Try
     End Function
 
@@ -257,7 +257,7 @@ Module MHistory
         Try
             Dim Result As Boolean = False
 
-            logStart(MethodBase.GetCurrentMethod, 2) 'save active method
+            logStart(MethodBase.GetCurrentMethod, LOGLEVELS.LOGPROC) 'save active method
 
             If isDocumentInVault1(Nothing) = True Then
 
@@ -299,8 +299,8 @@ Module MHistory
                         Dim fieldLocalVersion As IField = pDocToGetHistory.ParameterList.FieldCollection.getItemByName("mlLocalVersion")
                         Dim fieldLatestVersion As IField = pDocToGetHistory.ParameterList.FieldCollection.getItemByName("mlLatestVersion")
 
-                        log(3, "locale version :" & fieldLocalVersion?.toString)
-                        log(3, "latest version :" & fieldLatestVersion?.toString)
+                        log(LOGLEVELS.LOGMEDIUM, "locale version :" & fieldLocalVersion?.toString)
+                        log(LOGLEVELS.LOGMEDIUM, "latest version :" & fieldLatestVersion?.toString)
 
                         If (Not fieldLocalVersion Is Nothing AndAlso
                             Not fieldLatestVersion Is Nothing) Then
@@ -327,7 +327,7 @@ Module MHistory
                                     Return False
                                 End If
 
-                                log(3, "HEADDOCUMENT for 'getLatestVersionsContent'", getContentHead)
+                                log(LOGLEVELS.LOGMEDIUM, "HEADDOCUMENT for 'getLatestVersionsContent'", getContentHead)
 
                                 childDocument = New CXPlmDocument
                                 childDocument.ParameterList = getXMLParameterList("getVersion", pDocToGetHistory)
@@ -341,11 +341,11 @@ Module MHistory
 
                                 getContentHead.Children.Add(childDocument)
 
-                                log(3, "CHILDDOCUMENT3 for 'getLatestVersionsContent'", childDocument)
+                                log(LOGLEVELS.LOGMEDIUM, "CHILDDOCUMENT3 for 'getLatestVersionsContent'", childDocument)
 
                                 Dim getContentResult As IXPlmDocument = pdmpConnector.InvokeMethod(getContentHead)
 
-                                log(3, "OUTPUT1", getContentResult)
+                                log(LOGLEVELS.LOGMEDIUM, "OUTPUT1", getContentResult)
 
                                 If Not getContentResult Is Nothing AndAlso
                                     Not getContentResult.Children Is Nothing AndAlso
@@ -367,11 +367,11 @@ Module MHistory
                                             versionLocal = "-1" Then
 
                                             Dim msg As String = String.Format(app.GetMessage("PDMP0122"), pathName)
-                                            log(3, $"changes for {pathName} necessary")
+                                            log(LOGLEVELS.LOGMEDIUM, $"changes for {pathName} necessary")
 
                                             If boolApplyForAll = False Then
                                                 boolGetAgain = showCustomMessageBox(msg, boolApplyForAll)
-                                                log(3, $"user confirmation for decision = {boolGetAgain} and applyForAll = {boolApplyForAll}")
+                                                log(LOGLEVELS.LOGMEDIUM, $"user confirmation for decision = {boolGetAgain} and applyForAll = {boolApplyForAll}")
                                             End If
 
                                             If boolGetAgain = False Then
@@ -399,7 +399,7 @@ Module MHistory
                                         Return False
                                     End If
 
-                                    log(3, "HEADDOCUMENT for 'setLatestVersionsContent'", setContentHead)
+                                    log(LOGLEVELS.LOGMEDIUM, "HEADDOCUMENT for 'setLatestVersionsContent'", setContentHead)
 
                                     childDocument = New CXPlmDocument
                                     childDocument.ParameterList = getXMLParameterList("getVersion", pDocToGetHistory)
@@ -411,7 +411,7 @@ Module MHistory
                                         childDocument.ParameterList.TableCollection.Add(pTable)
                                     End If
 
-                                    log(3, "CHILDDOCUMENT for 'setLatestVersionsContent' was set")
+                                    log(LOGLEVELS.LOGMEDIUM, "CHILDDOCUMENT for 'setLatestVersionsContent' was set")
 
                                     setContentHead.Children = New CXPlmDocumentCollection
                                     setContentHead.Children.Add(childDocument)
@@ -423,7 +423,7 @@ Module MHistory
                                         Not setContentResult.ParameterList Is Nothing AndAlso
                                         Not isInvokeCanceled(setContentResult.Children.Item(1).ParameterList.TableCollection.getItemByName("Egflf_GetRetrieved")) Then
 
-                                        log(3, "OUTPUT", getContentResult)
+                                        log(LOGLEVELS.LOGMEDIUM, "OUTPUT", getContentResult)
 
                                         If Not getContentResult.Children Is Nothing AndAlso
                                                 Not getContentResult.Children.Item(1) Is Nothing AndAlso
@@ -431,7 +431,7 @@ Module MHistory
 
                                             'All Dokuemnts updaten
                                             ReloadDocumentsFromDisk()
-                                            log(3, "model was complete reloaded and workspace was updated")
+                                            log(LOGLEVELS.LOGMEDIUM, "model was complete reloaded and workspace was updated")
 
                                         End If
 
@@ -446,7 +446,7 @@ Module MHistory
 
 
                             Else
-                                log(3, "latest version loaded is :" & fieldLatestVersion.toString)
+                                log(LOGLEVELS.LOGMEDIUM, "latest version loaded is :" & fieldLatestVersion.toString)
                             End If
 
                         End If
@@ -460,10 +460,10 @@ Module MHistory
             Return Result
 
         Catch ex As Exception
-            log(2, ex)
+            log(LOGLEVELS.LOGPROC, ex)
             Throw
         Finally
-            logEnd(2)
+            logEnd(LOGLEVELS.LOGPROC)
         End Try
     End Function
 

@@ -209,7 +209,7 @@ err:
             End If
 
             logStart(currentMethod, LOGLEVELS.LOGPROC)
-            log(3, log_msg)
+            log(LOGLEVELS.LOGMEDIUM, log_msg)
             logEnd(LOGLEVELS.LOGPROC)
 
             initLogging = True
@@ -376,7 +376,7 @@ err:
 
             pHeadDoc.ParameterList = pConnectParList
 
-            log(3, "HEADDOCUMENT", pHeadDoc)
+            log(LOGLEVELS.LOGMEDIUM, "HEADDOCUMENT", pHeadDoc)
 
             Dim pResult As IXPlmDocument = pdmpConnector.InvokeMethod(pHeadDoc)
 
@@ -388,7 +388,7 @@ err:
             UserID = pResult.ParameterList.FieldCollection.getItemByName2("UserID")
             UserFullName = pResult.ParameterList.FieldCollection.getItemByName2("UserFullName")
 
-            log(3, "OUTPUT", pResult)
+            log(LOGLEVELS.LOGMEDIUM, "OUTPUT", pResult)
 
             ' This runs only after a successful connect, so later getXMLParameterList calls can
             ' read transactions from the vault dictionary instead of the file.
@@ -396,7 +396,7 @@ err:
             Return True
 
         Catch ex As Exception
-            log(2, ex)
+            log(LOGLEVELS.LOGPROC, ex)
             Throw
         Finally
             logEnd(LOGLEVELS.LOGPROC)
@@ -422,7 +422,7 @@ err:
             pHeadDoc.ParameterList = pDisconnectParList
 
 
-            log(3, "HEADDOCUMENT", pHeadDoc)
+            log(LOGLEVELS.LOGMEDIUM, "HEADDOCUMENT", pHeadDoc)
 
             Dim pResult As IXPlmDocument = pdmpConnector.InvokeMethod(pHeadDoc)
 
@@ -431,12 +431,12 @@ err:
             VaultName = ""
             VaultFullPath = ""
             User = ""
-            log(3, "OUTPUT", pResult)
+            log(LOGLEVELS.LOGMEDIUM, "OUTPUT", pResult)
 
             Return True
 
         Catch ex As Exception
-            log(2, ex)
+            log(LOGLEVELS.LOGPROC, ex)
             Throw
         Finally
             logEnd(LOGLEVELS.LOGPROC)
@@ -653,7 +653,7 @@ err:
                         ' get first document
 
                         Dim doc As IXPlmDocument = pFileDetails(1)
-                        log(3, String.Format("check for '{0}'", doc.ParameterList.FieldCollection.getItemByName2("ModelFullName")))
+                        log(LOGLEVELS.LOGMEDIUM, String.Format("check for '{0}'", doc.ParameterList.FieldCollection.getItemByName2("ModelFullName")))
 
                         ' get User
                         Dim CheckedOutUser As String = doc.ParameterList.FieldCollection.getItemByName2("mbsLockUser")
@@ -681,7 +681,7 @@ err:
                         Dim sessionId_verTwo As String = String.Format("{0}|{1}|{2}{3}", UserFullName, Dns.GetHostName(), VaultFullPath, "\")
                         Dim lockSessionId As String = String.Format("{0}|{1}|{2}", CheckedOutUser, CheckedOutComputer, CheckedOutPath)
 
-                        log(3, String.Format("sessionstrings are '{0}' and '{1}'", sessionId_verOne, sessionId_verTwo))
+                        log(LOGLEVELS.LOGMEDIUM, String.Format("sessionstrings are '{0}' and '{1}'", sessionId_verOne, sessionId_verTwo))
 
                         ' is checked out by me
                         If (sessionId_verOne.ToLower = lockSessionId.ToLower) Then
@@ -762,7 +762,7 @@ err:
 
             Dim pSelectedModels As IXPlmDocumentCollection = Nothing
             Dim strModelType As String = pActiveDoc.ParameterList.FieldCollection.getItemByName2("ModelType")
-            log(3, "ModelType = " & strModelType)
+            log(LOGLEVELS.LOGMEDIUM, "ModelType = " & strModelType)
 
             ' For ModelType "3" the result is Nothing. Any other value, including an empty one,
             ' asks the connector for the selection.
@@ -774,7 +774,7 @@ err:
             Return pSelectedModels
 
         Catch ex As Exception
-            log(2, ex)
+            log(LOGLEVELS.LOGPROC, ex)
             Throw
         Finally
             logEnd(LOGLEVELS.LOGPROC)
@@ -806,7 +806,7 @@ err:
                     Dim strModelType As String
                     strModelType = pActiveDoc.ParameterList.FieldCollection.getItemByName2("ModelType")
 
-                    log(3, "ModelType = " & strModelType)
+                    log(LOGLEVELS.LOGMEDIUM, "ModelType = " & strModelType)
 
                     If (Not strModelType = "3") Then
                         ' seems to be an assembly
@@ -821,13 +821,13 @@ err:
                         End If
                         pSelectedModels.Add(pActiveDoc)
 
-                        log(3, "pActiveDoc = root")
+                        log(LOGLEVELS.LOGMEDIUM, "pActiveDoc = root")
                     Else
                         ' a selection is made
                         pActiveDoc = pSelectedModels.Item(1)
                         pSelectedModels = New CXPlmDocumentCollectionClass
                         pSelectedModels.Add(pActiveDoc)
-                        log(3, "pActiveDoc = a selection")
+                        log(LOGLEVELS.LOGMEDIUM, "pActiveDoc = a selection")
 
                     End If
                 End If
@@ -836,7 +836,7 @@ err:
             Return pSelectedModels
 
         Catch ex As Exception
-            log(2, ex)
+            log(LOGLEVELS.LOGPROC, ex)
             Throw
         Finally
             logEnd(LOGLEVELS.LOGPROC)
@@ -873,7 +873,7 @@ err:
 
                             If Not (pModelFullName_Doc_Dictionary.ContainsKey(strModelFullName)) Then
                                 pModelFullName_Doc_Dictionary.Add(strModelFullName, doc)
-                                log(3, String.Format("Doc for '{0}' was added in dictionary", strModelFullName))
+                                log(LOGLEVELS.LOGMEDIUM, String.Format("Doc for '{0}' was added in dictionary", strModelFullName))
                             End If
 
 
@@ -892,7 +892,7 @@ err:
             Return pTrueSelection
 
         Catch ex As Exception
-            log(2, ex)
+            log(LOGLEVELS.LOGPROC, ex)
             Throw
         Finally
             logEnd(LOGLEVELS.LOGPROC)
@@ -968,7 +968,7 @@ err:
             Return True
 
         Catch ex As Exception
-            log(2, ex)
+            log(LOGLEVELS.LOGPROC, ex)
         End Try
     End Function
 
@@ -1037,7 +1037,7 @@ err:
     ''' </summary>
     Public Function isDirty(ByVal iDispatch As Object) As Boolean
         Try
-            logStart(System.Reflection.MethodBase.GetCurrentMethod(), 3)
+            logStart(System.Reflection.MethodBase.GetCurrentMethod(), LOGLEVELS.LOGMEDIUM)
             Dim returnValue As Boolean = False
 
             Dim pTraverseOptions As ITraverseOptions = createTraverseLiteOptions()
@@ -1047,7 +1047,7 @@ err:
 
                 Dim strTempModifiedCAD As String = doc.ParameterList.FieldCollection.getItemByName2("ModelModifiedCAD")
                 Dim strTempFullName As String = doc.ParameterList.FieldCollection.getItemByName2("ModelFullName")
-                log(3, "ModelFullName = " & strTempFullName & ", isDirty = " & strTempModifiedCAD)
+                log(LOGLEVELS.LOGMEDIUM, "ModelFullName = " & strTempFullName & ", isDirty = " & strTempModifiedCAD)
 
                 If (strTempModifiedCAD = "1") Then
                     returnValue = True
@@ -1058,10 +1058,10 @@ err:
             Return returnValue
 
         Catch ex As Exception
-            log(3, ex)
+            log(LOGLEVELS.LOGMEDIUM, ex)
             Throw
         Finally
-            logEnd(3)
+            logEnd(LOGLEVELS.LOGMEDIUM)
         End Try
 
     End Function
@@ -1146,14 +1146,14 @@ err:
             If Not (pInput Is Nothing) Then
                 If Not (IsNothing(pInput.getStructure("AddinContext"))) Then
                     ' this command was triggered by workspacebrowser
-                    log(3, "Addin context exist", pInput)
+                    log(LOGLEVELS.LOGMEDIUM, "Addin context exist", pInput)
 
                     ' This is late-bound through Object, so GetDataTreeListView,
                     ' SetDataTreeListView and SetDataPropertyGrid are resolved only at run time.
                     Dim pXPlmAddin As Object = inventorConnector.GetAddInObject("XPlmInventorAddin.CXPlmAddin.1")
-                    log(3, "Addin was created")
+                    log(LOGLEVELS.LOGMEDIUM, "Addin was created")
                     Dim AddinContext_UserControlName As String = pInput.getStructure("AddinContext").FieldCollection.getItemByName2("UserControlName")
-                    log(3, String.Format("user control name = {0}", AddinContext_UserControlName))
+                    log(LOGLEVELS.LOGMEDIUM, String.Format("user control name = {0}", AddinContext_UserControlName))
                     Dim pDoc As New CXPlmDocument
                     pDoc.Children = New CXPlmDocumentCollection
                     pDoc.ParameterList = pInput
@@ -1191,11 +1191,11 @@ err:
                                 Dim strRefreshautomatic As String = utilities.GetProperty("PDMPAutomaticRefreshTreeListView")
                                 Dim boolRefreshAutomatic As Boolean = False
                                 Boolean.TryParse(strRefreshautomatic, boolRefreshAutomatic)
-                                log(3, String.Format("boolRefreshAutomatic = {0}", boolRefreshAutomatic))
+                                log(LOGLEVELS.LOGMEDIUM, String.Format("boolRefreshAutomatic = {0}", boolRefreshAutomatic))
 
                                 If Not (boolDecision) Then
                                     boolDecision = boolRefreshAutomatic
-                                    log(3, String.Format("boolDecision was overwritten with boolRefreshAutomatic = {0}", boolRefreshAutomatic))
+                                    log(LOGLEVELS.LOGMEDIUM, String.Format("boolDecision was overwritten with boolRefreshAutomatic = {0}", boolRefreshAutomatic))
                                 End If
 
                                 ' workspacebrowser is already filled. so data are existing
@@ -1204,19 +1204,19 @@ err:
                                 ' when nothing is in WorkspaceBrowser, then get all Metadata
                                 If (pTreeListViewResult Is Nothing) Then
                                     boolDecision = True
-                                    log(3, String.Format("no content in TreeListView, boolDecision = {0}", boolDecision))
+                                    log(LOGLEVELS.LOGMEDIUM, String.Format("no content in TreeListView, boolDecision = {0}", boolDecision))
                                 End If
 
-                                log(3, String.Format("final boolDecision = {0}", boolDecision))
+                                log(LOGLEVELS.LOGMEDIUM, String.Format("final boolDecision = {0}", boolDecision))
                                 If (boolDecision) Then
                                     inventorConnector.SetStatusBarText(utilities.GetMessage("PDMP0096"))
 
                                     inventorConnector.SetStatusBarText(utilities.GetMessage("PDMP0097"))
-                                    log(3, String.Format("cad model is saved in vault", strInvActiveDoc))
+                                    log(LOGLEVELS.LOGMEDIUM, String.Format("cad model is saved in vault", strInvActiveDoc))
                                     Dim pTraverseOptions As ITraverseOptions = createTraverseLiteOptions()
                                     Dim headerDoc As IXPlmDocument = inventorConnector.TraverseModelLite(pInvActiveDoc, pTraverseOptions)
 
-                                    log(3, String.Format("cad model contains {0} components", Convert.ToString(headerDoc.Flat.Count)))
+                                    log(LOGLEVELS.LOGMEDIUM, String.Format("cad model contains {0} components", Convert.ToString(headerDoc.Flat.Count)))
 
                                     ' AddinContext is stored module-wide, and getSelection returns
                                     ' Nothing until it is set here.
@@ -1224,9 +1224,9 @@ err:
                                     pDoc.Children.Add(headerDoc)
 
                                     inventorConnector.SetStatusBarText(utilities.GetMessage("PDMP0098"))
-                                    log(3, "cad model are set in tree list view")
+                                    log(LOGLEVELS.LOGMEDIUM, "cad model are set in tree list view")
                                     pXPlmAddin.SetDataTreeListView(pDoc)
-                                    log(3, "cad model was set in tree list view")
+                                    log(LOGLEVELS.LOGMEDIUM, "cad model was set in tree list view")
                                     inventorConnector.SetStatusBarText(utilities.GetMessage("PDMP0099"))
 
                                 End If
@@ -1365,7 +1365,7 @@ err:
 
     Public Function openPdmpToolForSearching() As Boolean
         Try
-            logStart(MethodBase.GetCurrentMethod, 3)
+            logStart(MethodBase.GetCurrentMethod, LOGLEVELS.LOGMEDIUM)
 
             Dim bShowSearchTool As Boolean = False
 
@@ -1394,7 +1394,7 @@ err:
                         End If
                     Next
                 Else
-                    log(3, "Search process is not found.")
+                    log(LOGLEVELS.LOGMEDIUM, "Search process is not found.")
                 End If
 
                 ' When no running search window was found, the connector is asked to open the
@@ -1411,10 +1411,10 @@ err:
             Return False
 
         Catch ex As Exception
-            log(3, ex)
+            log(LOGLEVELS.LOGMEDIUM, ex)
             Throw
         Finally
-            logEnd(3)
+            logEnd(LOGLEVELS.LOGMEDIUM)
         End Try
     End Function
 
@@ -1442,11 +1442,11 @@ err:
             Dim pResult As IXPlmDocument = pdmpConnector.InvokeMethod(pHeadDoc)
             Dim strSerialNumber As String = pResult.Children.Item(1).ParameterList.FieldCollection.getItemByName2("SerialNumber")
 
-            log(3, String.Format("serial number '{0}' was created", strSerialNumber))
+            log(LOGLEVELS.LOGMEDIUM, String.Format("serial number '{0}' was created", strSerialNumber))
             Return strSerialNumber
 
         Catch ex As Exception
-            log(2, ex)
+            log(LOGLEVELS.LOGPROC, ex)
             Throw
         Finally
             logEnd(LOGLEVELS.LOGPROC)
@@ -1516,7 +1516,7 @@ err:
     ''' </summary>
     Public Function getXMLParameterList(strAlias As String, pDoc As IXPlmDocument) As IParameterList
         Try
-            logStart(System.Reflection.MethodBase.GetCurrentMethod(), 3)
+            logStart(System.Reflection.MethodBase.GetCurrentMethod(), LOGLEVELS.LOGMEDIUM)
 
             Dim pResultParamList As IParameterList = Nothing
 
@@ -1540,10 +1540,10 @@ err:
             Return pResultParamList
 
         Catch ex As Exception
-            log(3, ex)
+            log(LOGLEVELS.LOGMEDIUM, ex)
             Throw
         Finally
-            logEnd(3)
+            logEnd(LOGLEVELS.LOGMEDIUM)
         End Try
 
     End Function
@@ -1556,7 +1556,7 @@ err:
     ''' </summary>
     Public Sub getTransactions()
         Try
-            logStart(System.Reflection.MethodBase.GetCurrentMethod(), 3)
+            logStart(System.Reflection.MethodBase.GetCurrentMethod(), LOGLEVELS.LOGMEDIUM)
 
             log(10, String.Format("use transaction file :{0}", transactionFile))
             'change or set dictionary
@@ -1594,10 +1594,10 @@ err:
             Return
 
         Catch ex As Exception
-            log(3, ex)
+            log(LOGLEVELS.LOGMEDIUM, ex)
             Throw
         Finally
-            logEnd(3)
+            logEnd(LOGLEVELS.LOGMEDIUM)
         End Try
     End Sub
 
@@ -1606,7 +1606,7 @@ err:
         Try
             Dim bResult As Boolean = False
 
-            logStart(System.Reflection.MethodBase.GetCurrentMethod, 3)
+            logStart(System.Reflection.MethodBase.GetCurrentMethod, LOGLEVELS.LOGMEDIUM)
 
             If Not pDoc Is Nothing Then
 
@@ -1646,10 +1646,10 @@ err:
             Return bResult
 
         Catch ex As Exception
-            log(3, ex)
+            log(LOGLEVELS.LOGMEDIUM, ex)
             Throw
         Finally
-            logEnd(3)
+            logEnd(LOGLEVELS.LOGMEDIUM)
         End Try
     End Function
 
