@@ -15,21 +15,21 @@ Module MLoad
             If Not connect(Nothing) Then Exit Function
 
             Dim objUtility As SolmeTro.CXPlmUtilities = New SolmeTro.CXPlmUtilities
-            Dim [structure] As CalroTec.CFieldCollection = Nothing
+            Dim loadOptions As CalroTec.CFieldCollection = Nothing
 
-            Dim data As CalroTec.CXPlmDocument = New CalroTec.CXPlmDocument
-            data.ParameterList = CType(objUtility.GetXmlParameterList(transactionXmlFile, "browseFiles", Nothing), CalroTec.CParameterList)
-            If data.ParameterList Is Nothing Then Exit Function
-            Dim results As CalroTec.CXPlmDocument = CType(xplmPLM.InvokeMethod(data), CalroTec.CXPlmDocument)
+            Dim request As CalroTec.CXPlmDocument = New CalroTec.CXPlmDocument
+            request.ParameterList = CType(objUtility.GetXmlParameterList(transactionXmlFile, "browseFiles", Nothing), CalroTec.CParameterList)
+            If request.ParameterList Is Nothing Then Exit Function
+            Dim reply As CalroTec.CXPlmDocument = CType(xplmPLM.InvokeMethod(request), CalroTec.CXPlmDocument)
 
-            If Not results Is Nothing Then
-                modelFullName = results.ParameterList.FieldCollection.getItemByName2("ModelFullName")
+            If Not reply Is Nothing Then
+                modelFullName = reply.ParameterList.FieldCollection.getItemByName2("ModelFullName")
 
             End If
 
             ' A blank name opens nothing, but the function still returns True.
             If modelFullName.Trim.Length > 0 Then
-                open(modelFullName, [structure])
+                open(modelFullName, loadOptions)
 
             End If
             OpenFile = True
