@@ -18,9 +18,9 @@ Module MLoad
             Dim loadOptions As CalroTec.CFieldCollection = Nothing
 
             Dim request As CalroTec.CXPlmDocument = New CalroTec.CXPlmDocument
-            request.ParameterList = CType(objUtility.GetXmlParameterList(transactionXmlFile, "browseFiles", Nothing), CalroTec.CParameterList)
+            request.ParameterList = objUtility.GetXmlParameterList(transactionXmlFile, "browseFiles", Nothing)
             If request.ParameterList Is Nothing Then Exit Function
-            Dim reply As CalroTec.CXPlmDocument = CType(xplmPLM.InvokeMethod(request), CalroTec.CXPlmDocument)
+            Dim reply As CalroTec.CXPlmDocument = xplmPLM.InvokeMethod(request)
 
             If Not reply Is Nothing Then
                 modelFullName = reply.ParameterList.FieldCollection.getItemByName2("ModelFullName")
