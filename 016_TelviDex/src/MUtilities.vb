@@ -31,10 +31,10 @@ Module MUtilities
         ' This acts only while Err holds an error. A VB Catch block sets Err from the caught
         ' exception, and Err.Clear resets it afterwards.
         If (Err.Number <> 0) Then
-            Dim ex As String = Err.Description
+            Dim errDescription As String = Err.Description
 
-            log(System.Reflection.MethodBase.GetCurrentMethod, 1, "Error Description = " + ex)
-            messageboxhandler(ex, "Exception message", vbInformation)
+            log(System.Reflection.MethodBase.GetCurrentMethod, 1, "Error Description = " + errDescription)
+            messageboxhandler(errDescription, "Exception message", vbInformation)
             Err.Clear()
         End If
 
@@ -200,12 +200,12 @@ Module MUtilities
                 ' m_connected is set only when the reply has a field collection. Otherwise connect
                 ' returns False, but the preview property below is still sent.
                 If Not outXml Is Nothing Then
-                    Dim fc As CalroTec.IFieldCollection = outXml.ParameterList.FieldCollection
-                    If Not fc Is Nothing Then
-                        CurrentVaultName = fc.getItemByName2("Vault")
-                        LocalVaultDir = fc.getItemByName2("VaultFullPath")
-                        CurrentUser = fc.getItemByName2("User")
-                        CurrentUserFullName = fc.getItemByName2("UserFullName")
+                    Dim replyFields As CalroTec.IFieldCollection = outXml.ParameterList.FieldCollection
+                    If Not replyFields Is Nothing Then
+                        CurrentVaultName = replyFields.getItemByName2("Vault")
+                        LocalVaultDir = replyFields.getItemByName2("VaultFullPath")
+                        CurrentUser = replyFields.getItemByName2("User")
+                        CurrentUserFullName = replyFields.getItemByName2("UserFullName")
                         ' This must run after LocalVaultDir, CurrentUser and CurrentUserFullName
                         ' are set, since the session names are built from them.
                         setCurrentSessionName()
@@ -286,21 +286,21 @@ Module MUtilities
         getFilesInLocalCache = False
         Try
             logStart(System.Reflection.MethodBase.GetCurrentMethod, 7)
-            Dim xpDoc As CalroTec.IXPlmDocument = New CalroTec.CXPlmDocumentClass
-            xpDoc.ParameterList = utilities.GetXmlParameterList(transactionFile, "getFilesInLocalCache")
+            Dim request As CalroTec.IXPlmDocument = New CalroTec.CXPlmDocumentClass
+            request.ParameterList = utilities.GetXmlParameterList(transactionFile, "getFilesInLocalCache")
 
             ' One child request is added per document, built from the "getFileInLocalCache"
             ' transaction. An empty collection sends a request with no children.
-            For Each d As CalroTec.IXPlmDocument In aDocColl
-                Dim tmpDoc As CalroTec.IXPlmDocument = New CalroTec.CXPlmDocumentClass
-                Dim paramList As CalroTec.IParameterList = utilities.GetXmlParameterList(transactionFile, "getFileInLocalCache", d)
-                tmpDoc.ParameterList = paramList
-                If xpDoc.Children Is Nothing Then xpDoc.Children = New CalroTec.CXPlmDocumentCollectionClass
-                xpDoc.Children.Add(tmpDoc)
-            Next d
+            For Each doc As CalroTec.IXPlmDocument In aDocColl
+                Dim childRequest As CalroTec.IXPlmDocument = New CalroTec.CXPlmDocumentClass
+                Dim paramList As CalroTec.IParameterList = utilities.GetXmlParameterList(transactionFile, "getFileInLocalCache", doc)
+                childRequest.ParameterList = paramList
+                If request.Children Is Nothing Then request.Children = New CalroTec.CXPlmDocumentCollectionClass
+                request.Children.Add(childRequest)
+            Next doc
             ' This calls the connector directly, not through pdmpConnectorInvoke, so no timing
             ' output is sent for this call.
-            Dim result As CalroTec.IXPlmDocument = pdmpConnector.InvokeMethod(xpDoc)
+            Dim result As CalroTec.IXPlmDocument = pdmpConnector.InvokeMethod(request)
             ' Only a non-Nothing reply is checked. Per-file results are not examined.
             If Not result Is Nothing Then
                 log(System.Reflection.MethodBase.GetCurrentMethod, 9, "Local files retrieved successfully.")
@@ -316,20 +316,20 @@ Module MUtilities
 
     Function isDirectoryInAVault(ByVal baseDirectory As String) As Boolean
         logStart(System.Reflection.MethodBase.GetCurrentMethod, 3)
-        Dim result As CalroTec.IStructure
-        result = getVaultViews().ParameterList.getStructure("Result")
-        If result.FieldCollection.Count > 0 Then
-            For Each f As CalroTec.IField In result.FieldCollection
+        Dim vaultViews As CalroTec.IStructure
+        vaultViews = getVaultViews().ParameterList.getStructure("Result")
+        If vaultViews.FieldCollection.Count > 0 Then
+            For Each viewField As CalroTec.IField In vaultViews.FieldCollection
                 ' Empty entries are skipped because every string contains the empty string, which
                 ' would put every directory in a vault. The match is a case-insensitive substring
                 ' test, not a prefix test. The callers give backslash paths, so a view's slashes count as backslashes.
-                If (Not String.IsNullOrEmpty(f.StringValue)) AndAlso (baseDirectory.ToUpper.Contains(f.StringValue.ToUpper.Replace("/", "\"))) Then
+                If (Not String.IsNullOrEmpty(viewField.StringValue)) AndAlso (baseDirectory.ToUpper.Contains(viewField.StringValue.ToUpper.Replace("/", "\"))) Then
                     log(System.Reflection.MethodBase.GetCurrentMethod, 3, "Directory is in vault")
                     logEnd(System.Reflection.MethodBase.GetCurrentMethod, 3)
                     isDirectoryInAVault = True
                     Exit Function
                 End If
-            Next f
+            Next viewField
         End If
         log(System.Reflection.MethodBase.GetCurrentMethod, 3, "Directory is outside of the vault")
         logEnd(System.Reflection.MethodBase.GetCurrentMethod, 3)
@@ -468,12 +468,12 @@ Module MUtilities
         Return result.ToLower
     End Function
 
-    Sub updateLockIcon(fc As CalroTec.IFieldCollection)
+    Sub updateLockIcon(docFields As CalroTec.IFieldCollection)
         Try
 
             logStart(System.Reflection.MethodBase.GetCurrentMethod, 5)
-            Dim parcelPath As String = fc.getItemByName2("ParcelPath")
-            Dim isReserved As Boolean = isReserverdInCurrentVault(fc)
+            Dim parcelPath As String = docFields.getItemByName2("ParcelPath")
+            Dim isReserved As Boolean = isReserverdInCurrentVault(docFields)
             log(System.Reflection.MethodBase.GetCurrentMethod, 6, "SD: calling SetReadStatus for parcel path " & parcelPath)
             ' The read status is the inverse of the reservation. A parcel not reserved in this
             ' session becomes read-only.
@@ -485,28 +485,28 @@ Module MUtilities
         End Try
     End Sub
 
-    Friend Function isReserverdInCurrentVault(fc As CalroTec.IFieldCollection) As Boolean
+    Friend Function isReserverdInCurrentVault(docFields As CalroTec.IFieldCollection) As Boolean
         logStart(System.Reflection.MethodBase.GetCurrentMethod, 10)
 
-        Dim mbsLockComputer As String = fc.getItemByName2("mbsLockComputer")
-        Dim mbsLockUser As String = fc.getItemByName2("mbsLockUser")
-        Dim mbsLockPath As String = fc.getItemByName2("mbsLockPath")
-        Dim currentName As String = buildSessionName(mbsLockComputer, mbsLockUser, mbsLockPath)
-        Dim currentSessionDirectory As String = getCurrentSessionName()
+        Dim mbsLockComputer As String = docFields.getItemByName2("mbsLockComputer")
+        Dim mbsLockUser As String = docFields.getItemByName2("mbsLockUser")
+        Dim mbsLockPath As String = docFields.getItemByName2("mbsLockPath")
+        Dim lockSessionName As String = buildSessionName(mbsLockComputer, mbsLockUser, mbsLockPath)
+        Dim currentSessionPrefix As String = getCurrentSessionName()
         ' The closing "|" is cut off so the session name works as a prefix. Example: session
         ' "|pc1|user1|c:\vault|" becomes "|pc1|user1|c:\vault", which matches a lock name of
         ' "|pc1|user1|c:\vault\sub|". Both sides come from buildSessionName and are lower case, so
         ' an ordinal StartsWith is enough here.
-        If Not String.IsNullOrEmpty(currentSessionDirectory) AndAlso currentSessionDirectory.Length > 1 Then currentSessionDirectory = currentSessionDirectory.Remove(currentSessionDirectory.Length - 1)
-        If (Not String.IsNullOrEmpty(currentSessionDirectory)) AndAlso (currentName.StartsWith(currentSessionDirectory & "|") OrElse currentName.StartsWith(currentSessionDirectory & "\")) = True Then
+        If Not String.IsNullOrEmpty(currentSessionPrefix) AndAlso currentSessionPrefix.Length > 1 Then currentSessionPrefix = currentSessionPrefix.Remove(currentSessionPrefix.Length - 1)
+        If (Not String.IsNullOrEmpty(currentSessionPrefix)) AndAlso (lockSessionName.StartsWith(currentSessionPrefix & "|") OrElse lockSessionName.StartsWith(currentSessionPrefix & "\")) = True Then
             isReserverdInCurrentVault = True
         Else
-            Dim currentSessionDirectoryFullName As String = getCurrentSessionNameWithFullName()
-            If Not String.IsNullOrEmpty(currentSessionDirectoryFullName) AndAlso currentSessionDirectoryFullName.Length > 1 Then currentSessionDirectoryFullName = currentSessionDirectoryFullName.Remove(currentSessionDirectoryFullName.Length - 1)
+            Dim currentSessionPrefixWithFullName As String = getCurrentSessionNameWithFullName()
+            If Not String.IsNullOrEmpty(currentSessionPrefixWithFullName) AndAlso currentSessionPrefixWithFullName.Length > 1 Then currentSessionPrefixWithFullName = currentSessionPrefixWithFullName.Remove(currentSessionPrefixWithFullName.Length - 1)
             ' The second try compares against the session name built from the user's full name,
             ' because the lock user may hold either the login or the full name. This comparison
             ' ignores case.
-            If (Not String.IsNullOrEmpty(currentSessionDirectoryFullName)) AndAlso (currentName.StartsWith(currentSessionDirectoryFullName & "|", True, Nothing) OrElse currentName.StartsWith(currentSessionDirectoryFullName & "\", True, Nothing)) = True Then
+            If (Not String.IsNullOrEmpty(currentSessionPrefixWithFullName)) AndAlso (lockSessionName.StartsWith(currentSessionPrefixWithFullName & "|", True, Nothing) OrElse lockSessionName.StartsWith(currentSessionPrefixWithFullName & "\", True, Nothing)) = True Then
                 isReserverdInCurrentVault = True
             Else
                 isReserverdInCurrentVault = False
@@ -520,11 +520,11 @@ Module MUtilities
     Friend Function isDrawingReservedInCurrentVault() As Boolean
         logStart(System.Reflection.MethodBase.GetCurrentMethod, 10)
         log(System.Reflection.MethodBase.GetCurrentMethod, 10, "SD: calling GetAttribute")
-        Dim mfn As String = sde.GetAttribute("1", "XPLM", ":MODELFULLNAME")
+        Dim modelFullName As String = sde.GetAttribute("1", "XPLM", ":MODELFULLNAME")
 
         ' A drawing with no model full name attribute is treated as reserved, so it stays
         ' editable. A failed detail lookup below is treated the same way.
-        If String.IsNullOrEmpty(mfn) Then
+        If String.IsNullOrEmpty(modelFullName) Then
             log(System.Reflection.MethodBase.GetCurrentMethod, 10, "Result: True")
             logEnd(System.Reflection.MethodBase.GetCurrentMethod, 10)
             Return True
@@ -533,10 +533,10 @@ Module MUtilities
             Dim doc As CalroTec.IXPlmDocument = New CalroTec.CXPlmDocumentClass
             doc.ParameterList = New CParameterListClass
             doc.ParameterList.FieldCollection = New CFieldCollectionClass
-            Dim fl As CalroTec.IField = New CalroTec.CFieldClass
-            fl.Name = "ModelFullName"
-            fl.Value = mfn
-            doc.ParameterList.FieldCollection.Add(fl)
+            Dim modelFullNameField As CalroTec.IField = New CalroTec.CFieldClass
+            modelFullNameField.Name = "ModelFullName"
+            modelFullNameField.Value = modelFullName
+            doc.ParameterList.FieldCollection.Add(modelFullNameField)
             docColl.Add(doc)
             Dim res As Boolean = getFileDetailsBulk(docColl)
             If Not res Then
@@ -546,21 +546,21 @@ Module MUtilities
             End If
             ' The lock fields are read from the entry passed to getFileDetailsBulk, so that call
             ' must have filled them in.
-            Dim ret As Boolean = isReserverdInCurrentVault(docColl(1).ParameterList.FieldCollection)
-            log(System.Reflection.MethodBase.GetCurrentMethod, 10, "Result: " & ret.ToString)
+            Dim isReserved As Boolean = isReserverdInCurrentVault(docColl(1).ParameterList.FieldCollection)
+            log(System.Reflection.MethodBase.GetCurrentMethod, 10, "Result: " & isReserved.ToString)
             logEnd(System.Reflection.MethodBase.GetCurrentMethod, 10)
-            Return ret
+            Return isReserved
         End If
 
     End Function
 
 
-    Function isCurrentDrawing(ByVal mfn As String) As Boolean
-        Dim currentMFN As String = sde.GetAttribute("1", "XPLM", ":MODELFULLNAME")
+    Function isCurrentDrawing(ByVal modelFullName As String) As Boolean
+        Dim currentModelFullName As String = sde.GetAttribute("1", "XPLM", ":MODELFULLNAME")
 
-        ' With no current model full name the result is False, even when mfn is empty too.
-        If Not String.IsNullOrEmpty(currentMFN) Then
-            isCurrentDrawing = stringEqualsIgnoreCase(mfn, currentMFN)
+        ' With no current model full name the result is False, even when modelFullName is empty too.
+        If Not String.IsNullOrEmpty(currentModelFullName) Then
+            isCurrentDrawing = stringEqualsIgnoreCase(modelFullName, currentModelFullName)
         Else
             isCurrentDrawing = False
         End If
@@ -588,27 +588,27 @@ Module MUtilities
                         If (IsIconic(proc.MainWindowHandle.ToInt32) = True) Then
                             ' 9 is the Win32 SW_RESTORE command, which restores a minimized
                             ' window.
-                            Dim rc As Int32 = ShowWindow(proc.MainWindowHandle.ToInt32, 9)
-                            log(System.Reflection.MethodBase.GetCurrentMethod, 10, "Return value of ShowWindow is " & rc.ToString)
+                            Dim showWindowResult As Int32 = ShowWindow(proc.MainWindowHandle.ToInt32, 9)
+                            log(System.Reflection.MethodBase.GetCurrentMethod, 10, "Return value of ShowWindow is " & showWindowResult.ToString)
                             ' A zero return means failure. Err.LastDllError then holds the Win32
                             ' error code.
-                            If (rc = False) Then
+                            If (showWindowResult = False) Then
                                 Dim lastErr As Int64 = Err.LastDllError
                                 log(System.Reflection.MethodBase.GetCurrentMethod, 10, "Error code of ShowWindow is " & lastErr.ToString)
                             End If
                         Else
                             ' The target process is granted foreground rights first, because
                             ' Windows can refuse SetForegroundWindow otherwise.
-                            Dim rc As Int64 = AllowSetForegroundWindow(proc.Id)
-                            log(System.Reflection.MethodBase.GetCurrentMethod, 10, "Return value of AllowSetForegroundWindow is " & rc.ToString)
-                            If (rc = False) Then
+                            Dim allowForegroundResult As Int64 = AllowSetForegroundWindow(proc.Id)
+                            log(System.Reflection.MethodBase.GetCurrentMethod, 10, "Return value of AllowSetForegroundWindow is " & allowForegroundResult.ToString)
+                            If (allowForegroundResult = False) Then
                                 Dim lastErr As Int64 = Err.LastDllError
                                 log(System.Reflection.MethodBase.GetCurrentMethod, 10, "Error code of AllowSetForegroundWindow is " & lastErr.ToString)
                             End If
-                            Dim rc1 As Int32 = SetForegroundWindow(proc.MainWindowHandle)
+                            Dim setForegroundResult As Int32 = SetForegroundWindow(proc.MainWindowHandle)
 
-                            log(System.Reflection.MethodBase.GetCurrentMethod, 10, "Return value of SetForegroundWindow is " & rc1.ToString)
-                            If (rc1 = False) Then
+                            log(System.Reflection.MethodBase.GetCurrentMethod, 10, "Return value of SetForegroundWindow is " & setForegroundResult.ToString)
+                            If (setForegroundResult = False) Then
                                 Dim lastErr As Int64 = Err.LastDllError
                                 log(System.Reflection.MethodBase.GetCurrentMethod, 10, "Error code of SetForegroundWindow is " & lastErr.ToString)
                             End If
@@ -686,8 +686,8 @@ Module MUtilities
             ' The GUID name keeps each folder unique under the temp path. The result is
             ' String.Empty if creation fails.
             Dim path As String = System.IO.Path.Combine(System.IO.Path.GetTempPath, newGuid)
-            Dim chk As System.IO.DirectoryInfo = System.IO.Directory.CreateDirectory(path)
-            If (chk.Exists <> False) Then
+            Dim createdDirectory As System.IO.DirectoryInfo = System.IO.Directory.CreateDirectory(path)
+            If (createdDirectory.Exists <> False) Then
                 createTempSubDir = path
             End If
 
@@ -718,13 +718,13 @@ Module MUtilities
         ' Otherwise the document with the shortest ParcelPath is taken, and the first one wins on
         ' a tie. Example: "/a" beats "/a/b". The result is Nothing if no document has a
         ' ParcelPath.
-        Dim tmpLength = System.Int32.MaxValue
+        Dim shortestLength = System.Int32.MaxValue
         For Each doc As CalroTec.IXPlmDocument In docColl
             Dim parcelPath As String = doc.ParameterList.FieldCollection.getItemByName2("ParcelPath")
             If Not String.IsNullOrEmpty(parcelPath) Then
-                Dim ppLength As Integer = parcelPath.Length
-                If ppLength < tmpLength Then
-                    tmpLength = ppLength
+                Dim parcelPathLength As Integer = parcelPath.Length
+                If parcelPathLength < shortestLength Then
+                    shortestLength = parcelPathLength
                     topDoc = doc
                 End If
             End If
@@ -740,13 +740,13 @@ Module MUtilities
             ' With the property empty or false, the message goes through the global service field.
             ' Otherwise it goes through ErrorMessage.txt in the temp folder.
             If (String.IsNullOrEmpty(propValue) = True) OrElse (GetBoolFromStringVal(propValue) = False) Then
-                Dim myFc As CalroTec.IFieldCollection = xplmGlobalService.FieldCollection
-                If Not myFc Is Nothing Then
-                    errorMessage = myFc.getItemByName2("ErrorMessage")
+                Dim globalFields As CalroTec.IFieldCollection = xplmGlobalService.FieldCollection
+                If Not globalFields Is Nothing Then
+                    errorMessage = globalFields.getItemByName2("ErrorMessage")
                 End If
             Else
-                Using sR As New System.IO.StreamReader(IO.Path.Combine(IO.Path.GetTempPath, "ErrorMessage.txt"))
-                    errorMessage = sR.ReadToEnd()
+                Using reader As New System.IO.StreamReader(IO.Path.Combine(IO.Path.GetTempPath, "ErrorMessage.txt"))
+                    errorMessage = reader.ReadToEnd()
                 End Using
             End If
         Catch ex As Exception
@@ -754,7 +754,7 @@ Module MUtilities
         Return errorMessage
     End Function
 
-    Sub setErrorMessageToGlobalSource(errorConvertingFile As String)
+    Sub setErrorMessageToGlobalSource(errorText As String)
         Try
             Dim propValue As String = app.GetProperty("PDMPUseFileForErrorMessageTransfer")
             If (String.IsNullOrEmpty(propValue) = True) OrElse (GetBoolFromStringVal(propValue) = False) Then
@@ -770,17 +770,17 @@ Module MUtilities
                 If (fld Is Nothing) Then
                     fld = New CalroTec.CFieldClass()
                     fld.Name = "ErrorMessage"
-                    fld.Value = errorConvertingFile
+                    fld.Value = errorText
 
                     xplmGlobalService.FieldCollection.Add(fld)
                 Else
                     ' Later messages are appended on a new line and never overwrite earlier ones.
-                    fld.Value = fld.StringValue + Environment.NewLine + errorConvertingFile
+                    fld.Value = fld.StringValue + Environment.NewLine + errorText
                 End If
             Else
                 ' The file is opened for append, one line per message.
-                Using sW As New System.IO.StreamWriter(IO.Path.Combine(IO.Path.GetTempPath, "ErrorMessage.txt"), True)
-                    sW.WriteLine(errorConvertingFile)
+                Using writer As New System.IO.StreamWriter(IO.Path.Combine(IO.Path.GetTempPath, "ErrorMessage.txt"), True)
+                    writer.WriteLine(errorText)
                 End Using
             End If
         Catch ex As Exception
