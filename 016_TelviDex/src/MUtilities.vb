@@ -171,8 +171,7 @@ Module MUtilities
             ' quote. "~%" is the format directive for a newline. The memory values are Doubles.
             ' Example: 123456 bytes / 1024 prints "120.5625".
             Dim sendString As String = intro & ": " & fnc & ": " & elapsedSeconds & " sec. Mem. Usage: " & usedWorkingSet & " k, Paged Memory: " & usedPagedMemorySize & " k~%"
-            Dim cmd As String = "(format T """ & sendString & """)"
-            sde.SendCommand(cmd)
+            sde.SendCommand("(format T """ & sendString & """)")
         End If
     End Sub
 
@@ -293,8 +292,7 @@ Module MUtilities
             ' transaction. An empty collection sends a request with no children.
             For Each doc As CalroTec.IXPlmDocument In aDocColl
                 Dim childRequest As CalroTec.IXPlmDocument = New CalroTec.CXPlmDocumentClass
-                Dim paramList As CalroTec.IParameterList = utilities.GetXmlParameterList(transactionFile, "getFileInLocalCache", doc)
-                childRequest.ParameterList = paramList
+                childRequest.ParameterList = utilities.GetXmlParameterList(transactionFile, "getFileInLocalCache", doc)
                 If request.Children Is Nothing Then request.Children = New CalroTec.CXPlmDocumentCollectionClass
                 request.Children.Add(childRequest)
             Next doc
@@ -538,8 +536,7 @@ Module MUtilities
             modelFullNameField.Value = modelFullName
             doc.ParameterList.FieldCollection.Add(modelFullNameField)
             docColl.Add(doc)
-            Dim res As Boolean = getFileDetailsBulk(docColl)
-            If Not res Then
+            If Not getFileDetailsBulk(docColl) Then
                 log(System.Reflection.MethodBase.GetCurrentMethod, 10, "Result: True")
                 logEnd(System.Reflection.MethodBase.GetCurrentMethod, 10)
                 Return True
