@@ -29,9 +29,9 @@ Module MSave
             ' yet used by an .mi file in baseDirectory before the first save.
             If MGlobal.SaveMode.CheckInDrawingAnd3D.Equals(saveMode) Then
                 MUtilities.log(MethodBase.GetCurrentMethod(), 3, "SD: calling GetAttribute")
-                Dim attribute As String = sde.GetAttribute("1", "XPLM", ":MODELFULLNAME")
+                Dim modelFullName As String = sde.GetAttribute("1", "XPLM", ":MODELFULLNAME")
                 'Bei DrawingAndModelMode ist der eckige BoxChange-Aufruf meistens noch da, obwohl FullName schon verloren geht.
-                If String.IsNullOrEmpty(attribute) Then
+                If String.IsNullOrEmpty(modelFullName) Then
                     SetUniqueDrawingName(baseDirectory)
                 End If
             End If
@@ -150,16 +150,16 @@ Module MSave
     Private Function getDispatchObject(pInput As CParameterList, saveMode As MGlobal.SaveMode) As Object
         'debug
         MUtilities.logStart(MethodBase.GetCurrentMethod(), 10)
-        Dim o As Object = Nothing
+        Dim dispatchObject As Object = Nothing
         If MGlobal.SaveMode.CheckIn3D.Equals(saveMode) Then
-            o = pInput.FieldCollection.getItemByName("ModelSelItemDispatch").Value
+            dispatchObject = pInput.FieldCollection.getItemByName("ModelSelItemDispatch").Value
         Else
             Dim fieldColl As IFieldCollection = pInput.FieldCollection
-            o = fieldColl
+            dispatchObject = fieldColl
         End If
         'debug
         MUtilities.logEnd(MethodBase.GetCurrentMethod(), 10)
-        Return o
+        Return dispatchObject
     End Function
     ''' <summary>
     ''' For CheckIn3D the directory comes from the dispatch pointer. Otherwise it comes from the
@@ -245,11 +245,11 @@ Module MSave
         MUtilities.logStart(MethodBase.GetCurrentMethod(), 10)
         If MGlobal.SaveMode.CheckIn3D.Equals(saveMode) Then
             ' True here means the full name is empty; the negated value is returned.
-            Dim hasAttributes As Boolean = String.IsNullOrEmpty(MUtilities.getModelFullNameFromAttribute(iDispatch))
+            Dim fullNameMissing As Boolean = String.IsNullOrEmpty(MUtilities.getModelFullNameFromAttribute(iDispatch))
             'debug
-            MUtilities.log(MethodBase.GetCurrentMethod(), 10, "Object has attributes? " + hasAttributes.ToString())
+            MUtilities.log(MethodBase.GetCurrentMethod(), 10, "Object has attributes? " + fullNameMissing.ToString())
             MUtilities.logEnd(MethodBase.GetCurrentMethod(), 10)
-            Return (Not hasAttributes)
+            Return (Not fullNameMissing)
         Else
             MUtilities.log(MethodBase.GetCurrentMethod(), 10, "SD: calling GetAttribute")
             ' For drawings the drawing's own attribute is checked first, then each field value's.
@@ -385,10 +385,10 @@ Module MSave
                     ' document's full name.
                     If String.IsNullOrEmpty(docForAdd.ParameterList.FieldCollection.getItemByName2("TargetPath")) Then
                         pathForAdd = MGlobal.utilities.GetPathByFullname(fullName)
-                        Dim f As IField = New CField
-                        f.Name = "TargetPath"
-                        f.Value = pathForAdd
-                        docForAdd.ParameterList.FieldCollection.Update2(f)
+                        Dim targetPathField As IField = New CField
+                        targetPathField.Name = "TargetPath"
+                        targetPathField.Value = pathForAdd
+                        docForAdd.ParameterList.FieldCollection.Update2(targetPathField)
                     End If
                     If xplmDocCollForAdd Is Nothing Then
                         xplmDocCollForAdd = New CXPlmDocumentCollection
@@ -409,26 +409,26 @@ Module MSave
                 docAddFiles = Nothing
                 ' copy the locked states of the new files to the existing files
                 If Not outXplmDocAdd Is Nothing AndAlso Not outXplmDocAdd.Children Is Nothing Then
-                    For Each idocAdd As IXPlmDocument In outXplmDocAdd.Children
-                        Dim fullnameAdd As String = idocAdd.ParameterList.FieldCollection.getItemByName2("ModelFullName")
-                        If Not String.IsNullOrEmpty(fullnameAdd) Then
-                            For Each idocAct As IXPlmDocument In xplmDocumentColl
-                                Dim fullnameAct As String = idocAct.ParameterList.FieldCollection.getItemByName2("ModelFullName")
-                                If MUtilities.stringEqualsIgnoreCase(fullnameAdd, fullnameAct) Then
+                    For Each addedDoc As IXPlmDocument In outXplmDocAdd.Children
+                        Dim addedFullName As String = addedDoc.ParameterList.FieldCollection.getItemByName2("ModelFullName")
+                        If Not String.IsNullOrEmpty(addedFullName) Then
+                            For Each existingDoc As IXPlmDocument In xplmDocumentColl
+                                Dim existingFullName As String = existingDoc.ParameterList.FieldCollection.getItemByName2("ModelFullName")
+                                If MUtilities.stringEqualsIgnoreCase(addedFullName, existingFullName) Then
                                     ' found the matching file, so copy the locked states
-                                    Dim v As String = idocAdd.ParameterList.FieldCollection.getItemByName2("FileID")
-                                    idocAct.ParameterList.FieldCollection.getItemByName("FileID").Value = v
-                                    v = idocAdd.ParameterList.FieldCollection.getItemByName2("FolderID")
-                                    idocAct.ParameterList.FieldCollection.getItemByName("FolderID").Value = v
-                                    v = idocAdd.ParameterList.FieldCollection.getItemByName2("LockedOnComputer")
+                                    Dim fieldValue As String = addedDoc.ParameterList.FieldCollection.getItemByName2("FileID")
+                                    existingDoc.ParameterList.FieldCollection.getItemByName("FileID").Value = fieldValue
+                                    fieldValue = addedDoc.ParameterList.FieldCollection.getItemByName2("FolderID")
+                                    existingDoc.ParameterList.FieldCollection.getItemByName("FolderID").Value = fieldValue
+                                    fieldValue = addedDoc.ParameterList.FieldCollection.getItemByName2("LockedOnComputer")
                                     ' Lock values arrive as LockedOnComputer, LockedByUser and
                                     ' LockPath and are stored under the mbsLock field names of the
                                     ' existing documents.
-                                    idocAct.ParameterList.FieldCollection.getItemByName("mbsLockComputer").Value = v
-                                    v = idocAdd.ParameterList.FieldCollection.getItemByName2("LockedByUser")
-                                    idocAct.ParameterList.FieldCollection.getItemByName("mbsLockUser").Value = v
-                                    v = idocAdd.ParameterList.FieldCollection.getItemByName2("LockPath")
-                                    idocAct.ParameterList.FieldCollection.getItemByName("mbsLockPath").Value = v
+                                    existingDoc.ParameterList.FieldCollection.getItemByName("mbsLockComputer").Value = fieldValue
+                                    fieldValue = addedDoc.ParameterList.FieldCollection.getItemByName2("LockedByUser")
+                                    existingDoc.ParameterList.FieldCollection.getItemByName("mbsLockUser").Value = fieldValue
+                                    fieldValue = addedDoc.ParameterList.FieldCollection.getItemByName2("LockPath")
+                                    existingDoc.ParameterList.FieldCollection.getItemByName("mbsLockPath").Value = fieldValue
                                     Exit For
                                 End If
                             Next
@@ -589,15 +589,15 @@ Module MSave
             Return isActive
         End If
     End Function
-    Private Function checkForDuplicateFilename(pDocument As Object, saveMode As Integer) As Boolean
+    Private Function checkForDuplicateFilename(iDispatch As Object, saveMode As Integer) As Boolean
         'debug
         MUtilities.logStart(MethodBase.GetCurrentMethod(), 4)
         Dim objHasDuplicates As Boolean = False
-        ' For saveMode 1 with an active annotation, each field value is checked and the loop stops
+        ' For CheckInDrawingAnd3D with an active annotation, each field value is checked and the loop stops
         ' at the first duplicate. Otherwise the object is checked as a whole.
         If saveMode = MGlobal.SaveMode.CheckInDrawingAnd3D AndAlso sde.IsAnnotationActive() Then
-            If TypeOf (pDocument) Is CalroTec.IFieldCollection Then
-                Dim pFieldColl As CalroTec.IFieldCollection = DirectCast(pDocument, CalroTec.IFieldCollection)
+            If TypeOf (iDispatch) Is CalroTec.IFieldCollection Then
+                Dim pFieldColl As CalroTec.IFieldCollection = DirectCast(iDispatch, CalroTec.IFieldCollection)
                 For Each pField As CalroTec.IField In pFieldColl
                     MUtilities.log(MethodBase.GetCurrentMethod(), 4, "SD: calling CheckDuplicateFilename")
                     objHasDuplicates = sde.CheckDuplicateFilename(pField.Value)
@@ -608,7 +608,7 @@ Module MSave
             End If
         Else
             MUtilities.log(MethodBase.GetCurrentMethod(), 4, "SD: calling CheckDuplicateFilename")
-            objHasDuplicates = sde.CheckDuplicateFilename(pDocument)
+            objHasDuplicates = sde.CheckDuplicateFilename(iDispatch)
         End If
         'debug
         MUtilities.log(MethodBase.GetCurrentMethod(), 4, "Object has duplicates? " + objHasDuplicates.ToString())
