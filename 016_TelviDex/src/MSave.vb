@@ -48,9 +48,8 @@ Module MSave
 
             ' Duplicate names are checked only when the repair property is true. A duplicate
             ' switches only this first pass of saves to SaveAll; all later saves use Save.
-            Dim duplicateCheckActive As Boolean = checkForDuplicateFilenameActive()
             Dim objHasDuplicateNames As Boolean = False
-            If duplicateCheckActive Then
+            If checkForDuplicateFilenameActive() Then
                 objHasDuplicateNames = checkForDuplicateFilename(dispObject, saveMode)
             End If
             If objHasDuplicateNames Then
@@ -92,8 +91,7 @@ Module MSave
             ' This must finish before file details are read, because every document's
             ' ModelFullName has to exist on disk. Missing files are renamed and marked modified,
             ' then saved again below without SaveAll.
-            Dim filesCompleteValue As Boolean = checkForFileCompletenessAndSetObjectsOfMissingFilesToModified(xplmDocumentColl)
-            If filesCompleteValue = False Then
+            If Not checkForFileCompletenessAndSetObjectsOfMissingFilesToModified(xplmDocumentColl) Then
                 If MGlobal.SaveMode.CheckInDrawingAnd3D.Equals(saveMode) Then
                     If (TypeOf (dispObject) Is IFieldCollection) Then
                         Dim pFieldColl As IFieldCollection = dispObject
@@ -154,8 +152,7 @@ Module MSave
         If MGlobal.SaveMode.CheckIn3D.Equals(saveMode) Then
             dispatchObject = pInput.FieldCollection.getItemByName("ModelSelItemDispatch").Value
         Else
-            Dim fieldColl As IFieldCollection = pInput.FieldCollection
-            dispatchObject = fieldColl
+            dispatchObject = pInput.FieldCollection
         End If
         'debug
         MUtilities.logEnd(MethodBase.GetCurrentMethod(), 10)
@@ -365,7 +362,6 @@ Module MSave
 
             'Get files which are not on DMS and create a connector call to add it.
             Dim xplmDocCollForAdd As IXPlmDocumentCollection = Nothing
-            Dim pathForAdd As String = Nothing
             Dim dictAddFiles As Dictionary(Of String, IXPlmDocument) = Nothing
             For Each idoc As IXPlmDocument In xplmDocumentColl
                 Dim fileId As String = idoc.ParameterList.FieldCollection.getItemByName2("FileID")
@@ -384,10 +380,9 @@ Module MSave
                     ' If the addFile template gives no TargetPath, it is derived from the
                     ' document's full name.
                     If String.IsNullOrEmpty(docForAdd.ParameterList.FieldCollection.getItemByName2("TargetPath")) Then
-                        pathForAdd = MGlobal.utilities.GetPathByFullname(fullName)
                         Dim targetPathField As IField = New CField
                         targetPathField.Name = "TargetPath"
-                        targetPathField.Value = pathForAdd
+                        targetPathField.Value = MGlobal.utilities.GetPathByFullname(fullName)
                         docForAdd.ParameterList.FieldCollection.Update2(targetPathField)
                     End If
                     If xplmDocCollForAdd Is Nothing Then
@@ -486,7 +481,7 @@ Module MSave
             Next
             ' The connector is invoked even when no document qualified and Children is still
             ' Nothing. Its result is not inspected, so only an exception yields False.
-            Dim outDocument As IXPlmDocument = MUtilities.pdmpConnectorInvoke(docUpdateReferences)
+            MUtilities.pdmpConnectorInvoke(docUpdateReferences)
             docUpdateReferences = Nothing
             Return True
         Catch ex As Exception
@@ -589,7 +584,7 @@ Module MSave
             Return isActive
         End If
     End Function
-    Private Function checkForDuplicateFilename(iDispatch As Object, saveMode As Integer) As Boolean
+    Private Function checkForDuplicateFilename(iDispatch As Object, saveMode As MGlobal.SaveMode) As Boolean
         'debug
         MUtilities.logStart(MethodBase.GetCurrentMethod(), 4)
         Dim objHasDuplicates As Boolean = False
@@ -597,7 +592,7 @@ Module MSave
         ' at the first duplicate. Otherwise the object is checked as a whole.
         If saveMode = MGlobal.SaveMode.CheckInDrawingAnd3D AndAlso sde.IsAnnotationActive() Then
             If TypeOf (iDispatch) Is CalroTec.IFieldCollection Then
-                Dim pFieldColl As CalroTec.IFieldCollection = DirectCast(iDispatch, CalroTec.IFieldCollection)
+                Dim pFieldColl As CalroTec.IFieldCollection = iDispatch
                 For Each pField As CalroTec.IField In pFieldColl
                     MUtilities.log(MethodBase.GetCurrentMethod(), 4, "SD: calling CheckDuplicateFilename")
                     objHasDuplicates = sde.CheckDuplicateFilename(pField.Value)
