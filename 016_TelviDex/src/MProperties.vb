@@ -67,15 +67,15 @@ Friend Module MProperties
 
         logStart(System.Reflection.MethodBase.GetCurrentMethod, 2)
 
-        Dim myParam As New CXPlmDocument
-        myParam.ParameterList = utilities.GetXmlParameterList(transactionFile, "showFileCards")
+        Dim request As New CXPlmDocument
+        request.ParameterList = utilities.GetXmlParameterList(transactionFile, "showFileCards")
 
-        Dim curDoc As CalroTec.IXPlmDocument = New CXPlmDocument
-        curDoc.ParameterList = utilities.GetXmlParameterList(transactionFile, "showFileCard", xplmDocument)
+        Dim childRequest As CalroTec.IXPlmDocument = New CXPlmDocument
+        childRequest.ParameterList = utilities.GetXmlParameterList(transactionFile, "showFileCard", xplmDocument)
 
         ' If no parameter list can be built for this document, nothing is sent to the connector
         ' and False is returned.
-        If curDoc.ParameterList Is Nothing Then
+        If childRequest.ParameterList Is Nothing Then
 
             logEnd(System.Reflection.MethodBase.GetCurrentMethod, 2)
 
@@ -83,18 +83,18 @@ Friend Module MProperties
 
         End If
 
-        If myParam.Children Is Nothing Then
-            myParam.Children = New CXPlmDocumentCollection
+        If request.Children Is Nothing Then
+            request.Children = New CXPlmDocumentCollection
         End If
 
-        myParam.Children.Add(curDoc)
+        request.Children.Add(childRequest)
 
-        Dim resParam As CalroTec.IXPlmDocument = pdmpConnectorInvoke(myParam)
+        Dim reply As CalroTec.IXPlmDocument = pdmpConnectorInvoke(request)
 
-        myParam = Nothing
+        request = Nothing
 
         ' Any non-empty answer from the connector counts as success, whatever its content.
-        If resParam Is Nothing Then
+        If reply Is Nothing Then
 
             ShowDataCard = False
 
@@ -125,48 +125,48 @@ Friend Module MProperties
 
             logStart(System.Reflection.MethodBase.GetCurrentMethod, 3)
 
-            Dim myParam As CalroTec.IXPlmDocument = New CXPlmDocument
-            myParam.ParameterList = utilities.GetXmlParameterList(transactionFile, "getFileDetails")
+            Dim request As CalroTec.IXPlmDocument = New CXPlmDocument
+            request.ParameterList = utilities.GetXmlParameterList(transactionFile, "getFileDetails")
 
             ' If the collection-level transaction cannot be built, False is returned before any
             ' request is sent.
-            If myParam.ParameterList Is Nothing Then
+            If request.ParameterList Is Nothing Then
                 Return False
             End If
 
             For Each curDoc As CalroTec.IXPlmDocument In docColl
 
-                Dim newParam As CalroTec.IXPlmDocument = New CXPlmDocument
-                newParam.ParameterList = utilities.GetXmlParameterList(transactionFile, "getFileDetail", curDoc)
+                Dim childRequest As CalroTec.IXPlmDocument = New CXPlmDocument
+                childRequest.ParameterList = utilities.GetXmlParameterList(transactionFile, "getFileDetail", curDoc)
 
                 ' One document whose request cannot be built aborts the whole call, and no details
                 ' are fetched for the others.
-                If newParam.ParameterList Is Nothing Then
+                If childRequest.ParameterList Is Nothing Then
                     Return False
                 End If
 
-                If myParam.Children Is Nothing Then
-                    myParam.Children = New CXPlmDocumentCollection
+                If request.Children Is Nothing Then
+                    request.Children = New CXPlmDocumentCollection
                 End If
 
-                myParam.Children.Add(newParam)
+                request.Children.Add(childRequest)
 
             Next
 
-            Dim resParam As CalroTec.IXPlmDocument = pdmpConnectorInvoke(myParam)
+            Dim reply As CalroTec.IXPlmDocument = pdmpConnectorInvoke(request)
 
-            myParam = Nothing
+            request = Nothing
 
-            If resParam Is Nothing Then
+            If reply Is Nothing Then
                 Return False
             End If
 
-            If resParam.Children IsNot Nothing Then
-                For i As Integer = 1 To resParam.Children.Count
+            If reply.Children IsNot Nothing Then
+                For i As Integer = 1 To reply.Children.Count
                     ' Results are copied back by position: the i-th returned child updates the
                     ' i-th document of docColl, with both collections indexed from 1. This relies
                     ' on the connector answering in the order the requests were added.
-                    docColl.Item(i).ParameterList.FieldCollection.Update(resParam.Children.Item(i).ParameterList.FieldCollection)
+                    docColl.Item(i).ParameterList.FieldCollection.Update(reply.Children.Item(i).ParameterList.FieldCollection)
                 Next
             End If
 
@@ -194,45 +194,45 @@ Friend Module MProperties
 
             logStart(System.Reflection.MethodBase.GetCurrentMethod, 5)
 
-            Dim myParam As CalroTec.IXPlmDocument = New CXPlmDocument
-            myParam.ParameterList = utilities.GetXmlParameterList(transactionFile, "getFileDetailsBulk")
+            Dim request As CalroTec.IXPlmDocument = New CXPlmDocument
+            request.ParameterList = utilities.GetXmlParameterList(transactionFile, "getFileDetailsBulk")
 
-            If myParam.ParameterList Is Nothing Then
+            If request.ParameterList Is Nothing Then
                 Return False
             End If
 
             For Each curDoc As CalroTec.IXPlmDocument In docColl
 
-                Dim newParam As CalroTec.IXPlmDocument = New CXPlmDocument
-                newParam.ParameterList = utilities.GetXmlParameterList(transactionFile, "getFileDetailBulk", curDoc)
+                Dim childRequest As CalroTec.IXPlmDocument = New CXPlmDocument
+                childRequest.ParameterList = utilities.GetXmlParameterList(transactionFile, "getFileDetailBulk", curDoc)
 
                 ' One document whose request cannot be built aborts the whole bulk call.
-                If newParam.ParameterList Is Nothing Then
+                If childRequest.ParameterList Is Nothing Then
                     Return False
                 End If
 
-                If myParam.Children Is Nothing Then
-                    myParam.Children = New CXPlmDocumentCollection
+                If request.Children Is Nothing Then
+                    request.Children = New CXPlmDocumentCollection
                 End If
 
-                myParam.Children.Add(newParam)
+                request.Children.Add(childRequest)
 
             Next
 
-            Dim resParam As CalroTec.IXPlmDocument = pdmpConnectorInvoke(myParam)
+            Dim reply As CalroTec.IXPlmDocument = pdmpConnectorInvoke(request)
 
-            myParam = Nothing
+            request = Nothing
 
-            If resParam Is Nothing Then
+            If reply Is Nothing Then
                 Return False
             End If
 
-            If resParam.Children IsNot Nothing Then
-                For i As Integer = 1 To resParam.Children.Count
+            If reply.Children IsNot Nothing Then
+                For i As Integer = 1 To reply.Children.Count
                     ' Results are copied back by position, as in getFileDetails. The connector
                     ' must return the children in request order, and there must be no more
                     ' children than docColl holds.
-                    docColl.Item(i).ParameterList.FieldCollection.Update(resParam.Children.Item(i).ParameterList.FieldCollection)
+                    docColl.Item(i).ParameterList.FieldCollection.Update(reply.Children.Item(i).ParameterList.FieldCollection)
                 Next
             End If
 
@@ -259,10 +259,10 @@ Friend Module MProperties
 
             logStart(System.Reflection.MethodBase.GetCurrentMethod, 5)
 
-            Dim myParam As CalroTec.IXPlmDocument = New CXPlmDocument
-            myParam.ParameterList = utilities.GetXmlParameterList(transactionFile, "getLocalVersions")
+            Dim request As CalroTec.IXPlmDocument = New CXPlmDocument
+            request.ParameterList = utilities.GetXmlParameterList(transactionFile, "getLocalVersions")
 
-            If myParam.ParameterList Is Nothing Then
+            If request.ParameterList Is Nothing Then
                 Return False
             End If
 
@@ -271,57 +271,57 @@ Friend Module MProperties
             ' docColl.
             Dim topmostDoc As CalroTec.IXPlmDocument = getTopmostObject(docColl)
 
-            Dim newParam As CalroTec.IXPlmDocument = New CXPlmDocument
-            newParam.ParameterList = utilities.GetXmlParameterList(transactionFile, "getLocalVersion", topmostDoc)
+            Dim childRequest As CalroTec.IXPlmDocument = New CXPlmDocument
+            childRequest.ParameterList = utilities.GetXmlParameterList(transactionFile, "getLocalVersion", topmostDoc)
 
-            If newParam.ParameterList Is Nothing Then
+            If childRequest.ParameterList Is Nothing Then
                 Return False
             End If
 
-            If myParam.Children Is Nothing Then
-                myParam.Children = New CXPlmDocumentCollection
+            If request.Children Is Nothing Then
+                request.Children = New CXPlmDocumentCollection
             End If
 
-            myParam.Children.Add(newParam)
+            request.Children.Add(childRequest)
 
             ' Documents are keyed as FolderID & ":" & FileID, for example folder "12" and file
             ' "345" give "12:345". When two documents share a key, only the first one is kept and
             ' updated.
-            Dim resultDocs As New Dictionary(Of String, IXPlmDocument)
+            Dim docsByKey As New Dictionary(Of String, IXPlmDocument)
 
-            For Each d As IXPlmDocument In docColl
-                Dim fileID As String = d.ParameterList.FieldCollection.getItemByName2("FileID")
-                Dim folderID As String = d.ParameterList.FieldCollection.getItemByName2("FolderID")
-                If Not resultDocs.ContainsKey(folderID & ":" & fileID) Then
-                    resultDocs.Add(folderID & ":" & fileID, d)
+            For Each doc As IXPlmDocument In docColl
+                Dim fileID As String = doc.ParameterList.FieldCollection.getItemByName2("FileID")
+                Dim folderID As String = doc.ParameterList.FieldCollection.getItemByName2("FolderID")
+                If Not docsByKey.ContainsKey(folderID & ":" & fileID) Then
+                    docsByKey.Add(folderID & ":" & fileID, doc)
                 End If
             Next
 
-            Dim resParam As CalroTec.IXPlmDocument = pdmpConnectorInvoke(myParam)
+            Dim reply As CalroTec.IXPlmDocument = pdmpConnectorInvoke(request)
 
-            myParam = Nothing
+            request = Nothing
 
-            If resParam Is Nothing Then
+            If reply Is Nothing Then
                 Return False
             End If
 
-            If resParam.Children IsNot Nothing Then
-                For Each r As IXPlmDocument In resParam.Children
-                    Dim fileID As String = r.ParameterList.FieldCollection.getItemByName2("FileID")
-                    Dim folderID As String = r.ParameterList.FieldCollection.getItemByName2("FolderID")
+            If reply.Children IsNot Nothing Then
+                For Each replyDoc As IXPlmDocument In reply.Children
+                    Dim fileID As String = replyDoc.ParameterList.FieldCollection.getItemByName2("FileID")
+                    Dim folderID As String = replyDoc.ParameterList.FieldCollection.getItemByName2("FolderID")
                     ' Returned entries whose key matches no document in docColl are ignored.
-                    If resultDocs.ContainsKey(folderID & ":" & fileID) Then
-                        Dim d As IXPlmDocument = resultDocs.Item(folderID & ":" & fileID)
-                        If d IsNot Nothing Then
-                            Dim vf As IField = r.ParameterList.FieldCollection.getItemByName("mlLocalVersion")
-                            If vf IsNot Nothing Then
-                                Dim vs As String = vf.StringValue
+                    If docsByKey.ContainsKey(folderID & ":" & fileID) Then
+                        Dim doc As IXPlmDocument = docsByKey.Item(folderID & ":" & fileID)
+                        If doc IsNot Nothing Then
+                            Dim localVersionField As IField = replyDoc.ParameterList.FieldCollection.getItemByName("mlLocalVersion")
+                            If localVersionField IsNot Nothing Then
+                                Dim localVersion As String = localVersionField.StringValue
                                 'Replace -1 with -
-                                If Not String.IsNullOrWhiteSpace(vs) And String.Equals(vs, "-1") Then
-                                    vf.Value = "-"
+                                If Not String.IsNullOrWhiteSpace(localVersion) And String.Equals(localVersion, "-1") Then
+                                    localVersionField.Value = "-"
                                 End If
                             End If
-                            d.ParameterList.FieldCollection.Update(r.ParameterList.FieldCollection)
+                            doc.ParameterList.FieldCollection.Update(replyDoc.ParameterList.FieldCollection)
                         End If
                     End If
                 Next
@@ -351,43 +351,43 @@ Friend Module MProperties
 
             logStart(System.Reflection.MethodBase.GetCurrentMethod, 3)
 
-            Dim myParam As CalroTec.IXPlmDocument = New CXPlmDocument
-            myParam.ParameterList = utilities.GetXmlParameterList(transactionFile, "getVariables")
+            Dim request As CalroTec.IXPlmDocument = New CXPlmDocument
+            request.ParameterList = utilities.GetXmlParameterList(transactionFile, "getVariables")
 
-            If myParam.ParameterList Is Nothing Then
+            If request.ParameterList Is Nothing Then
                 Return False
             End If
 
             For Each curDoc As CalroTec.IXPlmDocument In docColl
 
-                Dim newParam As CalroTec.IXPlmDocument = New CXPlmDocument
-                newParam.ParameterList = utilities.GetXmlParameterList(transactionFile, "getVariable", curDoc)
+                Dim childRequest As CalroTec.IXPlmDocument = New CXPlmDocument
+                childRequest.ParameterList = utilities.GetXmlParameterList(transactionFile, "getVariable", curDoc)
 
-                If newParam.ParameterList Is Nothing Then
+                If childRequest.ParameterList Is Nothing Then
                     Return False
                 End If
 
-                If myParam.Children Is Nothing Then
-                    myParam.Children = New CXPlmDocumentCollection
+                If request.Children Is Nothing Then
+                    request.Children = New CXPlmDocumentCollection
                 End If
 
-                myParam.Children.Add(newParam)
+                request.Children.Add(childRequest)
 
             Next
 
-            Dim resParam As CalroTec.IXPlmDocument = pdmpConnectorInvoke(myParam)
+            Dim reply As CalroTec.IXPlmDocument = pdmpConnectorInvoke(request)
 
-            myParam = Nothing
+            request = Nothing
 
-            If resParam Is Nothing Then
+            If reply Is Nothing Then
                 Return False
             End If
 
-            If resParam.Children IsNot Nothing Then
-                For i As Integer = 1 To resParam.Children.Count
+            If reply.Children IsNot Nothing Then
+                For i As Integer = 1 To reply.Children.Count
                     ' Results are copied back by position, so the i-th returned child must belong
                     ' to the i-th document of docColl.
-                    docColl.Item(i).ParameterList.FieldCollection.Update(resParam.Children.Item(i).ParameterList.FieldCollection)
+                    docColl.Item(i).ParameterList.FieldCollection.Update(reply.Children.Item(i).ParameterList.FieldCollection)
                 Next
             End If
 
@@ -568,9 +568,9 @@ Friend Module MProperties
 
         End If
 
-        Dim sw As Stopwatch = Nothing
+        Dim stopWatchUpdateProperties As Stopwatch = Nothing
         If doPerformanceMeasurement Then
-            sw = Stopwatch.StartNew()
+            stopWatchUpdateProperties = Stopwatch.StartNew()
         End If
 
         Dim secSetSDProperties As Double = 0.0
@@ -583,7 +583,7 @@ Friend Module MProperties
             ' Documents without a FileID get no property update. They are logged and skipped.
             If Not String.IsNullOrEmpty(curDoc.ParameterList.FieldCollection.getItemByName2("FileID")) Then
 
-                Dim myParam As IParameterList = Nothing
+                Dim propertyParams As IParameterList = Nothing
                 Dim fieldColl As IFieldCollection
 
                 ' Drawings write into the title block, while all other model types write into the
@@ -602,53 +602,53 @@ Friend Module MProperties
                         Dim transName As String = "UpdateTitleBlock_" & currentFrameName
 
                         If (transactionExists(transName)) Then
-                            myParam = utilities.GetXmlParameterList(transactionFile, transName, curDoc)
+                            propertyParams = utilities.GetXmlParameterList(transactionFile, transName, curDoc)
                         End If
 
                     End If
 
                     ' try to use the standard transaction
-                    If myParam Is Nothing Then
-                        myParam = utilities.GetXmlParameterList(transactionFile, "UpdateTitleBlock", curDoc)
+                    If propertyParams Is Nothing Then
+                        propertyParams = utilities.GetXmlParameterList(transactionFile, "UpdateTitleBlock", curDoc)
                     End If
 
-                    fieldColl = myParam.FieldCollection
+                    fieldColl = propertyParams.FieldCollection
 
                 Else
 
-                    Dim sw2 As Stopwatch = Nothing
+                    Dim stopWatchGetXmlParameterList As Stopwatch = Nothing
                     If doPerformanceMeasurement Then
-                        sw2 = Stopwatch.StartNew()
+                        stopWatchGetXmlParameterList = Stopwatch.StartNew()
                     End If
 
-                    myParam = utilities.GetXmlParameterList(transactionFile, "UpdateProperties", curDoc)
-                    fieldColl = myParam.getStructure("CustomProperties").FieldCollection
+                    propertyParams = utilities.GetXmlParameterList(transactionFile, "UpdateProperties", curDoc)
+                    fieldColl = propertyParams.getStructure("CustomProperties").FieldCollection
 
                     If doPerformanceMeasurement Then
-                        sw2.Stop()
-                        secGetXmlParameterList += sw2.Elapsed.TotalSeconds
+                        stopWatchGetXmlParameterList.Stop()
+                        secGetXmlParameterList += stopWatchGetXmlParameterList.Elapsed.TotalSeconds
                     End If
 
                 End If
 
-                For Each ffield As IField In fieldColl
+                For Each field As IField In fieldColl
                     ' Each backslash is doubled before the values are handed to SetSDProperties.
                     ' For example, a value a\b is sent as a\\b. Every field of the chosen
                     ' collection is changed, including the title block fields of drawings.
-                    ffield.Value = ffield.Value.ToString.Replace("\", "\\")
+                    field.Value = field.Value.ToString.Replace("\", "\\")
                 Next
 
                 ' #######################################
 
-                Dim isReserverd As Boolean = isReserverdInCurrentVault(curDoc.ParameterList.FieldCollection)
+                Dim isReserved As Boolean = isReserverdInCurrentVault(curDoc.ParameterList.FieldCollection)
                 Dim parcelPath As String = curDoc.ParameterList.FieldCollection.getItemByName2("ParcelPath")
 
                 ' # update the history tree
                 Try
 
-                    Dim sw3 As Stopwatch = Nothing
+                    Dim stopWatchSetSDProperties As Stopwatch = Nothing
                     If doPerformanceMeasurement Then
-                        sw3 = Stopwatch.StartNew()
+                        stopWatchSetSDProperties = Stopwatch.StartNew()
                     End If
 
                     log(System.Reflection.MethodBase.GetCurrentMethod, 6, "SD: calling SetSDProperties for parcel path " + parcelPath)
@@ -656,11 +656,11 @@ Friend Module MProperties
                     ' The modify flag is only set when the caller asks for it and the document is
                     ' reserved in the current vault. A document that is not reserved is written
                     ' without being marked as modified.
-                    sde.SetSDProperties(parcelPath, Nothing, fieldColl, setModifyFlag And isReserverd)
+                    sde.SetSDProperties(parcelPath, Nothing, fieldColl, setModifyFlag And isReserved)
 
                     If doPerformanceMeasurement Then
-                        sw3.Stop()
-                        secSetSDProperties += sw3.Elapsed.TotalSeconds
+                        stopWatchSetSDProperties.Stop()
+                        secSetSDProperties += stopWatchSetSDProperties.Elapsed.TotalSeconds
                     End If
 
                 Catch ex As Exception
@@ -678,7 +678,7 @@ Friend Module MProperties
 
 
         If doPerformanceMeasurement Then
-            doPerformanceOutput(sw, "Update Properties", "Execute SD calls")
+            doPerformanceOutput(stopWatchUpdateProperties, "Update Properties", "Execute SD calls")
 
             ' The timings are printed through the host's format command. The text is wrapped in
             ' double quotes via Chr(34), and "~%" ends the output line.
