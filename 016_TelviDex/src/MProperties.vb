@@ -716,9 +716,8 @@ Friend Module MProperties
 
             log(System.Reflection.MethodBase.GetCurrentMethod, 3, "SD: calling IsAnnotationActive")
 
-            Dim annotative As Boolean = sde.IsAnnotationActive()
             ' The title block fields are only reset while annotation is active.
-            If annotative Then
+            If sde.IsAnnotationActive() Then
 
                 Dim paramList As IParameterList = utilities.GetXmlParameterList(transactionFile, "InitializeTitleBlock")
                 For Each fld As CField In paramList.FieldCollection
