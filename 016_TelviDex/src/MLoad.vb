@@ -529,24 +529,24 @@ Module MLoad
 
     End Function
 
-    Public Function undoCheckOutPerformed(doc As IXPlmDocument, pOutput As IXPlmDocument) As Boolean
+    Public Function undoCheckOutPerformed(doc As IXPlmDocument, undoCheckoutResult As IXPlmDocument) As Boolean
 
         Call MUtilities.logStart(System.Reflection.MethodBase.GetCurrentMethod, 10)
 
         Dim result As Boolean = False
 
         ' Only the first child of the undo-checkout output is searched for the undo table.
-        If pOutput IsNot Nothing AndAlso pOutput.Children IsNot Nothing AndAlso pOutput.Children.Item(1) IsNot Nothing AndAlso pOutput.Children.Item(1).ParameterList IsNot Nothing Then
+        If undoCheckoutResult IsNot Nothing AndAlso undoCheckoutResult.Children IsNot Nothing AndAlso undoCheckoutResult.Children.Item(1) IsNot Nothing AndAlso undoCheckoutResult.Children.Item(1).ParameterList IsNot Nothing Then
 
-            Dim fc As ITable = pOutput.Children.Item(1).ParameterList.getTable("Euflf_GetUndoLocked")
+            Dim undoLockedTable As ITable = undoCheckoutResult.Children.Item(1).ParameterList.getTable("Euflf_GetUndoLocked")
 
-            If fc IsNot Nothing AndAlso fc.FieldCollectionTable IsNot Nothing Then
+            If undoLockedTable IsNot Nothing AndAlso undoLockedTable.FieldCollectionTable IsNot Nothing Then
 
                 Dim docModelFullName As String = doc.ParameterList.FieldCollection.getItemByName2("ModelFullName")
 
-                For Each fieldcolln As IFieldCollection In fc.FieldCollectionTable
+                For Each undoLockedRow As IFieldCollection In undoLockedTable.FieldCollectionTable
 
-                    Dim modelFullName As String = fieldcolln.getItemByName2("ModelFullName")
+                    Dim modelFullName As String = undoLockedRow.getItemByName2("ModelFullName")
 
                     ' Names match case-insensitively, and an empty name on either side never
                     ' matches. Any matching row makes the result True.
@@ -624,10 +624,10 @@ Module MLoad
             'in Reload mode we have to call the ReplaceByVersion method immediately after having called the Open2 method on the model
             If loadMode = MGlobal.LoadMode.Reload Then
 
-                Dim stopWatchSetFilename2 As Stopwatch = Nothing
+                Dim stopWatchReplaceByVersion As Stopwatch = Nothing
 
                 If doPerformanceMeasurement Then
-                    stopWatchSetFilename2 = Stopwatch.StartNew()
+                    stopWatchReplaceByVersion = Stopwatch.StartNew()
                 End If
 
                 Call MUtilities.log(System.Reflection.MethodBase.GetCurrentMethod, 8, "SD: calling GetName")
@@ -639,7 +639,7 @@ Module MLoad
                 sde.ReplaceByVersion(topParcelPath, modelName)
 
                 If doPerformanceMeasurement Then
-                    Call MUtilities.doPerformanceOutput(stopWatchSetFilename2, "ReplaceByVersion", "Execute SD call")
+                    Call MUtilities.doPerformanceOutput(stopWatchReplaceByVersion, "ReplaceByVersion", "Execute SD call")
                 End If
 
             End If
