@@ -20,18 +20,18 @@ Module MConvert
         Try
             logStart(System.Reflection.MethodBase.GetCurrentMethod(), 2)
 
-            ' This holds the extension of sourceFileName, which decides between drawing and model.
-            Dim targetExtension As String = utilities.GetExtension(sourceFileName)
+            ' The extension of sourceFileName decides between drawing and model.
+            Dim sourceExtension As String = utilities.GetExtension(sourceFileName)
 
-            If Not String.IsNullOrEmpty(targetExtension) Then
-                If ("MI".Equals(targetExtension.ToUpper) AndAlso targetFormatSupportedForDrawing(targetFormat)) Then
+            If Not String.IsNullOrEmpty(sourceExtension) Then
+                If ("MI".Equals(sourceExtension.ToUpper) AndAlso targetFormatSupportedForDrawing(targetFormat)) Then
                     log(System.Reflection.MethodBase.GetCurrentMethod(), 3, "Converting drawing to " & targetFormat)
                     convert = convertDrawing(sourceFileName, targetFormat)
-                ElseIf (Not "MI".Equals(targetExtension.ToUpper) AndAlso targetFormatSupportedForModel(targetFormat)) Then
+                ElseIf (Not "MI".Equals(sourceExtension.ToUpper) AndAlso targetFormatSupportedForModel(targetFormat)) Then
                     log(System.Reflection.MethodBase.GetCurrentMethod(), 3, "Converting model to " & targetFormat)
                     convert = convertModel(sourceFileName, targetFormat)
                 Else
-                    log(System.Reflection.MethodBase.GetCurrentMethod(), 3, "Error: File with extension " & targetExtension & " cannot be converted to " & targetFormat)
+                    log(System.Reflection.MethodBase.GetCurrentMethod(), 3, "Error: File with extension " & sourceExtension & " cannot be converted to " & targetFormat)
                 End If
             End If
         Catch ex As System.Exception
@@ -46,7 +46,7 @@ Module MConvert
     ''' "PDF_A3"; other formats use the structure named after the format. A missing structure or
     ''' field is logged and returns "", which callers treat as not configured.
     ''' </summary>
-    Private Function getTargetDirectory(ByVal pl As IParameterList, ByVal targetFormat As String) As String
+    Private Function getTargetDirectory(ByVal conversionParams As IParameterList, ByVal targetFormat As String) As String
         getTargetDirectory = ""
         logStart(System.Reflection.MethodBase.GetCurrentMethod(), 10)
 
@@ -55,9 +55,9 @@ Module MConvert
             If "PDF".Equals(targetFormat) Then
                 Dim frameName As String
                 frameName = sde.GetCurrFrameName
-                paramStructure = pl.getStructure("PDF_" & frameName)
+                paramStructure = conversionParams.getStructure("PDF_" & frameName)
             Else
-                paramStructure = pl.getStructure(targetFormat)
+                paramStructure = conversionParams.getStructure(targetFormat)
             End If
             getTargetDirectory = paramStructure.FieldCollection.getItemByName2("TargetDirectory")
 
@@ -79,10 +79,10 @@ Module MConvert
         logStart(System.Reflection.MethodBase.GetCurrentMethod(), 10)
 
         If transactionExists("GetDataConversionParameter") Then
-            Dim pl As IParameterList =
+            Dim conversionParams As IParameterList =
              utilities.GetXmlParameterList(transactionFile, "GetDataConversionParameter", Nothing)
             Try
-                getCloseSolidDesigner = GetBoolFromStringVal(pl.FieldCollection.getItemByName2("CloseSolidDesigner"))
+                getCloseSolidDesigner = GetBoolFromStringVal(conversionParams.FieldCollection.getItemByName2("CloseSolidDesigner"))
             Catch ex As Exception
                 log(System.Reflection.MethodBase.GetCurrentMethod(), 10, ex)
             End Try
@@ -131,10 +131,10 @@ Module MConvert
         End If
 
         Dim targetDirectory = ""
-        Dim pl As IParameterList = Nothing
+        Dim conversionParams As IParameterList = Nothing
         If transactionExists("GetDataConversionParameter") Then
-            pl = utilities.GetXmlParameterList(transactionFile, "GetDataConversionParameter", Nothing)
-            targetDirectory = getTargetDirectory(pl, targetFormat)
+            conversionParams = utilities.GetXmlParameterList(transactionFile, "GetDataConversionParameter", Nothing)
+            targetDirectory = getTargetDirectory(conversionParams, targetFormat)
         End If
 
         ' Leaving here skips the delete command at the end, so the drawing stays loaded.
@@ -150,11 +150,11 @@ Module MConvert
         ' that the export reads.
         If "PDF".Equals(targetFormat) Then
             targetFormat = "VIEWABLE_PDF"
-            Dim typeStr As String = ""
-            If Not (pl Is Nothing) Then
-                typeStr = getPdfFormat(pl)
+            Dim pdfFormat As String = ""
+            If Not (conversionParams Is Nothing) Then
+                pdfFormat = getPdfFormat(conversionParams)
             End If
-            result = sde.SaveAsViewFile2("", targetFileName, targetFormat, typeStr)
+            result = sde.SaveAsViewFile2("", targetFileName, targetFormat, pdfFormat)
         Else
             result = sde.SaveAsViewFile2("", targetFileName, targetFormat, "")
         End If
@@ -174,14 +174,14 @@ Module MConvert
     ''' frame name returns "". Options are written to "SolidDesigner_PDFOptions" only when not
     ''' empty, so any earlier value stays in effect.
     ''' </summary>
-    Private Function getPdfFormat(ByVal pl As IParameterList) As String
+    Private Function getPdfFormat(ByVal conversionParams As IParameterList) As String
         getPdfFormat = ""
         logStart(System.Reflection.MethodBase.GetCurrentMethod(), 10)
 
         Try
             Dim frameName As String = sde.GetCurrFrameName
             If Not String.IsNullOrEmpty(frameName) Then
-                Dim paramStructure As IStructure = pl.getStructure("PDF_" & frameName)
+                Dim paramStructure As IStructure = conversionParams.getStructure("PDF_" & frameName)
                 getPdfFormat = paramStructure.FieldCollection.getItemByName2(frameName)
                 If getPdfFormat Is Nothing Then
                     Exit Function
@@ -216,9 +216,9 @@ Module MConvert
 
         Dim targetDirectory = ""
         If transactionExists("GetDataConversionParameter") Then
-            Dim pl As IParameterList =
+            Dim conversionParams As IParameterList =
                 utilities.GetXmlParameterList(transactionFile, "GetDataConversionParameter", Nothing)
-            targetDirectory = getTargetDirectory(pl, targetFormat)
+            targetDirectory = getTargetDirectory(conversionParams, targetFormat)
         End If
 
         If String.IsNullOrEmpty(targetDirectory) Then
