@@ -53,9 +53,7 @@ Module MConvert
         Try
             Dim paramStructure As IStructure = Nothing
             If "PDF".Equals(targetFormat) Then
-                Dim frameName As String
-                frameName = sde.GetCurrFrameName
-                paramStructure = conversionParams.getStructure("PDF_" & frameName)
+                paramStructure = conversionParams.getStructure("PDF_" & sde.GetCurrFrameName)
             Else
                 paramStructure = conversionParams.getStructure(targetFormat)
             End If
@@ -188,8 +186,7 @@ Module MConvert
                 End If
                 Dim pdfOptionsStringList As String = paramStructure.FieldCollection.getItemByName2("Options")
                 If Not String.IsNullOrEmpty(pdfOptionsStringList) Then
-                    Dim propertyName As String = "SolidDesigner_PDFOptions"
-                    sde.SetSolidDesignerConnectorProperty(propertyName, pdfOptionsStringList)
+                    sde.SetSolidDesignerConnectorProperty("SolidDesigner_PDFOptions", pdfOptionsStringList)
                 End If
             End If
         Catch ex As System.Exception
