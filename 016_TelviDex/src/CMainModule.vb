@@ -217,9 +217,9 @@ Public Class CMainModule
             '<VaultName>\.
             Dim fullname As String = LocalVaultDir & "\."
             log(System.Reflection.MethodBase.GetCurrentMethod(), 2, "SD: calling GetAttribute")
-            Dim value As String = sde.GetAttribute("1", "XPLM", ":MODELFULLNAME")
-            If Not String.IsNullOrEmpty(value) Then
-                fullname = value
+            Dim modelFullName As String = sde.GetAttribute("1", "XPLM", ":MODELFULLNAME")
+            If Not String.IsNullOrEmpty(modelFullName) Then
+                fullname = modelFullName
             End If
 
             ' Same explorer call as in openPDMPVault. Without a :MODELFULLNAME attribute, the
@@ -293,7 +293,7 @@ Public Class CMainModule
     Public Function checkoutDrawing(ByRef pInput As CalroTec.CParameterList, ByRef pOutput As CalroTec.CParameterLisT) As Boolean
 
         Dim retVal As Boolean = False
-        Dim bCheckOutQuestion As Boolean = False
+        Dim drawingCheckedOut As Boolean = False
         Try
             If Not initApplication() Then
                 Exit Function
@@ -321,7 +321,7 @@ Public Class CMainModule
                 ' The drawing and its model are collected from the model's directory and checked
                 ' out together. The returned flag drives the message and the read-only handling in
                 ' Finally.
-                bCheckOutQuestion = MAccess.objectWasCheckedOut(MAccess.checkout(MTraverseUtilities.getObjectListWithDrawing(pInput.FieldCollection, strModelPath)), strModelFullName)
+                drawingCheckedOut = MAccess.objectWasCheckedOut(MAccess.checkout(MTraverseUtilities.getObjectListWithDrawing(pInput.FieldCollection, strModelPath)), strModelFullName)
             End If
         Catch ex As Exception
             errorhandler(ex)
@@ -331,7 +331,7 @@ Public Class CMainModule
             ' model name. One of the two information messages is therefore always shown, after any
             ' error message. The annotation read-only flag is cleared only when the checkout went
             ' through.
-            If bCheckOutQuestion = True Then
+            If drawingCheckedOut = True Then
                 sde.SendCommand("(xplm::set-anno-readonly-flag nil)")
                 MUtilities.messageboxhandler(app.GetMessage("SDE0714"), app.GetMessage("SDE0216"), MsgBoxStyle.Information)
             Else
@@ -340,8 +340,8 @@ Public Class CMainModule
 
             logEnd(System.Reflection.MethodBase.GetCurrentMethod(), 1)
             ' On the Exit Function paths the function returns its own default of False, not this
-            ' value. That matches, because bCheckOutQuestion is also False there.
-            retVal = bCheckOutQuestion
+            ' value. That matches, because drawingCheckedOut is also False there.
+            retVal = drawingCheckedOut
         End Try
         Return retVal
     End Function
@@ -572,15 +572,15 @@ Public Class CMainModule
                 Exit Function
             End If
             log(System.Reflection.MethodBase.GetCurrentMethod(), 2, "SD: calling GetAttribute")
-            Dim value As String = sde.GetAttribute("1", "XPLM", ":MODELFULLNAME")
-            If Not String.IsNullOrEmpty(value) Then
+            Dim modelFullName As String = sde.GetAttribute("1", "XPLM", ":MODELFULLNAME")
+            If Not String.IsNullOrEmpty(modelFullName) Then
                 ' The card gets a parameter list holding only ModelFullName. The title block is
                 ' refreshed afterwards, and its result becomes the return value.
                 Dim doc As New CalroTec.CXPlmDocumentClass()
                 Dim params As CalroTec.IParameterList = New CalroTec.CParameterListClass()
                 Dim prop As CalroTec.IField = New CalroTec.CFieldClass()
                 prop.Name = "ModelFullName"
-                prop.Value = value
+                prop.Value = modelFullName
                 params.FieldCollection.Add(prop)
                 doc.ParameterList = params
                 MProperties.ShowDataCard(doc)
@@ -747,9 +747,9 @@ Public Class CMainModule
             Dim Method As String = pInput.FieldCollection.getItemByName2("MethodName")
             ' Each row of EdmCmdDataCollection produces one command. FileID, FolderID and
             ' ModelFullName are read per row.
-            Dim resultTable As CalroTec.ITable = pInput.getTable("EdmCmdDataCollection")
+            Dim cmdDataTable As CalroTec.ITable = pInput.getTable("EdmCmdDataCollection")
             'Go thru all selected FolderId FileId ModelFullNames
-            For Each rowFields As CalroTec.IFieldCollection In resultTable.FieldCollectionTable
+            For Each rowFields As CalroTec.IFieldCollection In cmdDataTable.FieldCollectionTable
                 Dim FileId As String = rowFields.getItemByName2("FileID")
                 Dim FolderId As String = rowFields.getItemByName2("FolderID")
                 Dim modelFullName As String = rowFields.getItemByName2("ModelFullName")
@@ -872,8 +872,8 @@ Public Class CMainModule
 
             'Go thru all selected ModelFullNames
 
-            Dim resultTable As CalroTec.ITable = pInput.getTable("EdmCmdDataCollection")
-            For Each rowFields As CalroTec.IFieldCollection In resultTable.FieldCollectionTable
+            Dim cmdDataTable As CalroTec.ITable = pInput.getTable("EdmCmdDataCollection")
+            For Each rowFields As CalroTec.IFieldCollection In cmdDataTable.FieldCollectionTable
                 Dim ModelFullName As String = rowFields.getItemByName2("ModelFullName")
                 ' The backslashes are doubled as in exProcToInproc, because the name is embedded
                 ' in a Lisp string literal.
@@ -948,7 +948,7 @@ Public Class CMainModule
     Public Function convert_doer(ByRef pInput As CalroTec.CParameterList, ByRef pOutput As CalroTec.CParameterList) As Boolean
         Dim retVal As Boolean = False
         ' disable error handler in this function to avoid many error message popups in case of multiple models go wrong during conversion
-        Dim currentErrorHandler As Integer = getErrorHandlerType()
+        Dim configuredErrorHandlerType As Integer = getErrorHandlerType()
         errorHandlerType = 1
         Try
             logStart(System.Reflection.MethodBase.GetCurrentMethod(), 5)
@@ -988,7 +988,7 @@ Public Class CMainModule
         Finally
             ' Restored in Finally, so an exception or an early Exit Function never leaves the
             ' handler type changed for later calls.
-            errorHandlerType = currentErrorHandler
+            errorHandlerType = configuredErrorHandlerType
             logEnd(System.Reflection.MethodBase.GetCurrentMethod(), 5)
         End Try
         Return retVal
