@@ -194,12 +194,12 @@ Module MUtilities
                     Exit Function
                 End If
                 doc.ParameterList = paramList
-                Dim outXml As CalroTec.IXPlmDocument = pdmpConnectorInvoke(doc)
+                Dim reply As CalroTec.IXPlmDocument = pdmpConnectorInvoke(doc)
                 doc = Nothing
                 ' m_connected is set only when the reply has a field collection. Otherwise connect
                 ' returns False, but the preview property below is still sent.
-                If Not outXml Is Nothing Then
-                    Dim replyFields As CalroTec.IFieldCollection = outXml.ParameterList.FieldCollection
+                If Not reply Is Nothing Then
+                    Dim replyFields As CalroTec.IFieldCollection = reply.ParameterList.FieldCollection
                     If Not replyFields Is Nothing Then
                         CurrentVaultName = replyFields.getItemByName2("Vault")
                         LocalVaultDir = replyFields.getItemByName2("VaultFullPath")
