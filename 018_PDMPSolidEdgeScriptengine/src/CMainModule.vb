@@ -19,11 +19,11 @@ Public Class CMainModule
             ' logStart was never reached. Every command below has this pattern.
             logStart(MethodBase.GetCurrentMethod(), 1)
 
-            Dim _CXPlmAboutDlg As XPlmComDialogs.CXPlmAboutDlg
-            _CXPlmAboutDlg = New XPlmComDialogs.CXPlmAboutDlg
+            Dim aboutDlg As XPlmComDialogs.CXPlmAboutDlg
+            aboutDlg = New XPlmComDialogs.CXPlmAboutDlg
 
             ' xplmApp is passed as the owner of the dialog.
-            _CXPlmAboutDlg.Show(xplmApp)
+            aboutDlg.Show(xplmApp)
 
             bRetVal = True
 
@@ -119,12 +119,12 @@ Public Class CMainModule
             Dim oInputPl As CParameterList = pInput.ParameterList
             Dim oOutputPl As CParameterList = Nothing
 
-            Dim fEditor As CField = New CField
-            fEditor.Name = "RootDocument"
+            Dim rootDocumentField As CField = New CField
+            rootDocumentField.Name = "RootDocument"
             ' Only the first child, Item(1), is forwarded as RootDocument. Any further children
             ' are not used by this command.
-            fEditor.Value = pInput.Children.Item(1)
-            oInputPl.FieldCollection.Update2(fEditor)
+            rootDocumentField.Value = pInput.Children.Item(1)
+            oInputPl.FieldCollection.Update2(rootDocumentField)
 
             bRetVal = showProperties(oInputPl, oOutputPl)
 
@@ -299,10 +299,10 @@ Public Class CMainModule
             Dim oInputPl As CParameterList = pInput.ParameterList
             Dim oOutputPl As CParameterList = Nothing
 
-            Dim fEditor As CField = New CField
-            fEditor.Name = "RootDocument"
-            fEditor.Value = pInput.Children.Item(1)
-            oInputPl.FieldCollection.Update2(fEditor)
+            Dim rootDocumentField As CField = New CField
+            rootDocumentField.Name = "RootDocument"
+            rootDocumentField.Value = pInput.Children.Item(1)
+            oInputPl.FieldCollection.Update2(rootDocumentField)
 
             bRetVal = openPDMPVault(oInputPl, oOutputPl)
 
@@ -431,10 +431,10 @@ Public Class CMainModule
             Dim oInputPl As CParameterList = pInput.ParameterList
             Dim oOutputPl As CParameterList = Nothing
 
-            Dim fEditor As CField = New CField
-            fEditor.Name = "RootDocument"
-            fEditor.Value = pInput.Children.Item(1)
-            oInputPl.FieldCollection.Update2(fEditor)
+            Dim rootDocumentField As CField = New CField
+            rootDocumentField.Name = "RootDocument"
+            rootDocumentField.Value = pInput.Children.Item(1)
+            oInputPl.FieldCollection.Update2(rootDocumentField)
 
             bRetVal = checkout(oInputPl, oOutputPl)
 
@@ -594,10 +594,10 @@ Public Class CMainModule
             Dim oInputPl As CParameterList = pInput.ParameterList
             Dim oOutputPl As CParameterList = Nothing
 
-            Dim fEditor As CField = New CField
-            fEditor.Name = "RootDocument"
-            fEditor.Value = pInput.Children.Item(1)
-            oInputPl.FieldCollection.Update2(fEditor)
+            Dim rootDocumentField As CField = New CField
+            rootDocumentField.Name = "RootDocument"
+            rootDocumentField.Value = pInput.Children.Item(1)
+            oInputPl.FieldCollection.Update2(rootDocumentField)
 
             bRetVal = undoCheckout(oInputPl, oOutputPl)
 
@@ -663,16 +663,16 @@ Public Class CMainModule
             End If
             ' Late-bound call through Object, so the SetDataPropertyGrid signature is only checked
             ' at run time.
-            Dim iOAddin As Object = oAddinObj.Object
-            If Not iOAddin Is Nothing Then
-                Dim path As CField
+            Dim oXPlmAddIn As Object = oAddinObj.Object
+            If Not oXPlmAddIn Is Nothing Then
+                Dim edgeBarField As CField
                 ' The same document data is written to every listed page, in the order of the
                 ' field collection.
-                For Each path In pInput.getStructure("EdgeBarPageIdentifier").FieldCollection
-                    Dim sVar As String = path.StringValue
-                    log(2, "SetDataProperty for EdgeBar=" & sVar)
-                    iOAddin.SetDataPropertyGrid(oView, sVar, oRootDocument)
-                Next path
+                For Each edgeBarField In pInput.getStructure("EdgeBarPageIdentifier").FieldCollection
+                    Dim sEdgeBarIdentifier As String = edgeBarField.StringValue
+                    log(2, "SetDataProperty for EdgeBar=" & sEdgeBarIdentifier)
+                    oXPlmAddIn.SetDataPropertyGrid(oView, sEdgeBarIdentifier, oRootDocument)
+                Next edgeBarField
             End If
 
             bRetVal = True
@@ -730,9 +730,9 @@ Public Class CMainModule
                 Dim sAddin As String = "XPlmSolidEdgeAddin.XPlmAddIn"
                 Dim oAddinObj As Object = xplmSolidEdge.GetAddInObject(sAddin)
                 If Not oAddinObj Is Nothing Then
-                    Dim iOAddin As Object = oAddinObj.Object
-                    iOAddin.GetType()
-                    iOAddin.SetDataPropertyGrid(oView, sEdgeBarIdentifier, oRootDocument)
+                    Dim oXPlmAddIn As Object = oAddinObj.Object
+                    oXPlmAddIn.GetType()
+                    oXPlmAddIn.SetDataPropertyGrid(oView, sEdgeBarIdentifier, oRootDocument)
                 End If
             End If
 
@@ -838,10 +838,10 @@ Public Class CMainModule
             Dim oInputPl As CParameterList = pInput.ParameterList
             Dim oOutputPl As CParameterList = Nothing
 
-            Dim fEditor As CField = New CField
-            fEditor.Name = "RootDocument"
-            fEditor.Value = pInput.Children.Item(1)
-            oInputPl.FieldCollection.Update2(fEditor)
+            Dim rootDocumentField As CField = New CField
+            rootDocumentField.Name = "RootDocument"
+            rootDocumentField.Value = pInput.Children.Item(1)
+            oInputPl.FieldCollection.Update2(rootDocumentField)
 
             bRetVal = replaceByVersion(oInputPl, oOutputPl)
 
@@ -907,10 +907,10 @@ Public Class CMainModule
             Dim oInputPl As CParameterList = pInput.ParameterList
             Dim oOutputPl As CParameterList = Nothing
 
-            Dim fEditor As CField = New CField
-            fEditor.Name = "RootDocument"
-            fEditor.Value = pInput.Children.Item(1)
-            oInputPl.FieldCollection.Update2(fEditor)
+            Dim rootDocumentField As CField = New CField
+            rootDocumentField.Name = "RootDocument"
+            rootDocumentField.Value = pInput.Children.Item(1)
+            oInputPl.FieldCollection.Update2(rootDocumentField)
 
             bRetVal = replaceByLatestVersion(oInputPl, oOutputPl)
 
@@ -974,10 +974,10 @@ Public Class CMainModule
             Dim oInputPl As CParameterList = pInput.ParameterList
             Dim oOutputPl As CParameterList = Nothing
 
-            Dim fEditor As CField = New CField
-            fEditor.Name = "RootDocument"
-            fEditor.Value = pInput.Children.Item(1)
-            oInputPl.FieldCollection.Update2(fEditor)
+            Dim rootDocumentField As CField = New CField
+            rootDocumentField.Name = "RootDocument"
+            rootDocumentField.Value = pInput.Children.Item(1)
+            oInputPl.FieldCollection.Update2(rootDocumentField)
 
             bRetVal = changeState(oInputPl, oOutputPl)
 
@@ -1172,7 +1172,7 @@ ErrorHandler: errorhandler()
                 Exit Function
             End If
 
-            Dim oRootDocument As IXPlmDocument = Nothing
+            Dim oAttributesDocument As IXPlmDocument = Nothing
 
             logStart(MethodBase.GetCurrentMethod(), 1)
 
@@ -1194,10 +1194,10 @@ ErrorHandler: errorhandler()
             End If
 
             ' The attributes are read by file name, not from the document data in pInput.
-            oRootDocument = MProperties.getAttributes(sFullName)
+            oAttributesDocument = MProperties.getAttributes(sFullName)
 
 
-            If oRootDocument Is Nothing OrElse oRootDocument.ParameterList Is Nothing Then
+            If oAttributesDocument Is Nothing OrElse oAttributesDocument.ParameterList Is Nothing Then
                 log(2, "Error SolidEdge getAttributes")
             Else
                 ' pOutput is passed ByVal in this method. A document created here stays local, so
@@ -1207,7 +1207,7 @@ ErrorHandler: errorhandler()
                     pOutput.ParameterList = New CParameterList
                 End If
                 pOutput.Children = New CXPlmDocumentCollection
-                pOutput.Children.Add(oRootDocument)
+                pOutput.Children.Add(oAttributesDocument)
                 bRetVal = True
             End If
 
@@ -1406,7 +1406,7 @@ ErrorHandler: errorhandler()
             ' The documents open before the loop are recorded here. After the conversions, only
             ' documents missing from this snapshot are closed, matched by field Name. Documents
             ' the user already had open stay open.
-            Dim fcWasOpenOrig As IFieldCollection = xplmSolidEdge.GetOpenDocuments2
+            Dim fcOpenBefore As IFieldCollection = xplmSolidEdge.GetOpenDocuments2
             Dim fcEdmCmdData As IFieldCollection
 
             ' Every row needs ModelFullName. The vault is connected for each file before it is
@@ -1425,18 +1425,18 @@ ErrorHandler: errorhandler()
             Next fcEdmCmdData
 
             'close all documents made open
-            If fcWasOpenOrig Is Nothing Then
+            If fcOpenBefore Is Nothing Then
                 xplmSolidEdge.CloseAllDocuments()
             Else
-                Dim fcIsOpenAct As IFieldCollection = xplmSolidEdge.GetOpenDocuments2
-                Dim fOpenAct As IField
-                For Each fOpenAct In fcIsOpenAct
-                    If fcWasOpenOrig.getItemByName(fOpenAct.Name) Is Nothing Then
-                        xplmSolidEdge.Close2(fOpenAct.Value)
+                Dim fcOpenNow As IFieldCollection = xplmSolidEdge.GetOpenDocuments2
+                Dim fOpenNow As IField
+                For Each fOpenNow In fcOpenNow
+                    If fcOpenBefore.getItemByName(fOpenNow.Name) Is Nothing Then
+                        xplmSolidEdge.Close2(fOpenNow.Value)
                     End If
-                Next fOpenAct
-                fcIsOpenAct = Nothing
-                fcWasOpenOrig = Nothing
+                Next fOpenNow
+                fcOpenNow = Nothing
+                fcOpenBefore = Nothing
             End If
 
         Catch ex As Exception
@@ -1461,12 +1461,12 @@ ErrorHandler: errorhandler()
             Dim sFullName As String = "E:\Projects\PDMP\17\Sample_SE_Vault\ForTestOnly\FifthPart.par"
             Dim sInput As String = String.Empty
 
-            Dim sCheckOutOnly As String = "True"   'Boolean
+            Dim sReadOnlyState As String = "True"   'Boolean
 
             ' The hard-coded default name is used only when the active document has no
             ' ModelFullName.
-            Dim sActualDoc As String = oRootDocument.ParameterList.FieldCollection.getItemByName2("ModelFullName")
-            If Not String.IsNullOrEmpty(sActualDoc) Then sFullName = sActualDoc
+            Dim sActiveFullName As String = oRootDocument.ParameterList.FieldCollection.getItemByName2("ModelFullName")
+            If Not String.IsNullOrEmpty(sActiveFullName) Then sFullName = sActiveFullName
             sInput = InputBox("Enter SE Filename ", "SOLIDWORKS PDM - CAD connector", sFullName)
             ' InputBox returns an empty string on Cancel. That ends the test with True and no
             ' change.
@@ -1477,18 +1477,18 @@ ErrorHandler: errorhandler()
                 Return bRetVal
             End If
 
-            sInput = InputBox("Enter Read-Only State =", "SOLIDWORKS PDM - CAD connector", sCheckOutOnly)
+            sInput = InputBox("Enter Read-Only State =", "SOLIDWORKS PDM - CAD connector", sReadOnlyState)
             If Not String.IsNullOrEmpty(sInput) Then
-                sCheckOutOnly = sInput
+                sReadOnlyState = sInput
             Else
                 bRetVal = True
                 Return bRetVal
             End If
 
-            Dim bState As Boolean = True
-            ' TryParse leaves bState False when the text is not "True" or "False" (case ignored).
+            Dim bReadOnlyState As Boolean = True
+            ' TryParse leaves bReadOnlyState False when the text is not "True" or "False" (case ignored).
             ' For example, entering "yes" sets the document writable.
-            Boolean.TryParse(sCheckOutOnly, bState)
+            Boolean.TryParse(sReadOnlyState, bReadOnlyState)
 
             MUtilities.connect(sFullName)
             ' A locked file is only reported; the read-only state is set anyway.
@@ -1496,8 +1496,8 @@ ErrorHandler: errorhandler()
                 MsgBox("File: " & sFullName & " is locked", MsgBoxStyle.Critical)
             End If
 
-            xplmSolidEdge.SetReadOnlyState2(sFullName, bState)
-            MsgBox("SetReadOnlyState2(" & sCheckOutOnly & ")", MsgBoxStyle.Information)
+            xplmSolidEdge.SetReadOnlyState2(sFullName, bReadOnlyState)
+            MsgBox("SetReadOnlyState2(" & sReadOnlyState & ")", MsgBoxStyle.Information)
 
             bRetVal = True
 
@@ -1537,19 +1537,19 @@ ErrorHandler: errorhandler()
     '<returns>True on success, false on error</returns>
     Public Function handleEvent(ByRef pInput As CParameterList, ByRef pOutput As CParameterList) As Boolean
         Dim bRetVal As Boolean = False
-        Dim field As IField
+        Dim eventField As IField
 
         Try
             logStart(MethodBase.GetCurrentMethod(), 1)
             Dim sEvent As String
             ' EventName is read from the Events structure. Without it, no handler runs and the
             ' result is False.
-            field = pInput.getFieldFromStructureCollection("EventName", "Events")
+            eventField = pInput.getFieldFromStructureCollection("EventName", "Events")
             log(2, "eventField ")
 
-            If Not field Is Nothing Then
+            If Not eventField Is Nothing Then
 
-                sEvent = field.StringValue
+                sEvent = eventField.StringValue
 
                 log(2, "eventField " & sEvent)
                 bRetVal = MEvent.HandleEvent(sEvent, pInput, pOutput)
