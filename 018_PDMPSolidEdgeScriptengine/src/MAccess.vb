@@ -22,7 +22,7 @@ Module MAccess
             End If
             MUtilities.log(10, pDoc.ParameterList)
             Dim sModelfullName As String = pDoc.ParameterList.FieldCollection.getItemByName2("ModelFullName")
-            Dim sFullName As String = xplmSolidEdge.GetFullName(xplmSolidEdge.GetActiveDocument)
+            Dim sActiveFullName As String = xplmSolidEdge.GetFullName(xplmSolidEdge.GetActiveDocument)
             ' The vault check comes before connect, so a file from outside the vault never opens a
             ' connection.
             If (Not modelInVault(sModelfullName)) Then
@@ -50,7 +50,7 @@ Module MAccess
                         Dim sfilename As String = ofLockedFile.getItemByName2("ModelFullName")
                         ' Only the row matching the active document is reopened. Every other
                         ' locked file just has its read-only state changed.
-                        If stringEqualsIgnoreCase(sfilename, sFullName) Then 'checkout an opened doc
+                        If stringEqualsIgnoreCase(sfilename, sActiveFullName) Then 'checkout an opened doc
                             ' A lock held by another process is only recorded in g_sErrorMsg and
                             ' logged, and the reload is attempted anyway.
                             If isLocked(sfilename) Then
@@ -99,7 +99,7 @@ Module MAccess
             ' exception cannot leave it set.
             g_internalReload = True
             Dim bForceClose As Boolean = False
-            Dim bNewWritableState As Boolean = False
+            Dim bReadOnlyState As Boolean = False
 
             MUtilities.log(5, sModelFullName + " set writable: " + bSetWritable.ToString)
 
@@ -115,7 +115,7 @@ Module MAccess
                     Try
                         ' The state is set between Close and Open so the document is reopened with
                         ' the new state. A failure here is only logged and the reopen still runs.
-                        xplmSolidEdge.SetReadOnlyState2(sModelFullName, bNewWritableState)
+                        xplmSolidEdge.SetReadOnlyState2(sModelFullName, bReadOnlyState)
                     Catch ex As Exception
                         MUtilities.log(1, ex.Message)
                     End Try
@@ -152,25 +152,25 @@ Module MAccess
         doCheckout = Nothing
         MUtilities.logStart(MethodBase.GetCurrentMethod(), 3)
         Try
-            Dim XmlParameterList As CalroTec.IXPlmDocument
-            Dim XmlConfigParameterList As CalroTec.IXPlmDocument
-            XmlParameterList = New CalroTec.CXPlmDocument
-            XmlParameterList.ParameterList = pUtilities.GetXmlParameterList(transactionFile, "checkoutFiles", Nothing)
-            If XmlParameterList.ParameterList Is Nothing Then
+            Dim pCheckoutFilesDoc As CalroTec.IXPlmDocument
+            Dim pCheckoutFileDoc As CalroTec.IXPlmDocument
+            pCheckoutFilesDoc = New CalroTec.CXPlmDocument
+            pCheckoutFilesDoc.ParameterList = pUtilities.GetXmlParameterList(transactionFile, "checkoutFiles", Nothing)
+            If pCheckoutFilesDoc.ParameterList Is Nothing Then
                 Return Nothing
             End If
 
-            XmlConfigParameterList = New CalroTec.CXPlmDocument
-            XmlConfigParameterList.ParameterList = pUtilities.GetXmlParameterList(transactionFile, "checkoutFile", doc)
+            pCheckoutFileDoc = New CalroTec.CXPlmDocument
+            pCheckoutFileDoc.ParameterList = pUtilities.GetXmlParameterList(transactionFile, "checkoutFile", doc)
 
-            If XmlConfigParameterList.ParameterList Is Nothing Then
+            If pCheckoutFileDoc.ParameterList Is Nothing Then
                 Return Nothing
             End If
 
-            If XmlParameterList.Children Is Nothing Then
-                XmlParameterList.Children = New CXPlmDocumentCollection
+            If pCheckoutFilesDoc.Children Is Nothing Then
+                pCheckoutFilesDoc.Children = New CXPlmDocumentCollection
             End If
-            XmlParameterList.Children.Add(XmlConfigParameterList)
+            pCheckoutFilesDoc.Children.Add(pCheckoutFileDoc)
 
             Dim pConfigDoc As CalroTec.CXPlmDocument = MUtilities.makeConfigDoc(doc)
             If Not pConfigDoc Is Nothing Then
@@ -179,12 +179,12 @@ Module MAccess
                 If pConfigCheckoutDoc.ParameterList Is Nothing Then
                     Exit Function
                 Else
-                    XmlParameterList.Children.Add(pConfigCheckoutDoc)
+                    pCheckoutFilesDoc.Children.Add(pConfigCheckoutDoc)
                 End If
             End If
-            doCheckout = MUtilities.pdmpConnectorInvoke(XmlParameterList, g_ContextIdentifierEnum.checkoutContext)
+            doCheckout = MUtilities.pdmpConnectorInvoke(pCheckoutFilesDoc, g_ContextIdentifierEnum.checkoutContext)
 
-            XmlParameterList = Nothing
+            pCheckoutFilesDoc = Nothing
 
         Catch ex As Exception
             MUtilities.errorhandler(ex)
@@ -247,21 +247,21 @@ Module MAccess
                 End If
             End If
 
-            Dim XmlParameterList As IXPlmDocument = New CXPlmDocument
-            XmlParameterList.ParameterList = pUtilities.GetXmlParameterList(transactionFile, "checkinFiles", Nothing)
-            If XmlParameterList.ParameterList Is Nothing Then
+            Dim pCheckinFilesDoc As IXPlmDocument = New CXPlmDocument
+            pCheckinFilesDoc.ParameterList = pUtilities.GetXmlParameterList(transactionFile, "checkinFiles", Nothing)
+            If pCheckinFilesDoc.ParameterList Is Nothing Then
                 Exit Function
             End If
-            Dim XmlConfigParameterList As IXPlmDocument = New CXPlmDocument
-            XmlConfigParameterList.ParameterList = pUtilities.GetXmlParameterList(transactionFile, "checkinFile", pDoc)
-            If XmlConfigParameterList.ParameterList Is Nothing Then
+            Dim pCheckinFileDoc As IXPlmDocument = New CXPlmDocument
+            pCheckinFileDoc.ParameterList = pUtilities.GetXmlParameterList(transactionFile, "checkinFile", pDoc)
+            If pCheckinFileDoc.ParameterList Is Nothing Then
                 Exit Function
             End If
 
-            If XmlParameterList.Children Is Nothing Then
-                XmlParameterList.Children = New CXPlmDocumentCollection
+            If pCheckinFilesDoc.Children Is Nothing Then
+                pCheckinFilesDoc.Children = New CXPlmDocumentCollection
             End If
-            XmlParameterList.Children.Add(XmlConfigParameterList)
+            pCheckinFilesDoc.Children.Add(pCheckinFileDoc)
 
             'We add also the cfg file
             If Not pConfigDoc Is Nothing Then
@@ -270,13 +270,13 @@ Module MAccess
                 If pConfigCheckinDoc.ParameterList Is Nothing Then
                     Exit Function
                 End If
-                XmlParameterList.Children.Add(pConfigCheckinDoc)
+                pCheckinFilesDoc.Children.Add(pConfigCheckinDoc)
             End If
 
             'The new connector is concerned, don't do connection over phenotype
-            Dim pOutput As IXPlmDocument = MUtilities.pdmpConnectorInvoke(XmlParameterList, g_ContextIdentifierEnum.checkinContext)
+            Dim pOutput As IXPlmDocument = MUtilities.pdmpConnectorInvoke(pCheckinFilesDoc, g_ContextIdentifierEnum.checkinContext)
             'Find the output table and pick up the locked files/or the reason Why checkout is not possible (canceld by user)
-            XmlParameterList = Nothing
+            pCheckinFilesDoc = Nothing
 
             Dim olCheckedInFiles As IFieldCollectionTable = New CFieldCollectionTable() 'checked in
             Dim olUnprocessedFiles As IFieldCollectionTable = New CFieldCollectionTable() 'not processed (aborted)
@@ -390,17 +390,17 @@ Module MAccess
                 End If
                 'Set the ReadonlyState to false to avoid a VBA error
                 'Each write action in VBA applicated to the document will spring back with the COMException in VBA-Code
-                Dim bNewWritableState As Boolean = True
+                Dim bReadOnlyState As Boolean = True
                 Try
                     ' A failure to change the state is ignored and the undo request is still sent.
-                    xplmSolidEdge.SetReadOnlyState2(sModelFullName, bNewWritableState)
+                    xplmSolidEdge.SetReadOnlyState2(sModelFullName, bReadOnlyState)
                 Catch ex As Exception
                 End Try
 
-                Dim XmlParameterList As CalroTec.IXPlmDocument
-                XmlParameterList = New CalroTec.CXPlmDocument
-                XmlParameterList.ParameterList = pUtilities.GetXmlParameterList(transactionFile, "undoCheckoutFiles", Nothing)
-                If XmlParameterList.ParameterList Is Nothing Then
+                Dim pUndoCheckoutFilesDoc As CalroTec.IXPlmDocument
+                pUndoCheckoutFilesDoc = New CalroTec.CXPlmDocument
+                pUndoCheckoutFilesDoc.ParameterList = pUtilities.GetXmlParameterList(transactionFile, "undoCheckoutFiles", Nothing)
+                If pUndoCheckoutFilesDoc.ParameterList Is Nothing Then
                     undoCheckOut = False
                     Exit Function
                 End If
@@ -413,14 +413,14 @@ Module MAccess
                     Exit Function
                 End If
 
-                If XmlParameterList.Children Is Nothing Then
-                    XmlParameterList.Children = New CXPlmDocumentCollection
+                If pUndoCheckoutFilesDoc.Children Is Nothing Then
+                    pUndoCheckoutFilesDoc.Children = New CXPlmDocumentCollection
                 End If
-                XmlParameterList.Children.Add(pUndoCheckoutDoc)
+                pUndoCheckoutFilesDoc.Children.Add(pUndoCheckoutDoc)
 
                 Dim pOutput As CalroTec.IXPlmDocument
-                pOutput = MUtilities.pdmpConnectorInvoke(XmlParameterList, g_ContextIdentifierEnum.undoCheckoutContext)
-                XmlParameterList = Nothing
+                pOutput = MUtilities.pdmpConnectorInvoke(pUndoCheckoutFilesDoc, g_ContextIdentifierEnum.undoCheckoutContext)
+                pUndoCheckoutFilesDoc = Nothing
                 ' Only the first child is logged, and the guard avoids indexing an empty child
                 ' list.
                 If Not pOutput Is Nothing AndAlso Not pOutput.Children Is Nothing AndAlso pOutput.Children.Count > 0 Then
@@ -457,24 +457,24 @@ Module MAccess
                         End If
                     Next
                     If Not dicLocalMissingFiles Is Nothing AndAlso dicLocalMissingFiles.Count > 0 Then
-                        Dim pDocument As CalroTec.IXPlmDocument = New CXPlmDocument
-                        pDocument.ParameterList = pUtilities.GetXmlParameterList(transactionFile, "getFilesInLocalCache", Nothing)
+                        Dim pLocalCacheDoc As CalroTec.IXPlmDocument = New CXPlmDocument
+                        pLocalCacheDoc.ParameterList = pUtilities.GetXmlParameterList(transactionFile, "getFilesInLocalCache", Nothing)
                         ' When all files already exist locally the fetch still runs, but without
                         ' its dialog.
                         If Not bNeedReload Then
-                            pDocument.ParameterList.FieldCollection.getItemByName("ShowDlg").Value = "false"
+                            pLocalCacheDoc.ParameterList.FieldCollection.getItemByName("ShowDlg").Value = "false"
                         End If
                         For Each kvp As KeyValuePair(Of String, IXPlmDocument) In dicLocalMissingFiles
                             Dim pChildDoc As CalroTec.IXPlmDocument = New CXPlmDocument
                             Dim pFileInLocalCacheList As CalroTec.IParameterList = pUtilities.GetXmlParameterList(transactionFile, "getFileInLocalCache", kvp.Value)
                             pChildDoc.ParameterList = pFileInLocalCacheList
-                            If pDocument.Children Is Nothing Then
-                                pDocument.Children = New CXPlmDocumentCollection
+                            If pLocalCacheDoc.Children Is Nothing Then
+                                pLocalCacheDoc.Children = New CXPlmDocumentCollection
                             End If
-                            pDocument.Children.Add(pChildDoc)
+                            pLocalCacheDoc.Children.Add(pChildDoc)
                         Next
                         ' The connector is called directly here and its result is not read.
-                        pdmpConnector.InvokeMethod(pDocument)
+                        pdmpConnector.InvokeMethod(pLocalCacheDoc)
                     End If
                     If stringEqualsIgnoreCase(sModelFullName, xplmSolidEdge.GetFullName(xplmSolidEdge.GetActiveDocument())) Then
                         ' Reopened without changing the read-only state.
@@ -491,10 +491,10 @@ Module MAccess
                 Else
                     MUtilities.log(1, "undo checkout not successfully returned (Cancel)")
                     'Set the ReadonlyState to true again for the pDoc document
-                    bNewWritableState = False
+                    bReadOnlyState = False
                     ' Unlike the cancel branch of checkin, an exception here is not caught
                     ' locally. It reaches errorhandler and the function returns False.
-                    xplmSolidEdge.SetReadOnlyState2(sModelFullName, bNewWritableState)
+                    xplmSolidEdge.SetReadOnlyState2(sModelFullName, bReadOnlyState)
                     Exit Function
                 End If
 
@@ -518,10 +518,10 @@ Module MAccess
         Dim resultLockedFiles As IFieldCollectionTable
         resultLockedFiles = tableGetValues("Egflf_GetLocked", pOutput.Children(1).ParameterList)
         If Not resultLockedFiles Is Nothing Then 'success 
-            Dim sModelFullName As String
+            Dim rowModelFullName As String
             For Each ofFile As IFieldCollection In resultLockedFiles
-                sModelFullName = ofFile.getItemByName2("ModelFullName")
-                If stringEqualsIgnoreCase(modelFullName, sModelFullName) Then
+                rowModelFullName = ofFile.getItemByName2("ModelFullName")
+                If stringEqualsIgnoreCase(modelFullName, rowModelFullName) Then
                     MUtilities.log(10, "Object was checked out")
                     MUtilities.logEnd(10)
                     Return True
@@ -577,7 +577,7 @@ Module MAccess
             Not pOutput.Children(1).ParameterList Is Nothing Then
 
             If doPerformanceMeasurement Then
-                Dim watchCheckOut As System.Diagnostics.Stopwatch = System.Diagnostics.Stopwatch.StartNew
+                Dim watchOutputTables As System.Diagnostics.Stopwatch = System.Diagnostics.Stopwatch.StartNew
             End If
 
             Dim resultOK As IFieldCollectionTable = tableGetValues(tableNameOK, _
@@ -639,9 +639,9 @@ Module MAccess
     ''' </summary>
     Private Function fillProcessedDictionary(ByVal fct As IFieldCollectionTable) As Dictionary(Of String, IFieldCollection)
         fillProcessedDictionary = New Dictionary(Of String, IFieldCollection)
-        For Each fc As IFieldCollection In fct
-            Dim s As String = fc.getItemByName2("ModelFullName").ToUpper
-            fillProcessedDictionary.Add(s, fc)
+        For Each rowFields As IFieldCollection In fct
+            Dim upperModelFullName As String = rowFields.getItemByName2("ModelFullName").ToUpper
+            fillProcessedDictionary.Add(upperModelFullName, rowFields)
         Next
     End Function
 
