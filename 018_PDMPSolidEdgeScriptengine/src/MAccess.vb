@@ -466,8 +466,7 @@ Module MAccess
                         End If
                         For Each kvp As KeyValuePair(Of String, IXPlmDocument) In dicLocalMissingFiles
                             Dim pChildDoc As CalroTec.IXPlmDocument = New CXPlmDocument
-                            Dim pFileInLocalCacheList As CalroTec.IParameterList = pUtilities.GetXmlParameterList(transactionFile, "getFileInLocalCache", kvp.Value)
-                            pChildDoc.ParameterList = pFileInLocalCacheList
+                            pChildDoc.ParameterList = pUtilities.GetXmlParameterList(transactionFile, "getFileInLocalCache", kvp.Value)
                             If pLocalCacheDoc.Children Is Nothing Then
                                 pLocalCacheDoc.Children = New CXPlmDocumentCollection
                             End If
