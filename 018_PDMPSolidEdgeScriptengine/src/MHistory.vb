@@ -48,8 +48,8 @@ Module MHistory
             If pUtilities.FileAccess(DocumentPath, g_FileAccess.W) Then
                 Dim isCheckedOutLocallyBySelf = MAccess.isCheckedOut(pDoc)
                 'Msgbox, German suported
-                Dim AInfo As String = String.Format(xplmApp.GetMessage("PDMP0085"), DocumentPath) & vbNewLine & xplmApp.GetMessage("PDMP0086")
-                Dim aMsgBoxResult As System.Windows.Forms.DialogResult = MessageBox.Show(AInfo, PDMP_MSGBOX_TITLE, MessageBoxButtons.YesNo, MessageBoxIcon.Warning)
+                Dim aOverwriteQuestion As String = String.Format(xplmApp.GetMessage("PDMP0085"), DocumentPath) & vbNewLine & xplmApp.GetMessage("PDMP0086")
+                Dim aMsgBoxResult As System.Windows.Forms.DialogResult = MessageBox.Show(aOverwriteQuestion, PDMP_MSGBOX_TITLE, MessageBoxButtons.YesNo, MessageBoxIcon.Warning)
 
                 If aMsgBoxResult = Windows.Forms.DialogResult.Yes Then
                     xplmSolidEdge.SetReadOnlyState2(DocumentPath, True)
@@ -94,15 +94,15 @@ Module MHistory
                     result.Children.Item(1) IsNot Nothing AndAlso
                     result.Children.Item(1).ParameterList IsNot Nothing) Then
 
-                    Dim fillTable As ITable = result.Children.Item(1).ParameterList.getTable("Egflf_GetRetrieved")
+                    Dim retrievedTable As ITable = result.Children.Item(1).ParameterList.getTable("Egflf_GetRetrieved")
 
-                    If (fillTable IsNot Nothing AndAlso
-                        fillTable.FieldCollectionTable IsNot Nothing) Then
+                    If (retrievedTable IsNot Nothing AndAlso
+                        retrievedTable.FieldCollectionTable IsNot Nothing) Then
 
                         ' The model is reloaded only if Egflf_GetRetrieved has at least one row.
                         ' An empty table means nothing was retrieved, and the tree is refreshed
                         ' instead.
-                        If (fillTable.FieldCollectionTable.Count > 0) Then
+                        If (retrievedTable.FieldCollectionTable.Count > 0) Then
 	                        isReloaded = MAccess.reload(DocumentPath, False, True)
                         End If
                     Else
@@ -167,14 +167,14 @@ exit_function:
             If pUtilities.FileAccess(DocumentPath, g_FileAccess.W) Then
                 Dim isCheckedOutLocallyBySelf = MAccess.isCheckedOut(pDoc)
                 'Msgbox, German suitable
-                Dim AInfo As String = String.Format(xplmApp.GetMessage("PDMP0085"), DocumentPath) & vbNewLine & xplmApp.GetMessage("PDMP0086")
-                Dim aMsgBoxResult As System.Windows.Forms.DialogResult = MessageBox.Show(AInfo, PDMP_MSGBOX_TITLE, MessageBoxButtons.YesNo, MessageBoxIcon.Warning)
+                Dim aOverwriteQuestion As String = String.Format(xplmApp.GetMessage("PDMP0085"), DocumentPath) & vbNewLine & xplmApp.GetMessage("PDMP0086")
+                Dim aMsgBoxResult As System.Windows.Forms.DialogResult = MessageBox.Show(aOverwriteQuestion, PDMP_MSGBOX_TITLE, MessageBoxButtons.YesNo, MessageBoxIcon.Warning)
 
                 If aMsgBoxResult = Windows.Forms.DialogResult.Yes Then
                     xplmSolidEdge.SetReadOnlyState2(DocumentPath, True)
                 Else
                     If aMsgBoxResult = Windows.Forms.DialogResult.No Then
-                        log(2, AInfo)
+                        log(2, aOverwriteQuestion)
                         g_sErrorMsg = String.Empty
                         retVal = True
                         GoTo exit_function
@@ -197,10 +197,10 @@ exit_function:
             End If
 
             ' Latest version is now the local version
-            Dim pFieldFileActualVersion As IField = docColl(1).ParameterList.FieldCollection.getItemByName("GetLocalVersionNo")
+            Dim pFieldLocalVersion As IField = docColl(1).ParameterList.FieldCollection.getItemByName("GetLocalVersionNo")
             ' Read after getFileDetails, which fills the local version of the first document in
             ' docColl.
-            If pFieldFileActualVersion IsNot Nothing Then log(2, "LocalVersion=" & pFieldFileActualVersion.StringValue)
+            If pFieldLocalVersion IsNot Nothing Then log(2, "LocalVersion=" & pFieldLocalVersion.StringValue)
 
             ' get File Details for latest version
             If Not getFileDetailsBulk(docColl) Then
@@ -209,18 +209,18 @@ exit_function:
             End If
 
             ' Latest version is the "last version" 
-            Dim pFieldLastVersion As IField = docColl(1).ParameterList.FieldCollection.getItemByName("mlLatestVersion")
+            Dim pFieldLatestVersion As IField = docColl(1).ParameterList.FieldCollection.getItemByName("mlLatestVersion")
             ' mlLatestVersion is read only after getFileDetailsBulk has run.
-            If pFieldLastVersion IsNot Nothing Then log(2, "LatestVersion=" & pFieldLastVersion.StringValue)
+            If pFieldLatestVersion IsNot Nothing Then log(2, "LatestVersion=" & pFieldLatestVersion.StringValue)
 
             ' Equal versions are only logged. The version is still fetched and the model still
             ' reloaded.
-            If (pFieldFileActualVersion IsNot Nothing) AndAlso (pFieldLastVersion IsNot Nothing) AndAlso (String.Compare(pFieldFileActualVersion.StringValue, pFieldLastVersion.StringValue) = 0) Then
-	            log(2, "LocalVersion (" & pFieldFileActualVersion.StringValue & ") equal to LatestVersion (" & pFieldLastVersion.StringValue & ")")
+            If (pFieldLocalVersion IsNot Nothing) AndAlso (pFieldLatestVersion IsNot Nothing) AndAlso (String.Compare(pFieldLocalVersion.StringValue, pFieldLatestVersion.StringValue) = 0) Then
+	            log(2, "LocalVersion (" & pFieldLocalVersion.StringValue & ") equal to LatestVersion (" & pFieldLatestVersion.StringValue & ")")
             End If
 
-            If (pFieldFileActualVersion IsNot Nothing) AndAlso (pFieldLastVersion IsNot Nothing) Then
-                 addFieldToFieldColl("Version", pFieldLastVersion.Value, pDoc.ParameterList.FieldCollection)
+            If (pFieldLocalVersion IsNot Nothing) AndAlso (pFieldLatestVersion IsNot Nothing) Then
+                 addFieldToFieldColl("Version", pFieldLatestVersion.Value, pDoc.ParameterList.FieldCollection)
 
                 ' restore newer version
                 Dim result as IXPlmDocument = getVersion(pDoc)
@@ -262,32 +262,32 @@ exit_function:
             logStart(System.Reflection.MethodBase.GetCurrentMethod, 3)
 
             ' Versionsnr bei "FLF referenzierten Dokumenten": Anderes Dokument mittels History anzeigen lassen
-            Dim pDocIn As IXPlmDocument = New CXPlmDocument()
-            pDocIn.ParameterList = pUtilities.GetXmlParameterList(transactionFile, "showHistories", Nothing)
-            If pDocIn.ParameterList Is Nothing Then
+            Dim pShowHistoriesDoc As IXPlmDocument = New CXPlmDocument()
+            pShowHistoriesDoc.ParameterList = pUtilities.GetXmlParameterList(transactionFile, "showHistories", Nothing)
+            If pShowHistoriesDoc.ParameterList Is Nothing Then
                 getVersionFromShowHistoryUI = Nothing
                 GoTo exit_function
             End If
 
-            Dim pDocShowHistory As IXPlmDocument = New CXPlmDocument()
-            pDocShowHistory.ParameterList = pUtilities.GetXmlParameterList(transactionFile, "showHistory", pDoc)
-            If pDocShowHistory.ParameterList Is Nothing Then
+            Dim pShowHistoryDoc As IXPlmDocument = New CXPlmDocument()
+            pShowHistoryDoc.ParameterList = pUtilities.GetXmlParameterList(transactionFile, "showHistory", pDoc)
+            If pShowHistoryDoc.ParameterList Is Nothing Then
                 getVersionFromShowHistoryUI = Nothing
                 GoTo exit_function
             End If
 
             ' A new collection is created only when Children is absent, so an existing one is
             ' kept.
-            If (pDocIn.Children Is Nothing) Then
-                pDocIn.Children = New CXPlmDocumentCollection
+            If (pShowHistoriesDoc.Children Is Nothing) Then
+                pShowHistoriesDoc.Children = New CXPlmDocumentCollection
             End If
-            pDocIn.Children.Add(pDocShowHistory)
+            pShowHistoriesDoc.Children.Add(pShowHistoryDoc)
 
             ' The connector result is passed on unchecked; callers must test it and its Children.
-            Dim pDocOut As IXPlmDocument = pdmpConnectorInvoke(pDocIn, g_ContextIdentifierEnum.showHistoryContext)
+            Dim pDocOut As IXPlmDocument = pdmpConnectorInvoke(pShowHistoriesDoc, g_ContextIdentifierEnum.showHistoryContext)
 
             'reset the document
-            pDocIn = Nothing
+            pShowHistoriesDoc = Nothing
 
             getVersionFromShowHistoryUI = pDocOut
 
@@ -309,32 +309,32 @@ exit_function:
         Try
             logStart(System.Reflection.MethodBase.GetCurrentMethod, 3)
 
-            Dim pIn As IXPlmDocument = New CXPlmDocument()
+            Dim pGetVersionsDoc As IXPlmDocument = New CXPlmDocument()
             ' get input parameters
-            pIn.ParameterList = pUtilities.GetXmlParameterList(transactionFile, "getVersions", Nothing)
-            If pIn.ParameterList Is Nothing Then
+            pGetVersionsDoc.ParameterList = pUtilities.GetXmlParameterList(transactionFile, "getVersions", Nothing)
+            If pGetVersionsDoc.ParameterList Is Nothing Then
                 ' Returning inside Try still runs Finally, so logStart and logEnd stay paired.
                 Return Nothing
             End If
 
-            Dim pDocIn As CXPlmDocument = New CXPlmDocument()
+            Dim pGetVersionDoc As CXPlmDocument = New CXPlmDocument()
             ' get input parameters
-            pDocIn.ParameterList = pUtilities.GetXmlParameterList(transactionFile, "getVersion", doc)
-            If pDocIn.ParameterList Is Nothing Then
+            pGetVersionDoc.ParameterList = pUtilities.GetXmlParameterList(transactionFile, "getVersion", doc)
+            If pGetVersionDoc.ParameterList Is Nothing Then
                 Return Nothing
             End If
 
             'create Data structure
-            If (pIn.Children Is Nothing) Then
-                pIn.Children = New CXPlmDocumentCollection
+            If (pGetVersionsDoc.Children Is Nothing) Then
+                pGetVersionsDoc.Children = New CXPlmDocumentCollection
             End If
-            pIn.Children.Add(pDocIn)
+            pGetVersionsDoc.Children.Add(pGetVersionDoc)
 
             ' call command plugin 
-            Dim pOut As IXPlmDocument = pdmpConnectorInvoke(pIn, g_ContextIdentifierEnum.getVersionContext)
+            Dim pOut As IXPlmDocument = pdmpConnectorInvoke(pGetVersionsDoc, g_ContextIdentifierEnum.getVersionContext)
 
             'reset the document
-            pIn = Nothing
+            pGetVersionsDoc = Nothing
             retVal = pOut
         Catch e As Exception
             errorhandler(e)
