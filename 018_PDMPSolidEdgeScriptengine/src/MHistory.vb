@@ -284,12 +284,10 @@ exit_function:
             pShowHistoriesDoc.Children.Add(pShowHistoryDoc)
 
             ' The connector result is passed on unchecked; callers must test it and its Children.
-            Dim pDocOut As IXPlmDocument = pdmpConnectorInvoke(pShowHistoriesDoc, g_ContextIdentifierEnum.showHistoryContext)
+            getVersionFromShowHistoryUI = pdmpConnectorInvoke(pShowHistoriesDoc, g_ContextIdentifierEnum.showHistoryContext)
 
             'reset the document
             pShowHistoriesDoc = Nothing
-
-            getVersionFromShowHistoryUI = pDocOut
 
 exit_function:
         Catch e As Exception
@@ -331,11 +329,10 @@ exit_function:
             pGetVersionsDoc.Children.Add(pGetVersionDoc)
 
             ' call command plugin 
-            Dim pOut As IXPlmDocument = pdmpConnectorInvoke(pGetVersionsDoc, g_ContextIdentifierEnum.getVersionContext)
+            retVal = pdmpConnectorInvoke(pGetVersionsDoc, g_ContextIdentifierEnum.getVersionContext)
 
             'reset the document
             pGetVersionsDoc = Nothing
-            retVal = pOut
         Catch e As Exception
             errorhandler(e)
             retVal = Nothing
