@@ -35,7 +35,7 @@ Module MLoad
 
             Dim pField As IField = pInput.FieldCollection.getItemByName("ModelSelItemDispatch")
             If pField IsNot Nothing Then
-                Dim idx As Object = pField.Value
+                Dim selItemDispatch As Object = pField.Value
             End If
 
             postProcessAfterLoad = True
@@ -98,8 +98,8 @@ Module MLoad
 
         ' take over: reload only those Children whose LocalVersion has changed
         If (undoCheckoutResult IsNot Nothing) AndAlso (Not isUndoCheckoutPerformed) AndAlso (doc.Children IsNot Nothing) Then
-            For Each docChildren As IXPlmDocument In doc.Children
-                doReload(undoCheckoutResult, docChildren, baseDirectory)
+            For Each docChild As IXPlmDocument In doc.Children
+                doReload(undoCheckoutResult, docChild, baseDirectory)
             Next
         End If
 
