@@ -53,25 +53,25 @@ Module MProperties
 
         ' The outer "showFileCards" request wraps exactly one "showFileCard" child built from the
         ' given document.
-        Dim aResult1 As New CalroTec.CXPlmDocument
-        aResult1.ParameterList = pUtilities.GetXmlParameterList(transactionFile, "showFileCards", Nothing)
+        Dim aShowFileCardsDoc As New CalroTec.CXPlmDocument
+        aShowFileCardsDoc.ParameterList = pUtilities.GetXmlParameterList(transactionFile, "showFileCards", Nothing)
 
-        Dim aResult2 As CalroTec.IXPlmDocument = New CalroTec.CXPlmDocument
-        aResult2.ParameterList = pUtilities.GetXmlParameterList(transactionFile, "showFileCard", xplmDocument)
+        Dim aShowFileCardDoc As CalroTec.IXPlmDocument = New CalroTec.CXPlmDocument
+        aShowFileCardDoc.ParameterList = pUtilities.GetXmlParameterList(transactionFile, "showFileCard", xplmDocument)
         ' Only the child template is checked. When it is missing, no request is sent and False is
         ' returned.
-        If aResult2.ParameterList Is Nothing Then
+        If aShowFileCardDoc.ParameterList Is Nothing Then
             logEnd(2)
             Return False
         End If
-        If aResult1.Children Is Nothing Then
-            aResult1.Children = New CalroTec.CXPlmDocumentCollection
+        If aShowFileCardsDoc.Children Is Nothing Then
+            aShowFileCardsDoc.Children = New CalroTec.CXPlmDocumentCollection
         End If
-        aResult1.Children.Add(aResult2)
+        aShowFileCardsDoc.Children.Add(aShowFileCardDoc)
         ' This function has no Try block, so exceptions from the templates or the invoke reach the
         ' caller. showProperties catches them.
-        Dim aResult As CalroTec.IXPlmDocument = pdmpConnectorInvoke(aResult1, g_ContextIdentifierEnum.showFileCardContext)
-        aResult1 = Nothing
+        Dim aResult As CalroTec.IXPlmDocument = pdmpConnectorInvoke(aShowFileCardsDoc, g_ContextIdentifierEnum.showFileCardContext)
+        aShowFileCardsDoc = Nothing
         ' The result tells only whether the invoke returned a document. Its content is not
         ' inspected.
         If aResult Is Nothing Then
@@ -98,16 +98,16 @@ Module MProperties
             End If
             ' An empty docColl sends the request with no children.
             For Each aDocument As CalroTec.IXPlmDocument In docColl
-                Dim aResultItem As CalroTec.IXPlmDocument = New CalroTec.CXPlmDocument
-                aResultItem.ParameterList = pUtilities.GetXmlParameterList(transactionFile, "getFileDetail", aDocument)
-                If aResultItem.ParameterList Is Nothing Then
+                Dim aRequestItem As CalroTec.IXPlmDocument = New CalroTec.CXPlmDocument
+                aRequestItem.ParameterList = pUtilities.GetXmlParameterList(transactionFile, "getFileDetail", aDocument)
+                If aRequestItem.ParameterList Is Nothing Then
                     ' One missing child template aborts the whole batch before anything is sent.
                     Return False
                 End If
                 If aInputDoc.Children Is Nothing Then
                     aInputDoc.Children = New CalroTec.CXPlmDocumentCollection
                 End If
-                aInputDoc.Children.Add(aResultItem)
+                aInputDoc.Children.Add(aRequestItem)
             Next
             Dim aResult As CalroTec.IXPlmDocument = pdmpConnectorInvoke(aInputDoc, g_ContextIdentifierEnum.getFileDetailContext)
             aInputDoc = Nothing
@@ -150,15 +150,15 @@ Module MProperties
                 Return False
             End If
             For Each aDocument As CalroTec.IXPlmDocument In docColl
-                Dim aResultItem As CalroTec.IXPlmDocument = New CalroTec.CXPlmDocument
-                aResultItem.ParameterList = pUtilities.GetXmlParameterList(transactionFile, "getFileDetailBulk", aDocument)
-                If aResultItem.ParameterList Is Nothing Then
+                Dim aRequestItem As CalroTec.IXPlmDocument = New CalroTec.CXPlmDocument
+                aRequestItem.ParameterList = pUtilities.GetXmlParameterList(transactionFile, "getFileDetailBulk", aDocument)
+                If aRequestItem.ParameterList Is Nothing Then
                     Return False
                 End If
                 If aInputDoc.Children Is Nothing Then
                     aInputDoc.Children = New CalroTec.CXPlmDocumentCollection
                 End If
-                aInputDoc.Children.Add(aResultItem)
+                aInputDoc.Children.Add(aRequestItem)
             Next
             ' This uses the same invoke context as getFileDetails but different templates.
             Dim aResult As CalroTec.IXPlmDocument = pdmpConnectorInvoke(aInputDoc, g_ContextIdentifierEnum.getFileDetailContext)
@@ -199,27 +199,27 @@ Module MProperties
 
             Dim pDocument As CalroTec.IXPlmDocument = Nothing
 
-            Dim aResultItem As CalroTec.IXPlmDocument = New CalroTec.CXPlmDocument
-            aResultItem.ParameterList = pUtilities.GetXmlParameterList(transactionFile, "getLocalVersion", pDocument)
-            If aResultItem.ParameterList Is Nothing Then
+            Dim aRequestItem As CalroTec.IXPlmDocument = New CalroTec.CXPlmDocument
+            aRequestItem.ParameterList = pUtilities.GetXmlParameterList(transactionFile, "getLocalVersion", pDocument)
+            If aRequestItem.ParameterList Is Nothing Then
                 Return False
             End If
             If aInputDoc.Children Is Nothing Then
                 aInputDoc.Children = New CalroTec.CXPlmDocumentCollection
             End If
-            aInputDoc.Children.Add(aResultItem)
+            aInputDoc.Children.Add(aRequestItem)
 
             ' The single child above is built from no document, so the reply is matched back to
             ' docColl by a "FolderID:FileID" key, not by position. For example, folder 12 and file
             ' 345 give the key "12:345".
             Dim aDictionary As New Dictionary(Of String, CalroTec.IXPlmDocument)
             For Each aDocument As CalroTec.IXPlmDocument In docColl
-                Dim aKey1 As String = aDocument.ParameterList.FieldCollection.getItemByName2("FileID")
-                Dim aKey2 As String = aDocument.ParameterList.FieldCollection.getItemByName2("FolderID")
+                Dim aFileID As String = aDocument.ParameterList.FieldCollection.getItemByName2("FileID")
+                Dim aFolderID As String = aDocument.ParameterList.FieldCollection.getItemByName2("FolderID")
                 ' When two documents share a key, only the first is kept and updated. The later
                 ' duplicates keep their old fields.
-                If aDictionary.ContainsKey(aKey2 & ":" & aKey1) = False Then
-                    aDictionary.Add(aKey2 & ":" & aKey1, aDocument)
+                If aDictionary.ContainsKey(aFolderID & ":" & aFileID) = False Then
+                    aDictionary.Add(aFolderID & ":" & aFileID, aDocument)
                 End If
             Next
             Dim aResult As CalroTec.IXPlmDocument = pdmpConnectorInvoke(aInputDoc, g_ContextIdentifierEnum.getLocalVersionContext)
@@ -229,11 +229,11 @@ Module MProperties
             End If
             If aResult.Children Is Nothing = False Then
                 For Each aChildResult As CalroTec.IXPlmDocument In aResult.Children
-                    Dim aResultKey1 As String = aChildResult.ParameterList.FieldCollection.getItemByName2("FileID")
-                    Dim aResultKey2 As String = aChildResult.ParameterList.FieldCollection.getItemByName2("FolderID")
+                    Dim aResultFileID As String = aChildResult.ParameterList.FieldCollection.getItemByName2("FileID")
+                    Dim aResultFolderID As String = aChildResult.ParameterList.FieldCollection.getItemByName2("FolderID")
                     ' Reply entries whose key matches no input document are ignored.
-                    If aDictionary.ContainsKey(aResultKey2 & ":" & aResultKey1) Then
-                        Dim pOutputDoc As CalroTec.IXPlmDocument = aDictionary(aResultKey2 & ":" & aResultKey1)
+                    If aDictionary.ContainsKey(aResultFolderID & ":" & aResultFileID) Then
+                        Dim pOutputDoc As CalroTec.IXPlmDocument = aDictionary(aResultFolderID & ":" & aResultFileID)
                         If pOutputDoc IsNot Nothing Then
                             pOutputDoc.ParameterList.FieldCollection.Update(aChildResult.ParameterList.FieldCollection)
                         End If
@@ -259,15 +259,15 @@ Module MProperties
                 Return False
             End If
             For Each aDocument As CalroTec.IXPlmDocument In docColl
-                Dim aResultItem As CalroTec.IXPlmDocument = New CalroTec.CXPlmDocument
-                aResultItem.ParameterList = pUtilities.GetXmlParameterList(transactionFile, "getVariable", aDocument)
-                If aResultItem.ParameterList Is Nothing Then
+                Dim aRequestItem As CalroTec.IXPlmDocument = New CalroTec.CXPlmDocument
+                aRequestItem.ParameterList = pUtilities.GetXmlParameterList(transactionFile, "getVariable", aDocument)
+                If aRequestItem.ParameterList Is Nothing Then
                     Return False
                 End If
                 If aInputDoc.Children Is Nothing Then
                     aInputDoc.Children = New CalroTec.CXPlmDocumentCollection
                 End If
-                aInputDoc.Children.Add(aResultItem)
+                aInputDoc.Children.Add(aRequestItem)
             Next
             Dim aResult As CalroTec.IXPlmDocument = pdmpConnectorInvoke(aInputDoc, g_ContextIdentifierEnum.getVariableContext)
             aInputDoc = Nothing
@@ -304,7 +304,7 @@ Module MProperties
             Dim aPropertySets As CalroTec.IStructureCollection
             Dim aIsLocked As Boolean = False
             Dim pTargetParam As CalroTec.IParameterList = Nothing
-            Dim pResult As CalroTec.IXPlmDocument = Nothing
+            Dim pPropertiesDoc As CalroTec.IXPlmDocument = Nothing
 
             'is SolidEdge.SolidEdgeDocument open?
             '-> then use open() instance
@@ -324,12 +324,12 @@ Module MProperties
             If aPropertySets IsNot Nothing Then
 
 
-                pResult = New CalroTec.CXPlmDocument
-                pResult.ParameterList = New CalroTec.CParameterList
-                pResult.ParameterList.StructureCollection = aPropertySets
+                pPropertiesDoc = New CalroTec.CXPlmDocument
+                pPropertiesDoc.ParameterList = New CalroTec.CParameterList
+                pPropertiesDoc.ParameterList.StructureCollection = aPropertySets
 
 
-                pTargetParam = pUtilities.GetXmlParameterList(transactionFile, "getAttribGetStructureCollection", pResult)
+                pTargetParam = pUtilities.GetXmlParameterList(transactionFile, "getAttribGetStructureCollection", pPropertiesDoc)
                 ' Without a mapping template, the raw property sets are returned unmapped.
                 If pTargetParam Is Nothing Then
                     pTargetParam = New CalroTec.CParameterList
@@ -401,14 +401,14 @@ Module MProperties
                 ' p="q", property p of set A is written as property q of set B.
                 If pMapPar IsNot Nothing Then
                     ' Verwendet die mapping informationen für den übergebenen value:
-                    Dim pAttributName As String = pMapPar.FieldCollection.getItemByName2(aStructure.Name)
-                    If Not String.IsNullOrEmpty(pAttributName) Then
-                        aStructureName = pAttributName
-                        Dim pAttribute As CalroTec.IStructure = pMapPar.getStructure(aStructure.Name)
-                        If pAttribute IsNot Nothing Then
-                            If Not String.IsNullOrEmpty(pAttribute.FieldCollection.getItemByName2(aFieldName)) Then
+                    Dim aMappedSetName As String = pMapPar.FieldCollection.getItemByName2(aStructure.Name)
+                    If Not String.IsNullOrEmpty(aMappedSetName) Then
+                        aStructureName = aMappedSetName
+                        Dim pPropertyMap As CalroTec.IStructure = pMapPar.getStructure(aStructure.Name)
+                        If pPropertyMap IsNot Nothing Then
+                            If Not String.IsNullOrEmpty(pPropertyMap.FieldCollection.getItemByName2(aFieldName)) Then
                                 ' property name geändert.
-                                aFieldName = pAttribute.FieldCollection.getItemByName2(aFieldName)
+                                aFieldName = pPropertyMap.FieldCollection.getItemByName2(aFieldName)
                             Else
                                 log(5, String.Format("property '{0}' is not configured", aFieldName))
                             End If
@@ -459,7 +459,7 @@ Module MProperties
         Try
             Dim aModelFullName As String = pInputDoc.ParameterList.FieldCollection.getItemByName2("ModelFullName")
             Dim aModelDir As String
-            Dim aModelName2 As String
+            Dim aModelName As String
             Dim aTraverseOpt As XPlmSolidEdgeConnector.SolidEdgeTraverseOptions = New XPlmSolidEdgeConnector.SolidEdgeTraverseOptions
             Dim aConfigurationName As String = String.Empty
 
@@ -471,7 +471,7 @@ Module MProperties
                 Exit Try
             End If
             aModelDir = System.IO.Path.GetDirectoryName(aModelFullName)
-            aModelName2 = System.IO.Path.GetFileNameWithoutExtension(aModelFullName)
+            aModelName = System.IO.Path.GetFileNameWithoutExtension(aModelFullName)
 
             If connect(aModelFullName) = False Then
                 log(2, "connect() failed")
@@ -519,7 +519,7 @@ Module MProperties
                     log(2, "Table(AssemblyFamilyMembers) not applicable")
                     log(2, "GetConfigurationName=" & aConfigurationName)
                     log(4, "ModelDir=" & aModelDir)
-                    log(4, "ModelName2=" & aModelName2)
+                    log(4, "ModelName2=" & aModelName)
                 End If
             End If
 
