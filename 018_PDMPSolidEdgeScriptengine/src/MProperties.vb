@@ -435,12 +435,11 @@ Module MProperties
                 aResultStructure.FieldCollection.Update2(aField)
 
             Next
-            Dim aTargetStructureCollection As CalroTec.IStructureCollection = aOutStructureColl
 
             ' Nothing is written when no input fields were collected, yet the function still
             ' returns True.
-            If aTargetStructureCollection.Count > 0 Then
-                xplmSolidEdge.SetPropertiesRevManager(modelFullName, aTargetStructureCollection)
+            If aOutStructureColl.Count > 0 Then
+                xplmSolidEdge.SetPropertiesRevManager(modelFullName, aOutStructureColl)
             End If
 
             aRetValue = True
@@ -602,9 +601,6 @@ Module MProperties
                         psOutput.FieldCollection.Update2(aField)
 
                     End If
-
-                    Dim paramL As CalroTec.IParameterList = New CalroTec.CParameterList
-                    paramL.StructureCollection = pPropertySets
                 Next
 
                 ' The write goes to the running Solid Edge instance, and only after every input
