@@ -159,15 +159,15 @@ Module MSave
             End If
 
             If traverseInto Then
-                Dim pInput As IXPlmDocument = New CXPlmDocument()
-                pInput.ParameterList = pUtilities.GetXmlParameterList(MGlobal.transactionFile, MGlobal.Mode.browseFolder, Nothing)
-                If pInput.ParameterList Is Nothing Then
+                Dim pBrowseFolderDoc As IXPlmDocument = New CXPlmDocument()
+                pBrowseFolderDoc.ParameterList = pUtilities.GetXmlParameterList(MGlobal.transactionFile, MGlobal.Mode.browseFolder, Nothing)
+                If pBrowseFolderDoc.ParameterList Is Nothing Then
                     MUtilities.log(1, "browseFolder not set")
                     Return basePath
                 End If
 
-                Dim outputDoc As IXPlmDocument = MUtilities.pdmpConnectorInvoke(pInput, g_ContextIdentifierEnum.browseFolderContext)
-                pInput = Nothing
+                Dim outputDoc As IXPlmDocument = MUtilities.pdmpConnectorInvoke(pBrowseFolderDoc, g_ContextIdentifierEnum.browseFolderContext)
+                pBrowseFolderDoc = Nothing
 
                 Dim targetPath As String = outputDoc.ParameterList.FieldCollection.getItemByName2("TargetPath")
                 ' An empty TargetPath from the dialog leaves the result empty.
@@ -254,7 +254,7 @@ Module MSave
     Private Function addFiles(xplmDocumentColl As IXPlmDocumentCollection) As Boolean
         Try
             MUtilities.logStart(MethodBase.GetCurrentMethod, 3)
-            Dim pInput As IXPlmDocument
+            Dim pAddFilesDoc As IXPlmDocument
             Dim pOutputDoc As IXPlmDocument
             Dim pAddFilesDocumentCollection As IXPlmDocumentCollection = Nothing
             Dim targetPath As String = Nothing
@@ -274,37 +274,37 @@ Module MSave
                     ' matching further down.
                     addFilesDocDict.Add(modelFullName, pDoc)
 
-                    Dim pXPlmDocument As IXPlmDocument = New CXPlmDocument()
-                    pXPlmDocument.ParameterList = pUtilities.GetXmlParameterList(MGlobal.transactionFile, MGlobal.Mode.addFile, pDoc)
+                    Dim pAddFileDoc As IXPlmDocument = New CXPlmDocument()
+                    pAddFileDoc.ParameterList = pUtilities.GetXmlParameterList(MGlobal.transactionFile, MGlobal.Mode.addFile, pDoc)
 
                     ' Without a TargetPath from the template, the file is placed in the folder
                     ' derived from its own full name.
-                    If String.IsNullOrEmpty(pXPlmDocument.ParameterList.FieldCollection.getItemByName2("TargetPath")) Then
+                    If String.IsNullOrEmpty(pAddFileDoc.ParameterList.FieldCollection.getItemByName2("TargetPath")) Then
                         targetPath = pUtilities.GetPathByFullname(modelFullName)
 
                         Dim pField As IField = New CField()
                         pField.Name = "TargetPath"
                         pField.Value = targetPath
 
-                        pXPlmDocument.ParameterList.FieldCollection.Update2(pField)
+                        pAddFileDoc.ParameterList.FieldCollection.Update2(pField)
                     End If
                     If pAddFilesDocumentCollection Is Nothing Then
                         pAddFilesDocumentCollection = New CXPlmDocumentCollection()
                     End If
-                    pAddFilesDocumentCollection.Add(pXPlmDocument)
+                    pAddFilesDocumentCollection.Add(pAddFileDoc)
                 End If
             Next
 
             If Not pAddFilesDocumentCollection Is Nothing Then
-                pInput = New CXPlmDocument()
-                pInput.ParameterList = pUtilities.GetXmlParameterList(MGlobal.transactionFile, MGlobal.Mode.addFiles, Nothing)
-                If pInput.ParameterList Is Nothing Then
+                pAddFilesDoc = New CXPlmDocument()
+                pAddFilesDoc.ParameterList = pUtilities.GetXmlParameterList(MGlobal.transactionFile, MGlobal.Mode.addFiles, Nothing)
+                If pAddFilesDoc.ParameterList Is Nothing Then
                     Return False
                 End If
 
-                pInput.Children = pAddFilesDocumentCollection
-                pOutputDoc = MUtilities.pdmpConnectorInvoke(pInput, g_ContextIdentifierEnum.addFilesContext)
-                pInput = Nothing
+                pAddFilesDoc.Children = pAddFilesDocumentCollection
+                pOutputDoc = MUtilities.pdmpConnectorInvoke(pAddFilesDoc, g_ContextIdentifierEnum.addFilesContext)
+                pAddFilesDoc = Nothing
 
                 If Not pOutputDoc Is Nothing Then
                     If Not pOutputDoc.Children Is Nothing Then
@@ -359,27 +359,27 @@ Module MSave
         Try
             MUtilities.logStart(MethodBase.GetCurrentMethod, 3)
 
-            Dim pInputDoc As IXPlmDocument = New CXPlmDocument()
-            pInputDoc.ParameterList = pUtilities.GetXmlParameterList(MGlobal.transactionFile, MGlobal.Mode.updateReferences, Nothing)
+            Dim pUpdateReferencesDoc As IXPlmDocument = New CXPlmDocument()
+            pUpdateReferencesDoc.ParameterList = pUtilities.GetXmlParameterList(MGlobal.transactionFile, MGlobal.Mode.updateReferences, Nothing)
 
             For Each pDoc As IXPlmDocument In xplmDocumentColl
                 If MUtilities.isReservedInCurrentVault(pDoc) Then
-                    Dim pInput As IXPlmDocument = New CXPlmDocument()
-                    pInput.ParameterList = pUtilities.GetXmlParameterList(MGlobal.transactionFile, MGlobal.Mode.updateReference, pDoc.ParameterList)
+                    Dim pUpdateReferenceDoc As IXPlmDocument = New CXPlmDocument()
+                    pUpdateReferenceDoc.ParameterList = pUtilities.GetXmlParameterList(MGlobal.transactionFile, MGlobal.Mode.updateReference, pDoc.ParameterList)
                     ' One missing per-document template aborts the whole request before anything
                     ' is sent.
-                    If pInput.ParameterList Is Nothing Then
+                    If pUpdateReferenceDoc.ParameterList Is Nothing Then
                         Return False
                     End If
 
                     '-----------------------------------------------------------
                     ' don't send Quantity on updateReference command
                     '-----------------------------------------------------------
-                    pInput.ParameterList.FieldCollection.RemoveByName("Quantity")
+                    pUpdateReferenceDoc.ParameterList.FieldCollection.RemoveByName("Quantity")
 
-                    pInput.Children = New CXPlmDocumentCollection()
+                    pUpdateReferenceDoc.Children = New CXPlmDocumentCollection()
                     If Not pDoc.Children Is Nothing AndAlso pDoc.Children.Count > 0 Then
-                        Dim setChildrenSet As HashSet(Of String) = New HashSet(Of String)
+                        Dim sentChildNames As HashSet(Of String) = New HashSet(Of String)
                         For Each pChild As IXPlmDocument In pDoc.Children
                             ' Children without a field collection are left out of the request.
                             If Not pChild.ParameterList.FieldCollection Is Nothing Then
@@ -389,24 +389,24 @@ Module MSave
                                 End If
                                 ' Upper-casing makes "A.PAR" and "a.par" one reference; with
                                 ' several empty names only the first is sent.
-                                If setChildrenSet.Contains(childModelFullName.ToUpper()) Then
+                                If sentChildNames.Contains(childModelFullName.ToUpper()) Then
                                 Else
-                                    setChildrenSet.Add(childModelFullName.ToUpper())
-                                    Dim pChild1 As IXPlmDocument = New CXPlmDocument()
-                                    pChild1.ParameterList = pUtilities.GetXmlParameterList(MGlobal.transactionFile, MGlobal.Mode.updateReference, pChild.ParameterList)
-                                    pInput.Children.Add(pChild1)
+                                    sentChildNames.Add(childModelFullName.ToUpper())
+                                    Dim pReferenceDoc As IXPlmDocument = New CXPlmDocument()
+                                    pReferenceDoc.ParameterList = pUtilities.GetXmlParameterList(MGlobal.transactionFile, MGlobal.Mode.updateReference, pChild.ParameterList)
+                                    pUpdateReferenceDoc.Children.Add(pReferenceDoc)
                                 End If
                             End If
                         Next
                     End If
-                    If pInputDoc.Children Is Nothing Then
-                        pInputDoc.Children = New CXPlmDocumentCollection()
+                    If pUpdateReferencesDoc.Children Is Nothing Then
+                        pUpdateReferencesDoc.Children = New CXPlmDocumentCollection()
                     End If
-                    pInputDoc.Children.Add(pInput)
+                    pUpdateReferencesDoc.Children.Add(pUpdateReferenceDoc)
                 End If
             Next
-            Dim outputDoc As IXPlmDocument = MUtilities.pdmpConnectorInvoke(pInputDoc, g_ContextIdentifierEnum.updateReferenceContext)
-            pInputDoc = Nothing
+            Dim outputDoc As IXPlmDocument = MUtilities.pdmpConnectorInvoke(pUpdateReferencesDoc, g_ContextIdentifierEnum.updateReferenceContext)
+            pUpdateReferencesDoc = Nothing
             Return True
         Catch ex As Exception
             MUtilities.errorhandler(ex)
@@ -541,9 +541,9 @@ Module MSave
                     MUtilities.log(9, "RefGetAll result doc:", pOutput, -1)
 
                     If MUtilities.isAssembly(pOutput) Then
-                        Dim fileCollection As CXPlmDocument = MUtilities.makeConfigDoc(pOutput)
-                        If Not fileCollection Is Nothing Then
-                            pOutput.Children.Add(fileCollection)
+                        Dim pConfigDoc As CXPlmDocument = MUtilities.makeConfigDoc(pOutput)
+                        If Not pConfigDoc Is Nothing Then
+                            pOutput.Children.Add(pConfigDoc)
                         End If
                     End If
 
