@@ -405,7 +405,7 @@ Module MSave
                     pUpdateReferencesDoc.Children.Add(pUpdateReferenceDoc)
                 End If
             Next
-            Dim outputDoc As IXPlmDocument = MUtilities.pdmpConnectorInvoke(pUpdateReferencesDoc, g_ContextIdentifierEnum.updateReferenceContext)
+            MUtilities.pdmpConnectorInvoke(pUpdateReferencesDoc, g_ContextIdentifierEnum.updateReferenceContext)
             pUpdateReferencesDoc = Nothing
             Return True
         Catch ex As Exception
