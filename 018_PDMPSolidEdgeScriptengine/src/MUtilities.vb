@@ -151,10 +151,10 @@ Friend Module MUtilities
         pdmpConnectorInvoke = Nothing
 
         Dim pOutput As IXPlmDocument
-        Dim pOutputCh As CXPlmDocument
+        Dim pOutputChild As CXPlmDocument
 
         ' The ContextIdentifier switches the g_CommandIdentifier
-        Dim tmpContext As g_ContextIdentifierEnum = g_ContextIdentifier
+        Dim previousContext As g_ContextIdentifierEnum = g_ContextIdentifier
 
         Try
             logStart(System.Reflection.MethodBase.GetCurrentMethod(), 5)
@@ -176,8 +176,8 @@ Friend Module MUtilities
                 End If
 
                 If pOutput IsNot Nothing AndAlso pOutput.Children IsNot Nothing AndAlso pOutput.Children.Count > 0 Then
-                    For Each pOutputCh In pOutput.Children
-                        log(5, "Result child:", pOutputCh.ParameterList, True)
+                    For Each pOutputChild In pOutput.Children
+                        log(5, "Result child:", pOutputChild.ParameterList, True)
                     Next
                 End If
             End If
@@ -186,7 +186,7 @@ Friend Module MUtilities
         Catch ex As Exception
             errorhandler(ex)
         Finally
-            g_ContextIdentifier = tmpContext
+            g_ContextIdentifier = previousContext
             logEnd(5)
         End Try
     End Function
@@ -225,27 +225,27 @@ Friend Module MUtilities
 
                 log(3, "Connect with Model FullName: " + modelFullName)
 
-                Dim cXPlmDoc As IXPlmDocument = New CXPlmDocument
+                Dim pConnectDoc As IXPlmDocument = New CXPlmDocument
 
                 If Not String.IsNullOrEmpty(modelFullName) Then
-                    cXPlmDoc.ParameterList = New CalroTec.CParameterList
-                    cXPlmDoc.ParameterList.FieldCollection = New CFieldCollection
-                    cXPlmDoc.ParameterList.FieldCollection.AddField("ModelFullName", modelFullName)
+                    pConnectDoc.ParameterList = New CalroTec.CParameterList
+                    pConnectDoc.ParameterList.FieldCollection = New CFieldCollection
+                    pConnectDoc.ParameterList.FieldCollection.AddField("ModelFullName", modelFullName)
                 End If
 
-                Dim iXPlmParamList As IParameterList = pUtilities.GetXmlParameterList(transactionFile, "connect", cXPlmDoc)
-                If iXPlmParamList Is Nothing Then
+                Dim pConnectList As IParameterList = pUtilities.GetXmlParameterList(transactionFile, "connect", pConnectDoc)
+                If pConnectList Is Nothing Then
                     log(3, "connect is not in " + transactionFile)
                     Return False
                 End If
 
                 ' The list built above serves only as input to GetXmlParameterList. The connector
                 ' receives the transaction's list.
-                cXPlmDoc.ParameterList = iXPlmParamList
+                pConnectDoc.ParameterList = pConnectList
 
                 'REM invoke method in connector
-                Dim pOutput As IXPlmDocument = pdmpConnectorInvoke(cXPlmDoc, g_ContextIdentifierEnum.connectContext)
-                cXPlmDoc = Nothing
+                Dim pOutput As IXPlmDocument = pdmpConnectorInvoke(pConnectDoc, g_ContextIdentifierEnum.connectContext)
+                pConnectDoc = Nothing
 
                 'set connect data
                 If Not pOutput Is Nothing Then
@@ -303,18 +303,18 @@ Friend Module MUtilities
             logStart(System.Reflection.MethodBase.GetCurrentMethod(), 3)
 
             If m_connected Then
-                Dim cXPlmDoc As IXPlmDocument = New CXPlmDocument
+                Dim pDisconnectDoc As IXPlmDocument = New CXPlmDocument
 
-                Dim iXPlmParamList As IParameterList = pUtilities.GetXmlParameterList(transactionFile, "disconnect", Nothing)
-                If iXPlmParamList Is Nothing Then
+                Dim pDisconnectList As IParameterList = pUtilities.GetXmlParameterList(transactionFile, "disconnect", Nothing)
+                If pDisconnectList Is Nothing Then
                     Return False
                 End If
 
-                cXPlmDoc.ParameterList = iXPlmParamList
+                pDisconnectDoc.ParameterList = pDisconnectList
 
                 'REM invoke method in connector
-                pdmpConnectorInvoke(cXPlmDoc, g_ContextIdentifierEnum.disconnectContext)
-                cXPlmDoc = Nothing
+                pdmpConnectorInvoke(pDisconnectDoc, g_ContextIdentifierEnum.disconnectContext)
+                pDisconnectDoc = Nothing
 
                 'Reset all private variables
                 CurrentVaultName = Nothing
@@ -448,11 +448,11 @@ Friend Module MUtilities
         ' Asks the connector again on every call. isDocumentInVault2 keeps its own copy in
         ' m_pViews.
         logStart(System.Reflection.MethodBase.GetCurrentMethod(), 5)
-        Dim cXPlmDoc As New CXPlmDocument
+        Dim pVaultViewsDoc As New CXPlmDocument
 
-        cXPlmDoc.ParameterList = pUtilities.GetXmlParameterList(transactionFile, "getVaultViews", Nothing)
+        pVaultViewsDoc.ParameterList = pUtilities.GetXmlParameterList(transactionFile, "getVaultViews", Nothing)
         'REM invoke method in connector
-        getVaultViews = pdmpConnectorInvoke(cXPlmDoc, g_ContextIdentifierEnum.getVaultViewsContext)
+        getVaultViews = pdmpConnectorInvoke(pVaultViewsDoc, g_ContextIdentifierEnum.getVaultViewsContext)
         logEnd(5)
 
     End Function
@@ -461,13 +461,13 @@ Friend Module MUtilities
     ' fast workaround
     Public Function isDirectoryInAVault(baseDirectory As String) As Boolean
         logStart(System.Reflection.MethodBase.GetCurrentMethod(), 3)
-        Dim [structure] As IStructure = getVaultViews().ParameterList.getStructure("Result")
+        Dim viewsStructure As IStructure = getVaultViews().ParameterList.getStructure("Result")
 
-        If [structure].FieldCollection.Count > 0 Then
-            Dim ifield As CalroTec.IField
+        If viewsStructure.FieldCollection.Count > 0 Then
+            Dim viewField As CalroTec.IField
 
-            For Each ifield In [structure].FieldCollection
-                If Not String.IsNullOrEmpty(ifield.StringValue) AndAlso (baseDirectory.TrimEnd(IO.Path.DirectorySeparatorChar) + IO.Path.DirectorySeparatorChar).ToUpper().Contains(ifield.StringValue.ToUpper().TrimEnd(IO.Path.DirectorySeparatorChar) + IO.Path.DirectorySeparatorChar) Then
+            For Each viewField In viewsStructure.FieldCollection
+                If Not String.IsNullOrEmpty(viewField.StringValue) AndAlso (baseDirectory.TrimEnd(IO.Path.DirectorySeparatorChar) + IO.Path.DirectorySeparatorChar).ToUpper().Contains(viewField.StringValue.ToUpper().TrimEnd(IO.Path.DirectorySeparatorChar) + IO.Path.DirectorySeparatorChar) Then
                     log(3, "Directory is in vault")
                     logEnd(3)
                     Return True
@@ -815,12 +815,12 @@ Friend Module MUtilities
                 ' if called for a child put hash as clone of parent's hash (so it contains the full upper hierarchy)
                 ' check if model is in the hash
                 If isAssembly(pDoc) Then
-                    Dim pNewDoc As CXPlmDocument = makeConfigDoc(pDoc)
-                    If Not pNewDoc Is Nothing Then
+                    Dim pConfigDoc As CXPlmDocument = makeConfigDoc(pDoc)
+                    If Not pConfigDoc Is Nothing Then
                         If pDoc.Children Is Nothing Then
                             pDoc.Children = New CXPlmDocumentCollection
                         End If
-                        pDoc.Children.Add(pNewDoc)
+                        pDoc.Children.Add(pConfigDoc)
                     End If
                 End If
 
@@ -1152,8 +1152,8 @@ Friend Module MUtilities
                 makeDocFromFullName.ParameterList = New CParameterList
                 makeDocFromFullName.ParameterList.FieldCollection.AddField("ModelFullName", sModelFullName)
 
-                Dim cfgName As String = Path.GetFileName(sModelFullName)
-                makeDocFromFullName.ParameterList.FieldCollection.AddField("ModelName", cfgName)
+                Dim fileName As String = Path.GetFileName(sModelFullName)
+                makeDocFromFullName.ParameterList.FieldCollection.AddField("ModelName", fileName)
                 makeDocFromFullName.ParameterList.FieldCollection.AddField("ModelQuantity", quantityOfModel)
                 makeDocFromFullName.ParameterList.FieldCollection.AddField("ModelRecursionFlag", "0")
                 ' Cache per default
@@ -1514,10 +1514,10 @@ Friend Module MUtilities
                 Dim pTravDoc As IXPlmDocument
                 pTravDoc = CType(xplmSolidEdge, XPlmSolidEdgeConnector.ISolidEdge).TraverseModelLite(sModelFullName, pOptions)
 
-                Dim pDoc As IXPlmDocument = New CXPlmDocument
-                pDoc.ParameterList = New CParameterList
-                pDoc.Children = New CXPlmDocumentCollection
-                pDoc.Children.Add(pTravDoc)
+                Dim pTreeRoot As IXPlmDocument = New CXPlmDocument
+                pTreeRoot.ParameterList = New CParameterList
+                pTreeRoot.Children = New CXPlmDocumentCollection
+                pTreeRoot.Children.Add(pTravDoc)
 
                 Dim addin As Object = xplmSolidEdge.GetAddInObject("XPlmSolidEdgeAddin.XPlmAddIn")
 
@@ -1528,8 +1528,8 @@ Friend Module MUtilities
 
                 Dim plmAddin As Object = addin.Object
 
-                For Each pItem As IField In g_EdgeBarPageIdentifier
-                    plmAddin.SetDataTreeListView(modelDoc, pItem.Value, pDoc)
+                For Each edgeBarField As IField In g_EdgeBarPageIdentifier
+                    plmAddin.SetDataTreeListView(modelDoc, edgeBarField.Value, pTreeRoot)
                 Next
 
             End If
@@ -1591,10 +1591,10 @@ Friend Module MUtilities
                 getSelection = pAddin.GetSelectedDocuments(pDoc)
                 If Not getSelection Is Nothing AndAlso Not getSelection.Children Is Nothing AndAlso getSelection.Children.Count > 0 Then
                     Dim pDocFlat As IXPlmDocumentCollection = New CXPlmDocumentCollection
-                    For Each cDoc As IXPlmDocument In getSelection.Children
-                        Dim flatColl As IXPlmDocumentCollection = cDoc.Flat
-                        For Each fDoc As IXPlmDocument In flatColl
-                            pDocFlat.Add(fDoc)
+                    For Each selectedDoc As IXPlmDocument In getSelection.Children
+                        Dim flatColl As IXPlmDocumentCollection = selectedDoc.Flat
+                        For Each flatDoc As IXPlmDocument In flatColl
+                            pDocFlat.Add(flatDoc)
                         Next
                     Next
                     getSelection.Children = pDocFlat
@@ -1669,21 +1669,21 @@ Friend Module MUtilities
 
             If Not String.IsNullOrEmpty(strModelFullName) Then
                 If m_pViews Is Nothing Then
-                    Dim cXPlmDoc As IXPlmDocument = New CXPlmDocument
-                    cXPlmDoc.ParameterList = pUtilities.GetXmlParameterList(transactionFile, "getVaultViews", Nothing)
-                    If cXPlmDoc.ParameterList Is Nothing Then
+                    Dim pVaultViewsDoc As IXPlmDocument = New CXPlmDocument
+                    pVaultViewsDoc.ParameterList = pUtilities.GetXmlParameterList(transactionFile, "getVaultViews", Nothing)
+                    If pVaultViewsDoc.ParameterList Is Nothing Then
                         Return False
                     End If
-                    m_pViews = pdmpConnector.InvokeMethod(cXPlmDoc)
+                    m_pViews = pdmpConnector.InvokeMethod(pVaultViewsDoc)
                 End If
                 If Not m_pViews Is Nothing AndAlso Not m_pViews.ParameterList Is Nothing Then
-                    Dim resStruct As IStructure = m_pViews.ParameterList.getStructure("Result")
-                    If Not resStruct Is Nothing Then
-                        For Each pField As IField In resStruct.FieldCollection
+                    Dim viewsStructure As IStructure = m_pViews.ParameterList.getStructure("Result")
+                    If Not viewsStructure Is Nothing Then
+                        For Each viewField As IField In viewsStructure.FieldCollection
                             ' The view path must be followed by the directory separator (a backslash
                             ' on Windows). View "C:\Vault" matches "C:\Vault\a.par" but not
                             ' "C:\Vault2\a.par". The match ignores case and can occur anywhere in the name.
-                            If pField.StringValue IsNot Nothing AndAlso strModelFullName.ToUpper().Contains(String.Format("{0}{1}", pField.StringValue.ToUpper(), IO.Path.DirectorySeparatorChar)) Then
+                            If viewField.StringValue IsNot Nothing AndAlso strModelFullName.ToUpper().Contains(String.Format("{0}{1}", viewField.StringValue.ToUpper(), IO.Path.DirectorySeparatorChar)) Then
                                 isDocumentInVault2 = True
                                 Exit For
                             End If
@@ -1839,9 +1839,9 @@ Friend Module MUtilities
             Dim currentMethod As Reflection.MethodBase = Nothing
             currentMethod = System.Reflection.MethodBase.GetCurrentMethod()
 
-            Dim ErrorStr As String = Nothing
+            Dim statusMessage As String = Nothing
             If comLog?.Enabled Then
-                ErrorStr = "Log already Initialized"
+                statusMessage = "Log already Initialized"
             Else 'Log.Enabled
 
                 'not set if api is outside of sw
@@ -1882,22 +1882,22 @@ Friend Module MUtilities
                         pdmpLogType = "SharedXMLAppendLog"
                     End If
 
-                    Dim lParam As IFieldCollection = New CFieldCollection
-                    lParam.AddField("File", pdmpLogFile)
-                    lParam.AddField("Type", pdmpLogType)
-                    lParam.AddField("LogLevel", logLevel)
-                    lParam.AddField("IncludeDate", pdmpIncludeDate)
-                    lParam.AddField("Title", System.Reflection.Assembly.GetExecutingAssembly().FullName)
-                    lParam.AddField("Version", String.Format("V.{0}", System.Reflection.Assembly.GetAssembly(GetType(CScriptEngine)).GetName().Version))
+                    Dim logParams As IFieldCollection = New CFieldCollection
+                    logParams.AddField("File", pdmpLogFile)
+                    logParams.AddField("Type", pdmpLogType)
+                    logParams.AddField("LogLevel", logLevel)
+                    logParams.AddField("IncludeDate", pdmpIncludeDate)
+                    logParams.AddField("Title", System.Reflection.Assembly.GetExecutingAssembly().FullName)
+                    logParams.AddField("Version", String.Format("V.{0}", System.Reflection.Assembly.GetAssembly(GetType(CScriptEngine)).GetName().Version))
 
                     comLog.RegisterName(pdmpLoggingTagName, pdmpLoggingTagName)
-                    comLog.Create(lParam)
-                    ErrorStr = "XplmComLog was instantiated"
+                    comLog.Create(logParams)
+                    statusMessage = "XplmComLog was instantiated"
                 End If
             End If
             'Log.Enabled
             logStart(currentMethod, 2)
-            log(3, ErrorStr)
+            log(3, statusMessage)
             logEnd(2)
             initLogging = True
         Catch ex As Exception
@@ -1914,9 +1914,9 @@ Friend Module MUtilities
         Try
             getDispatchpointer = Nothing
             If Not pOpenDocs Is Nothing AndAlso pOpenDocs.Count > 0 Then
-                Dim lModelFullName As String = strModelFullName.ToLower()
+                Dim lowerModelFullName As String = strModelFullName.ToLower()
                 For Each pField As CalroTec.IField In pOpenDocs
-                    If pField.Name.ToLower() = lModelFullName Then
+                    If pField.Name.ToLower() = lowerModelFullName Then
                         getDispatchpointer = pField.Value
                         Exit For
                     End If
