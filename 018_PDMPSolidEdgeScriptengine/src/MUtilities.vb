@@ -728,7 +728,7 @@ Friend Module MUtilities
                         CheckForAssemblyDrivenGeometry = CheckForAssemblyDrivenGeometry Or _CheckForAssemblyDrivenGeometry(pChild, topHash, lBackRecursionLevel, pContextAssembly)
                         ' back recursion test: test if back-recursion level is set and if current pChild is an assembly and current parent (pDoc) document is a part
                         If isPart(pDoc) And isAssembly(pChild) And lBackRecursionLevel <> 0 AndAlso CLng(Val(pChild.ParameterList.FieldCollection.getItemByName2("ModelLevel"))) > lBackRecursionLevel Then
-                            Dim pCurrentChild As IXPlmDocument = pDoc.Children.Remove(iCounter)
+                            pDoc.Children.Remove(iCounter)
                             iCounter -= 1
                         End If
                     Next
@@ -750,7 +750,6 @@ Friend Module MUtilities
                                            , ByRef lBackRecursionLevel As Long _
                                            , Optional ByRef pContextAssembly As IXPlmDocument = Nothing) As Boolean
         Dim iCounter As Integer
-        Dim iCount As Integer
         Dim pChild As IXPlmDocument
         _CheckForAssemblyDrivenGeometry = False
         Try
@@ -759,8 +758,7 @@ Friend Module MUtilities
                     pContextAssembly = pDoc
                 End If
                 If Not IsNothing(pDoc.Children) Then
-                    iCount = pDoc.Children.Count
-                    For iCounter = 1 To iCount
+                    For iCounter = 1 To pDoc.Children.Count
                         If iCounter > pDoc.Children.Count Then
                             ' current child was removed - point to next child item
                             Exit For
@@ -786,7 +784,7 @@ Friend Module MUtilities
                             End If
                             ' back recursion test: test if back-recursion level is set and if current pChild is an assembly and current parent (pDoc) document is a part
                             If isPart(pDoc) And isAssembly(pChild) And lInnerBackRecursionLevel <> 0 AndAlso CLng(Val(pChild.ParameterList.FieldCollection.getItemByName2("ModelLevel"))) > lInnerBackRecursionLevel Then
-                                Dim pCurrentChild As IXPlmDocument = pDoc.Children.Remove(iCounter)
+                                pDoc.Children.Remove(iCounter)
                                 iCounter -= 1
                             End If
                         End If
@@ -1451,7 +1449,7 @@ Friend Module MUtilities
         pFieldCollection.Update2(pField)
         pField = pDoc.ParameterList.FieldCollection.getItemByName("LinkType")
         pFieldCollection.Update2(pField)
-        log(1, "", CType(pFieldCollection, IFieldCollection))
+        log(1, "", pFieldCollection)
     End Sub
     ''' <summary>
     ''' Depth-first, so a node is logged before its children.
@@ -1592,8 +1590,7 @@ Friend Module MUtilities
                 If Not getSelection Is Nothing AndAlso Not getSelection.Children Is Nothing AndAlso getSelection.Children.Count > 0 Then
                     Dim pDocFlat As IXPlmDocumentCollection = New CXPlmDocumentCollection
                     For Each selectedDoc As IXPlmDocument In getSelection.Children
-                        Dim flatColl As IXPlmDocumentCollection = selectedDoc.Flat
-                        For Each flatDoc As IXPlmDocument In flatColl
+                        For Each flatDoc As IXPlmDocument In selectedDoc.Flat
                             pDocFlat.Add(flatDoc)
                         Next
                     Next
