@@ -191,11 +191,11 @@ Module MSave
     Private Function addFiles(ByRef pResult As IXPlmDocument) As Boolean
         Try
             logStart(System.Reflection.MethodBase.GetCurrentMethod, minLogLevel:=4)
-            Dim pSetSourceDoc As IXPlmDocument
+            Dim pAddFileDoc As IXPlmDocument
             Dim pHeadDoc As IXPlmDocument
 
             Dim pAddDocs As IXPlmDocumentCollection = Nothing
-            Dim pReplacedStructures As Dictionary(Of String, IXPlmDocument) = Nothing
+            Dim pNewDocsByPath As Dictionary(Of String, IXPlmDocument) = Nothing
 
             ' m_Documents holds one entry per lower-cased path, so the dictionary keys added below
             ' do not collide.
@@ -211,23 +211,23 @@ Module MSave
                     log(5, "file does not exist in vault")
                     log(5, "CHILDDOCUMENT", aDoc)
 
-                    If pReplacedStructures Is Nothing Then
-                        pReplacedStructures = New Dictionary(Of String, IXPlmDocument)
+                    If pNewDocsByPath Is Nothing Then
+                        pNewDocsByPath = New Dictionary(Of String, IXPlmDocument)
                     End If
 
                     ' Keyed by the original-case path. The lookup after the add call uses the
                     ' SourceFullName returned by the server, which must match this text exactly or
                     ' the lookup throws KeyNotFoundException.
-                    pReplacedStructures.Add(aDoc.ParameterList.FieldCollection.getItemByName2("ModelFullName"), aDoc)
+                    pNewDocsByPath.Add(aDoc.ParameterList.FieldCollection.getItemByName2("ModelFullName"), aDoc)
 
-                    pSetSourceDoc = New CXPlmDocument()
-                    pSetSourceDoc.ParameterList = utilities.GetXmlParameterList(transactionFile, "addFile", aDoc)
+                    pAddFileDoc = New CXPlmDocument()
+                    pAddFileDoc.ParameterList = utilities.GetXmlParameterList(transactionFile, "addFile", aDoc)
 
                     If pAddDocs Is Nothing Then
                         pAddDocs = New CXPlmDocumentCollection()
                     End If
 
-                    pAddDocs.Add(pSetSourceDoc)
+                    pAddDocs.Add(pAddFileDoc)
                 Else
                     log(5, "file exists in vault")
                     setCollaboration(aDoc)
@@ -260,7 +260,7 @@ Module MSave
 
                     Dim pSourceDoc As IXPlmDocument
 
-                    pSourceDoc = pReplacedStructures(sourceFullPath)
+                    pSourceDoc = pNewDocsByPath(sourceFullPath)
 
                     ' Merges the server's result fields into the original document so that
                     ' setCollaboration can read its SourceFullName and new paths.
@@ -494,11 +494,11 @@ Module MSave
                             log(5, "TargetPath does not exist in document")
                             'get target path from browsefolder
                             If String.IsNullOrEmpty(strTargetPath) Then
-                                Dim pDoc As IXPlmDocument = New CXPlmDocument()
-                                pDoc.ParameterList = utilities.GetXmlParameterList(transactionFile, "browseFolder", Nothing)
-                                If pDoc.ParameterList Is Nothing Then Return False
+                                Dim pBrowseFolderDoc As IXPlmDocument = New CXPlmDocument()
+                                pBrowseFolderDoc.ParameterList = utilities.GetXmlParameterList(transactionFile, "browseFolder", Nothing)
+                                If pBrowseFolderDoc.ParameterList Is Nothing Then Return False
 
-                                strTargetPath = pdmpConnector.InvokeMethod(pDoc).ParameterList.FieldCollection.getItemByName2("TargetPath")
+                                strTargetPath = pdmpConnector.InvokeMethod(pBrowseFolderDoc).ParameterList.FieldCollection.getItemByName2("TargetPath")
                                 log(5, "TargetPath was determined")
 
                                 ' A folder that does not exist stops the loop with False. No
@@ -605,35 +605,35 @@ Module MSave
                 ' path.
                 If updateReferenceDictionary IsNot Nothing And referenceDictionary IsNot Nothing Then
 
-                    Dim pMappedParamList As IParameterList = New CParameterList()
-                    pMappedParamList.FieldCollection.AddField("ModelFullName", parentModelFullName)
+                    Dim pParentParamList As IParameterList = New CParameterList()
+                    pParentParamList.FieldCollection.AddField("ModelFullName", parentModelFullName)
                     ' The parent entry carries an empty Quantity. Quantities are sent only on the
                     ' child entries.
-                    pMappedParamList.FieldCollection.AddField("Quantity", "")
+                    pParentParamList.FieldCollection.AddField("Quantity", "")
 
-                    Dim aParentDocTemp As IXPlmDocument = New CXPlmDocument()
-                    aParentDocTemp.ParameterList = utilities.GetXmlParameterList(transactionFile, "updateReference", pMappedParamList)
-                    If aParentDocTemp.ParameterList Is Nothing Then Return False
+                    Dim aParentReferenceDoc As IXPlmDocument = New CXPlmDocument()
+                    aParentReferenceDoc.ParameterList = utilities.GetXmlParameterList(transactionFile, "updateReference", pParentParamList)
+                    If aParentReferenceDoc.ParameterList Is Nothing Then Return False
 
-                    aParentDocTemp.Children = New CXPlmDocumentCollection()
+                    aParentReferenceDoc.Children = New CXPlmDocumentCollection()
                     For Each item In updateReferenceDictionary
-                        Dim pMappedParamListTemp As IParameterList = New CParameterList
-                        pMappedParamListTemp.FieldCollection.AddField("ModelFullName", item.Key)
-                        pMappedParamListTemp.FieldCollection.AddField("Quantity", referenceDictionary.Item(item.Key))
+                        Dim pChildParamList As IParameterList = New CParameterList
+                        pChildParamList.FieldCollection.AddField("ModelFullName", item.Key)
+                        pChildParamList.FieldCollection.AddField("Quantity", referenceDictionary.Item(item.Key))
 
-                        Dim aChildDocTemp As IXPlmDocument = New CXPlmDocument()
-                        aChildDocTemp.ParameterList = utilities.GetXmlParameterList(transactionFile, "updateReference", pMappedParamListTemp)
-                        log(5, "CHILDDOC", aChildDocTemp)
+                        Dim aChildReferenceDoc As IXPlmDocument = New CXPlmDocument()
+                        aChildReferenceDoc.ParameterList = utilities.GetXmlParameterList(transactionFile, "updateReference", pChildParamList)
+                        log(5, "CHILDDOC", aChildReferenceDoc)
 
-                        aParentDocTemp.Children.Add(aChildDocTemp)
+                        aParentReferenceDoc.Children.Add(aChildReferenceDoc)
                     Next
 
                     If pHeadDoc.Children Is Nothing Then
                         pHeadDoc.Children = New CXPlmDocumentCollection()
                     End If
 
-                    pHeadDoc.Children.Add(aParentDocTemp)
-                    log(5, "PARENTDOC", aParentDocTemp)
+                    pHeadDoc.Children.Add(aParentReferenceDoc)
+                    log(5, "PARENTDOC", aParentReferenceDoc)
                 End If
             Next
 
@@ -671,25 +671,25 @@ Module MSave
 
             log(10, "objModelDoc was found")
 
-            Dim strFileName As String = Nothing
+            Dim strSerialNumberName As String = Nothing
 
             Dim saveFileDialog As New SaveFileDialog
             Dim strFilter As String
             Dim strDirectory As String = ""
-            Dim strSN As String = Nothing
+            Dim strSerialNumber As String = Nothing
             Dim intMaxIteration As Integer
             Dim boolShowProp As Boolean
-            Dim boolUseSN As Boolean
+            Dim boolUseSerialNumber As Boolean
 
-            getNewDocumentSettings(boolShowProp, intMaxIteration, boolUseSN, strFileName)
+            getNewDocumentSettings(boolShowProp, intMaxIteration, boolUseSerialNumber, strSerialNumberName)
 
-            If boolUseSN Then
+            If boolUseSerialNumber Then
                 ' aModelPath is still Nothing here because the dialog has not run yet.
                 If Not connect(aModelPath) Then
                     Return
                 End If
 
-                strSN = createSerialNumber(strFileName)
+                strSerialNumber = createSerialNumber(strSerialNumberName)
             End If
 
             ' Produces "dwg files (*.dwg)|*.dwg".
@@ -709,8 +709,8 @@ Module MSave
             saveFileDialog.AutoUpgradeEnabled = False
 
             ' The serial number, when one was created, is proposed as the file name.
-            If Not String.IsNullOrEmpty(strSN) Then
-                saveFileDialog.FileName = String.Format("{0}", strSN)
+            If Not String.IsNullOrEmpty(strSerialNumber) Then
+                saveFileDialog.FileName = String.Format("{0}", strSerialNumber)
             Else
                 saveFileDialog.FileName = System.IO.Path.GetFileNameWithoutExtension(modelDoc.Name)
             End If
@@ -753,24 +753,24 @@ Module MSave
 
                         ' add file to vault
                         Dim pHeadDoc As IXPlmDocument
-                        Dim pFirstChildDoc As IXPlmDocument
-                        Dim pSecondChildDoc As IXPlmDocument
+                        Dim pPlaceholderDoc As IXPlmDocument
+                        Dim pAddFileDoc As IXPlmDocument
                         pHeadDoc = New CXPlmDocument()
                         pHeadDoc.ParameterList = utilities.GetXmlParameterList(transactionFile, "addFiles", Nothing)
 
-                        pFirstChildDoc = New CXPlmDocument()
-                        pFirstChildDoc.ParameterList = New CParameterList
-                        pFirstChildDoc.ParameterList.FieldCollection.AddField("ModelFullName", tmpFilePath)
+                        pPlaceholderDoc = New CXPlmDocument()
+                        pPlaceholderDoc.ParameterList = New CParameterList
+                        pPlaceholderDoc.ParameterList.FieldCollection.AddField("ModelFullName", tmpFilePath)
                         ' TargetPath is the folder chosen in the dialog, so the vault file ends up
                         ' at the chosen path.
-                        pFirstChildDoc.ParameterList.FieldCollection.AddField("TargetPath", System.IO.Path.GetDirectoryName(aModelPath))
-                        pFirstChildDoc.ParameterList.FieldCollection.AddField("NewName", "")
+                        pPlaceholderDoc.ParameterList.FieldCollection.AddField("TargetPath", System.IO.Path.GetDirectoryName(aModelPath))
+                        pPlaceholderDoc.ParameterList.FieldCollection.AddField("NewName", "")
 
-                        pSecondChildDoc = New CXPlmDocument()
-                        pSecondChildDoc.ParameterList = utilities.GetXmlParameterList(transactionFile, "addFile", pFirstChildDoc)
+                        pAddFileDoc = New CXPlmDocument()
+                        pAddFileDoc.ParameterList = utilities.GetXmlParameterList(transactionFile, "addFile", pPlaceholderDoc)
 
                         pHeadDoc.Children = New CXPlmDocumentCollection()
-                        pHeadDoc.Children.Add(pSecondChildDoc)
+                        pHeadDoc.Children.Add(pAddFileDoc)
 
                         Dim pResult As IXPlmDocument
                         Try
@@ -795,22 +795,22 @@ Module MSave
 
                     ' checkout file an shows properties
                     If boolShowProp Then
-                        Dim docRoot As IXPlmDocument
-                        Dim docRoot2 As IXPlmDocumentCollection
-                        Dim checkouts As IXPlmDocumentCollection = Nothing
+                        Dim newDoc As IXPlmDocument
+                        Dim newDocDetails As IXPlmDocumentCollection
+                        Dim newDocs As IXPlmDocumentCollection = Nothing
 
-                        docRoot = New CXPlmDocument()
-                        docRoot.ParameterList = New CParameterList
-                        docRoot.ParameterList.FieldCollection.AddField("ModelFullName", aModelPath)
+                        newDoc = New CXPlmDocument()
+                        newDoc.ParameterList = New CParameterList
+                        newDoc.ParameterList.FieldCollection.AddField("ModelFullName", aModelPath)
 
-                        If checkouts Is Nothing Then checkouts = New CXPlmDocumentCollection
-                        checkouts.Add(docRoot)
-                        docRoot2 = getFileDetails_Bulk(checkouts)
+                        If newDocs Is Nothing Then newDocs = New CXPlmDocumentCollection
+                        newDocs.Add(newDoc)
+                        newDocDetails = getFileDetails_Bulk(newDocs)
 
-                        If Not docRoot2 Is Nothing AndAlso docRoot2.Count > 0 Then
-                            log(4, "get file details", docRoot2(1))
+                        If Not newDocDetails Is Nothing AndAlso newDocDetails.Count > 0 Then
+                            log(4, "get file details", newDocDetails(1))
 
-                            Dim checkoutDoc As IXPlmDocument = docRoot2(1)
+                            Dim checkoutDoc As IXPlmDocument = newDocDetails(1)
                             Dim currentState As String = checkoutDoc.ParameterList.FieldCollection.getItemByName2("moCurrentState")
 
                             Dim boolCheckedOut As Boolean
@@ -822,9 +822,9 @@ Module MSave
                                 If boolCheckedOut Then
                                     log(4, "show data card")
 
-                                    Dim docRoot3 As New CXPlmDocument()
-                                    docRoot3.Children = New CXPlmDocumentCollection
-                                    docRoot3.Children.Add(checkoutDoc)
+                                    Dim dataCardDoc As New CXPlmDocument()
+                                    dataCardDoc.Children = New CXPlmDocumentCollection
+                                    dataCardDoc.Children.Add(checkoutDoc)
                                     showProperties(Nothing)
                                     Return
                                 End If
@@ -857,39 +857,39 @@ Module MSave
             boolUseSerialNumber = False
             strSerialNumberName = ""
 
-            Dim pDoc As IParameterList = Nothing
+            Dim pSettings As IParameterList = Nothing
             ' A missing or failing settings transaction is swallowed, and the defaults stay in
             ' effect.
             Try
-                pDoc = getXMLParameterList("getNewDocumentSettings", Nothing)
+                pSettings = getXMLParameterList("getNewDocumentSettings", Nothing)
             Catch ex As Exception
                 log(10, "Transaction getNewDocumentSettings not found. Use Fallbacks.")
             End Try
 
-            If Not pDoc Is Nothing Then
+            If Not pSettings Is Nothing Then
 
-                Dim strTemp As String
+                Dim strValue As String
 
-                strTemp = pDoc.FieldCollection.getItemByName2("showDatacard")
-                If Not String.IsNullOrEmpty(strTemp) Then
+                strValue = pSettings.FieldCollection.getItemByName2("showDatacard")
+                If Not String.IsNullOrEmpty(strValue) Then
                     ' Convert.ToBoolean accepts only "True" or "False", ignoring case. Any other
                     ' text throws FormatException, which propagates to the caller.
-                    boolShowDatacard = Convert.ToBoolean(strTemp)
+                    boolShowDatacard = Convert.ToBoolean(strValue)
                 End If
 
-                strTemp = pDoc.FieldCollection.getItemByName2("maxIteration")
-                If Not String.IsNullOrEmpty(strTemp) Then
+                strValue = pSettings.FieldCollection.getItemByName2("maxIteration")
+                If Not String.IsNullOrEmpty(strValue) Then
                     ' Non-numeric or out-of-range text throws and propagates.
-                    intMaxIteration = Convert.ToInt32(strTemp)
+                    intMaxIteration = Convert.ToInt32(strValue)
                 End If
 
-                If Not pDoc.getStructure("SerialNumber") Is Nothing Then
-                    strTemp = pDoc.getStructure("SerialNumber").FieldCollection.getItemByName2("createSerialnumber")
-                    If Not String.IsNullOrEmpty(strTemp) Then
-                        boolUseSerialNumber = Convert.ToBoolean(strTemp)
+                If Not pSettings.getStructure("SerialNumber") Is Nothing Then
+                    strValue = pSettings.getStructure("SerialNumber").FieldCollection.getItemByName2("createSerialnumber")
+                    If Not String.IsNullOrEmpty(strValue) Then
+                        boolUseSerialNumber = Convert.ToBoolean(strValue)
                     End If
 
-                    strSerialNumberName = pDoc.getStructure("SerialNumber").FieldCollection.getItemByName2("usedSerialNumber")
+                    strSerialNumberName = pSettings.getStructure("SerialNumber").FieldCollection.getItemByName2("usedSerialNumber")
                     ' Serial numbering needs a name. An empty usedSerialNumber turns it off even
                     ' when createSerialnumber is true.
                     If String.IsNullOrEmpty(strSerialNumberName) Then
