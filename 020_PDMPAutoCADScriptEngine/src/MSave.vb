@@ -404,7 +404,6 @@ Module MSave
     Private Function setCollaboration(pDoc As IXPlmDocument) As Boolean
         Try
             logStart(System.Reflection.MethodBase.GetCurrentMethod, minLogLevel:=4)
-            Dim dummyParameterList As IParameterList = New CParameterList
             Dim pStructure As CStructure
             Dim pMappedParamList As CParameterList = New CParameterList
             Dim pDocuments As CXPlmMultiMapDocumentCollection
