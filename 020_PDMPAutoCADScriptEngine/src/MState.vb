@@ -32,9 +32,9 @@ Module MState
                 If selectedModels IsNot Nothing Then
                     ' Only the model at index 1 is acted on; any further selected models are
                     ' ignored.
-                    Dim hModelDoc As IXPlmDocument = selectedModels(1)
+                    Dim selectedModel As IXPlmDocument = selectedModels(1)
 
-                    Dim fileCheckedOut As Boolean = isCheckedOut(hModelDoc, isTempCheckedOut)
+                    Dim fileCheckedOut As Boolean = isCheckedOut(selectedModel, isTempCheckedOut)
                     ' Temp check-out is tested before the general check-out flag, so a temp
                     ' check-out never reaches the "another user" error below.
                     If isTempCheckedOut Then
@@ -46,7 +46,7 @@ Module MState
                                 Return False
                             Else
                                 'make sure to act upon the updated version
-                                If isCheckedOut(hModelDoc, isTempCheckedOut) Then
+                                If isCheckedOut(selectedModel, isTempCheckedOut) Then
                                     ' After check-in the model must no longer be checked out;
                                     ' otherwise the state change is abandoned.
                                     Return False
@@ -63,32 +63,32 @@ Module MState
                         Throw New Exception("changeState: file was checked out from another user")
                     End If
 
-                    Dim hCollection As IXPlmDocument = New CXPlmDocumentClass
+                    Dim headerDoc As IXPlmDocument = New CXPlmDocumentClass
                     ' A missing transaction definition aborts before anything is sent to the
                     ' vault.
-                    hCollection.ParameterList = utilities.GetXmlParameterList(transactionFile, "changeStates", Nothing)
-                    If hCollection.ParameterList Is Nothing Then
+                    headerDoc.ParameterList = utilities.GetXmlParameterList(transactionFile, "changeStates", Nothing)
+                    If headerDoc.ParameterList Is Nothing Then
                         Return False
                     End If
-                    log(3, "HEADDOCUMENT", hCollection)
+                    log(3, "HEADDOCUMENT", headerDoc)
 
-                    hModelDoc.ParameterList.FieldCollection.getItemByName2("ModelFullName")
+                    selectedModel.ParameterList.FieldCollection.getItemByName2("ModelFullName")
 
-                    Dim hModel As IXPlmDocument = New CXPlmDocumentClass
+                    Dim childDoc As IXPlmDocument = New CXPlmDocumentClass
 
-                    hModel.ParameterList = utilities.GetXmlParameterList(transactionFile, "changeState", hModelDoc)
-                    If hModel.ParameterList Is Nothing Then
+                    childDoc.ParameterList = utilities.GetXmlParameterList(transactionFile, "changeState", selectedModel)
+                    If childDoc.ParameterList Is Nothing Then
                         Return False
                     End If
-                    log(3, "CHILDDOCUMENT", hModel)
-                    If hCollection.Children Is Nothing Then
-                        hCollection.Children = New CXPlmDocumentCollectionClass
+                    log(3, "CHILDDOCUMENT", childDoc)
+                    If headerDoc.Children Is Nothing Then
+                        headerDoc.Children = New CXPlmDocumentCollectionClass
                     End If
-                    hCollection.Children.Add(hModel)
+                    headerDoc.Children.Add(childDoc)
 
                     ' The request has one head document ("changeStates") with a single child
                     ' ("changeState") for the selected model.
-                    Dim result As IXPlmDocument = pdmpConnector.InvokeMethod(hCollection)
+                    Dim result As IXPlmDocument = pdmpConnector.InvokeMethod(headerDoc)
                     log(3, "OUTPUT", result)
 
                     If updatedDocs IsNot Nothing Then
