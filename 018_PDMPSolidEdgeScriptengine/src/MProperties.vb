@@ -197,10 +197,8 @@ Module MProperties
                 Return False
             End If
 
-            Dim pDocument As CalroTec.IXPlmDocument = Nothing
-
             Dim aRequestItem As CalroTec.IXPlmDocument = New CalroTec.CXPlmDocument
-            aRequestItem.ParameterList = pUtilities.GetXmlParameterList(transactionFile, "getLocalVersion", pDocument)
+            aRequestItem.ParameterList = pUtilities.GetXmlParameterList(transactionFile, "getLocalVersion", Nothing)
             If aRequestItem.ParameterList Is Nothing Then
                 Return False
             End If
