@@ -962,7 +962,7 @@ Public Class CMainModule
             ' prefix test), the current connection is dropped first. The connect below then
             ' attaches to the vault that holds this model, so within one batch each model can
             ' switch vaults.
-            If Not String.IsNullOrEmpty(LocalVaultDir) AndAlso Not modelFullName.Replace("/", "\").StartsWith(LocalVaultDir.Replace("/", "\").TrimEnd("\"c) & "\", True, Nothing) Then
+            If Not String.IsNullOrEmpty(LocalVaultDir) AndAlso Not isInLocalVault(modelFullName) Then
                 MUtilities.disconnect()
             End If
             MUtilities.connect(modelFullName)

@@ -25,7 +25,7 @@ Module MLoad
 
             ' The vault prefix is compared case-insensitively. A model outside the current vault
             ' drops that connection first. With no vault connected, nothing is dropped.
-            If Not (String.IsNullOrEmpty(LocalVaultDir)) AndAlso Not (modelFullName.Replace("/", "\").StartsWith(LocalVaultDir.Replace("/", "\").TrimEnd("\"c) & "\", True, Nothing)) Then
+            If Not (String.IsNullOrEmpty(LocalVaultDir)) AndAlso Not (isInLocalVault(modelFullName)) Then
 
                 Call MUtilities.disconnect()
 

@@ -334,6 +334,12 @@ Module MUtilities
         Return False
     End Function
 
+    ''' <summary>True when the path lies in the connected local vault directory: a case-insensitive prefix
+    ''' test (current culture) up to a folder boundary, with / taken as \.</summary>
+    Function isInLocalVault(aFullName As String) As Boolean
+        Return aFullName.Replace("/", "\").StartsWith(LocalVaultDir.Replace("/", "\").TrimEnd("\"c) & "\", True, Nothing)
+    End Function
+
     Function getBaseDirectory(aModelFullName As String) As String
         logStart(System.Reflection.MethodBase.GetCurrentMethod, 10)
 
@@ -345,8 +351,8 @@ Module MUtilities
 
         getBaseDirectory = Nothing
 
-        ' The vault prefix test ignores case. A Nothing culture means the current culture.
-        If aModelFullName.Replace("/", "\").StartsWith(LocalVaultDir.Replace("/", "\").TrimEnd("\"c) & "\", True, Nothing) = True Then
+        ' The vault prefix test ignores case.
+        If isInLocalVault(aModelFullName) = True Then
             getBaseDirectory = utilities.GetPathByFullname(aModelFullName)
         End If
         logEnd(System.Reflection.MethodBase.GetCurrentMethod, 10)
