@@ -15,6 +15,7 @@ namespace DortaNia.Tests
         {
             Assert.Equal("Gerber Files", Outputs.GetOutputByName("Gerber").UiName);
             Assert.Equal("BOM_PartType", Outputs.GetOutputByName("bom").Type);
+            Assert.Equal("Design Rules Check", Outputs.GetOutputByName("DRC").Type);
             Assert.Equal("Project Pdf", Outputs.GetOutputByName("Project Pdf").Type);
             Assert.Equal("Pick Place", Outputs.GetOutput("Pick Place").OutputerName);
             Assert.Null(Outputs.GetOutputByName("Differences Report"));

@@ -25,11 +25,7 @@ namespace GarleVo.SWPCB
         /// OutputsEnum, so GetOutput and GetOutputByName never find them.
         /// </summary>
         private static Output DiffReport = new Output("Differences Report", "Differences Report", false, "out");
-        /// <summary>
-        /// OutputerName here is "BOM", the same as the BOM entry; GetOutputByName("BOM") returns
-        /// the BOM entry because it comes first in the list.
-        /// </summary>
-        private static Output DRC = new Output() { Type = "Design Rules Check", UiName = "Design Rules Check", OutputerName = "BOM", SupportVariants = true, Extension = "vary", CanGenerateNetlist = false, CanGenerateReport = false, CanGenerateFiles = true, RequireArchiving = false, RequireCompile = false };
+        private static Output DRC = new Output() { Type = "Design Rules Check", UiName = "Design Rules Check", OutputerName = "DRC", SupportVariants = true, Extension = "vary", CanGenerateNetlist = false, CanGenerateReport = false, CanGenerateFiles = true, RequireArchiving = false, RequireCompile = false };
         private static Output Drill = new Output() { Type = "NC Drill", UiName = "NC Drill Files", OutputerName = "NC Drill", SupportVariants = true, Extension = "zip", CanGenerateNetlist = false, CanGenerateReport = false, CanGenerateFiles = true, RequireArchiving = true, RequireCompile = false };
         private static Output Environment = new Output("Configuration compliance", "Environment configuration compliance check", false, "out");
         private static Output ERC = new Output() { Type = "Electrical Rules Check", UiName = "Electrical Rules Check", OutputerName = "ERC", SupportVariants = false, Extension = "html", CanGenerateNetlist = false, CanGenerateReport = false, CanGenerateFiles = true, RequireArchiving = false, RequireCompile = false };
