@@ -192,6 +192,8 @@ namespace SelroNex.Tests
                 string acad = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "acad.exe");
                 env.Acad.GetPropertiesCore(env.P("part.dwg"), env.P("core.xml"), acad);
                 Assert.Contains("GETPROPERTIES", File.ReadAllText(env.P("part.scr")));
+                // Secure loading stays on in the launched AutoCAD.
+                Assert.DoesNotContain("SECURELOAD", File.ReadAllText(env.P("part.scr")));
                 Assert.Contains("part author", File.ReadAllText(env.P("core.xml")));
             }
         }

@@ -1633,7 +1633,7 @@ namespace SelroNex
         }
 
         /// <summary>
-        /// Writes a script next to filename that turns off SECURELOAD, loads this assembly and runs
+        /// Writes a script next to filename that trusts this assembly's folder, loads the assembly and runs
         /// GETPROPERTIES to write to propertyFile. It then starts corePath with that drawing and
         /// script and blocks until the process ends. The return value is always an empty structure,
         /// and the results are in propertyFile.
@@ -1657,8 +1657,9 @@ namespace SelroNex
             StringBuilder sb = new StringBuilder();
 
             // Loading an assembly from an untrusted folder is blocked while SECURELOAD is on, and
-            // the script could not run unattended.
-            sb.AppendLine("SECURELOAD 0");
+            // the script could not run unattended. SECURELOAD stays on: only this assembly's
+            // folder is added to the trusted paths.
+            sb.AppendLine("TRUSTEDPATHS \"" + Application.GetSystemVariable("TRUSTEDPATHS") + ";" + dlllocation + "\"");
             
             sb.AppendLine("netload \"" + call2pxnetdlllocation + "\"");
             sb.AppendLine("GETPROPERTIES \"" + propertyFile + "\"");
