@@ -244,7 +244,8 @@ Module MConvert
     ''' <summary>
     ''' An empty directory or "." keeps the source path, so the output is written over or next to
     ''' the source. Only doubled backslashes are replaced. For example, "C:\\out" becomes "C:/out",
-    ''' and Path.Combine then gives "C:/out\part.stp". A single-backslash path is unchanged.
+    ''' and Path.Combine then gives "C:/out\part.stp". A single-backslash path is unchanged, and a
+    ''' network share keeps its leading "\\".
     ''' </summary>
     Private Function getTargetFile(ByVal sourceFileName As String, ByVal targetDirectory As String) As String
         log(System.Reflection.MethodBase.GetCurrentMethod(), 1, "getTargetFile: " + sourceFileName + ", " + targetDirectory)
@@ -254,7 +255,8 @@ Module MConvert
             getTargetFile = sourceFileName
         Else
             Dim fileName = utilities.GetNameByPath(sourceFileName)
-            getTargetFile = Path.Combine(targetDirectory.Replace("\\", "/"), fileName)
+            Dim share As Boolean = targetDirectory.StartsWith("\\")
+            getTargetFile = Path.Combine(If(share, "\\" & targetDirectory.TrimStart("\"c).Replace("\\", "/"), targetDirectory.Replace("\\", "/")), fileName)
         End If
     End Function
 
