@@ -356,7 +356,10 @@ Module MTraverseUtilities
             '' in diesem Array sind schon die DRAWING sichtbaren Objekte
             For Each normalField As IField In fc
                 Dim pobj As String = sde.GetName(normalField.Value, Nothing)
-                For Each ch As IXPlmDocument In getObjectList2(pobj, workDir)
+                ' An object whose children cannot be listed adds nothing.
+                Dim children As IXPlmDocumentCollection = getObjectList2(pobj, workDir)
+                If children Is Nothing Then Continue For
+                For Each ch As IXPlmDocument In children
                     docCollection.Add(ch)
                 Next
             Next
