@@ -357,7 +357,7 @@ namespace DortaNia
             catch (IntegrationException e)
             {
                 // Only this HResult gets special handling; any other IntegrationException is
-                // caught here and swallowed without reaching the error handler below.
+                // reported like the errors below.
                 if (e.InnerException?.HResult == -2147220927) //File is not in PDM Vault
                 {
                     //Single (non-page) summary request. Rethow exception
@@ -377,6 +377,10 @@ namespace DortaNia
                             }
                         }
                     }
+                }
+                else
+                {
+                    CUtilities.errorhandler(e);
                 }
             }
             catch (Exception e)
