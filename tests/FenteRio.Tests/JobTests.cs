@@ -110,6 +110,11 @@ namespace FenteRio.Tests
                 Host.Execute("AnalyseXrefGraph");
                 Assert.Contains("SUB - PART", env.Out.ToString());
                 Assert.Contains("PART - TEST", env.Out.ToString());
+                // Drawings that attach each other end the walk.
+                File.WriteAllText(env.P("sub.dwg"), "<Drawing><Xref Name='PART' Path='part.dwg'/><Layout Name='Model'><Insert Block='PART'/></Layout></Drawing>");
+                env.Out.GetStringBuilder().Clear();
+                Host.Execute("AnalyseXrefGraph");
+                Assert.Contains("PART - TEST", env.Out.ToString());
             }
         }
 

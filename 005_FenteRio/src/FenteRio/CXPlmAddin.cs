@@ -203,7 +203,8 @@ namespace FenteRio
                         // Only direct, non-nested children of the open drawing are handled here;
                         // deeper levels come from the recursion in AnalyseXref, so each node is
                         // counted once per parent.
-                        if ((xGNode.Database.Filename.Equals(opendrawing) == false) && (xGNode.IsNested == false))
+                        // A reference that has no database, such as one whose file is not found, is skipped.
+                        if ((xGNode.Database?.Filename.Equals(opendrawing) == false) && (xGNode.IsNested == false))
                         {
                             // analyse xref
                             AnalyseXref(ref xGNode, ref dict);
@@ -230,8 +231,8 @@ namespace FenteRio
 
         /// <summary>
         /// Walks one reference file recursively: reads it from disk into a side database, builds
-        /// its own graph, and records each direct child against this node's name. A circular
-        /// attachment recurses until the stack runs out, because visited files are not tracked.
+        /// its own graph, and records each direct child against this node's name. A child already
+        /// recorded is not walked again, so a circular attachment ends there.
         /// </summary>
         public void AnalyseXref(ref XrefGraphNode node, ref Dictionary<string, string> relations)
         {
@@ -260,13 +261,14 @@ namespace FenteRio
                 for (int i = 0; i < graph.NumNodes; i++)
                 {
                     XrefGraphNode xGNode = graph.GetXrefNode(i);
-                    if ((xGNode.Database.Filename.Equals(filepath) == false) && (xGNode.IsNested == false))
+                    if ((xGNode.Database?.Filename.Equals(filepath) == false) && (xGNode.IsNested == false))
                     {
-                        // analyse xref
-                        AnalyseXref(ref xGNode, ref relations);
-                        // The child is recorded after its own subtree, so the deepest pairs go
-                        // into the dictionary first.
+                        // The child is recorded before its own subtree is walked.
+                        bool walked = relations.ContainsKey(xGNode.Name);
                         relations[xGNode.Name] = rootNodeXref;
+                        // analyse xref
+                        if (!walked)
+                            AnalyseXref(ref xGNode, ref relations);
                     }
                 }
             }
