@@ -55,6 +55,8 @@ Public Class CNXWaveHandler
         End With
 
         ugProcess.Start()
+        ' The warnings on stderr are read and dropped, so a full pipe cannot stop the tool.
+        ugProcess.BeginErrorReadLine()
 
 
         extractExternalReferencesWaves(ModelFullName, table, ugProcess.StandardOutput)
