@@ -374,8 +374,14 @@ namespace SelroNex
                         field.Value = acApp.ActiveDocument;
                         return field;
                     }
-                    catch (COMException)
+                    catch (COMException ex)
                     {
+                        // Only a busy AutoCAD (RPC_E_CALL_REJECTED) is asked again; any other
+                        // error, such as no open document, gives null.
+                        if (ex.ErrorCode != unchecked((int)0x80010001))
+                        {
+                            return null;
+                        }
                         continue;
                     }
                 }
