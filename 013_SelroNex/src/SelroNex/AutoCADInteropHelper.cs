@@ -112,8 +112,14 @@ namespace SelroNex
                         field.Value = acadDocument;
                         break;
                     }
-                    catch (COMException)
+                    catch (COMException ex)
                     {
+                        // Only a busy AutoCAD (RPC_E_CALL_REJECTED) is asked again; any other
+                        // error, such as a template that is not found, reaches the caller.
+                        if (ex.ErrorCode != unchecked((int)0x80010001))
+                        {
+                            throw;
+                        }
                         continue;
                     }
                 }
