@@ -13,14 +13,17 @@ namespace SelroNex
 {
     /// <summary>
     /// COM-side helpers that attach to a running application by ProgID. Each operation retries in a
-    /// loop for as long as the call throws COMException; other exceptions go to the caller.
+    /// loop for as long as the call throws COMException (CreateDrawingNET and GetActiveDocumentNET
+    /// only while AutoCAD is busy); other exceptions go to the caller.
     /// </summary>
     public static class AutoCADInteropHelper
     {
         /* This helper class helps you to interact with AutoCAD for runtime. It's simply a wrapper for some common COM-code.
-         * Calls failing with a COMException are retried until they succeed.
+         * Calls failing with a COMException are retried until they succeed, except as the summary above says.
          */
 
+        // The COM error of a busy AutoCAD, which refuses the call for the moment.
+        private const int RPC_E_CALL_REJECTED = unchecked((int)0x80010001);
 
         // Get AutoCAD progID
         private static string GetProgID()
@@ -114,9 +117,9 @@ namespace SelroNex
                     }
                     catch (COMException ex)
                     {
-                        // Only a busy AutoCAD (RPC_E_CALL_REJECTED) is asked again; any other
-                        // error, such as a template that is not found, reaches the caller.
-                        if (ex.ErrorCode != unchecked((int)0x80010001))
+                        // Only a busy AutoCAD is asked again; any other error, such as a
+                        // template that is not found, reaches the caller.
+                        if (ex.ErrorCode != RPC_E_CALL_REJECTED)
                         {
                             throw;
                         }
@@ -382,9 +385,9 @@ namespace SelroNex
                     }
                     catch (COMException ex)
                     {
-                        // Only a busy AutoCAD (RPC_E_CALL_REJECTED) is asked again; any other
-                        // error, such as no open document, gives null.
-                        if (ex.ErrorCode != unchecked((int)0x80010001))
+                        // Only a busy AutoCAD is asked again; any other error, such as no
+                        // open document, gives null.
+                        if (ex.ErrorCode != RPC_E_CALL_REJECTED)
                         {
                             return null;
                         }
